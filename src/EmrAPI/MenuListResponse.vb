@@ -1,0 +1,48 @@
+Namespace EmrAPI
+''' <summary>
+''' Begins as a failed reply with an empty apiVersion. Data and errorinfo are created here, so they
+''' are not Nothing unless a setter replaces them with Nothing.
+''' </summary>
+Public Class MenuListResponse
+    Private _success As Boolean = False
+    Private _apiVersion As String = ""
+    Private _data As MenuListWrap = New MenuListWrap()
+    Private _errorinfo As ErrorInfo = New ErrorInfo()
+
+    Public Property success() As Boolean
+        Get
+            Return Me._success
+        End Get
+        Set(ByVal value As Boolean)
+            Me._success = value
+        End Set
+    End Property
+
+    Public Property apiVersion() As String
+        Get
+            Return Me._apiVersion
+        End Get
+        Set(ByVal value As String)
+            Me._apiVersion = value
+        End Set
+    End Property
+
+    Public Property data() As MenuListWrap
+        Get
+            Return Me._data
+        End Get
+        Set(ByVal value As MenuListWrap)
+            Me._data = value
+        End Set
+    End Property
+
+    Public Property errorinfo() As ErrorInfo
+        Get
+            Return Me._errorinfo
+        End Get
+        Set(ByVal value As ErrorInfo)
+            Me._errorinfo = value
+        End Set
+    End Property
+End Class
+End Namespace
