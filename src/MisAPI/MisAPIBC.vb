@@ -173,8 +173,8 @@ Namespace MisAPI
 
                         If _dtMhData.Rows.Count > 0 Then
                             _response.data.hospital = New Hospital With {.hospitalCode = _
-                                                                        _dtMhData(0).Item("MH_CODE") & "", .hospitalName = _
-                                                                        _dtMhData(0).Item("MHC_DESC") & ""}
+                                                                        _dtMhData.Rows(0).Item("MH_CODE") & "", .hospitalName = _
+                                                                        _dtMhData.Rows(0).Item("MHC_DESC") & ""}
                         Else
                             _response.errorinfo = SetError(106, "Hospital not available")
                             Return _response

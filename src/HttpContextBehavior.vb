@@ -1,0 +1,65 @@
+Imports System.ServiceModel
+Imports System.ServiceModel.Channels
+Imports System.ServiceModel.Configuration
+Imports System.ServiceModel.Description
+Imports System.ServiceModel.Dispatcher
+Imports System.Web
+Imports System.Web.Hosting
+Imports System.Web.SessionState
+
+''' <summary>
+''' The endpoint behavior "httpContext" of Web.config. Mono leaves HttpContext.Current Nothing
+''' inside a WCF operation, even in ASP.NET compatibility mode, and the .svc handler keeps no
+''' session, while the operations read HttpContext.Current.Request.RawUrl and write
+''' Session("HoCode"). Each call gets a context of its own request with a new session, as a REST
+''' client that sends no session cookie gets on IIS too.
+''' </summary>
+Public Class HttpContextBehavior
+    Inherits BehaviorExtensionElement
+    Implements IEndpointBehavior, ICallContextInitializer
+
+    Public Overrides ReadOnly Property BehaviorType As Type
+        Get
+            Return GetType(HttpContextBehavior)
+        End Get
+    End Property
+
+    Protected Overrides Function CreateBehavior() As Object
+        Return New HttpContextBehavior()
+    End Function
+
+    Public Sub ApplyDispatchBehavior(endpoint As ServiceEndpoint, endpointDispatcher As EndpointDispatcher) Implements IEndpointBehavior.ApplyDispatchBehavior
+        For Each operation As DispatchOperation In endpointDispatcher.DispatchRuntime.Operations
+            operation.CallContextInitializers.Add(Me)
+        Next
+    End Sub
+
+    Public Sub AddBindingParameters(endpoint As ServiceEndpoint, bindingParameters As BindingParameterCollection) Implements IEndpointBehavior.AddBindingParameters
+    End Sub
+
+    Public Sub ApplyClientBehavior(endpoint As ServiceEndpoint, clientRuntime As ClientRuntime) Implements IEndpointBehavior.ApplyClientBehavior
+    End Sub
+
+    Public Sub Validate(endpoint As ServiceEndpoint) Implements IEndpointBehavior.Validate
+    End Sub
+
+    ''' <summary>
+    ''' The request carries the physical path of its .svc, so that Server.MapPath works from there.
+    ''' </summary>
+    Public Function BeforeInvoke(instanceContext As InstanceContext, channel As IClientChannel, message As Message) As Object Implements ICallContextInitializer.BeforeInvoke
+        Dim previous As HttpContext = HttpContext.Current
+        Dim uri As Uri = message.Headers.To
+        Dim iSvc As Integer = uri.AbsolutePath.IndexOf(".svc", StringComparison.OrdinalIgnoreCase)
+        Dim sFile As String = If(iSvc > 0, HostingEnvironment.MapPath(uri.AbsolutePath.Substring(0, iSvc + 4)), "")
+        Dim context As New HttpContext(New HttpRequest(sFile, uri.GetLeftPart(UriPartial.Path), uri.Query.TrimStart("?"c)), New HttpResponse(IO.TextWriter.Null))
+        SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection(),
+            New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        HttpContext.Current = context
+        Return previous
+    End Function
+
+    Public Sub AfterInvoke(correlationState As Object) Implements ICallContextInitializer.AfterInvoke
+        HttpContext.Current = correlationState
+    End Sub
+
+End Class

@@ -1,0 +1,55 @@
+Imports Npgsql
+
+''' <summary>
+''' Calls the hosted program over HTTP as its clients do, and makes the rows a test needs.
+''' CYLAZA_URL and CYLAZA_DB come from scripts/test.sh.
+''' </summary>
+Public Module Api
+
+    Private ReadOnly Client As New HttpClient With {.BaseAddress = New Uri(If(Environment.GetEnvironmentVariable("CYLAZA_URL"), "http://127.0.0.1:8080"))}
+    Private ReadOnly ConnString As String = If(Environment.GetEnvironmentVariable("CYLAZA_DB"), "Host=127.0.0.1;Port=55432;Database=cylaza;Username=postgres")
+
+    ''' <summary>A value unique to the call, so that tests do not share rows.</summary>
+    Public Function Unique(prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 10).ToUpper()
+    End Function
+
+    Public Function Send(method As String, path As String, Optional body As Object = Nothing, Optional headers As Object = Nothing) As HttpResponseMessage
+        Dim request As New HttpRequestMessage(New HttpMethod(method), path)
+        If body IsNot Nothing Then
+            request.Content = New StringContent(If(TypeOf body Is String, body, Newtonsoft.Json.JsonConvert.SerializeObject(body)), Text.Encoding.UTF8,
+                                                If(TypeOf body Is String AndAlso body.StartsWith("<"), "text/xml", "application/json"))
+        End If
+        If headers IsNot Nothing Then
+            For Each p In headers.GetType().GetProperties()
+                request.Headers.TryAddWithoutValidation(p.Name.Replace("_", "-"), CStr(p.GetValue(headers)))
+            Next
+        End If
+        Return Client.SendAsync(request).Result
+    End Function
+
+    ''' <summary>Sends the request and reads the JSON answer.</summary>
+    Public Function Json(method As String, path As String, Optional body As Object = Nothing, Optional headers As Object = Nothing) As JToken
+        Dim response = Send(method, path, body, headers)
+        Dim text = response.Content.ReadAsStringAsync().Result
+        Assert.True(response.IsSuccessStatusCode, $"{response.StatusCode}: {text}")
+        Return JToken.Parse(text)
+    End Function
+
+    Public Sub Sql(command As String, ParamArray values As Object())
+        Scalar(command, values)
+    End Sub
+
+    Public Function Scalar(command As String, ParamArray values As Object()) As Object
+        Using cn As New NpgsqlConnection(ConnString)
+            cn.Open()
+            Using cmd As New NpgsqlCommand(command, cn)
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("p" & i, values(i))
+                Next
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+End Module
