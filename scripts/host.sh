@@ -47,9 +47,12 @@ XML
 daemon off;
 pid $RUN/nginx/nginx.pid;
 error_log $RUN/nginx/error.log;
-events { worker_connections 64; }
+events { worker_connections 1024; }
 http {
   access_log off;
+  # Mono's WCF fails on a POST without a body (an operation without parameters) and then stops
+  # serving that service: such a POST comes back here with the JSON body null.
+  map \$request_method:\$http_content_length:\$uri \$empty_post { "~*^POST:0?:.*\\.svc/" 1; default 0; }
   client_body_temp_path $RUN/nginx/tmp/body;
   fastcgi_temp_path $RUN/nginx/tmp/fastcgi;
   proxy_temp_path $RUN/nginx/tmp/proxy;
@@ -59,10 +62,17 @@ http {
     listen 127.0.0.1:$HTTP_PORT;
     root $ROOT/src;
     location / {
+      if (\$empty_post) { return 418; }
+      error_page 418 = @empty_post;
       fastcgi_pass 127.0.0.1:$FCGI_PORT;
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+    }
+    location @empty_post {
+      proxy_set_header Content-Type application/json;
+      proxy_set_body null;
+      proxy_pass http://127.0.0.1:$HTTP_PORT;
     }
   }
 }
@@ -73,7 +83,11 @@ CONF
   nginx -c "$RUN/nginx.conf" >"$RUN/nginx.log" 2>&1 &
   echo $! > "$RUN/nginx.pid"
   for _ in $(seq 1 120); do
-    curl -sf -o /dev/null "http://127.0.0.1:$HTTP_PORT/Services.asmx" && return 0
+    if curl -sf -o /dev/null "http://127.0.0.1:$HTTP_PORT/Services.asmx"; then
+      # Mono can lose a request that comes while another opens the same service: open each one first.
+      for svc in $(cd "$ROOT/src" && ls */*.svc); do curl -s -o /dev/null "http://127.0.0.1:$HTTP_PORT/$svc"; done
+      return 0
+    fi
     sleep 1
   done
   echo "the host did not answer: see $RUN/fastcgi.log" >&2
@@ -82,9 +96,7 @@ CONF
 
 stop_all() {
   for p in nginx fastcgi; do
-    [ -f "$RUN/$p.pid" ] && kill "$(cat "$RUN/$p.pid")" 2>/dev/null
-    rm -f "$RUN/$p.pid"
+    if [ -f "$RUN/$p.pid" ]; then kill "$(cat "$RUN/$p.pid")" 2>/dev/null || true; rm -f "$RUN/$p.pid"; fi
   done
-  [ -d "$RUN/pg" ] && runuser -u postgres -- "$PG_BIN/pg_ctl" -D "$RUN/pg" -m fast stop >/dev/null 2>&1
-  return 0
+  if [ -d "$RUN/pg" ]; then runuser -u postgres -- "$PG_BIN/pg_ctl" -D "$RUN/pg" -m fast stop >/dev/null 2>&1 || true; fi
 }

@@ -143,9 +143,8 @@ Public Class GenFunction
     End Function
 
     ''' <summary>
-    ''' Sends an HTML mail through the SMTP server in appSettings SmtpHost, SmtpPort (default 25),
-    ''' SmtpFrom, SmtpUser, SmtpPassword and SmtpSsl ("true"). ccAddress and attachmentPath are
-    ''' skipped when empty. Returns False and logs on failure.
+    ''' Sends an HTML mail from appSettings SmtpFrom through the SMTP server at SmtpHost and SmtpPort.
+    ''' ccAddress and attachmentPath are skipped when empty. Returns False and logs on failure.
     ''' </summary>
     Public Function SendMail(ByVal toAddress As String, ByVal subject As String, ByVal body As String, ByVal ccAddress As String, ByVal attachmentPath As String) As Boolean
         Try
@@ -158,13 +157,7 @@ Public Class GenFunction
                 mail.IsBodyHtml = True
                 If Not String.IsNullOrEmpty(attachmentPath) Then mail.Attachments.Add(New Attachment(attachmentPath))
 
-                Dim nPort As Integer = 25
-                If GetConfiguration("SmtpPort") <> "" Then nPort = CInt(GetConfiguration("SmtpPort"))
-                Using smtp As New SmtpClient(GetConfiguration("SmtpHost"), nPort)
-                    If GetConfiguration("SmtpUser") <> "" Then
-                        smtp.Credentials = New NetworkCredential(GetConfiguration("SmtpUser"), GetConfiguration("SmtpPassword"))
-                    End If
-                    smtp.EnableSsl = GetConfiguration("SmtpSsl").ToLower() = "true"
+                Using smtp As New SmtpClient(GetConfiguration("SmtpHost"), CInt(GetConfiguration("SmtpPort")))
                     smtp.Send(mail)
                 End Using
             End Using

@@ -13,7 +13,7 @@ Public Class NmcAPITests
         Sql("INSERT INTO NMCAPIUSER (NAU_CLIENTID, NAU_SECRET) VALUES (@p0, 'pw')", clientId)
         Dim answer = GetToken(clientId, "pw")
         Assert.Equal("Bearer", answer("token_type").ToString())
-        Assert.Equal(Scalar("SELECT NAU_TOKEN FROM NMCAPIUSER WHERE NAU_CLIENTID = @p0", clientId), answer("access_token").ToString())
+        Assert.Equal(CStr(Scalar("SELECT NAU_TOKEN FROM NMCAPIUSER WHERE NAU_CLIENTID = @p0", clientId)), answer("access_token").ToString())
         Assert.Equal(JTokenType.Null, GetToken(clientId, "wrong")("access_token").Type)
     End Sub
 
