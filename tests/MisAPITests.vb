@@ -23,6 +23,12 @@ Public Class MisAPITests
         Return Json("POST", Url & "auth/login", New With {.userName = userCode.ToLower(), .password = password}, New With {.app_token = appToken})
     End Function
 
+    '''<summary>A new user, logged in: the headers of its calls.</summary>
+    Private Shared Function LoggedIn(ByRef userCode As String, ByRef appToken As String, ByRef hospital As String) As Object
+        userCode = MakeUser(appToken, hospital)
+        Return New With {.userToken = Login(userCode, appToken)("data")("userToken").ToString(), .userId = userCode}
+    End Function
+
     <Fact>
     Public Sub LoginGivesAUserTokenOnlyForAKnownAppAndPassword()
         Dim appToken = "", hospital = ""
@@ -38,10 +44,9 @@ Public Class MisAPITests
 
     <Fact>
     Public Sub HospitalListHasTheUsersHospitals()
-        Dim appToken = "", hospital = ""
-        Dim userCode = MakeUser(appToken, hospital)
-        Dim token = Login(userCode, appToken)("data")("userToken").ToString()
-        Dim answer = Json("POST", Url & "home/hospital_list", Nothing, New With {.userToken = token, .userId = userCode})
+        Dim userCode = "", appToken = "", hospital = ""
+        Dim headers = LoggedIn(userCode, appToken, hospital)
+        Dim answer = Json("POST", Url & "home/hospital_list", Nothing, headers)
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
         Assert.Equal(hospital, answer("data")("hospitalList")(0)("hospitalCode").ToString())
         Assert.Equal(101, Json("POST", Url & "home/hospital_list", Nothing, New With {.userToken = "WRONG", .userId = userCode})("errorinfo")("code").Value(Of Integer))
@@ -49,16 +54,15 @@ Public Class MisAPITests
 
     <Fact>
     Public Sub LiveDashboardCountsTheDaysVisitsAndBills()
-        Dim appToken = "", hospital = ""
-        Dim userCode = MakeUser(appToken, hospital)
-        Dim token = Login(userCode, appToken)("data")("userToken").ToString()
+        Dim userCode = "", appToken = "", hospital = ""
+        Dim headers = LoggedIn(userCode, appToken, hospital)
         Dim visit = Unique("V")
         Sql("INSERT INTO VISITMAST (VSC_SLNO, VS_NO, VSD_DATE, MH_CODE) VALUES (@p0, @p0, '2024-03-05 10:00', @p1)", visit, hospital)
         Sql("INSERT INTO VISITDETL (VSC_SLNO, PT_NO, VSC_VISITTYPE) VALUES (@p0, 'P1', 'N'), (@p0, 'P2', 'N'), (@p0, 'P3', 'R')", visit)
         Sql("INSERT INTO BILLMAST (BL_SLNO, MH_CODE, BLD_DATE, BLC_TYPE, BLC_PAYMODE, BLN_AMOUNT, BLC_CANCEL) VALUES " &
             "(@p0 || '1', @p1, '2024-03-05', 'OP', 'C', 100, 'N'), (@p0 || '2', @p1, '2024-03-05', 'PH', 'C', 40, 'Y')", visit, hospital)
 
-        Dim answer = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = hospital, .filterDate = "2024/03/05"}, New With {.userToken = token, .userId = userCode})
+        Dim answer = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = hospital, .filterDate = "2024/03/05"}, headers)
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
         Dim report = answer("data")("dashboard")("report").ToDictionary(Function(r) r("type").ToString(), Function(r) r("value").ToString())
         Assert.Equal("2", report("new_visit"))
@@ -66,28 +70,24 @@ Public Class MisAPITests
         Assert.Equal(100D, CDec(report("OPRevenue")))
         Assert.Equal("1", report("CancelledBills"))
 
-        Dim badDate = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = hospital, .filterDate = "05-03-2024"}, New With {.userToken = token, .userId = userCode})
+        Dim badDate = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = hospital, .filterDate = "05-03-2024"}, headers)
         Assert.Equal(102, badDate("errorinfo")("code").Value(Of Integer))
-        Dim otherHospital = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = "NONE"}, New With {.userToken = token, .userId = userCode})
+        Dim otherHospital = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = "NONE"}, headers)
         Assert.Equal(106, otherHospital("errorinfo")("code").Value(Of Integer))
     End Sub
 
     <Fact>
     Public Sub LogoutEndsTheUserToken()
-        Dim appToken = "", hospital = ""
-        Dim userCode = MakeUser(appToken, hospital)
-        Dim token = Login(userCode, appToken)("data")("userToken").ToString()
-        Dim headers = New With {.userToken = token, .userId = userCode}
+        Dim userCode = "", appToken = "", hospital = ""
+        Dim headers = LoggedIn(userCode, appToken, hospital)
         Assert.True(Json("POST", Url & "auth/logout", New With {.deviceId = "d1"}, headers)("success").Value(Of Boolean))
         Assert.Equal(101, Json("POST", Url & "auth/logout", New With {.deviceId = "d1"}, headers)("errorinfo")("code").Value(Of Integer))
     End Sub
 
     <Fact>
     Public Sub ChangePasswordNeedsTheCurrentOne()
-        Dim appToken = "", hospital = ""
-        Dim userCode = MakeUser(appToken, hospital)
-        Dim token = Login(userCode, appToken)("data")("userToken").ToString()
-        Dim headers = New With {.userToken = token, .userId = userCode}
+        Dim userCode = "", appToken = "", hospital = ""
+        Dim headers = LoggedIn(userCode, appToken, hospital)
         Assert.Equal(102, Json("POST", Url & "auth/change_password", New With {.currentPassword = "wrong", .newPassword = "next"}, headers)("errorinfo")("code").Value(Of Integer))
         Assert.Equal(102, Json("POST", Url & "auth/change_password", New With {.currentPassword = "secret", .newPassword = ""}, headers)("errorinfo")("code").Value(Of Integer))
         Assert.True(Json("POST", Url & "auth/change_password", New With {.currentPassword = "secret", .newPassword = "next"}, headers)("success").Value(Of Boolean))
