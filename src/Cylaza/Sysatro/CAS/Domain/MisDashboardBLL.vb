@@ -21,10 +21,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 "COALESCE(SUM(BLN_AMOUNT) FILTER (WHERE BLC_TYPE = 'OP'), 0), COALESCE(SUM(BLN_AMOUNT) FILTER (WHERE BLC_TYPE = 'IP'), 0), " &
                 "COUNT(*) FILTER (WHERE BLC_PAYMODE = 'C'), COUNT(*) FILTER (WHERE BLC_PAYMODE = 'R'), COALESCE(SUM(BLN_DISCOUNT), 0) " &
                 "FROM BILLMAST WHERE MH_CODE = @p0 AND BLD_DATE::date = @p1 AND COALESCE(BLC_CANCEL, 'N') <> 'Y' " &
-                "UNION ALL SELECT 8, T.BLC_TYPE, T.TITLE, '', COUNT(B.BLC_TYPE) FILTER (WHERE COALESCE(B.BLC_CANCEL, 'N') <> 'Y'), " &
+                "UNION ALL SELECT T.ID, T.BLC_TYPE, T.TITLE, '', COUNT(B.BLC_TYPE) FILTER (WHERE COALESCE(B.BLC_CANCEL, 'N') <> 'Y'), " &
                 "COUNT(B.BLC_TYPE) FILTER (WHERE B.BLC_CANCEL = 'Y'), 0, 0, 0 " &
-                "FROM (VALUES ('PharmacyBills', 'PH', 'Pharmacy Bills'), ('LabBills', 'LB', 'Lab Bills')) AS T (BLC_TYPE, CODE, TITLE) " &
-                "LEFT JOIN BILLMAST B ON B.BLC_TYPE = T.CODE AND B.MH_CODE = @p0 AND B.BLD_DATE::date = @p1 GROUP BY T.BLC_TYPE, T.TITLE " &
+                "FROM (VALUES (8, 'PharmacyBills', 'PH', 'Pharmacy Bills'), (10, 'LabBills', 'LB', 'Lab Bills')) AS T (ID, BLC_TYPE, CODE, TITLE) " &
+                "LEFT JOIN BILLMAST B ON B.BLC_TYPE = T.CODE AND B.MH_CODE = @p0 AND B.BLD_DATE::date = @p1 GROUP BY T.ID, T.BLC_TYPE, T.TITLE " &
                 "UNION ALL SELECT 11, 'Admissions', 'Admissions', '', COUNT(*), 0, 0, 0, 0 " &
                 "FROM IPADMISSION WHERE MH_CODE = @p0 AND IPD_DATE::date = @p1 ORDER BY 1, 2", sHospitalCode, dDate.Date)
         End Function
