@@ -8,8 +8,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' 1 when the user token and the app token are both known, else 0.
         ''' </summary>
         Public Function ValidateUser(ByVal sUserToken As String, ByVal sAppToken As String) As Integer
-            Return DataAccess.ExecuteScalar("SELECT CASE WHEN EXISTS (SELECT 1 FROM USERTOKEN WHERE UT_TOKEN = @p0) " &
-                                            "AND EXISTS (SELECT 1 FROM APPTOKEN WHERE AT_TOKEN = @p1) THEN 1 ELSE 0 END", sUserToken & "", sAppToken & "")
+            Dim oTokens As New MobAppSettingsBLL
+            Return If(oTokens.VerifyAppToken("", sUserToken, "UserToken", "") AndAlso oTokens.VerifyAppToken("", sAppToken, "AppToken", ""), 1, 0)
         End Function
 
         ''' <summary>
