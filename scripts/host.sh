@@ -3,8 +3,8 @@
 # each in a run directory of its own under /tmp, on ports of these scripts' own.
 ROOT=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 RUN=${CYLAZA_RUN:-/tmp/cylaza-run}
-PG_PORT=55432
-FCGI_PORT=9100
+PG_PORT=${CYLAZA_PG_PORT:-55432}
+FCGI_PORT=${CYLAZA_FCGI_PORT:-9100}
 HTTP_PORT=${CYLAZA_HTTP_PORT:-8080}
 PG_BIN=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -1)
 export MONO_IOMAP=all
