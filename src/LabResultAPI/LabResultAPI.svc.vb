@@ -585,7 +585,7 @@ Namespace LabResultAPI
                             ' The generated accession number is 14 timestamp digits followed by a
                             ' random number from 1 to 1499, left-padded to 4 digits. That gives 18
                             ' characters, for example a stamp followed by "0042".
-                            billitem.AccessionNo = DateTime.Now.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture) & New Random().[Next](1, 1500).ToString().PadLeft(4, "0"c)
+                            billitem.AccessionNo = DateTime.Now.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture) & New Random().[Next](1, 1500).ToString().PadLeft(4, "0"c)
                         Else
                             billitem.AccessionNo = Studobj.accessionNo.Replace("'", "")
                         End If

@@ -21,6 +21,13 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return oLog
         End Function
 
+        ''' <summary>
+        ''' The hospital's default salutation (SALUTATION with SAC_DEFAULT Y); "" when it has none.
+        ''' </summary>
+        Public Function GetDefaultSaCode(ByVal sMhCode As String) As String
+            Return DataAccess.ExecuteScalar("SELECT SA_CODE FROM SALUTATION WHERE MH_CODE = @p0 AND SAC_DEFAULT = 'Y' ORDER BY SA_CODE LIMIT 1", sMhCode) & ""
+        End Function
+
     End Class
 
 End Namespace

@@ -1,0 +1,52 @@
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.SqlDataLayer
+
+Namespace Global.Cylaza.Sysatro.CAS.Domain
+
+    Partial Public Class BillingBLL
+
+        ''' <summary>
+        ''' The hospital's default billing doctor and user: MHC_BILL_DEFDOCODE, MHC_LP_DEFUSCODE.
+        ''' </summary>
+        Public Function GetDefaultDoctor(ByVal sMhCode As String) As DataTable
+            Return DataAccess.GetDataTable("SELECT MHC_BILL_DEFDOCODE AS ""MHC_BILL_DEFDOCODE"", MHC_LP_DEFUSCODE AS ""MHC_LP_DEFUSCODE"" FROM MULTIHOSPITAL WHERE MH_CODE = @p0", sMhCode)
+        End Function
+
+        ''' <summary>
+        ''' The code of the procedure with the name (any case), of the modality and outlet when
+        ''' given; "" when there is none.
+        ''' </summary>
+        Public Function GetValidProcedure(ByVal sProcedure As String, ByVal sMhCode As String, ByVal sModality As String, ByVal sOutlet As String, ByVal sUserCode As String) As String
+            Return DataAccess.ExecuteScalar("SELECT PD_CODE FROM PROCEDUREMAST WHERE UPPER(PDC_DESC) = UPPER(@p0) AND (@p1 = '' OR PDC_MODALITY = @p1) " &
+                                            "AND (@p2 = '' OR OU_CODE = @p2) ORDER BY PD_CODE LIMIT 1", sProcedure, If(sModality, ""), If(sOutlet, "")) & ""
+        End Function
+
+        ''' <summary>
+        ''' Saves a new bill with its items (those not removed) under a new serial and bill number;
+        ''' returns "serial|bill number".
+        ''' </summary>
+        Public Function SaveBilling(ByVal oBill As BillingDto, ByVal oItems As List(Of BillingDto), ByVal oReceipts As Object, ByVal s1 As String, ByVal s2 As String,
+                                    ByVal s3 As String, ByVal s4 As String, ByVal s5 As String, ByVal s6 As String, ByVal s7 As String) As String
+            Dim sSlno As String = DataAccess.ExecuteScalar("SELECT nextval('BILLMAST_SEQ')") & ""
+            Dim sBillNo As String = oBill.billType & sSlno.PadLeft(8, "0"c)
+            Dim dTotal As Double = 0, dDiscount As Double = 0
+            For Each oItem As BillingDto In oItems.Where(Function(i) Not i.IsRemoved)
+                DataAccess.ExecuteNonQuery("INSERT INTO BILLDETL (BMC_SLNO, BMC_CNT, PD_CODE, DO_CODE, BDC_PRODESC, BDN_QTY, BDN_RATE, BDN_AMOUNT, BDN_DISCAMT, BDN_DISCPER, " &
+                                           "OU_CODE, US_CODE, BDC_ACCESSIONNO, BDC_REMARKS) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13)",
+                                           sSlno, oItem.BMCCNT, oItem.procedureCode, oItem.Do_Code, oItem.BDC_PRODESC, oItem.quantity, oItem.actualRate, oItem.NetAmount,
+                                           oItem.DiscAmount, oItem.DiscPerc, oItem.OuCode, oItem.UserCode, oItem.AccessionNo, oItem.prRemark)
+                dTotal += oItem.NetAmount
+                dDiscount += oItem.DiscAmount
+            Next
+            DataAccess.ExecuteNonQuery("INSERT INTO BILLMAST (BL_SLNO, BLC_BILLNO, MH_CODE, BLD_DATE, BLC_PAYMODE, BLC_BILLMODE, BLN_AMOUNT, BLN_DISCOUNT, PT_NO, BLC_PTNAME, SA_CODE, " &
+                                       "DO_CODE, OU_CODE, CN_CODE, PTN_YEARAGE, PTN_MONTHAGE, PTN_DAYAGE, PTC_SEX, BLC_MLC, BLC_REMARKS, US_CODE) " &
+                                       "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17, @p18, @p19, @p20)",
+                                       sSlno, sBillNo, oBill.MH_Code, oBill.BillDate, oBill.billType, oBill.billMode, dTotal, dDiscount, oBill.PatientNo, oBill.PatientName,
+                                       oBill.sa_Code, oBill.Do_Code, oBill.OuCode, oBill.Cn_Code, oBill.Ptn_YearAge, oBill.Ptn_MonthAge, oBill.Ptn_DayAge, oBill.Ptc_Sex,
+                                       oBill.MLC.ToString(), oBill.remarks, oBill.UserCode)
+            Return sSlno & "|" & sBillNo
+        End Function
+
+    End Class
+
+End Namespace
