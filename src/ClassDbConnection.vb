@@ -9,12 +9,13 @@ Imports System.Web
 ''' </summary>
 Public Class ClassDbConnection
 
-    Private cnOrl As New OleDbConnection
-    Private cnSql As New SqlConnection
-    Private caOrl As New OleDbConnection
-    Private caSql As New SqlConnection
-    Private clOrl As New OleDbConnection
-    Private clSql As New SqlConnection
+    ' Each connection is made in DbConnection when its string picks that driver.
+    Private cnOrl As OleDbConnection
+    Private cnSql As SqlConnection
+    Private caOrl As OleDbConnection
+    Private caSql As SqlConnection
+    Private clOrl As OleDbConnection
+    Private clSql As SqlConnection
     ''' <summary>
     ''' Settings are read once per instance, when it is constructed.
     ''' </summary>
@@ -89,6 +90,7 @@ Public Class ClassDbConnection
             End If
         End Try
         If chkString.StartsWith("Provider") Then
+            If cnOrl Is Nothing Then cnOrl = New OleDbConnection
             cnOrl.ConnectionString = chkString
             ' Opening only from Closed or Broken lets this be called repeatedly without reopening
             ' an open connection.
@@ -96,6 +98,7 @@ Public Class ClassDbConnection
                 cnOrl.Open()
             End If
         ElseIf chkString.StartsWith("Server") Then
+            If cnSql Is Nothing Then cnSql = New SqlConnection
             cnSql.ConnectionString = chkString
             If cnSql.State = ConnectionState.Closed Or cnSql.State = ConnectionState.Broken Then
                 cnSql.Open()
@@ -103,9 +106,11 @@ Public Class ClassDbConnection
         End If
 
         If chkClinical.StartsWith("Provider") Then
+            If clOrl Is Nothing Then clOrl = New OleDbConnection
             clOrl.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("ClinicalUser")
             Database = "Oracle"
         ElseIf chkClinical.StartsWith("Server") Then
+            If clSql Is Nothing Then clSql = New SqlConnection
             clSql.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("ClinicalUser")
             Database = "Sql"
         End If
@@ -113,9 +118,11 @@ Public Class ClassDbConnection
         ' The accounts setting is optional. Without it the accounts connections stay unconfigured.
         If Not IsNothing(chkAccounts) Then
             If chkAccounts.StartsWith("Provider") Then
+                If caOrl Is Nothing Then caOrl = New OleDbConnection
                 caOrl.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("cAccounts")
                 Database = "Oracle"
             ElseIf chkAccounts.StartsWith("Server") Then
+                If caSql Is Nothing Then caSql = New SqlConnection
                 caSql.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("cAccounts")
                 Database = "Sql"
             End If

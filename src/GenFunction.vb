@@ -83,30 +83,15 @@ Public Class GenFunction
     End Function
 
     ''' <summary>
-    ''' AES with a key made by SHA256 of key. The output is upper-case hex of a random IV followed
-    ''' by the cipher text. GetDecriptData reverses it and throws on text it did not produce.
+    ''' The project's own hex scheme of ClassDbFunctions, which the K7 reference and stored
+    ''' passwords use.
     ''' </summary>
     Public Function GetEncriptData(ByVal text As String, ByVal key As String) As String
-        Using oAes As Aes = Aes.Create()
-            oAes.Key = GetCipherKey(key)
-            oAes.GenerateIV()
-            Dim bData As Byte() = Encoding.UTF8.GetBytes(If(text, ""))
-            Using enc As ICryptoTransform = oAes.CreateEncryptor()
-                Dim bCipher As Byte() = enc.TransformFinalBlock(bData, 0, bData.Length)
-                Return ToHex(oAes.IV) & ToHex(bCipher)
-            End Using
-        End Using
+        Return New Cylaza.Sysatro.RestAPI.ClassDbFunctions().GetEncriptData(text, key)
     End Function
 
     Public Function GetDecriptData(ByVal text As String, ByVal key As String) As String
-        Dim bAll As Byte() = FromHex(text)
-        Using oAes As Aes = Aes.Create()
-            oAes.Key = GetCipherKey(key)
-            oAes.IV = bAll.Take(16).ToArray()
-            Using dec As ICryptoTransform = oAes.CreateDecryptor()
-                Return Encoding.UTF8.GetString(dec.TransformFinalBlock(bAll, 16, bAll.Length - 16))
-            End Using
-        End Using
+        Return New Cylaza.Sysatro.RestAPI.ClassDbFunctions().GetDecriptData(text, key)
     End Function
 
     Public Function GenerateRandomKey() As String
@@ -277,24 +262,6 @@ Public Class GenFunction
             Throw New Exception("Session expired. Please login again.")
         End If
     End Sub
-
-    Private Function GetCipherKey(ByVal key As String) As Byte()
-        Using sha As SHA256 = SHA256.Create()
-            Return sha.ComputeHash(Encoding.UTF8.GetBytes(key))
-        End Using
-    End Function
-
-    Private Function ToHex(ByVal bytes As Byte()) As String
-        Return BitConverter.ToString(bytes).Replace("-", "")
-    End Function
-
-    Private Function FromHex(ByVal text As String) As Byte()
-        Dim bytes(text.Length \ 2 - 1) As Byte
-        For i As Integer = 0 To bytes.Length - 1
-            bytes(i) = Convert.ToByte(text.Substring(i * 2, 2), 16)
-        Next
-        Return bytes
-    End Function
 
     Private Function ToBase64Url(ByVal bytes As Byte()) As String
         Return Convert.ToBase64String(bytes).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
