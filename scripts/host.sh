@@ -60,6 +60,8 @@ http {
   scgi_temp_path $RUN/nginx/tmp/scgi;
   server {
     listen 127.0.0.1:$HTTP_PORT;
+    # Headers such as txn_id and module_code reach the program.
+    underscores_in_headers on;
     root $ROOT/src;
     location / {
       if (\$empty_post) { return 418; }

@@ -48,6 +48,15 @@ Public Class HttpContextBehavior
     ''' </summary>
     Public Function BeforeInvoke(instanceContext As InstanceContext, channel As IClientChannel, message As Message) As Object Implements ICallContextInitializer.BeforeInvoke
         Dim previous As HttpContext = HttpContext.Current
+        ' FastCGI hands "txn_id" on as HTTP_TXN_ID and Mono's server names it "Txn-Id": each
+        ' request header with "-" is offered under its "_" name as well, as the operations read it.
+        Dim oRequest As Object = Nothing
+        If message.Properties.TryGetValue(HttpRequestMessageProperty.Name, oRequest) Then
+            Dim headers As Net.WebHeaderCollection = CType(oRequest, HttpRequestMessageProperty).Headers
+            For Each sName As String In headers.AllKeys
+                If sName.Contains("-") AndAlso headers(sName.Replace("-", "_")) Is Nothing Then headers.Add(sName.Replace("-", "_"), headers(sName))
+            Next
+        End If
         Dim uri As Uri = message.Headers.To
         Dim iSvc As Integer = uri.AbsolutePath.IndexOf(".svc", StringComparison.OrdinalIgnoreCase)
         Dim sFile As String = If(iSvc > 0, HostingEnvironment.MapPath(uri.AbsolutePath.Substring(0, iSvc + 4)), "")

@@ -20,7 +20,11 @@ Public Module Api
             request.Content = New StringContent(If(TypeOf body Is String, body, Newtonsoft.Json.JsonConvert.SerializeObject(body)), Text.Encoding.UTF8,
                                                 If(TypeOf body Is String AndAlso body.StartsWith("<"), "text/xml", "application/json"))
         End If
-        If headers IsNot Nothing Then
+        If TypeOf headers Is IDictionary(Of String, String) Then
+            For Each h In CType(headers, IDictionary(Of String, String))
+                request.Headers.TryAddWithoutValidation(h.Key, h.Value)
+            Next
+        ElseIf headers IsNot Nothing Then
             For Each p In headers.GetType().GetProperties()
                 request.Headers.TryAddWithoutValidation(p.Name.Replace("_", "-"), CStr(p.GetValue(headers)))
             Next

@@ -36,6 +36,14 @@ Public Class NmcAPITests
         Assert.Equal(visit, kpi(0)("patient_details")(0)("visit_id").ToString())
         Assert.Equal(ip, kpi(1)("patient_details")(0)("admission_number").ToString())
 
+        For Each modules In {"[""01""]", "[""02""]"}
+            Dim filtered = Json("GET", Url & "getDataForStatistics", headers:=New Dictionary(Of String, String) From {
+                {"hfidABDM", abdm}, {"fromDate", "01/03/2024 00:00:00"}, {"toDate", "31/03/2024 23:59:59"}, {"Authorization", "Bearer " & token},
+                {"txn_id", "T-77"}, {"module_code", modules}})
+            Assert.Equal("T-77", filtered("result")(0)("txn_id").ToString())
+            Assert.Equal(modules.Substring(2, 2), filtered("result")(0)("module_wise_kpi").Single()("module_code").ToString())
+        Next
+
         Dim wrongToken = Json("GET", Url & "getDataForStatistics", headers:=New With {.hfidABDM = abdm, .fromDate = "01/03/2024 00:00:00", .toDate = "31/03/2024 23:59:59", .Authorization = "Bearer WRONG"})
         Assert.Equal("206", wrongToken("metadata")("code").ToString())
         Dim noRows = Json("GET", Url & "getDataForStatistics", headers:=New With {.hfidABDM = abdm, .fromDate = "01/04/2024 00:00:00", .toDate = "30/04/2024 23:59:59", .Authorization = "Bearer " & token})
