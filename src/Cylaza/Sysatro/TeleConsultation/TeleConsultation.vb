@@ -78,7 +78,9 @@ Public Class TeleConsultation
             authBasic = Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(authBasic))
             dictHeaders.Add("authorization", "Basic " & authBasic)
             dictHeaders.Add("Content-Type", "application/x-www-form-urlencoded")
-            Dim strUrl As String = "https://zoom.us/oauth/token?"
+            ' appSettings ZoomTokenUrl, when set, replaces the token address (e.g. with a stand-in).
+            Dim strUrl As String = objGen.GetConfiguration("ZoomTokenUrl")
+            If strUrl = "" Then strUrl = "https://zoom.us/oauth/token?"
             ' account_id is appended without URL encoding, so it must hold only characters that
             ' are valid in a query string as they stand.
             strUrl = strUrl & "grant_type=account_credentials&account_id=" & account_id
