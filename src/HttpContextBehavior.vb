@@ -57,10 +57,12 @@ Public Class HttpContextBehavior
                 If sName.Contains("-") AndAlso headers(sName.Replace("-", "_")) Is Nothing Then headers.Add(sName.Replace("-", "_"), headers(sName))
             Next
         End If
+        ' Mono's MapPath answers Nothing for a request without a worker request: the request is
+        ' made from one whose file is the .svc.
         Dim uri As Uri = message.Headers.To
         Dim iSvc As Integer = uri.AbsolutePath.IndexOf(".svc", StringComparison.OrdinalIgnoreCase)
-        Dim sFile As String = If(iSvc > 0, HostingEnvironment.MapPath(uri.AbsolutePath.Substring(0, iSvc + 4)), "")
-        Dim context As New HttpContext(New HttpRequest(sFile, uri.GetLeftPart(UriPartial.Path), uri.Query.TrimStart("?"c)), New HttpResponse(IO.TextWriter.Null))
+        Dim iEnd As Integer = If(iSvc > 0, iSvc + 4, uri.AbsolutePath.Length)
+        Dim context As New HttpContext(New SvcWorkerRequest(uri.AbsolutePath.Substring(0, iEnd), uri.AbsolutePath.Substring(iEnd), uri.Query.TrimStart("?"c)))
         SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection(),
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         HttpContext.Current = context
@@ -70,5 +72,40 @@ Public Class HttpContextBehavior
     Public Sub AfterInvoke(correlationState As Object) Implements ICallContextInitializer.AfterInvoke
         HttpContext.Current = correlationState
     End Sub
+
+    ''' <summary>
+    ''' A worker request of this application for a .svc file and the path after it.
+    ''' </summary>
+    Private Class SvcWorkerRequest
+        Inherits SimpleWorkerRequest
+
+        Private ReadOnly sFile As String, sPathInfo As String
+
+        Public Sub New(ByVal sFilePath As String, ByVal sPath As String, ByVal sQuery As String)
+            MyBase.New(sFilePath.TrimStart("/"c), sQuery, IO.TextWriter.Null)
+            sFile = sFilePath
+            sPathInfo = sPath
+        End Sub
+
+        Public Overrides Function GetFilePath() As String
+            Return sFile
+        End Function
+
+        Public Overrides Function GetPathInfo() As String
+            Return sPathInfo
+        End Function
+
+        Public Overrides Function GetUriPath() As String
+            Return sFile & sPathInfo
+        End Function
+
+        Public Overrides Function GetRawUrl() As String
+            Return sFile & sPathInfo & If(String.IsNullOrEmpty(GetQueryString()), "", "?" & GetQueryString())
+        End Function
+
+        Public Overrides Function GetFilePathTranslated() As String
+            Return HostingEnvironment.MapPath(sFile)
+        End Function
+    End Class
 
 End Class

@@ -47,6 +47,36 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return sSlno & "|" & sBillNo
         End Function
 
+        ''' <summary>
+        ''' True when the procedure master has the code.
+        ''' </summary>
+        Public Function CheckValidProcedure(ByVal sCode As String) As Boolean
+            Return DataAccess.ExecuteScalar("SELECT COUNT(*) FROM PROCEDUREMAST WHERE PD_CODE = @p0", sCode & "") > 0
+        End Function
+
+        Private Const InvoiceSelect As String =
+            "SELECT B.PT_NO AS ""pt_no"", P.PTC_PTNAME AS ""ptc_ptname"", COALESCE(B.BLC_BILLNO, B.BL_SLNO) AS ""billno"", B.BLD_DATE AS ""billdate"", " &
+            "COALESCE(B.IP_NO, B.VSC_SLNO) AS ""visitNo"", B.BLC_TYPE AS ""TYPE"", C.DOC_NAME AS ""DOC_NAME"", S.SPC_DESC AS ""spc_desc"", " &
+            "COALESCE(D.BDC_PRODESC, R.PDC_DESC) AS ""PCC_DESC"", D.BDN_AMOUNT AS ""GROSSAMT"", D.BDN_TAXAMT AS ""TAXAMT"", D.BDN_DISCAMT AS ""DISCOUNT"" " &
+            "FROM BILLMAST B JOIN BILLDETL D ON D.BMC_SLNO = B.BL_SLNO JOIN PATIENT P ON P.PT_NO = B.PT_NO JOIN PROVIDER V ON V.PRC_CODE = P.PTC_PROVIDER " &
+            "LEFT JOIN PROCEDUREMAST R ON R.PD_CODE = D.PD_CODE LEFT JOIN DOCTOR C ON C.DO_CODE = COALESCE(D.DO_CODE, B.DO_CODE) LEFT JOIN SPECIALITY S ON S.SP_CODE = C.SP_CODE " &
+            "WHERE B.BLD_DATE::date BETWEEN @p0::date AND @p1::date AND B.MH_CODE = @p2 AND V.PRC_NAME = @p3 "
+
+        ''' <summary>
+        ''' The items of the hospital's bills between the two days for the patients an outside
+        ''' provider (PROVIDER, by name) registered, cancelled or not as sCancelled says (Y/N).
+        ''' </summary>
+        Public Function GetSalesInvoce(ByVal dFrom As Date, ByVal dTo As Date, ByVal sMhCode As String, ByVal sProvider As String, ByVal sCancelled As String) As DataTable
+            Return DataAccess.GetDataTable(InvoiceSelect & "AND COALESCE(B.BLC_CANCEL, 'N') = @p4 ORDER BY B.BLD_DATE, B.BL_SLNO, D.BMC_CNT", dFrom, dTo, sMhCode, sProvider, sCancelled)
+        End Function
+
+        ''' <summary>
+        ''' The same for the bills that were cancelled (refunded).
+        ''' </summary>
+        Public Function GetSalesInvoceRefund(ByVal dFrom As Date, ByVal dTo As Date, ByVal sMhCode As String, ByVal sProvider As String) As DataTable
+            Return GetSalesInvoce(dFrom, dTo, sMhCode, sProvider, "Y")
+        End Function
+
     End Class
 
 End Namespace
