@@ -1,4 +1,6 @@
 Namespace FinanceAPI
+	' Branch, Ledger, CostCentre and Books are data contracts: their base must be serializable too.
+	<Serializable>
 	Public Class Model
 		Public Sub New()
 
