@@ -4,6 +4,7 @@ Namespace EmrAPI
 ''' that netAmount matches the rate, discount, co-pay and tax.
 ''' </summary>
 Public Class DailyVisitEntryList
+    Public Property orderId As Integer
     Public Property visitName As String
     Public Property visitCode As String
     Public Property visitAlias As String

@@ -223,6 +223,150 @@ Namespace EmrAPI
             Return objFrequencyList
         End Function
 
+        ''' <summary>
+        ''' The medicines prescribed to the patient before (on his other admissions; with
+        ''' prescriptionType DISCHARGE only those on discharge summaries), latest first, in the
+        ''' form of GetTemplateMedicineList, each with its dose times.
+        ''' </summary>
+        Public Function GetPreviousMedicinesList(ByVal previousMedicineListRequest As PreviousMedicineListRequest) As PreviousMedicineListResponse Implements IEmrAPI.GetPreviousMedicinesList
+            Dim previousMedicineListResponse As New PreviousMedicineListResponse
+            Dim getApiVersion As New GenFunction
+            Dim previousMedicineDt As New DataTable
+            Dim prescriptionBLL As New PrescriptionBLL
+            Try
+                Dim httpRequest As System.ServiceModel.Channels.HttpRequestMessageProperty = OperationContext.Current.IncomingMessageProperties("httpRequest")
+                Dim authToken As String = httpRequest.Headers("userToken")
+                Dim userId As String = httpRequest.Headers("userId")
+                If IsNothing(authToken) Then authToken = ""
+                If IsNothing(userId) Then userId = ""
+                previousMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
+                previousMedicineListResponse.data = New PreviousMedicineListWrap
+                If ValidateUserToken(authToken, userId) = True Then
+                    If String.IsNullOrEmpty(previousMedicineListRequest.doCode) Then
+                        previousMedicineListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        Throw New Exception(previousMedicineListResponse.errorinfo.message)
+                    End If
+                    If String.IsNullOrEmpty(previousMedicineListRequest.hospitalCode) Then
+                        previousMedicineListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        Throw New Exception(previousMedicineListResponse.errorinfo.message)
+                    End If
+                    If String.IsNullOrEmpty(previousMedicineListRequest.patientId) Then
+                        previousMedicineListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        Throw New Exception(previousMedicineListResponse.errorinfo.message)
+                    End If
+                    HttpContext.Current.Session("HoCode") = previousMedicineListRequest.hospitalCode
+                    previousMedicineDt = prescriptionBLL.GetPreviousMedicines(previousMedicineListRequest.patientId, previousMedicineListRequest.ipNo & "", previousMedicineListRequest.prescriptionType & "")
+                    If IsNothing(previousMedicineDt) Then
+                        previousMedicineListResponse.errorinfo = SetError(500, "internal server error")
+                        Return previousMedicineListResponse
+                    End If
+                    previousMedicineListResponse.data.previousMedicineList = New List(Of PrescriptionDetails)
+                    For Each row As DataRow In previousMedicineDt.Rows
+                        previousMedicineListResponse.data.previousMedicineList.Add(
+                            New PrescriptionDetails With {
+                                .autoTimeChange = row.Item("AutoTimeChange") & "",
+                                .billed = row.Item("Billed") & "",
+                                .billQuantity = row.Item("BillQty") & "",
+                                .cancelled = row.Item("Cancelled") & "",
+                                .category = row.Item("Catagory") & "",
+                                .categoryAlias = row.Item("catgalias") & "",
+                                .changeQuantity = row.Item("changeqty") & "",
+                                .controlledDrug = row.Item("ControlledDrug") & "",
+                                .dayNo = "",
+                                .dayNoDescription = "",
+                                .disContinuedBy = "",
+                                .disContinuedDate = "",
+                                .disContinuedReason = "",
+                                .dosage = row.Item("Dosage") & "",
+                                .dosageQuantity = row.Item("DosageQty") & "",
+                                .drSlNo = row.Item("Dr_slno") & "",
+                                .drugMarked = "",
+                                .externalMedicine = row.Item("ExternalMedicine") & "",
+                                .favourites = row.Item("Favourite") & "",
+                                .fmCode = row.Item("FM_CODE") & "",
+                                .frequency = row.Item("Frequency") & "",
+                                .frequencyCode = row.Item("FrequencyCode") & "",
+                                .genericCode = row.Item("GenericCode") & "",
+                                .genericName = row.Item("GenericName") & "",
+                                .imcStatus = row.Item("IMC_STATUS") & "",
+                                .imd_PrescriptionEndDate = "",
+                                .imd_prescriptionStartDate = "",
+                                .intMedStatus = row.Item("INTMEDSTATUS") & "",
+                                .isConsumable = row.Item("ISCONSUMABLE") & "",
+                                .itemCode = row.Item("ItemCode") & "",
+                                .itemSlNo = row.Item("ItemSlno") & "",
+                                .mark = row.Item("Mark") & "",
+                                .medicineDate = row.Item("MedDate") & "",
+                                .medicineDrugCode = row.Item("MedicineDrugCode") & "",
+                                .medicineName = row.Item("MedicineName") & "",
+                                .medicineRepeatReason = "",
+                                .modType = "IP",
+                                .mrp = row.Item("MRP") & "",
+                                .multiDosage = row.Item("MultiDosage") & "",
+                                .multiDosageQuantity = row.Item("multidosageqty") & "",
+                                .multipleFrequency = row.Item("MultipleFreq") & "",
+                                .onceOnly = row.Item("OnceOnly") & "",
+                                .opnKey = row.Item("opn_key") & "",
+                                .pdc_SlNo = row.Item("PDC_SLNO") & "",
+                                .period = row.Item("Period") & "",
+                                .periodType = row.Item("PeriodType") & "",
+                                .periodTypeDescription = row.Item("PeriodTypeDesc") & "",
+                                .pharmacyCode = row.Item("PharmacyCode") & "",
+                                .prescriptionDate = row.Item("PrescDate") & "",
+                                .prescriptionEndDate = "",
+                                .prescriptionStartDate = "",
+                                .prescriptionType = row.Item("PrescType") & "",
+                                .remarkCode = row.Item("RMCode") & "",
+                                .remarks = row.Item("Remarks") & "",
+                                .removed = row.Item("Removed") & "",
+                                .removeReason = "",
+                                .requestPriority = row.Item("RequestPriority") & "",
+                                .roa_Code = row.Item("ROA_CODE") & "",
+                                .route = row.Item("Route") & "",
+                                .routeCode = row.Item("RouteCode") & "",
+                                .saveAndEdited = "F",
+                                .saved = row.Item("Saved") & "",
+                                .scheme = row.Item("Scheme") & "",
+                                .sendRequest = row.Item("SendRequest") & "",
+                                .slNo = row.Item("Slno") & "",
+                                .status = row.Item("Status") & "",
+                                .strength = row.Item("Strength") & "",
+                                .time = row.Item("Time") & "",
+                                .totalQuantity = row.Item("Total_Qty") & "",
+                                .totalValue = row.Item("TotalValue") & "",
+                                .uom = row.Item("UOM") & "",
+                                .uomCode = row.Item("UOMCode") & "",
+                                .frequencyList = FillFrequencyForPreviousMedicineList(row.Item("Frequency") & "", row.Item("Time") & "", row.Item("ItemCode") & "", row.Item("ItemSlno") & "",
+                                                                                      row.Item("FM_CODE") & "", row.Item("MultipleFreq") & "", row.Item("Frequency") & "")
+                                })
+                    Next
+                    previousMedicineListResponse.success = True
+                    previousMedicineListResponse.errorinfo = Nothing
+
+                    Dim mobappTransactionLog As New MobappTransactionLog
+                    mobappTransactionLog.APINAME = "GetPreviousMedicinesList"
+                    mobappTransactionLog.DO_CODE = previousMedicineListRequest.doCode
+                    mobappTransactionLog.MH_CODE = previousMedicineListRequest.hospitalCode
+                    mobappTransactionLog.DESCRIPTION = "/v1/inpatient/previous_medicine_list"
+                    mobappTransactionLog.headerData = Newtonsoft.Json.JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) If(String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", httpRequest.Headers(k))))
+                    MobileapptransactioLog(mobappTransactionLog)
+                    Return previousMedicineListResponse
+                Else
+                    previousMedicineListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    Return previousMedicineListResponse
+                End If
+            Catch ex As Exception
+                If IsNothing(previousMedicineListResponse.errorinfo.message) Then
+                    previousMedicineListResponse.errorinfo = SetError(500, "Internal server error.")
+                End If
+                previousMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
+                previousMedicineListResponse.success = False
+                previousMedicineListResponse.data = Nothing
+                getApiVersion.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            End Try
+            Return previousMedicineListResponse
+        End Function
+
     End Class
 
 

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Web
 Imports Cylaza
+Imports Cylaza.Sysatro.CAS
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports CCA.Util

@@ -43,7 +43,7 @@ Namespace EmrAPI
         Implements IEmrAPI
 
 
-        Public Function GetNurseTemplateMedicineList(ByVal nurseTemplateMedicineRequest As NurseTemplateMedicineRequest) As PreviousNurseMedicineDetailsListResponse
+        Public Function GetNurseTemplateMedicineList(ByVal nurseTemplateMedicineRequest As NurseTemplateMedicineRequest) As PreviousNurseMedicineDetailsListResponse Implements IEmrAPI.GetNurseTemplateMedicineList
 
             Dim previousNurseMedicineDetailsListResponse As New PreviousNurseMedicineDetailsListResponse
 

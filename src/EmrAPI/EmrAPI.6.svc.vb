@@ -31,7 +31,7 @@ Namespace EmrAPI
         ''' Returns the saved investigation orders for one inpatient consultation after checking the
         ''' token and the required request fields.
         ''' </summary>
-        Public Function GetInvestigationList(ByVal investigationListRequest As InvestigationListRequest) As InvestigationListResponse
+        Public Function GetInvestigationList(ByVal investigationListRequest As InvestigationListRequest) As InvestigationListResponse Implements IEmrAPI.GetInvestigationList
 
             Dim investigationListResponse As New InvestigationListResponse
 

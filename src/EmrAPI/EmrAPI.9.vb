@@ -14,7 +14,7 @@ Namespace EmrAPI
 
     Partial Public Class EmrAPI
         Implements IEmrAPI
-        Public Function customerList(ByVal customerListRequest As customerListRequest) As customerListResponse
+        Public Function customerList(ByVal customerListRequest As customerListRequest) As customerListResponse Implements IEmrAPI.customerList
             Dim customerListResponse As New customerListResponse
             Dim indentList As List(Of subStoreData)
             Dim wardlist As New MobAppSettingsBLL

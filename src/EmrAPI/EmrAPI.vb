@@ -7,6 +7,8 @@ Imports System.IO
 Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json
 Imports System.Security.Cryptography
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
 
 Namespace EmrAPI
 Partial Public Class EmrAPI

@@ -184,6 +184,7 @@ Namespace EmrAPI
     End Class
 
     Public Class Diagnosis
+        Public Property orderId As Integer
         Public Property patientId As String
         Public Property ipNo As String
         Public Property doCode As String

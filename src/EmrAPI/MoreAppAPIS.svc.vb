@@ -28,7 +28,7 @@ Namespace EmrAPI
 Partial Public Class EmrAPI
     Implements IEmrAPI
 
-    Public Function GetDeptDoctorList(ByVal deptDoctorList As DeptDoctorList) As DeptDoctorListResponse
+    Public Function GetDeptDoctorList(ByVal deptDoctorList As DeptDoctorList) As DeptDoctorListResponse Implements IEmrAPI.GetDeptDoctorList
         Dim DeptDoctorResponse As New DeptDoctorListResponse()
         Dim objDischargeSummaryBLL As New DischargeSummaryBLL
         Dim genFn As New GenFunction
@@ -164,7 +164,7 @@ Partial Public Class EmrAPI
         End Try
         Return DeptDoctorResponse
     End Function
-    Public Function CancelDischargeSummaryApproval(ByVal CancelResultRequest As CancelResultRequest) As CancelResultResponse
+    Public Function CancelDischargeSummaryApproval(ByVal CancelResultRequest As CancelResultRequest) As CancelResultResponse Implements IEmrAPI.CancelDischargeSummaryApproval
 
         Dim CancelDSanctionResponse As New CancelResultResponse()
         Dim objMobAppSettingsBLL As New MobAppSettingsBLL()

@@ -14,6 +14,7 @@ Public Class OutPatientListRequest
     Public Property listCount As Integer = 50
     Public Property pageIndex As Integer = 1
     Public Property searchTerm As String
+    Public Property sessionCode As String
 
 End Class
 End Namespace

@@ -25,6 +25,7 @@ End Class
 
 
 Public Class PreviousProcedureList
+    Public Property orderId As Integer
     Public Property requestNo As String
     Public Property slNo As String
     Public Property outletName As String

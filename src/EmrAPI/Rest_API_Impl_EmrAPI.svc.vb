@@ -49,7 +49,7 @@ Namespace EmrAPI
                 If IsNothing(userType) Then
                     userType = "D"
                 End If
-                previousServiceEntryDetailsListResponse.apiVersion = Cylaza.Sysatro.CAS.Domain.AssemblyInfo.GetVersionNumber()
+                previousServiceEntryDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 previousServiceEntryDetailsListResponse.data = New PreviousServiceEntryDetailsListWrap
                 If ValidateUserToken(userToken, userId) Then
                     objServiceEntryBLL = New Cylaza.Sysatro.CAS.Domain.ServiceEntryBLL
@@ -464,7 +464,7 @@ Namespace EmrAPI
 
                     previousServiceEntryDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
-                previousServiceEntryDetailsListResponse.apiVersion = Cylaza.Sysatro.CAS.Domain.AssemblyInfo.GetVersionNumber()
+                previousServiceEntryDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 previousServiceEntryDetailsListResponse.success = False
                 previousServiceEntryDetailsListResponse.data = Nothing
                 gen.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , " + "Exception: " + ex.Message + " " + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

@@ -4,6 +4,7 @@ Namespace EmrAPI
 ''' default, so any value not set stays Nothing.
 ''' </summary>
 Public Class ServiceEntryList
+    Public Property orderId As Integer
     Private _slNo As String
     Private _presentOutlet As String
     Private _serviceNo As String

@@ -20,6 +20,7 @@ End Class
 ''' saved are free strings, so this shape fixes no allowed values.
 ''' </summary>
 Public Class SpecialCare
+    Public Property orderId As Integer
     Public Property code As String
     Public Property description As String
     Public Property remarks As String

@@ -84,6 +84,7 @@ Namespace EmrAPI
     End Class
 
     Public Class PreviousNurseMedicineRequestList
+        Public Property orderId As Integer
         Public Property requestNo As String
         Public Property slNo As String
         Public Property pharmacyName As String

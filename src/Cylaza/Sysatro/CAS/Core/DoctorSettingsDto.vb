@@ -46,6 +46,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         Public Property ShowStockStatus As Boolean
         Public Property ShowStoreStock As Boolean
         Public Property EnableProcRateEditing As Boolean
+        Public Property ShowSecondaryDesc As String
     End Class
 
 End Namespace

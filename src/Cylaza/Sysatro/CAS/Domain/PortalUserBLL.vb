@@ -21,6 +21,31 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return oLog
         End Function
 
+        ''' <summary>The settings row of a mobile app (MOBAPPSETTINGS).</summary>
+        Public Function GetMobAppSettings(ByVal sAppId As String) As DataTable
+            Return DataAccess.GetDataTable("SELECT MSC_APPID AS ""MSC_APPID"", COALESCE(MSC_PASSPROTECTED, 'N') AS ""MSC_PASSPROTECTED"", COALESCE(MSC_HOSTIPADDRESS, '') AS ""MSC_HOSTIPADDRESS"", " &
+                                           "COALESCE(MSC_ENABLEADMITONLY, 'N') AS ""MSC_ENABLEADMITONLY"" FROM MOBAPPSETTINGS WHERE MSC_APPID = @p0", sAppId & "")
+        End Function
+
+        ''' <summary>Records that the user opened the app in the hospital (DOCTORLOGIN).</summary>
+        Public Function AddDoctorLogin(ByVal sUserCode As String, ByVal sHospitalCode As String) As Boolean
+            Return DataAccess.ExecuteNonQuery("INSERT INTO DOCTORLOGIN (US_CODE, MH_CODE) VALUES (@p0, @p1)", sUserCode & "", sHospitalCode & "") = 1
+        End Function
+
+        ''' <summary>The OP visit of the patient: its doctor, date and hospital, and the visit number as the consultation key.</summary>
+        Public Function consultDetails(ByVal sPatientId As String, ByVal sVisitSlNo As String) As DataTable
+            Return DataAccess.GetDataTable("SELECT D.DO_CODE AS ""DO_CODE"", to_char(V.VSD_DATE, 'DD/MM/YYYY') AS ""VisitDate"", V.MH_CODE AS ""mh_code"", V.VSC_SLNO AS ""opn_key"" " &
+                                           "FROM VISITMAST V JOIN VISITDETL D ON D.VSC_SLNO = V.VSC_SLNO WHERE D.PT_NO = @p0 AND V.VSC_SLNO = @p1", sPatientId & "", sVisitSlNo & "")
+        End Function
+
+        ''' <summary>The customers (insurance companies) of the hospital, by name or code, a page of them.</summary>
+        Public Function GetInsuranceList(ByVal sSearchTerm As String, ByVal sHospitalCode As String, ByVal iListCount As Integer, ByVal iPageIndex As Integer) As DataTable
+            Return DataAccess.GetDataTable("SELECT CU_CODE AS ""CU_CODE"", CUC_NAME AS ""CUC_NAME"" FROM CUSTOMER WHERE (MH_CODE IS NULL OR MH_CODE = @p0) " &
+                                           "AND (COALESCE(@p1, '') = '' OR CUC_NAME ILIKE '%' || @p1 || '%' OR CU_CODE ILIKE @p1 || '%') ORDER BY CUC_NAME " &
+                                           "LIMIT CASE WHEN @p2 > 0 THEN @p2 END OFFSET CASE WHEN @p2 > 0 AND @p3 > 1 THEN (@p3 - 1) * @p2 ELSE 0 END",
+                                           sHospitalCode & "", sSearchTerm & "", iListCount, iPageIndex)
+        End Function
+
     End Class
 
 End Namespace

@@ -1,0 +1,7 @@
+Namespace EmrAPI
+
+    Public Class subStoreData
+
+    End Class
+
+End Namespace
