@@ -90,8 +90,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                          ByVal sSearchTerm As String, ByVal sGroupBy As String, ByVal sOrderBy As String, ByVal iDays As Integer,
                                          ByVal bWithRefer As Boolean, ByVal bAdmitted As Boolean, ByVal bDischarged As Boolean, ByVal sCustomers As String) As DataTable
             Dim sSql As String = "SELECT * FROM (SELECT I.PT_NO AS ""PT_NO"", I.IP_NO AS ""IP_NO"", P.PTC_SALUTATION AS ""SAC_ALIAS"", P.PTC_PTNAME AS ""PTNAME"", " &
-                "I.NS_CODE AS ""ns_code"", N.NSC_DESC AS ""NURSTATION"", B.BDC_NO AS ""BDC_NO"", P.PTN_YEARAGE AS ""PTN_YEARAGE"", P.PTN_MONTHAGE AS ""ptn_monthage"", " &
-                "P.PTN_DAYAGE AS ""ptn_dayage"", P.PTC_SEX AS ""PTC_SEX"", P.PTC_NATIONALITY AS ""PTC_NATIONALITY"", I.RSC_DESC AS ""rsc_desc"", I.IPD_DATE AS ""IPD_DATE"", " &
+                "COALESCE(I.NS_CODE, '') AS ""ns_code"", COALESCE(N.NSC_DESC, '') AS ""NURSTATION"", COALESCE(B.BDC_NO, '') AS ""BDC_NO"", COALESCE(P.PTN_YEARAGE, 0) AS ""PTN_YEARAGE"", COALESCE(P.PTN_MONTHAGE, 0) AS ""ptn_monthage"", " &
+                "COALESCE(P.PTN_DAYAGE, 0) AS ""ptn_dayage"", COALESCE(P.PTC_SEX, '') AS ""PTC_SEX"", P.PTC_NATIONALITY AS ""PTC_NATIONALITY"", I.RSC_DESC AS ""rsc_desc"", I.IPD_DATE AS ""IPD_DATE"", " &
                 "I.DO_CODE AS ""Docode"", D.DOC_NAME AS ""DOC_NAME"", D.DOC_QUAL AS ""DocQualification"", I.DP_CODE AS ""DP_CODE"", DP.DPC_DESC AS ""DPC_DESC"", " &
                 "P.PT_CODE AS ""PT_CODE"", T.PTC_DESC AS ""PTC_DESC"", " &
                 "(SELECT MAX(TR.TR_SLNO) FROM IPTRANSFER TR WHERE TR.IP_NO = I.IP_NO) AS ""TR_SLNO"", " &
