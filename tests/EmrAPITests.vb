@@ -3,7 +3,7 @@
 ''' own with a doctor user and a nurse user logged in, two doctors, two in-patients, and calls the
 ''' operations with the headers the app sends.
 ''' </summary>
-Public Class EmrAPITests
+Partial Public Class EmrAPITests
 
     Friend Const Url As String = "/EmrAPI/EmrAPI.svc/v1/"
 

@@ -130,7 +130,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "R.PT_NO AS ""PT_NO"", R.IRC_SLEEP AS ""IRC_SLEEP"", R.IRC_URINE AS ""IRC_URINE"", R.ENT_DATE AS ""ENT_DATE"", R.DO_CODE AS ""DO_CODE"", " &
                                            "D.DOC_NAME AS ""DOC_NAME"", D.DOC_QUAL AS ""DOC_QUAL"", R.US_CODE AS ""UserCode"", U.USC_NAME AS ""UserName"" " &
                                            "FROM IPROUNDS R LEFT JOIN DOCTOR D ON D.DO_CODE = R.DO_CODE LEFT JOIN USERS U ON U.US_CODE = R.US_CODE " &
-                                           "WHERE R.IP_NO = @p0 AND (COALESCE(@p1, '') = '' OR R.IRC_NOTETYPE = @p1) AND (COALESCE(@p2, '') = '' OR R.IRC_REMARKS ILIKE '%' || @p2 || '%') " &
+                                           "WHERE R.IP_NO = @p0 AND (COALESCE(@p1, '') IN ('', 'ALL') OR R.IRC_NOTETYPE = @p1) AND (COALESCE(@p2, '') = '' OR R.IRC_REMARKS ILIKE '%' || @p2 || '%') " &
                                            "ORDER BY R.ENT_DATE DESC, R.IRN_SLNO DESC" & Paging(3), sIpNo & "", sNoteType & "", sSearchTerm & "", iListCount, iPageIndex)
         End Function
 
