@@ -45,10 +45,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>The investigations of a template (INVTEMPLATEITEM), with the scheme's rate.</summary>
         Public Function GetTemplateItems(ByVal eType As InvestigationDto.InvestigationType, ByVal sDoctorCode As String, ByVal bIp As Boolean, ByVal sSchemeCode As String,
                                          ByVal sReceiptCode As String, ByVal bInsured As Boolean, ByVal sTemplateCode As String, ByVal sHospitalCode As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT P.PD_CODE AS ""PdCode"", P.PDC_DESC AS ""Description"", P.PDC_CPT AS ""CPT"", COALESCE(S.SPN_RATE, P.PDN_RATE) AS ""Rate"", " &
-                                           "@p0 AS ""Scheme"", COALESCE(P.PDC_APPROVAL, 'N') AS ""ApprovalRequired"", P.OU_CODE AS ""OutletCode"", P.PDC_DESC AS ""PROCNAME"", " &
-                                           "COALESCE(P.PGC_ORDERCHECKLIST, 'N') AS ""pgc_OrderChecklist"", COALESCE(P.PGC_CHECKLISTMANDAT, 'N') AS ""pgc_checklistmandat"", " &
-                                           "'' AS ""Plain"", '' AS ""IVContrast"", '' AS ""RectalContrast"", '' AS ""OralContrast"", '' AS ""Mannitol"", P.PDC_REPORTTYPE AS ""REPORTTYPE"" " &
+            Return DataAccess.GetDataTable("SELECT P.PD_CODE AS ""PDCode"", P.PDC_DESC AS ""Description"", P.PDC_CPT AS ""CPT"", S.SPN_RATE AS ""iprate"", P.PDN_RATE AS ""PDNRATE"", " &
+                                           "P.PDN_RATE AS ""ProcRate"", CASE WHEN S.PD_CODE IS NULL THEN NULL ELSE COALESCE(P.PDC_APPROVAL, 'N') END AS ""ipApproved"", " &
+                                           "CASE WHEN S.PD_CODE IS NULL THEN NULL ELSE 'Y' END AS ""IpSchemeCovered"", P.OU_CODE AS ""OutletCode"", P.PDC_DESC AS ""PROCNAME"", " &
+                                           "COALESCE(P.PGC_ORDERCHECKLIST, 'N') AS ""pgc_OrderChecklist"", COALESCE(P.PGC_CHECKLISTMANDAT, 'N') AS ""pgc_checklistmandat"", P.PDC_REPORTTYPE AS ""REPORTTYPE"" " &
                                            "FROM INVTEMPLATEITEM T JOIN PROCEDURE P ON P.PD_CODE = T.PD_CODE LEFT JOIN SCHEMEPROCEDURE S ON S.PD_CODE = P.PD_CODE AND S.SC_CODE = @p0 " &
                                            "WHERE T.IVT_CODE = @p1 ORDER BY P.PDC_DESC", sSchemeCode & "", sTemplateCode & "")
         End Function
