@@ -13,17 +13,17 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         Public Property DigitalSignNeeded As Boolean
         Public Property DisableAllergyAlert As Boolean
         Public Property DisablePharmacySelection As Boolean
-        Public Property DisablePharmSendReqSelection As Boolean
+        Public Property DisablePharmSendReqSelection As String
         Public Property DrugMarkWithoutTime As Boolean
         Public Property EnableAgeGroupMedBlock As Boolean
         Public Property EnableDuplicatePrescription As Boolean
         Public Property ExternalMedicineDefault As Boolean
-        Public Property ExternalPharmacyRequest As Boolean
-        Public Property HidePrescDrHead As Boolean
-        Public Property HidePrescHospitalHead As Boolean
+        Public Property ExternalPharmacyRequest As String
+        Public Property HidePrescDrHead As String
+        Public Property HidePrescHospitalHead As String
         Public Property HidePrescriptionColumns As Boolean
         Public Property HideScheduleTime As Boolean
-        Public Property IPPharmacy As String
+        Public Property IPPharmacy As String = ""
         Public Property LoadDeptWisePrcdAndMedc As Boolean
         Public Property NewPrescTemplateStyle As String
         Public Property OPPrecPeriodNonMandatory As Boolean
@@ -32,15 +32,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         Public Property OPPrecUOMNonMandatory As Boolean
         Public Property PrescColumnsMandatory As Boolean
         Public Property PrescRegLang As String
-        Public Property PrevGenericAlert As Boolean
-        Public Property PrevPrescAlert As Boolean
+        Public Property PrevGenericAlert As String
+        Public Property PrevPrescAlert As String
         Public Property RemarksdosagecolMandatory As Boolean
         Public Property SendMedReqToNS As Boolean
         Public Property SetColorForPrescStatus As Boolean
         Public Property ShowAllFrequency As Boolean
         Public Property ShowAllGeneric As Boolean
         Public Property ShowAllMedicine As Boolean
-        Public Property ShowAllPharmacyStockInPresc As Boolean
+        Public Property ShowAllPharmacyStockInPresc As String
         Public Property ShowAllTPRValues As Boolean
         Public Property ShowConsumableToDrugMarking As Boolean
         Public Property ShowStockStatus As Boolean

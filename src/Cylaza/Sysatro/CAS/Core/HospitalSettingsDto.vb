@@ -28,7 +28,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
 
         Public Property AppointmentMode As AppointmentModes
         Public Property AlertOnMedicineGiven As Boolean
-        Public Property AutoDrugSChedule As Boolean
+        Public Property AutoDrugSChedule As String
         Public Property CentralHospital As Boolean
         Public Property ChatBotDeptGroup As String
         Public Property CheckMedGen As Boolean
@@ -36,7 +36,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         Public Property ConsultReqToMRD As String
         Public Property DefaultUnitOfTemp As String
         Public Property DichargeHours As Integer
-        Public Property EnableActiveMedIPPresc As Boolean
+        Public Property EnableActiveMedIPPresc As String
         Public Property EnableDrugSchedule As Boolean
         Public Property EnableInvgstRequest As Boolean
         Public Property EnableIpMedcRequest As Boolean
@@ -44,7 +44,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         Public Property FtpImagePath As String
         Public Property FtpPassword As String
         Public Property FtpUserName As String
-        Public Property HidePrescColumns As String
+        Public Property HidePrescColumns As Boolean
         Public Property IsOnceOnlyDrug As Boolean
         Public Property NursesBackDateEditInHours As Integer
         Public Property PacsLink As String

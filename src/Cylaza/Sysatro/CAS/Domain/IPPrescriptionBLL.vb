@@ -78,7 +78,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET IPC_OTHRADVICE = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, oConsult.IPOthrAdvice, oConsult.UserCode)
             For Each oMed As IPPrescMedDto In oPresc.MedicineList
                 Dim iSlNo As Integer = CInt(oMed.SerialNo)
-                Dim bExists As Boolean = iSlNo > 0 AndAlso DataAccess.ExecuteScalar("SELECT COUNT(*) FROM IPPRESCMED WHERE IMD_SLNO = @p0 AND OPN_KEY = @p1", iSlNo, oFound.OpnKey) > 0
+                Dim bExists As Boolean = oMed.Edited AndAlso iSlNo > 0 AndAlso DataAccess.ExecuteScalar("SELECT COUNT(*) FROM IPPRESCMED WHERE IMD_SLNO = @p0 AND OPN_KEY = @p1", iSlNo, oFound.OpnKey) > 0
                 If oMed.Removed Then
                     If bExists Then DataAccess.ExecuteNonQuery("UPDATE IPPRESCMED SET IMC_CANCEL = 'Y', IMC_REMOVEREMARKS = @p1 WHERE IMD_SLNO = @p0", iSlNo, oMed.RemoveRemarks)
                     Continue For

@@ -30,7 +30,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Public Function GetMedicineItems(ByVal sDoctorCode As String, ByVal bFavourites As Boolean, ByVal sFavourites As String, ByVal sGenericCode As String, ByVal sSearchTerm As String,
                                          ByVal sPharmacyCode As String, ByVal sStore As String, ByVal bAnyWhere As Boolean, ByVal iShowAll As Integer, ByVal sAllergy As String,
                                          ByVal sPatientId As String, ByVal bStoreStock As Boolean, ByVal bHideNonSaleable As Boolean, ByVal bDeptWise As Boolean, ByVal sAccessFrom As String,
-                                         ByVal sSchemeCode As String, ByVal sInsured As String, ByVal bDept As Boolean, ByVal sRemarks As String, ByVal bAllPharmacyStock As Boolean,
+                                         ByVal sSchemeCode As String, ByVal sInsured As String, ByVal bDept As Boolean, ByVal sRemarks As String, ByVal sAllPharmacyStock As String,
                                          ByVal sExtra As String) As DataTable
             Return DataAccess.GetDataTable("SELECT " & MEDICINE_COLUMNS & "ORDER BY I.ITC_DESC", sDoctorCode & "", bFavourites, sGenericCode & "", sPharmacyCode & "", sSearchTerm & "", bAnyWhere)
         End Function
