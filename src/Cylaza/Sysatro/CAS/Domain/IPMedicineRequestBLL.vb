@@ -10,14 +10,16 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Partial Public Class IPMedicineRequestBLL
 
         ''' <summary>
-        ''' The medicines of the pharmacy (of a generic, by name or code) with their stock; sBlock Y
+        ''' The medicines of the pharmacy (of a generic, by name or code) with their stock, the loose
+        ''' flag fifth (the caller reads it by place); sBlock Y
         ''' leaves out those out of stock, B those with no whole pack.
         ''' </summary>
         Public Function GetMedicineList(ByVal sPharmacyCode As String, ByVal sSearchTerm As String, ByVal sGenericCode As String, ByVal bMedicinesOnly As Boolean,
                                         ByVal sBlock As String, ByVal sSchemeCode As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT * FROM (SELECT I.IT_CODE AS ""IT_CODE"", I.ITC_DESC AS ""ITC_DESC"", I.MC_CODE AS ""MC_CODE"", I.GN_CODE AS ""CM_CODE"", G.GNC_DESC AS ""CMC_DESC"", " &
+            Return DataAccess.GetDataTable("SELECT * FROM (SELECT I.IT_CODE AS ""IT_CODE"", I.ITC_DESC AS ""ITC_DESC"", I.GN_CODE AS ""CM_CODE"", G.GNC_DESC AS ""CMC_DESC"", " &
+                                           "COALESCE(I.ITC_BREAKABLE, 'N') AS ""LOOSE"", I.MC_CODE AS ""MC_CODE"", " &
                                            "COALESCE(I.ITN_MRP, 0) AS ""AMOUNT"", COALESCE(I.ITN_MRP, 0) AS ""ITN_MRP"", COALESCE(I.ITC_BREAKABLE, 'N') AS ""ITC_BREAKABLE"", COALESCE(I.ITN_BREAKQTY, 0) AS ""ITN_BREAKQTY"", " &
-                                           "COALESCE(I.ITC_BREAKABLE, 'N') AS ""LOOSE"", I.ITC_MRPTYPE AS ""ITC_MRPTYPE"", COALESCE(I.ITN_PACK, 1) AS ""ITN_PACK"", COALESCE(I.ITN_STRIP, 1) AS ""ITN_STRIP"", " &
+                                           "I.ITC_MRPTYPE AS ""ITC_MRPTYPE"", COALESCE(I.ITN_PACK, 1) AS ""ITN_PACK"", COALESCE(I.ITN_STRIP, 1) AS ""ITN_STRIP"", " &
                                            "@p0 AS ""OU_CODE"", COALESCE((SELECT SUM(S.STN_QTY) FROM ITEMSTOCK S WHERE S.IT_CODE = I.IT_CODE AND S.OU_CODE = @p0), 0) AS ""STOCK"", " &
                                            "COALESCE(I.ITC_DOUBLEVERIFY, 'N') AS ""CMC_DOUBLEVERIFICATION"" FROM ITEM I LEFT JOIN GENERIC G ON G.GN_CODE = I.GN_CODE " &
                                            "WHERE (NOT @p3 OR COALESCE(I.ITC_MEDICINE, 'N') = 'Y') AND (COALESCE(@p1, '') = '' OR I.ITC_DESC ILIKE '%' || @p1 || '%' OR I.IT_CODE = @p1) " &
