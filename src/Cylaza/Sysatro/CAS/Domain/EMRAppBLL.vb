@@ -224,7 +224,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>"Y" when the service entry was made on equipment, "N" when not, "" when it is unknown.</summary>
         Public Function GetServiceTypeOfPatient(ByVal sIpNo As String, ByVal sServiceSlNo As String) As String
-            Return DataAccess.ExecuteScalar("SELECT SVC_EQUIPMENT FROM SERVICEENTRY WHERE IP_NO = @p0 AND SV_SLNO = @p1 LIMIT 1", sIpNo & "", sServiceSlNo & "") & ""
+            Return DataAccess.ExecuteScalar("SELECT SVC_EQUIPMENT FROM SERVICEENTRY WHERE IP_NO = @p0 AND SV_SLNO::text = @p1 LIMIT 1", sIpNo & "", sServiceSlNo & "") & ""
         End Function
 
         ''' <summary>The special care items, of one template when given.</summary>

@@ -67,7 +67,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' A new entry number (the next one of the IP number) for the items; an item with a
-        ''' ServiceSlno of an existing item changes that item (cancels it when ServiceCancel is Y).
+        ''' ServiceSlno of an existing item changes that item (cancels it when ServiceCancel is C).
         ''' A credit patient's discounts come off his discount balance.
         ''' </summary>
         Private Function Insert(ByVal lstItems As List(Of ServiceEntryDto), ByVal sEquipment As String, ByVal sCreditPatient As String) As String
@@ -83,7 +83,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                           o.ServiceQty, o.ServiceRate, o.ServiceDiscPersnt, o.ServiceConcession, o.DA_Code, o.DC_Code, o.IP_CoPayPercnt, o.IP_coPayamt,
                                           If(o.IsInsured, "Y", "N"), o.svc_pkcode, o.svn_taxcode, o.svc_taxPer, o.svc_tot_tax, Val(o.tot_taxch & ""), Val(o.tot_taxcr & ""),
                                           o.SVN_TAXSPLITPER, sEquipment, o.ProcedureHour, o.ProcedureMinimumHour, o.US_Code, o.MultiHospitalCode, o.OU_Code, o.BD_Code, iSlNo,
-                                          If(o.ServiceCancel = "Y", "Y", "N"), o.INS_Slno}
+                                          If(o.ServiceCancel = "C", "Y", "N"), o.INS_Slno}
                 If iSlNo > 0 Then
                     dItemDiscount -= Val(DataAccess.ExecuteScalar("SELECT SVN_DISCAMT FROM SERVICEENTRY WHERE SV_SLNO = @p0", iSlNo) & "")
                     DataAccess.ExecuteNonQuery("UPDATE SERVICEENTRY SET DO_CODE = @p4, EQ_CODE = @p5, SVD_FROMDATE = @p7, SVD_TODATE = @p8, SVN_QTY = @p9, SVN_RATE = @p10, SVN_DISCPER = @p11, " &
