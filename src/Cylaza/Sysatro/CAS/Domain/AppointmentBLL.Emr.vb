@@ -9,7 +9,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Public Function GetAppointmentDetails(ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal dFrom As Date, ByVal dTo As Date) As DataTable
             Return DataAccess.GetDataTable("SELECT A.APBK_SLNO AS ""APBK_SLNO"", A.APBK_PTNO AS ""APBK_PTNO"", A.APBK_PTNAME AS ""APBK_PTNAME"", A.APBK_PTMOBILE AS ""APBK_PTMOBILE"", " &
                                            "A.APBK_APPTOKEN AS ""APBK_APPTOKEN"", COALESCE(A.APBK_APPCANCEL, 'N') AS ""ApBk_AppCancel"", COALESCE(A.APBK_APPCONFIRM, 'N') AS ""ApBk_AppConfirm"", " &
-                                           "P.PTN_YEARAGE AS ""YEARAGE"", P.PTN_MONTHAGE AS ""MONTHAGE"", P.PTN_DAYAGE AS ""DAYAGE"", P.PTC_SEX AS ""SEX"", P.PTC_NATIONALITY AS ""NATIONALITY"", " &
+                                           "COALESCE(P.PTN_YEARAGE, 0) AS ""YEARAGE"", COALESCE(P.PTN_MONTHAGE, 0) AS ""MONTHAGE"", COALESCE(P.PTN_DAYAGE, 0) AS ""DAYAGE"", P.PTC_SEX AS ""SEX"", P.PTC_NATIONALITY AS ""NATIONALITY"", " &
                                            "COALESCE(A.CSC_DESC, '') AS ""CSC_DESC"", COALESCE(A.APBK_STATUS, '') AS ""VSC_STATUS"" FROM APPOINTMENT A LEFT JOIN PATIENT P ON P.PT_NO = A.APBK_PTNO " &
                                            "WHERE A.DO_CODE = @p0 AND (COALESCE(@p1, '') = '' OR A.MH_CODE IS NULL OR A.MH_CODE = @p1) AND A.APBK_DATE >= @p2 AND A.APBK_DATE < @p3 + INTERVAL '1 day' " &
                                            "ORDER BY A.APBK_APPTOKEN", sDoctorCode & "", sHospitalCode & "", dFrom.Date, dTo.Date)

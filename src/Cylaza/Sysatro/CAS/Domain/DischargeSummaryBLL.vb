@@ -32,7 +32,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                                ByVal s1 As String, ByVal s2 As String, ByVal sHospitalCode As String, ByVal iListCount As Integer, ByVal iPageIndex As Integer,
                                                ByVal iHours As Integer, ByVal sAdmitOnly As String) As DataTable
             Return DataAccess.GetDataTable("SELECT I.IPD_DATE AS ""IPD_DATE"", I.IP_NO AS ""IP_NO"", D.DOC_NAME AS ""DOC_NAME"", I.DO_CODE AS ""DO_CODE"", I.DP_CODE AS ""DP_CODE"", " &
-                                           "P.PTC_SEX AS ""PTC_SEX"", P.PTN_YEARAGE AS ""PTN_YEARAGE"", P.PTN_MONTHAGE AS ""PTN_MONTHAGE"", P.PTN_DAYAGE AS ""PTN_DAYAGE"", B.BDC_NO AS ""BDC_NO"", " &
+                                           "P.PTC_SEX AS ""PTC_SEX"", COALESCE(P.PTN_YEARAGE, 0) AS ""PTN_YEARAGE"", COALESCE(P.PTN_MONTHAGE, 0) AS ""PTN_MONTHAGE"", COALESCE(P.PTN_DAYAGE, 0) AS ""PTN_DAYAGE"", B.BDC_NO AS ""BDC_NO"", " &
                                            "N.NSC_ALIAS AS ""NSC_ALIAS"", I.IPC_STATUS AS ""IPC_STATUS"", I.IPD_DISC AS ""IPD_DISC"", NULL::timestamp AS ""TRD_DATE"", S.CV_SLNO AS ""CV_SLNO"", " &
                                            "'N' AS ""CVC_CLOSE"", S.TR_SLNO AS ""TR_SLNO"", N.NSC_DESC AS ""NSC_DESC"", P.PTC_PTNAME AS ""PTC_PTNAME"", I.PT_NO AS ""PTNO"", P.PTD_DOB AS ""PTD_DOB"", " &
                                            "P.PTC_MOBILE AS ""PTC_MOBILE"", '' AS ""PATIENTPHOTO"", CASE WHEN I.IPC_STATUS IS NULL THEN 'Admitted' ELSE 'Discharged' END AS ""PATSTATUS"", " &

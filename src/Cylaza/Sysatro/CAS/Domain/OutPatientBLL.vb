@@ -7,14 +7,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The OP visits of the doctor between the dates (VISITMAST, VISITDETL) with the patient,
-        ''' the visit's status (VSC_STATUS), token, triage and consultation session.
+        ''' the visit's status (VSC_STATUS), token, triage and consultation session; text never null.
         ''' </summary>
         Public Function GetOutPatientList(ByVal sDoctorCode As String, ByVal dFrom As Date, ByVal dTo As Date, ByVal s1 As String, ByVal sMode As String, ByVal s2 As String, ByVal s3 As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT V.VSC_SLNO AS ""VSC_SLNO"", D.PT_NO AS ""PT_NO"", P.PTC_PTNAME AS ""PATIENTNAME"", P.PTC_SALUTATION AS ""SAC_ALIAS"", " &
-                                           "P.PTN_YEARAGE AS ""YEARAGE"", P.PTN_MONTHAGE AS ""MONTHAGE"", P.PTN_DAYAGE AS ""DAYAGE"", P.PTC_SEX AS ""PTC_SEX"", P.PTC_NATIONALITY AS ""NATIONALITY"", " &
-                                           "T.PTC_DESC AS ""PATIENTTYPE"", D.VSC_VISITTYPE AS ""VISIT"", COALESCE(V.VSC_STATUS, 'V') AS ""VSC_STATUS"", V.VSN_TOKEN AS ""VSN_TOKEN"", " &
-                                           "V.VSC_TRIAGE AS ""VSC_TRIAGE"", P.PTC_MOBILE AS ""PTC_MOBILE"", COALESCE(V.CSC_DESC, '') AS ""CSC_DESC"", " &
-                                           "to_char(V.VSD_CONSULTSTART, 'HH12:MI AM') AS ""CONSULTSTARTTIME"" FROM VISITMAST V JOIN VISITDETL D ON D.VSC_SLNO = V.VSC_SLNO " &
+            Return DataAccess.GetDataTable("SELECT V.VSC_SLNO AS ""VSC_SLNO"", D.PT_NO AS ""PT_NO"", P.PTC_PTNAME AS ""PATIENTNAME"", COALESCE(P.PTC_SALUTATION, '') AS ""SAC_ALIAS"", " &
+                                           "COALESCE(P.PTN_YEARAGE, 0) AS ""YEARAGE"", COALESCE(P.PTN_MONTHAGE, 0) AS ""MONTHAGE"", COALESCE(P.PTN_DAYAGE, 0) AS ""DAYAGE"", COALESCE(P.PTC_SEX, '') AS ""PTC_SEX"", COALESCE(P.PTC_NATIONALITY, '') AS ""NATIONALITY"", " &
+                                           "COALESCE(T.PTC_DESC, '') AS ""PATIENTTYPE"", COALESCE(D.VSC_VISITTYPE, '') AS ""VISIT"", COALESCE(V.VSC_STATUS, 'V') AS ""VSC_STATUS"", COALESCE(V.VSN_TOKEN::text, '') AS ""VSN_TOKEN"", " &
+                                           "COALESCE(V.VSC_TRIAGE, '') AS ""VSC_TRIAGE"", COALESCE(P.PTC_MOBILE, '') AS ""PTC_MOBILE"", COALESCE(V.CSC_DESC, '') AS ""CSC_DESC"", " &
+                                           "COALESCE(to_char(V.VSD_CONSULTSTART, 'HH12:MI AM'), '') AS ""CONSULTSTARTTIME"" FROM VISITMAST V JOIN VISITDETL D ON D.VSC_SLNO = V.VSC_SLNO " &
                                            "JOIN PATIENT P ON P.PT_NO = D.PT_NO LEFT JOIN PATIENTTYPE T ON T.PT_CODE = P.PT_CODE " &
                                            "WHERE D.DO_CODE = @p0 AND V.VSD_DATE >= @p1 AND V.VSD_DATE < @p2 + INTERVAL '1 day' AND COALESCE(V.VSC_CANCEL, 'N') = 'N' " &
                                            "ORDER BY V.VSN_TOKEN, V.VSD_DATE", sDoctorCode & "", dFrom.Date, dTo.Date)
