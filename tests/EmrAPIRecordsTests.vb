@@ -59,8 +59,7 @@ Partial Public Class EmrAPITests
         Dim depts = Emr("inpatient/deptDoctorlist", New With {.mhCode = w.H, .ip_no = w.IP1, .CVSLNO = "", .TRSLNo = ""}, w.Doctor())
         Ok(depts)
         Assert.Equal(w.D1, depts("data")("deptDoctorList")(0)("DOCODEEXST").ToString())
-        ' The approval reads the doctors from a list it never fills from the request, so none is saved on the summary.
-        Assert.Equal("", depts("data")("doctorList")(0)("RANK").ToString())
+        Assert.Equal("1", depts("data")("doctorList")(0)("RANK").ToString())
         Dim cancel = Emr("inpatient/discharge_summary_Cancel", New With {.Mode = "CANCEL", .PreparedDoCode = w.D1, .IP_NO = w.IP1, .TRSLNO = "", .CVSLNO = "", .US_CODE = w.DocUser,
                                                                          .DS_SLNO = slNo, .RefDoCode = "", .RefDocname = "", .SignedUserCode = ""}, w.Doctor())
         Ok(cancel)

@@ -173,6 +173,7 @@ Namespace EmrAPI
                         EMP_PREPARED = DSDT.Rows(0)("DSC_EMPPREPARED")
                     End If
                     depList = dischargeSummaryApprovalRequest.departmentAddList
+                    docList = dischargeSummaryApprovalRequest.doctorAddList
                     For Each doList As DepartmentAddList In depList
 
                         Dim dischargeSummary As New DischargeSummaryDto()
