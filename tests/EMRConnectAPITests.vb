@@ -49,8 +49,8 @@ Public Class EMRConnectAPITests
                               .ServiceDetailsList = {New With {.ProcedureCode = cbc, .Quantity = 1, .Priority = "Routine"}, New With {.ProcedureCode = xray, .Quantity = 2, .Priority = "Urgent"}}})
         Assert.Equal("Success", answer("errorMessage").ToString())
         Dim serviceNo = answer("ServiceNo").ToString()
-        Assert.Equal(emr.Visit & "|0CL|" & cbc & ":1.000," & xray & ":2.000", CStr(Scalar("SELECT R.VSC_SLNO || '|' || R.OU_CODE || '|' || STRING_AGG(D.PD_CODE || ':' || D.PRN_QTY, ',' ORDER BY D.PRN_SLNO) " &
-                                                                                        "FROM PROCREQUEST R JOIN PROCREQUESTDETL D ON D.PRC_REQNO = R.PRC_REQNO WHERE R.PRC_REQNO = @p0 GROUP BY R.VSC_SLNO, R.OU_CODE", serviceNo)))
+        Assert.Equal(emr.Visit & "|0CL|" & cbc & ":1.00," & xray & ":2.00", CStr(Scalar("SELECT R.VSC_SLNO || '|' || R.OU_CODE || '|' || STRING_AGG(D.PD_CODE || ':' || D.PRN_QTY, ',' ORDER BY D.PRD_SLNO) " &
+                                                                                        "FROM PROCREQUEST R JOIN PROCREQUESTDETL D ON D.PR_NO = R.PR_NO WHERE R.PR_NO::text = @p0 GROUP BY R.VSC_SLNO, R.OU_CODE", serviceNo)))
         Dim unknown = emr.Post("GenerateServiceRequest", New With {.PatientID = emr.Patient, .DoctorCode = emr.Doctor, .HospitalCode = Hospital, .VisitDate = Today,
                                .ServiceDetailsList = {New With {.ProcedureCode = "NOPE", .Quantity = 1}}})
         Assert.Equal("Procedure Not Found", unknown("errorMessage").ToString())
@@ -64,7 +64,7 @@ Public Class EMRConnectAPITests
         Dim emr As New Emr
         Dim request = New With {.PatientID = emr.Patient, .ReqByDoctorCode = emr.Doctor, .ReqToDoctorCode = emr.Other, .HospitalCode = Hospital, .ReqToDate = Later, .Remarks = "Surgery", .EmergencyPatient = "Y"}
         Assert.Equal("Success", emr.Post("GenerateAdmissionRequest", request)("errorMessage").ToString())
-        Assert.Equal("A|Y|Surgery", CStr(Scalar("SELECT VRC_VISITTYPE || '|' || VRC_EMERGENCY || '|' || VRC_REMARKS FROM VISITREQUEST WHERE PT_NO = @p0 AND VRC_TODOCODE = @p1", emr.Patient, emr.Other)))
+        Assert.Equal("A|Y|Surgery", CStr(Scalar("SELECT VREQ_VISITTYPE || '|' || VREQ_EMERGENCY || '|' || VREQ_REMARKS FROM VISITREQUEST WHERE PT_NO = @p0 AND REQTO_DOCODE = @p1", emr.Patient, emr.Other)))
         Assert.Equal("Already Requested for the date", emr.Post("GenerateAdmissionRequest", request)("errorMessage").ToString())
     End Sub
 
@@ -73,7 +73,7 @@ Public Class EMRConnectAPITests
         Dim emr As New Emr
         Dim answer = emr.Post("GenerateReferenceRequest", New With {.PatientID = emr.Patient, .ReqByDoctorCode = emr.Doctor, .ReqToDoctorCode = emr.Other, .HospitalCode = Hospital, .ReqToDate = Later, .Remarks = "Opinion"})
         Assert.Equal("Success", answer("errorMessage").ToString())
-        Assert.Equal("V|N|" & Date.Today.AddDays(5).ToString("yyyy-MM-dd"), CStr(Scalar("SELECT VRC_VISITTYPE || '|' || VRC_EMERGENCY || '|' || TO_CHAR(VRD_TODATE, 'YYYY-MM-DD') FROM VISITREQUEST WHERE PT_NO = @p0", emr.Patient)))
+        Assert.Equal("V|N|" & Date.Today.AddDays(5).ToString("yyyy-MM-dd"), CStr(Scalar("SELECT VREQ_VISITTYPE || '|' || VREQ_EMERGENCY || '|' || TO_CHAR(VREQ_TODATE, 'YYYY-MM-DD') FROM VISITREQUEST WHERE PT_NO = @p0", emr.Patient)))
         Assert.Equal("Request To Doctor Not found", emr.Post("GenerateReferenceRequest", New With {.PatientID = emr.Patient, .ReqByDoctorCode = emr.Doctor, .ReqToDoctorCode = "NONE", .HospitalCode = Hospital, .ReqToDate = Later})("errorMessage").ToString())
         Assert.Equal("Request date cannot be less than current date", emr.Post("GenerateReferenceRequest", New With {.PatientID = emr.Patient, .ReqByDoctorCode = emr.Doctor, .ReqToDoctorCode = emr.Other, .HospitalCode = Hospital, .ReqToDate = "01/01/2020"})("errorMessage").ToString())
     End Sub
@@ -81,12 +81,12 @@ Public Class EMRConnectAPITests
     <Fact>
     Public Sub ADrugRequestToThePharmacy()
         Dim emr As New Emr, pcm = Unique("M"), amx = Unique("M")
-        Sql("INSERT INTO MEDICINE (MD_CODE, MDC_DESC) VALUES (@p0, 'Paracetamol'), (@p1, 'Amoxicillin')", pcm, amx)
+        Sql("INSERT INTO ITEM (IT_CODE, ITC_DESC, ITC_MEDICINE) VALUES (@p0, 'Paracetamol', 'Y'), (@p1, 'Amoxicillin', 'Y')", pcm, amx)
         Dim answer = emr.Post("GenerateDrugRequest", New With {.PatientID = emr.Patient, .DoctorCode = emr.Doctor, .HospitalCode = Hospital, .VisitDate = Today,
                               .DrugDetailsList = {New With {.ItemCode = pcm, .Quantity = 10, .Priority = "Routine"}, New With {.ItemCode = amx, .Quantity = 15}}})
         Assert.Equal("Success", answer("errorMessage").ToString())
-        Assert.Equal("0PH|" & pcm & ":10.000," & amx & ":15.000", CStr(Scalar("SELECT R.PH_CODE || '|' || STRING_AGG(D.MD_CODE || ':' || D.MRN_QTY, ',' ORDER BY D.MRN_SLNO) " &
-                                                                              "FROM MEDREQUEST R JOIN MEDREQUESTDETL D ON D.MRC_REQNO = R.MRC_REQNO WHERE R.MRC_REQNO = @p0 GROUP BY R.PH_CODE", answer("RequestNo").ToString())))
+        Assert.Equal("0PH|" & pcm & ":10.00," & amx & ":15.00", CStr(Scalar("SELECT R.PH_CODE || '|' || STRING_AGG(D.IT_CODE || ':' || D.DRN_QTY, ',' ORDER BY D.DRD_SLNO) " &
+                                                                              "FROM MEDREQUEST R JOIN MEDREQUESTDETL D ON D.DR_NO = R.DR_NO WHERE R.DR_NO::text = @p0 GROUP BY R.PH_CODE", answer("RequestNo").ToString())))
         Dim unknown = emr.Post("GenerateDrugRequest", New With {.PatientID = emr.Patient, .DoctorCode = emr.Doctor, .HospitalCode = Hospital, .VisitDate = Today, .DrugDetailsList = {New With {.ItemCode = "NOPE", .Quantity = 1}}})
         Assert.Equal("Medicine Not Found|NOPE", unknown("errorMessage").ToString() & "|" & unknown("ItemCode").ToString())
     End Sub
@@ -105,7 +105,8 @@ Public Class EMRConnectAPITests
     Public Sub TheClinicalSummaryFileGoesToTheFtpPathAndIsFiled()
         Dim emr As New Emr, ftp = FtpStub.Instance
         Sql("INSERT INTO SCANFILEPATH (SFC_FTPPATH, SFC_FTPPATHUSNAME, SFC_FTPPATHPWD, SFC_ACTIVE) VALUES (@p0, 'ftp', 'pw', 'Y')", ftp.Url)
-        Sql("INSERT INTO PHYFILECATEGORY (PFC_NAME, PFC_ACTIVE, PFC_TYPE) SELECT 'Clinical', 'Y', 'C' WHERE NOT EXISTS (SELECT 1 FROM PHYFILECATEGORY WHERE PFC_ACTIVE = 'Y' AND PFC_TYPE = 'C')")
+        Sql("INSERT INTO PHYFILECATEGORY (PF_SLNO, PFC_NAME, PFC_ACTIVE, PFC_TYPE) SELECT COALESCE(MAX(PF_SLNO), 0) + 1, 'Clinical', 'Y', 'C' FROM PHYFILECATEGORY " &
+            "HAVING NOT EXISTS (SELECT 1 FROM PHYFILECATEGORY WHERE PFC_ACTIVE = 'Y' AND PFC_TYPE = 'C')")
         Dim pdf = Text.Encoding.ASCII.GetBytes("%PDF-1.4 summary")
         Dim answer = emr.Post("UpdateClinicalSummaryFile", New With {.PatientID = emr.Patient, .HospitalCode = Hospital, .DocumentDate = Today, .FileName = "Summary", .Description = "Discharge summary", .Base64Data = Convert.ToBase64String(pdf)})
         Assert.Equal("Success", answer("errorMessage").ToString())
