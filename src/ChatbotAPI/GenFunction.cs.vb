@@ -24,15 +24,6 @@ Namespace ChatbotAPI
         Implements IChatbotAPI
 
         ''' <summary>
-        ''' Single quotes are doubled so the value can sit inside a quoted DataTable.Select literal.
-        ''' For example, O'Neil becomes O''Neil. Nothing yields an empty string.
-        ''' </summary>
-        Private Shared Function FilterLiteral(ByVal value As String) As String
-            If value Is Nothing Then Return ""
-            Return value.Replace("'", "''")
-        End Function
-
-        ''' <summary>
         ''' This method scans seven days starting at the requested date. It stops at the first
         ''' bookable day when that is the requested date itself; otherwise it lists the later dates
         ''' that have internet tokens. Each day is skipped when it is before the grace limit, a
