@@ -109,11 +109,10 @@ Partial Public Class MediwareAPI
                 Else
                     Throw New Exception("Invalid Member.")
                 End If
-                ' MemberSlno and PortalUserCode are set only on this path. ApBk_AppUserCode is
-                ' copied from PortalUserCode below, so a registered-patient booking does not get
-                ' it from here.
+                ' MemberSlno and the user code are set only on this path. AppointmentDto's
+                ' PortalUserCode reads its UserCode, which the portal settings below overwrite.
                 ObjAppointmentDto.MemberSlno = PortalUserMemberSlno.Trim
-                ObjAppointmentDto.PortalUserCode = PortalUserCode.Trim
+                ObjAppointmentDto.UserCode = PortalUserCode.Trim
             End If
             ' Settings are checked only after the patient or member lookup has passed. A missing
             ' default portal user code stops the booking before anything is saved.
@@ -258,7 +257,7 @@ Partial Public Class MediwareAPI
                     Throw New Exception("Invalid Member.")
                 End If
                 ObjAppointmentDto.MemberSlno = PortalUserMemberSlno.Trim
-                ObjAppointmentDto.PortalUserCode = PortalUserCode.Trim
+                ObjAppointmentDto.UserCode = PortalUserCode.Trim
             End If
 
             dtPortalSettings = ObjPortalUserBLL.GetPortalSettings("")

@@ -383,7 +383,7 @@ Partial Public Class MediwareAPI
             AppDto.ApBk_AppUserCode = AppDto.PortalUserCode
             AppDto.ApBk_AppStandBy = "N"
             AppDto.ApBk_AppFromModule = AppFrom
-            AppDto.PortalUserCode = PortalUserCode
+            AppDto.UserCode = PortalUserCode
             AppDto.MemberSlno = PortalUserMemberSlno
             Try
                 Dim retApp As AppointmentDto

@@ -42,10 +42,8 @@ Partial Public Class MediwareAPI
             Cr.Add("ApBk_LocalHospitalCode", "=", HospitalCode.Trim, "")
             ' Only the first row of the result is used.
             Appointment = (New AppointmentBLL).Retrieve(Cr)(0)
-            ' In Visual Basic, comparing a Nothing string with "" gives equality, so a Nothing
-            ' flag counts as not yet cancelled. Any other value, not just "Y", is treated as
-            ' already cancelled.
-            If Appointment.ApBk_AppCancel <> "" Then
+            ' Only "Y" counts as already cancelled; a booked appointment holds "N".
+            If Appointment.ApBk_AppCancel = "Y" Then
                 Throw New System.Exception("Appointment Already Cancelled")
             Else
                 ' These changes are made on the in-memory DTO first. Every portal-settings check
@@ -246,7 +244,7 @@ Partial Public Class MediwareAPI
                     For Each row As DataRow In labradresultdt.Rows
                         Dim resultstatus1 As New ResultStatus
                         resultstatus1.procedureDetl = If(Not IsDBNull(row("PROC")), row("PROC").ToString(), "")
-                        resultstatus1.status = If(Not IsDBNull(row("STATUS")), row("STATUS").ToString(), "")
+                        resultstatus1.ResultStatus = If(Not IsDBNull(row("STATUS")), row("STATUS").ToString(), "")
                         resultsts.Add(resultstatus1)
                     Next
                 End If
