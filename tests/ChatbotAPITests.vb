@@ -227,6 +227,27 @@ Public Class ChatbotAPITests
     End Sub
 
     <Fact>
+    Public Sub TimeSlotBookedThroughItsScheduleIsTakenOnceConfirmed()
+        Dim s = MakeSite(), day = Weekday()
+        Dim schedule = s.Doctor & CInt(day.DayOfWeek)
+        Setting("AppointmentMode", "AppontmentByTime")
+        Dim request = New With {.patientId = s.Patient, .doctorCode = s.Doctor, .hospitalCode = s.Hospital, .appointmentDate = Ymd(day), .sessionCode = "",
+                                .serialNo = schedule, .slotNo = "2", .timeSlot = "09:00", .mobileno = "", .firstname = "", .lastname = "", .gender = "", .dob = "", .teleConsult = False}
+        Dim blocked = Post(s, "booking/appointment_initiate", request)
+        Assert.True(blocked("success").Value(Of Boolean), blocked.ToString())
+        Dim otherDay = Post(s, "booking/appointment_initiate", New With {request.patientId, request.doctorCode, request.hospitalCode, .appointmentDate = Ymd(day.AddDays(1)),
+                                                                        request.sessionCode, request.serialNo, request.slotNo, request.timeSlot, request.mobileno,
+                                                                        request.firstname, request.lastname, request.gender, request.dob, request.teleConsult})
+        Assert.Equal(103, otherDay("errorinfo")("code").Value(Of Integer))
+
+        Setting("AppointmentMode", "Slots")
+        Post(s, "booking/appointment_confirm", Confirmation(s, blocked("data")("bookingId").ToString(), "Y"))
+        Setting("AppointmentMode", "Doctor")
+        Dim slots = Post(s, "doctor/time_list", New With {.doctorCode = s.Doctor, .hospitalCode = s.Hospital, .appointmentDate = Ymd(day), .patientId = ""})
+        Assert.Equal({"09:30", "10:30", "11:00"}, slots("data")("timeSlotList").Select(Function(t) t("timeSlot").ToString()).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub LabResultsLinkSentForAMatchingBill()
         Dim s = MakeSite(), bill = Unique("LB"), billNo = Unique("").Substring(0, 6)
         Dim listener As New Net.HttpListener, port = 18000 + New Random().Next(1000)

@@ -38,12 +38,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The token settings of the doctor's session at the hospital (any of his sessions there
-        ''' when sSessionCode is empty): cs_code, doc_noncon (the days he does not consult).
+        ''' The consulting days of the doctor's session at the hospital (any of his sessions there
+        ''' when sSessionCode is empty), or of his time schedule of that code: cs_code, doc_noncon
+        ''' (the days he does not consult: "SUN,SAT"; for a schedule, the weekdays it is not on).
         ''' </summary>
         Public Function GetDocTokenSettings(ByVal sDoctorCode As String, ByVal sHospitalCode As String, ByVal sSessionCode As String) As DataTable
             Return DataAccess.GetDataTable("SELECT CS_CODE AS ""cs_code"", DOC_NONCON AS ""doc_noncon"" FROM DOCTORSESSION " &
-                                           "WHERE DO_CODE = @p0 AND MH_CODE = @p1 AND (@p2 = '' OR CS_CODE = @p2) ORDER BY CS_CODE",
+                                           "WHERE DO_CODE = @p0 AND MH_CODE = @p1 AND (@p2 = '' OR CS_CODE = @p2) UNION ALL " &
+                                           "SELECT S.SC_CODE, (SELECT string_agg(W.DAY, ',') FROM unnest(ARRAY['SUN','MON','TUE','WED','THU','FRI','SAT']) WITH ORDINALITY W(DAY, N) " &
+                                           "WHERE W.N - 1 <> S.SCN_WEEKDAY) FROM DOCTORSCHEDULE S WHERE S.DO_CODE = @p0 AND S.MH_CODE = @p1 AND S.SC_CODE = @p2 ORDER BY 1",
                                            sDoctorCode & "", sHospitalCode & "", sSessionCode & "")
         End Function
 
