@@ -7,8 +7,6 @@ Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Net.Mail
 Imports System.Net.Mime
-Imports CylazaFx40.Sysatro.CAS.Core
-Imports CylazaFx40.Sysatro.CAS.Domain
 Namespace PatientAPI
     Partial Public Class PatientAPI
         Implements IPatientAPI

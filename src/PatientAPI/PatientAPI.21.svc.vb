@@ -59,13 +59,13 @@ Partial Public Class PatientAPI
                 ' The same verifier checks both token kinds, and the second argument selects
                 ' which. The user token is only checked once the app token has passed, and the
                 ' userId only once the user token has passed.
-                IsValidToken = New Mediware.CAS.Domain.PortalUserBLL().VerifyAppToken(AppToken, "AppToken")
+                IsValidToken = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyAppToken(AppToken, "AppToken")
                 If IsValidToken Then
-                    IsValidUserTokan = New Mediware.CAS.Domain.PortalUserBLL().VerifyAppToken(UserToken, "UserToken")
+                    IsValidUserTokan = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyAppToken(UserToken, "UserToken")
                     If IsValidUserTokan Then
                         ' A non-empty table means this userId belongs to this user token. The user
                         ' token alone is not enough.
-                        Dim dtUserData = New Mediware.CAS.Domain.PortalUserBLL().VerifyUserId(UserId, UserToken)
+                        Dim dtUserData = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyUserId(UserId, UserToken)
                         If dtUserData.Rows.Count > 0 Then
 
                             If String.IsNullOrEmpty(doctorLeaverequest.HospitalCode) Then
@@ -78,7 +78,7 @@ Partial Public Class PatientAPI
                             End If
                             ' listCount and pageIndex go straight to the query for paging, and
                             ' pageIndex is echoed back unchanged.
-                            Doctor = New Mediware.CAS.Domain.PortalUserBLL().GetDoctorDetail(doctorLeaverequest.HospitalCode, doctorLeaverequest.listCount, doctorLeaverequest.pageIndex)
+                            Doctor = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetDoctorDetail(doctorLeaverequest.HospitalCode, doctorLeaverequest.listCount, doctorLeaverequest.pageIndex)
                             If Doctor.Rows.Count > 0 Then
                                 doctorleave.data.doctorLeaveListdtl = New List(Of DoctorLeaveListdtl)
                                 For Each dtrow As DataRow In Doctor.Rows
@@ -97,14 +97,14 @@ Partial Public Class PatientAPI
                                     ' more per session for leave. For example, a page of 20
                                     ' doctors with 3 sessions each costs 80 calls after the doctor
                                     ' list.
-                                    conscession = New Mediware.CAS.Domain.PortalUserBLL().GetDoctorCession(doctorLeaverequest.HospitalCode, dcode)
+                                    conscession = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetDoctorCession(doctorLeaverequest.HospitalCode, dcode)
                                     For Each dessrow As DataRow In conscession.Rows
                                         consCode = dessrow("CS_CODE").ToString()
                                         ' Each session is judged on its own. A leave row for this
                                         ' doctor, session and date marks only that session Not
                                         ' Available, so a doctor on leave for one of three
                                         ' sessions shows one Not Available and two Available.
-                                        consdoctor = New Mediware.CAS.Domain.PortalUserBLL().GetDoctorLeaveLsit(doctorLeaverequest.LeaveDate, doctorLeaverequest.HospitalCode, dcode, consCode)
+                                        consdoctor = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetDoctorLeaveLsit(doctorLeaverequest.LeaveDate, doctorLeaverequest.HospitalCode, dcode, consCode)
                                         If consdoctor.Rows.Count > 0 Then
                                             docstatus = "Not Available"
                                         Else
@@ -138,7 +138,7 @@ Partial Public Class PatientAPI
                         doctorleave.errorinfo = Nothing
                         doctorleave.apiVersion = AssemblyInfo.GetVersionNumber()
 
-                        Dim log As New Mediware.CAS.Core.MobappTransactionLog()
+                        Dim log As New Cylaza.Sysatro.CAS.Core.MobappTransactionLog()
                         log.APINAME = "GetDoctorLeaveList"
                         log.PUNSLONO = UserId
                         log.MH_CODE = doctorLeaverequest.HospitalCode
@@ -230,11 +230,11 @@ Partial Public Class PatientAPI
                 Return packageList
             End If
             If AppToken.Trim.Length > 0 Then
-                IsValidToken = New Mediware.CAS.Domain.PortalUserBLL().VerifyAppToken(AppToken, "AppToken")
+                IsValidToken = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyAppToken(AppToken, "AppToken")
                 If IsValidToken Then
-                    IsValidUserTokan = New Mediware.CAS.Domain.PortalUserBLL().VerifyAppToken(UserToken, "UserToken")
+                    IsValidUserTokan = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyAppToken(UserToken, "UserToken")
                     If IsValidUserTokan Then
-                        Dim dtUserData = New Mediware.CAS.Domain.PortalUserBLL().VerifyUserId(UserId, UserToken)
+                        Dim dtUserData = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyUserId(UserId, UserToken)
                         If dtUserData.Rows.Count > 0 Then
                             ' In VB a Nothing string compares equal to "", so a missing
                             ' HospitalCode is rejected here as well as an empty one.
@@ -248,7 +248,7 @@ Partial Public Class PatientAPI
                             End If
                             Dim dtPackage As DataTable
 
-                            dtPackage = New Mediware.CAS.Domain.PortalUserBLL().GetSavedPackages(packageListRequest.HospitalCode)
+                            dtPackage = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetSavedPackages(packageListRequest.HospitalCode)
                             ' Only packages with a per-day cap above zero are listed. A null cap
                             ' fails the comparison and is dropped too.
                             Dim bookablePackages As DataRow() = dtPackage.Select("[PPN_NOBOOKINGPERDAY] > 0")
@@ -280,7 +280,7 @@ Partial Public Class PatientAPI
                                 packageList.success = True
                                 packageList.errorinfo = Nothing
 
-                                Dim log As New Mediware.CAS.Core.MobappTransactionLog
+                                Dim log As New Cylaza.Sysatro.CAS.Core.MobappTransactionLog
                                 log.APINAME = "GetPackageList"
                                 log.PUNSLONO = UserId
                                 log.MH_CODE = packageListRequest.HospitalCode
@@ -368,11 +368,11 @@ Partial Public Class PatientAPI
             End If
 
             If AppToken.Trim.Length > 0 Then
-                IsValidToken = New Mediware.CAS.Domain.PortalUserBLL().VerifyAppToken(AppToken, "AppToken")
+                IsValidToken = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyAppToken(AppToken, "AppToken")
                 If IsValidToken Then
-                    IsValidUserTokan = New Mediware.CAS.Domain.PortalUserBLL().VerifyAppToken(UserToken, "UserToken")
+                    IsValidUserTokan = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyAppToken(UserToken, "UserToken")
                     If IsValidUserTokan Then
-                        Dim dtUserData = New Mediware.CAS.Domain.PortalUserBLL().VerifyUserId(UserId, UserToken)
+                        Dim dtUserData = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyUserId(UserId, UserToken)
                         If dtUserData.Rows.Count > 0 Then
                             ' A Nothing HospitalCode or Pack_Code also equals "" in VB, so both
                             ' are rejected with code 102 before any query runs.
@@ -402,7 +402,7 @@ Partial Public Class PatientAPI
 
                             ' This counts bookings already made for this package, hospital and
                             ' date.
-                            Dim existBooking As Integer = New Mediware.CAS.Domain.PortalUserBLL().CheckAvailabiltyofPackage(PackageAvailabilityRequest.Pack_Code, PackageAvailabilityRequest.HospitalCode, BookingDate)
+                            Dim existBooking As Integer = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().CheckAvailabiltyofPackage(PackageAvailabilityRequest.Pack_Code, PackageAvailabilityRequest.HospitalCode, BookingDate)
 
                             ' A quote inside a DataTable filter literal must be doubled. For
                             ' example, a code A'B becomes [PK_CODE]='A''B'.
@@ -410,7 +410,7 @@ Partial Public Class PatientAPI
                             Dim dtPackage As DataTable
                             ' Unlike GetPackageList, these packages are not filtered by cap, so a
                             ' package with a cap of 0 is found here and reported UnAvailable.
-                            dtPackage = New Mediware.CAS.Domain.PortalUserBLL().GetSavedPackages(PackageAvailabilityRequest.HospitalCode)
+                            dtPackage = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetSavedPackages(PackageAvailabilityRequest.HospitalCode)
                             Dim dr As DataRow() = dtPackage.Select(auth_Code)
                             Dim maxBooking As Integer = 0
                             If Not IsNothing(dr) AndAlso dr.Count > 0 Then
@@ -433,7 +433,7 @@ Partial Public Class PatientAPI
                             response.success = True
                             response.errorinfo = Nothing
 
-                            Dim log As New Mediware.CAS.Core.MobappTransactionLog
+                            Dim log As New Cylaza.Sysatro.CAS.Core.MobappTransactionLog
                             log.APINAME = "CheckPackageAvailability"
                             log.PUNSLONO = UserId
                             log.MH_CODE = PackageAvailabilityRequest.HospitalCode

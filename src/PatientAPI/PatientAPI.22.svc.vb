@@ -115,9 +115,9 @@ Partial Public Class PatientAPI
                                 Dim PortalSettings As DataTable = objPortalUserBLL.GetPortalSettings(savePackagerequest.HospitalCode)
                                 If Not IsNothing(PortalSettings) Then
                                     If PortalSettings.Rows.Count > 0 Then
-                                        doctor = If(Not IsDBNull(PortalSettings(0)("PSC_DEFPORTALDOCODE")), PortalSettings(0)("PSC_DEFPORTALDOCODE"), "")
-                                        outlet = If(Not IsDBNull(PortalSettings(0)("PSC_DEFPORTALOUCODE")), PortalSettings(0)("PSC_DEFPORTALOUCODE"), "")
-                                        UserCode = If(Not IsDBNull(PortalSettings(0)("PSC_DEFPORTALUSCODE")), PortalSettings(0)("PSC_DEFPORTALUSCODE"), "")
+                                        doctor = If(Not IsDBNull(PortalSettings.Rows(0)("PSC_DEFPORTALDOCODE")), PortalSettings.Rows(0)("PSC_DEFPORTALDOCODE"), "")
+                                        outlet = If(Not IsDBNull(PortalSettings.Rows(0)("PSC_DEFPORTALOUCODE")), PortalSettings.Rows(0)("PSC_DEFPORTALOUCODE"), "")
+                                        UserCode = If(Not IsDBNull(PortalSettings.Rows(0)("PSC_DEFPORTALUSCODE")), PortalSettings.Rows(0)("PSC_DEFPORTALUSCODE"), "")
                                     End If
                                 End If
 

@@ -47,7 +47,7 @@ Partial Public Class PatientAPI
                 'No App Token = Not Authorized
                 v.errorinfo.code = 101
                 v.errorinfo.message = "Authentication failed"
-                v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                v.apiVersion = AssemblyInfo.GetVersionNumber()
                 v.success = False
                 v.data = Nothing
                 Return v
@@ -66,7 +66,7 @@ Partial Public Class PatientAPI
                         If dtUser Is Nothing Then
                             v.errorinfo.code = 102
                             v.errorinfo.message = "User not found"
-                            v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                            v.apiVersion = AssemblyInfo.GetVersionNumber()
                             v.success = False
                             v.data = Nothing
                             Return v
@@ -81,7 +81,7 @@ Partial Public Class PatientAPI
 
                                 If dt.Rows.Count > 0 Then
                                     v.success = True
-                                    v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                                    v.apiVersion = AssemblyInfo.GetVersionNumber()
                                     v.message = ""
                                     For i = 0 To dt.Rows.Count - 1
                                         userInfo = New userprofileinfo
@@ -199,14 +199,14 @@ Partial Public Class PatientAPI
                                 Else
                                     ' The profile query found no rows for this user id.
                                     v.success = False
-                                    v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                                    v.apiVersion = AssemblyInfo.GetVersionNumber()
                                     v.errorinfo.code = 102
                                     v.errorinfo.message = "Invalid Request"
                                     v.data = Nothing
                                 End If
                             Else
                                 v.success = False
-                                v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                                v.apiVersion = AssemblyInfo.GetVersionNumber()
                                 v.errorinfo.code = 102
                                 v.errorinfo.message = "Invalid Request"
                                 v.data = Nothing
@@ -216,7 +216,7 @@ Partial Public Class PatientAPI
                         Else
                             v.errorinfo.code = 101
                             v.errorinfo.message = "Authentication Failed"
-                            v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                            v.apiVersion = AssemblyInfo.GetVersionNumber()
                             v.success = False
                             v.data = Nothing
 
@@ -224,14 +224,14 @@ Partial Public Class PatientAPI
                     Else
                         v.errorinfo.code = 101
                         v.errorinfo.message = "Authentication Failed"
-                        v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                        v.apiVersion = AssemblyInfo.GetVersionNumber()
                         v.success = False
                         v.data = Nothing
                     End If
                 Else
                     v.errorinfo.code = 101
                     v.errorinfo.message = "Authentication Failed"
-                    v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                    v.apiVersion = AssemblyInfo.GetVersionNumber()
                     v.success = False
                     v.data = Nothing
                 End If
@@ -242,7 +242,7 @@ Partial Public Class PatientAPI
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source)
             v.errorinfo.code = 500
             v.errorinfo.message = "internal server error"
-            v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+            v.apiVersion = AssemblyInfo.GetVersionNumber()
             v.success = False
             v.data = Nothing
         End Try
@@ -278,7 +278,7 @@ Partial Public Class PatientAPI
                 'No App Token = Not Authorized
                 v.errorinfo.code = 101
                 v.errorinfo.message = "Authentication Failed"
-                v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                v.apiVersion = AssemblyInfo.GetVersionNumber()
                 v.success = False
                 v.data = Nothing
                 Return v
@@ -318,7 +318,7 @@ Partial Public Class PatientAPI
                                 If Not IsNothing(dt) Then
                                     If dt.Rows.Count > 0 Then
                                         v.success = True
-                                        v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                                        v.apiVersion = AssemblyInfo.GetVersionNumber()
                                         v.message = ""
                                         ' CInt raises on a non-numeric pageNo, which ends in the
                                         ' 500 response.
@@ -361,7 +361,7 @@ Partial Public Class PatientAPI
                                         ' and the requested page number.
                                         v.errorinfo = Nothing
                                         v.message = ""
-                                        v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                                        v.apiVersion = AssemblyInfo.GetVersionNumber()
                                         v.success = True
                                         v.data.hospitalList = obj.hospitalList
                                         v.data.pageNo = CInt(HospitalListRequest.pageNo)
@@ -370,7 +370,7 @@ Partial Public Class PatientAPI
                                     ' A Nothing table is answered the same way as an empty one.
                                     v.errorinfo = Nothing
                                     v.message = ""
-                                    v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                                    v.apiVersion = AssemblyInfo.GetVersionNumber()
                                     v.success = True
                                     v.data.hospitalList = obj.hospitalList
                                     v.data.pageNo = CInt(HospitalListRequest.pageNo)
@@ -395,14 +395,14 @@ Partial Public Class PatientAPI
                             Else
                                 v.errorinfo.code = 102
                                 v.errorinfo.message = "Invalid Request"
-                                v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                                v.apiVersion = AssemblyInfo.GetVersionNumber()
                                 v.success = False
                                 v.data = Nothing
                             End If
                         Else
                             v.errorinfo.code = 101
                             v.errorinfo.message = "Authentication Failed"
-                            v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                            v.apiVersion = AssemblyInfo.GetVersionNumber()
                             v.success = False
                             v.data = Nothing
 
@@ -410,14 +410,14 @@ Partial Public Class PatientAPI
                     Else
                         v.errorinfo.code = 101
                         v.errorinfo.message = "Authentication Failed"
-                        v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                        v.apiVersion = AssemblyInfo.GetVersionNumber()
                         v.success = False
                         v.data = Nothing
                     End If
                 Else
                     v.errorinfo.code = 101
                     v.errorinfo.message = "Authentication Failed"
-                    v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+                    v.apiVersion = AssemblyInfo.GetVersionNumber()
                     v.success = False
                     v.data = Nothing
                 End If
@@ -428,7 +428,7 @@ Partial Public Class PatientAPI
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source)
             v.errorinfo.code = 500
             v.errorinfo.message = "Internal Server Error"
-            v.apiVersion = Data.AssemblyInfo.GetVersionNumber()
+            v.apiVersion = AssemblyInfo.GetVersionNumber()
             v.success = False
             v.data = Nothing
             Return v

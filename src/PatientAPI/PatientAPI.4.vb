@@ -234,7 +234,7 @@ Namespace PatientAPI
                 apptdt.ApBk_AppUserCode = apptdt.PortalUserCode
                 apptdt.ApBk_AppStandBy = "N"
                 apptdt.ApBk_AppFromModule = appfrom
-                apptdt.PortalUserCode = portalusercode
+                apptdt.UserCode = portalusercode
                 apptdt.MemberSlno = portalusermemberslno
                 If (teleConsult = True) Then
                     apptdt.ApBk_Appteleconsultation = "Y"

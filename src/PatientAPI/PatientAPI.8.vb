@@ -338,7 +338,7 @@ Partial Public Class PatientAPI
         passprotected = ds.Rows(0)("MSC_PASSPROTECTED").ToString
         Dim hosIpAddress As String = ds.Rows(0)("MSC_HOSTIPADDRESS").ToString
         Dim _genFunct As New GenFunction
-        MrdDdoc = New Data.DataTable
+        MrdDdoc = New DataTable
 
         dt = obj.GetDischargeSummary(CStr(dr.Item("IP_NO")), "", "", "")
         If IsNothing(dt) Then

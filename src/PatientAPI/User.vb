@@ -1,6 +1,6 @@
 Imports System.Web
 Imports System.Web.Services
-Imports CylazaFx40.Sysatro.CAS.SqlDataLayer
+Imports Cylaza.Sysatro.CAS.SqlDataLayer
 Imports System.Web.Script.Services
 Imports System.ServiceModel
 Imports System.ServiceModel.Activation

@@ -25,10 +25,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' The settings of the mobile app sAppId (MOBAPPSETTINGS); Nothing when it has none.
         ''' </summary>
         Public Function GetMobAppSettings(ByVal sAppId As String) As DataTable
-            Dim dt As DataTable = DataAccess.GetDataTable("SELECT MSC_APPID AS ""MSC_APPID"", MSC_TELECONSULTENABLED AS ""MSC_TELECONSULTENABLED"", " &
-                                                          "MSC_ENABLEEMAILAPPOINTMENT AS ""MSC_ENABLEEMAILAPPOINTMENT"", MSC_CALLCENTEREMAIL AS ""MSC_CALLCENTEREMAIL"", " &
-                                                          "MSC_HOSTIPADDRESS AS ""MSC_HOSTIPADDRESS"", MSC_CHATBOTSENDURL AS ""MSC_CHATBOTSENDURL"", MSC_IMAGEPATH AS ""MSC_IMAGEPATH"" " &
-                                                          "FROM MOBAPPSETTINGS WHERE MSC_APPID = @p0", sAppId & "")
+            Dim dt As DataTable = DataAccess.GetDataTable("SELECT * FROM MOBAPPSETTINGS WHERE MSC_APPID = @p0", sAppId & "")
             Return If(dt.Rows.Count > 0, dt, Nothing)
         End Function
 
@@ -42,7 +39,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Private Const PortalSettingsSql As String = "SELECT MH_CODE AS ""MH_CODE"", PSC_DEFPORTALUSCODE AS ""PSC_DEFPORTALUSCODE"", PSC_OPCNTRCODE AS ""PSC_OPCNTRCODE"", " &
             "PSC_DEFBKCCODE AS ""PSC_DEFBKCCODE"", PSC_PAYMENT AS ""PSC_PAYMENT"", PSC_PAYGATEWAY AS ""PSC_PAYGATEWAY"", PSC_REGCODE AS ""PSC_REGCODE"", " &
             "PSN_REGFEE AS ""PSN_REGFEE"", PSC_CONCODE AS ""PSC_CONCODE"", PSN_CONFEE AS ""PSN_CONFEE"", PSC_ADVCODE AS ""PSC_ADVCODE"", PSN_ADVFEE AS ""PSN_ADVFEE"", " &
-            "PSN_APPGRACEDAY AS ""PSN_APPGRACEDAY"", PSC_ALLOWREGISTRATION AS ""PSC_ALLOWREGISTRATION"", PSC_DEFSACODE AS ""PSC_DEFSACODE"" FROM PORTALSETTINGS"
+            "PSN_APPGRACEDAY AS ""PSN_APPGRACEDAY"", PSC_ALLOWREGISTRATION AS ""PSC_ALLOWREGISTRATION"", PSC_DEFSACODE AS ""PSC_DEFSACODE"", PSC_DEFPORTALDOCODE AS ""PSC_DEFPORTALDOCODE"", PSC_DEFPORTALOUCODE AS ""PSC_DEFPORTALOUCODE"" FROM PORTALSETTINGS"
 
         ''' <summary>
         ''' The portal settings of the hospital (of every hospital when sHospitalCode is empty).
