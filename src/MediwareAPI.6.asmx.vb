@@ -42,8 +42,10 @@ Partial Public Class MediwareAPI
             Cr.Add("ApBk_LocalHospitalCode", "=", HospitalCode.Trim, "")
             ' Only the first row of the result is used.
             Appointment = (New AppointmentBLL).Retrieve(Cr)(0)
-            ' Only "Y" counts as already cancelled; a booked appointment holds "N".
-            If Appointment.ApBk_AppCancel = "Y" Then
+            ' In Visual Basic, comparing a Nothing string with "" gives equality, so a Nothing
+            ' flag counts as not yet cancelled. Any other value, not just "Y", is treated as
+            ' already cancelled.
+            If Appointment.ApBk_AppCancel <> "" Then
                 Throw New System.Exception("Appointment Already Cancelled")
             Else
                 ' These changes are made on the in-memory DTO first. Every portal-settings check

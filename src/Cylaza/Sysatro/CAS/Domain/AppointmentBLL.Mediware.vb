@@ -42,63 +42,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
             Dim oTo As Object = If(oApp.ApBk_AppTo = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppTo)
             Dim oDob As Object = If(oApp.AppBk_Dob = Date.MinValue, CObj(DBNull.Value), oApp.AppBk_Dob)
-            oApp.ApBk_SLNO = CLng(DataAccess.ExecuteScalar("INSERT INTO APPBOOKING (" & AppointmentColumns.Substring(AppointmentColumns.IndexOf(",") + 2) & ", LAST_EDUSER) VALUES " &
+            oApp.ApBk_SLNO = CLng(DataAccess.ExecuteScalar("INSERT INTO APPBOOKING (" & AppointmentColumns.Substring(AppointmentColumns.IndexOf(",") + 2) & ") VALUES " &
                 "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8::timestamp, @p9, @p10, @p11, @p12, @p13, @p14::timestamp, @p15::timestamp, @p16, @p17, @p18, " &
-                "@p19, @p20, @p21, @p22, @p23, @p24, @p25, @p26, @p27) RETURNING APBK_SLNO",
+                "@p19, @p20, @p21, @p22, @p23, @p24, @p25, @p26) RETURNING APBK_SLNO",
                 oApp.ApBk_AppDate, oApp.ApBk_PtNo & "", oApp.ApBk_PtName & "", oApp.ApBk_PtMobile & "", oApp.ApBk_PtEmail & "", oApp.ApBk_PtPhone & "",
                 oApp.ApBk_PtAddress & "", oApp.ApBk_PtSalutationCode & "", oDob, oApp.AppBk_Gender & "", oApp.ApBk_AppMode, oApp.ApBk_ScheduleSerial & "",
                 oApp.ApBk_SessionCode & "", oApp.ApBk_AppToken, oFrom, oTo, oApp.ApBk_DoctorCode & "", oApp.ApBk_AppHospitalCode & "", oApp.ApBk_LocalHospitalCode & "",
                 oApp.ApBk_AppArrivalMark & "", oApp.ApBk_AppCancel & "", oApp.ApBk_AppCancelRemark & "", oApp.ApBk_AppUserCode & "", oApp.ApBk_AppStandBy & "",
-                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno & "", oApp.UserCode & ""))
+                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno & ""))
             Return oApp
-        End Function
-
-        ''' <summary>
-        ''' The appointments that match the criteria, whose fields are AppointmentDto's property
-        ''' names (ApBk_SLNO, ApBk_LocalHospitalCode, ApBk_PtNo, ApBk_DoctorCode, ApBk_AppDate).
-        ''' </summary>
-        Public Function Retrieve(ByVal oCriteria As Criteria) As List(Of AppointmentDto)
-            Dim columns As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-                {"ApBk_SLNO", "APBK_SLNO::text"}, {"ApBk_LocalHospitalCode", "APBK_LOCALHOSPITALCODE"}, {"ApBk_PtNo", "APBK_PTNO"},
-                {"ApBk_DoctorCode", "APBK_DOCTORCODE"}, {"ApBk_AppDate", "APBK_APPDATE"}}
-            Dim values As New List(Of Object)
-            Dim sSql As String = "SELECT " & AppointmentColumns & " FROM APPBOOKING"
-            If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
-                For Each c As Criteria.Condition In oCriteria.Conditions
-                    If String.Equals(c.Field, "ApBk_SLNO", StringComparison.OrdinalIgnoreCase) Then c.Value = c.Value & ""
-                Next
-                sSql &= " WHERE " & HospitalBLL.CriteriaSql(oCriteria, columns, values)
-            End If
-            Dim lst As New List(Of AppointmentDto)
-            For Each dr As DataRow In DataAccess.GetDataTable(sSql & " ORDER BY APBK_SLNO", values.ToArray).Rows
-                lst.Add(New AppointmentDto With {
-                    .ApBk_SLNO = dr("APBK_SLNO"), .ApBk_AppDate = dr("APBK_APPDATE"), .ApBk_PtNo = dr("APBK_PTNO") & "", .ApBk_PtName = dr("APBK_PTNAME") & "",
-                    .ApBk_PtMobile = dr("APBK_PTMOBILE") & "", .ApBk_PtEmail = dr("APBK_PTEMAIL") & "", .ApBk_PtPhone = dr("APBK_PTPHONE") & "",
-                    .ApBk_PtAddress = dr("APBK_PTADDRESS") & "", .ApBk_PtSalutationCode = dr("APBK_PTSALUTATIONCODE") & "",
-                    .AppBk_Dob = If(IsDBNull(dr("APBK_DOB")), Date.MinValue, dr("APBK_DOB")), .AppBk_Gender = dr("APBK_GENDER") & "",
-                    .ApBk_AppMode = If(IsDBNull(dr("APBK_APPMODE")), 0, dr("APBK_APPMODE")), .ApBk_ScheduleSerial = dr("APBK_SCHEDULESERIAL") & "",
-                    .ApBk_SessionCode = dr("APBK_SESSIONCODE") & "", .ApBk_AppToken = If(IsDBNull(dr("APBK_APPTOKEN")), 0, dr("APBK_APPTOKEN")),
-                    .ApBk_AppFrom = If(IsDBNull(dr("APBK_APPFROM")), Date.MinValue, dr("APBK_APPFROM")),
-                    .ApBk_AppTo = If(IsDBNull(dr("APBK_APPTO")), Date.MinValue, dr("APBK_APPTO")), .ApBk_DoctorCode = dr("APBK_DOCTORCODE") & "",
-                    .ApBk_AppHospitalCode = dr("APBK_APPHOSPITALCODE") & "", .ApBk_LocalHospitalCode = dr("APBK_LOCALHOSPITALCODE") & "",
-                    .MultiHospitalCode = dr("APBK_LOCALHOSPITALCODE") & "", .ApBk_AppArrivalMark = dr("APBK_APPARRIVALMARK") & "",
-                    .ApBk_AppCancel = dr("APBK_APPCANCEL") & "", .ApBk_AppCancelRemark = dr("APBK_APPCANCELREMARK") & "",
-                    .ApBk_AppUserCode = dr("APBK_APPUSERCODE") & "", .ApBk_AppStandBy = dr("APBK_APPSTANDBY") & "", .ApBk_AppFromModule = dr("APBK_APPFROMMODULE") & "",
-                    .ApBk_Appteleconsultation = dr("APBK_APPTELECONSULTATION") & "", .MemberSlno = dr("APBK_MEMBERSLNO") & ""})
-            Next
-            Return lst
-        End Function
-
-        ''' <summary>
-        ''' Writes the appointment's cancel flag and remark (oApp.ApBk_AppCancel,
-        ''' ApBk_AppCancelRemark) under oApp.UserCode. True when the hospital has the appointment.
-        ''' sSendSms is not used.
-        ''' </summary>
-        Public Function Cancel(ByVal oApp As AppointmentDto, ByVal sSendSms As String) As Object
-            Return DataAccess.ExecuteNonQuery("UPDATE APPBOOKING SET APBK_APPCANCEL = @p2, APBK_APPCANCELREMARK = @p3, LAST_EDUSER = @p4, LAST_EDDATE = now() " &
-                                              "WHERE APBK_SLNO = @p0 AND APBK_LOCALHOSPITALCODE = @p1",
-                                              CInt(oApp.ApBk_SLNO), oApp.ApBk_LocalHospitalCode & "", oApp.ApBk_AppCancel & "", oApp.ApBk_AppCancelRemark & "",
-                                              oApp.UserCode & "") > 0
         End Function
 
         ''' <summary>
@@ -106,13 +58,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' doctors sDoctors (codes joined by commas; all when empty): ApBk_SLNO, ApBk_PtNo,
         ''' ApBk_PtName, ApBk_AppDate, ApBk_AppToken, Session, ApBk_SessionCode, DOC_NAME,
         ''' ApBk_DoctorCode, ApBk_PtMobile, ptc_lophone, ApBk_AppRemarks, ApBk_AppCreatedOn,
-        ''' EditedBy, EditDate, ApBk_AppCancelRemark, ApBk_AppFromModule, ApBk_AppCancel.
+        ''' EditedBy (the user who cancelled it), EditDate (not kept: null), ApBk_AppCancelRemark,
+        ''' ApBk_AppFromModule, ApBk_AppCancel.
         ''' </summary>
         Public Function GetCancelledAppointments(ByVal sHospitalCode As String, ByVal sDoctors As String, ByVal dFrom As Date, ByVal dTo As Date) As DataTable
             Return DataAccess.GetDataTable("SELECT A.APBK_SLNO AS ""ApBk_SLNO"", A.APBK_PTNO AS ""ApBk_PtNo"", A.APBK_PTNAME AS ""ApBk_PtName"", " &
                 "A.APBK_APPDATE AS ""ApBk_AppDate"", A.APBK_APPTOKEN AS ""ApBk_AppToken"", C.CSC_DESC AS ""Session"", A.APBK_SESSIONCODE AS ""ApBk_SessionCode"", " &
                 "D.DOC_NAME AS ""DOC_NAME"", A.APBK_DOCTORCODE AS ""ApBk_DoctorCode"", A.APBK_PTMOBILE AS ""ApBk_PtMobile"", A.APBK_PTPHONE AS ""ptc_lophone"", " &
-                "A.APBK_APPREMARKS AS ""ApBk_AppRemarks"", A.ADD_DATE AS ""ApBk_AppCreatedOn"", A.LAST_EDUSER AS ""EditedBy"", A.LAST_EDDATE AS ""EditDate"", " &
+                "A.APBK_APPREMARKS AS ""ApBk_AppRemarks"", A.ADD_DATE AS ""ApBk_AppCreatedOn"", A.APBK_APPUSERCODE AS ""EditedBy"", NULL::timestamp AS ""EditDate"", " &
                 "A.APBK_APPCANCELREMARK AS ""ApBk_AppCancelRemark"", A.APBK_APPFROMMODULE AS ""ApBk_AppFromModule"", A.APBK_APPCANCEL AS ""ApBk_AppCancel"" " &
                 "FROM APPBOOKING A LEFT JOIN DOCTOR D ON D.DO_CODE = A.APBK_DOCTORCODE LEFT JOIN CONSULTSESSION C ON C.CS_CODE = A.APBK_SESSIONCODE " &
                 "WHERE A.APBK_LOCALHOSPITALCODE = @p0 AND A.APBK_APPCANCEL = 'Y' AND A.APBK_APPDATE::date BETWEEN @p2::date AND @p3::date " &

@@ -6,14 +6,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Partial Public Class PatientBLL
 
         ''' <summary>
-        ''' A patient number as the hospital keeps it, as PortalUserBLL.PatientNoConvert gives it
-        ''' ("306" gives "0000000306").
-        ''' </summary>
-        Public Function PatientNumberConvert(ByVal sPatientNo As String) As String
-            Return New PortalUserBLL().PatientNoConvert(sPatientNo)
-        End Function
-
-        ''' <summary>
         ''' The patients with that name (any case), birth date and mobile number: PT_NO, PTC_EMAIL
         ''' (null when he has none), HOC_NAME (the name of his hospital).
         ''' </summary>

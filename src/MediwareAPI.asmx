@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" Class="Cylaza.Sysatro.RestAPI.MediwareAPI" %>
