@@ -164,7 +164,11 @@ Public Class MediwareAPIPatientTests
         Assert.Equal({"PK1:2", "PK2:1"}, list.Select(Function(p) p("Code").ToString() & ":" & p("Bookingno").ToString()).ToArray())
         Dim available = Function() s.Call("GetPackageAvailability", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "PackageCode", "PK2"))
         Assert.True(available()("Success").Value(Of Boolean))
-        Sql("INSERT INTO PACKAGEBOOKING (MH_CODE, PK_CODE, PBD_BOOKDATE) VALUES (@p0, 'PK2', @p1)", s.Hospital, Date.Today.AddDays(1))
+        ' No mail server here: the booking is saved and its confirmation fails.
+        Dim booked = s.Call("CreatePackageBooking", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "PatientID", s.Patient,
+            "PortalUserCode", "", "PortalUserMemberSlno", "", "PackageCode", "PK2", "IsNewUser", "N"))
+        Assert.Equal("True Sending Failed to john@example.org", booked("Success").ToString() & " " & booked("ReturnMessage").ToString())
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM PACKAGEBOOKING WHERE MH_CODE = @p0 AND PK_CODE = 'PK2' AND PT_NO = @p1", s.Hospital, s.Patient))
         Assert.Equal("Booking is over.Please try for another day.", available()("ReturnMessage").ToString())
     End Sub
 
