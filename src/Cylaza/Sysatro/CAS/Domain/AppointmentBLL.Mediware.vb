@@ -6,11 +6,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     ' The members MediwareAPI calls.
     Partial Public Class AppointmentBLL
 
-        Private Const AppointmentColumns As String = "APBK_SLNO, APBK_APPDATE, APBK_PTNO, APBK_PTNAME, APBK_PTMOBILE, APBK_PTEMAIL, APBK_PTPHONE, APBK_PTADDRESS, " &
-            "APBK_PTSALUTATIONCODE, APBK_DOB, APBK_GENDER, APBK_APPMODE, APBK_SCHEDULESERIAL, APBK_SESSIONCODE, APBK_APPTOKEN, APBK_APPFROM, APBK_APPTO, " &
-            "APBK_DOCTORCODE, APBK_APPHOSPITALCODE, APBK_LOCALHOSPITALCODE, APBK_APPARRIVALMARK, APBK_APPCANCEL, APBK_APPCANCELREMARK, APBK_APPUSERCODE, " &
-            "APBK_APPSTANDBY, APBK_APPFROMMODULE, APBK_APPTELECONSULTATION, APBK_MEMBERSLNO"
-
         ''' <summary>
         ''' The doctors with sessions or a schedule at the hospital, only sDoctorCode when given,
         ''' only of the speciality sSpecialityCode when given: DO_CODE, DOC_NAME, DOC_ALIAS,
@@ -42,7 +37,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
             Dim oTo As Object = If(oApp.ApBk_AppTo = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppTo)
             Dim oDob As Object = If(oApp.AppBk_Dob = Date.MinValue, CObj(DBNull.Value), oApp.AppBk_Dob)
-            oApp.ApBk_SLNO = CLng(DataAccess.ExecuteScalar("INSERT INTO APPBOOKING (" & AppointmentColumns.Substring(AppointmentColumns.IndexOf(",") + 2) & ") VALUES " &
+            oApp.ApBk_SLNO = CLng(DataAccess.ExecuteScalar("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_PTNO, APBK_PTNAME, APBK_PTMOBILE, APBK_PTEMAIL, " &
+                "APBK_PTPHONE, APBK_PTADDRESS, APBK_PTSALUTATIONCODE, APBK_DOB, APBK_GENDER, APBK_APPMODE, APBK_SCHEDULESERIAL, APBK_SESSIONCODE, APBK_APPTOKEN, " &
+                "APBK_APPFROM, APBK_APPTO, APBK_DOCTORCODE, APBK_APPHOSPITALCODE, APBK_LOCALHOSPITALCODE, APBK_APPARRIVALMARK, APBK_APPCANCEL, " &
+                "APBK_APPCANCELREMARK, APBK_APPUSERCODE, APBK_APPSTANDBY, APBK_APPFROMMODULE, APBK_APPTELECONSULTATION, APBK_MEMBERSLNO) VALUES " &
                 "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8::timestamp, @p9, @p10, @p11, @p12, @p13, @p14::timestamp, @p15::timestamp, @p16, @p17, @p18, " &
                 "@p19, @p20, @p21, @p22, @p23, @p24, @p25, @p26) RETURNING APBK_SLNO",
                 oApp.ApBk_AppDate, oApp.ApBk_PtNo & "", oApp.ApBk_PtName & "", oApp.ApBk_PtMobile & "", oApp.ApBk_PtEmail & "", oApp.ApBk_PtPhone & "",
