@@ -246,7 +246,7 @@ Partial Public Class MediwareAPI
                     For Each row As DataRow In labradresultdt.Rows
                         Dim resultstatus1 As New ResultStatus
                         resultstatus1.procedureDetl = If(Not IsDBNull(row("PROC")), row("PROC").ToString(), "")
-                        resultstatus1.status = If(Not IsDBNull(row("STATUS")), row("STATUS").ToString(), "")
+                        resultstatus1.ResultStatus = If(Not IsDBNull(row("STATUS")), row("STATUS").ToString(), "")
                         resultsts.Add(resultstatus1)
                     Next
                 End If

@@ -21,7 +21,7 @@ Partial Public Class EmrAPITests
     <Fact>
     Public Sub AppointmentListCountsTheDaysAppointmentsAndVisits()
         Dim w = MakeWorld()
-        Sql("INSERT INTO APPOINTMENT (APBK_DATE, DO_CODE, MH_CODE, APBK_PTNO, APBK_PTNAME, APBK_APPTOKEN, APBK_APPCANCEL, APBK_APPCONFIRM) VALUES " &
+        Sql("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_DOCTORCODE, APBK_APPHOSPITALCODE, APBK_PTNO, APBK_PTNAME, APBK_APPTOKEN, APBK_APPCANCEL, APBK_APPCONFIRM) VALUES " &
             "(now(), @p0, @p1, @p2, 'Asha Rao', 1, 'N', 'Y'), (now(), @p0, @p1, @p3, 'Ravi Nair', 2, 'N', 'N'), (now(), @p0, @p1, 'X', 'Gone', 3, 'Y', 'N')", w.D1, w.H, w.P1, w.P2)
         Dim answer = Emr("home/appointment_list", New With {.hospitalCode = w.H, .doCode = w.D1, .asOnDate = Now.ToString("dd/MM/yyyy"), .listCount = 10, .pageIndex = 1,
                                                             .searchTerm = ""}, w.Doctor())

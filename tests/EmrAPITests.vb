@@ -125,9 +125,10 @@ Partial Public Class EmrAPITests
     <Fact>
     Public Sub DepartmentListHasTheHospitalsDepartments()
         Dim w = MakeWorld()
-        Dim answer = Emr("home/department_list", Paged(w), w.Doctor())
+        ' Departments of no hospital (other services' tests make them) are listed for every hospital: one long page, theirs left out.
+        Dim answer = Emr("home/department_list", New Dictionary(Of String, Object) From {{"hospitalCode", w.H}, {"listCount", 1000}, {"pageIndex", 1}, {"searchTerm", ""}}, w.Doctor())
         Ok(answer)
-        Assert.Equal({w.DP1, w.DP2}, answer("data")("departmentList").Select(Function(n) n("dpCode").ToString()).ToArray())
+        Assert.Equal({w.DP1, w.DP2}, answer("data")("departmentList").Select(Function(n) n("dpCode").ToString()).Where(Function(c) Scalar("SELECT MH_CODE FROM DEPARTMENT WHERE DP_CODE = @p0", c) & "" <> "").ToArray())
     End Sub
 
     <Fact>

@@ -1,7 +1,6 @@
 Namespace Global.Cylaza.Sysatro.CAS.Core
 
     Partial Public Class PatientDto
-        Public Property PtNo As String = ""
         Public Property sProvider As String = ""
         Public Property mhcode As String = ""
         Public Property HospitalCode As String = ""
@@ -43,7 +42,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         Public Property CountryCode As String = ""
         Public Property BloodGorup As String = ""
         Public Property CivilCardNo As String = ""
-        Public Property SchemeCode As String = ""
         Public Property PtPinCode As String = ""
         Public Property ptmlc As String = ""
         Public Property SourceInfoCode As String = ""

@@ -10,13 +10,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Partial Public Class LabResultBLL
 
         ''' <summary>
-        ''' How many interface users have the name and authorisation id.
-        ''' </summary>
-        Public Function AuthenticateUser(ByVal sUserName As String, ByVal sAuthorisationId As String) As Object
-            Return DataAccess.ExecuteScalar("SELECT COUNT(*) FROM LABAPIUSER WHERE LAU_USERNAME = @p0 AND LAU_AUTHKEY = @p1", sUserName, sAuthorisationId)
-        End Function
-
-        ''' <summary>
         ''' The lab outlets (OUTLET of type LB) of a hospital, or one of them; an empty code selects all.
         ''' </summary>
         Public Function GetLabOutletList(ByVal sLabOutlet As String, ByVal sHospitalCode As String) As DataTable

@@ -1,0 +1,65 @@
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.SqlDataLayer
+
+Namespace Global.Cylaza.Sysatro.CAS.Domain
+
+    Partial Public Class PatientBLL
+
+        ''' <summary>
+        ''' The patients that match the criteria, whose fields are PatientDto's property names.
+        ''' </summary>
+        Public Function Retrieve(ByVal oCriteria As Criteria) As List(Of PatientDto)
+            Dim columns As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
+                {"PtNo", "PT_NO"}, {"PtdRenewDate", "PTD_RENEWDATE"}, {"SchemeCode", "SC_CODE"}, {"MultiHospitalCode", "MH_CODE"}}
+            Dim values As New List(Of Object)
+            Dim sSql As String = "SELECT PT_NO, PTD_RENEWDATE, SC_CODE, MH_CODE FROM PATIENT"
+            If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
+                sSql &= " WHERE " & HospitalBLL.CriteriaSql(oCriteria, columns, values)
+            End If
+            Dim lst As New List(Of PatientDto)
+            For Each dr As DataRow In DataAccess.GetDataTable(sSql & " ORDER BY PT_NO", values.ToArray).Rows
+                lst.Add(New PatientDto With {
+                    .PtNo = dr("PT_NO") & "",
+                    .PtdRenewDate = If(IsDBNull(dr("PTD_RENEWDATE")), Date.MinValue, dr("PTD_RENEWDATE")),
+                    .SchemeCode = dr("SC_CODE") & "",
+                    .MultiHospitalCode = dr("MH_CODE") & ""})
+            Next
+            Return lst
+        End Function
+
+        ''' <summary>
+        ''' The patient with his admission: with sType IP the admission sIpNo (no row when it is
+        ''' not his), else his latest admission if he has one. PatientName is his name with the
+        ''' salutation's alias, SalutationCode his salutation. The last two arguments are not used.
+        ''' </summary>
+        Public Function GetPatientById(ByVal sPatientId As String, ByVal sType As String, ByVal sIpNo As String, ByVal s1 As String, ByVal s2 As String) As DataTable
+            Return DataAccess.GetDataTable("SELECT P.PT_NO AS ""PT_NO"", P.PTC_PTNAME AS ""PTC_PTNAME"", P.PTC_LOADD1 AS ""PTC_LOADD1"", P.PTC_LOADD2 AS ""PTC_LOADD2"", " &
+                                           "P.PTC_LOADD3 AS ""PTC_LOADD3"", P.PTC_LOADD4 AS ""PTC_LOADD4"", P.PTN_YEARAGE AS ""PTAGE"", P.PTC_BLOODGROUP AS ""BLOODGROUP"", " &
+                                           "to_char(P.PTD_DOB, 'DD/MM/YYYY') AS ""PTD_DOB"", P.PTC_EMAIL AS ""PTC_EMAIL"", P.PTC_FATHERNAME AS ""PTC_FATHERNAME"", P.PTC_SEX AS ""GENDER"", " &
+                                           "P.PTC_GUARDIAN AS ""PTC_GUARDIAN"", P.MH_CODE AS ""PT_MH_CODE"", C.CUC_NAME AS ""INSURANCENAME"", I.IP_NO AS ""IP_NO"", " &
+                                           "D.DOC_NAME AS ""LASTVISITEDDOCTOR"", P.PTC_MARITAL AS ""MARRITALSTATUS"", P.PTC_MOBILE AS ""PTC_MOBILE"", P.PTC_MOTHERNAME AS ""PTC_MOTHERNAME"", " &
+                                           "P.PTC_NATIONALITY AS ""PTC_NATIONALITY"", P.PTC_OCCUPATION AS ""OCCUPATION"", N.NSC_DESC AS ""NURSTATION"", I.DO_CODE AS ""DOCTORCODE"", " &
+                                           "D.DOC_NAME AS ""DOC_NAME"", T.PTC_DESC AS ""PTC_DESC"", P.PTC_KIN AS ""NEXTOFKIN"", P.PTC_KINRELATION AS ""KINRELATION"", " &
+                                           "P.PTC_RELIGION AS ""RELIGION"", P.PTC_PHOTO AS ""PATIENTPHOTO"", P.PTC_DISTRICT AS ""DT_DESC"", P.PTC_PTTYPE AS ""PTC_PTTYPE"", " &
+                                           "TRIM(COALESCE(S.SAC_ALIAS || ' ', '') || P.PTC_PTNAME) AS ""PatientName"", P.PTC_LOPHONE AS ""PTC_LOPHONE"", P.SA_CODE AS ""SalutationCode"" " &
+                                           "FROM PATIENT P LEFT JOIN LATERAL (SELECT * FROM IPADMISSION A WHERE A.PT_NO = P.PT_NO AND (@p1 <> 'IP' OR A.IP_NO = @p2) " &
+                                           "ORDER BY A.IPD_DATE DESC LIMIT 1) I ON TRUE LEFT JOIN DOCTOR D ON D.DO_CODE = I.DO_CODE LEFT JOIN NURSESTATION N ON N.NS_CODE = I.NS_CODE " &
+                                           "LEFT JOIN PATIENTTYPE T ON T.PT_CODE = P.PT_CODE LEFT JOIN CUSTOMER C ON C.CU_CODE = I.CU_CODE LEFT JOIN SALUTATION S ON S.SA_CODE = P.SA_CODE " &
+                                           "WHERE P.PT_NO = @p0 AND (@p1 <> 'IP' OR I.IP_NO IS NOT NULL)", sPatientId & "", sType & "", sIpNo & "")
+        End Function
+
+        ''' <summary>
+        ''' The patients with the mobile number sMobileNo: PT_NO, PTC_PTNAME, PTC_SEX, ADDRESS,
+        ''' PTC_LOPHONE, PTC_MOBILE, DOB (dd/MM/yyyy), AGE (years), SALUTATION.
+        ''' </summary>
+        Public Function getPatientInfoByMobileNumber(ByVal sMobileNo As String) As DataTable
+            Return DataAccess.GetDataTable("SELECT P.PT_NO AS ""PT_NO"", P.PTC_PTNAME AS ""PTC_PTNAME"", P.PTC_SEX AS ""PTC_SEX"", " &
+                                           "CONCAT_WS(', ', NULLIF(P.PTC_LOADD1, ''), NULLIF(P.PTC_LOADD2, ''), NULLIF(P.PTC_LOADD3, '')) AS ""ADDRESS"", " &
+                                           "P.PTC_LOPHONE AS ""PTC_LOPHONE"", P.PTC_MOBILE AS ""PTC_MOBILE"", to_char(P.PTD_DOB, 'DD/MM/YYYY') AS ""DOB"", " &
+                                           "COALESCE(date_part('year', age(P.PTD_DOB))::int, P.PTN_YEARAGE) AS ""AGE"", S.SAC_ALIAS AS ""SALUTATION"" " &
+                                           "FROM PATIENT P LEFT JOIN SALUTATION S ON S.SA_CODE = P.SA_CODE WHERE P.PTC_MOBILE = @p0 ORDER BY P.PT_NO", sMobileNo & "")
+        End Function
+
+    End Class
+
+End Namespace
