@@ -10,22 +10,23 @@ Public Class ChatbotAPITests
 
     ''' <summary>The codes of the rows one test made.</summary>
     Private Class Site
-        Public Token, Hospital, Doctor, Department, Morning, Evening, Patient, Mobile As String
+        Public User, Token, Hospital, Doctor, Department, Morning, Evening, Patient, Mobile As String
     End Class
 
     ''' <summary>
-    ''' An app token; a hospital with portal settings (fees 100, 300, 50; booking from today on); a
-    ''' doctor of a department with a morning (09:00-13:00, 10 internet tokens) and an evening
-    ''' session, no consultation on Sundays, and a time schedule every day 09:00-11:00 in slots of
-    ''' 30 minutes with a break 10:00-10:30; a patient with a mobile number.
+    ''' An interface user and his token (the userToken and app-token headers); a hospital with
+    ''' portal settings (fees 100, 300, 50; booking from today on); a doctor of a department with a
+    ''' morning (09:00-13:00, 10 internet tokens) and an evening session, no consultation on
+    ''' Sundays, and a time schedule every day 09:00-11:00 in slots of 30 minutes with a break
+    ''' 10:00-10:30; a patient with a mobile number.
     ''' </summary>
     Private Shared Function MakeSite() As Site
-        Dim s As New Site With {.Token = Unique("T"), .Hospital = Unique("H"), .Doctor = Unique("DR"), .Department = Unique("D"),
+        Dim s As New Site With {.User = Unique("U"), .Token = Unique("T"), .Hospital = Unique("H"), .Doctor = Unique("DR"), .Department = Unique("D"),
                                 .Morning = Unique("S"), .Evening = Unique("S"), .Patient = Unique("").Substring(0, 10), .Mobile = Unique("9")}
-        Sql("INSERT INTO APPTOKEN VALUES ('ChatBot', @p0)", s.Token)
+        Sql("INSERT INTO LABAPIUSER VALUES (@p0, @p1)", s.User, s.Token)
         Sql("INSERT INTO MULTIHOSPITAL (MH_CODE, MHC_DESC, MHC_ALIAS, MHC_ADDRESS) VALUES (@p0, 'City Hospital', 'CITY', 'MG Road')", s.Hospital)
         Sql("INSERT INTO PORTALSETTINGS (MH_CODE, PSC_DEFPORTALUSCODE, PSC_OPCNTRCODE, PSC_PAYMENT, PSC_REGCODE, PSN_REGFEE, PSC_CONCODE, PSN_CONFEE, " &
-            "PSC_ADVCODE, PSN_ADVFEE, PSN_APPGRACEDAY, PSC_ALLOWREGISTRATION, PSC_DEFSACODE) VALUES (@p0, 'U1', @p0, 'Y', 'REG', 100, 'CON', 300, 'ADV', 50, 0, 'N', 'MR')", s.Hospital)
+            "PSC_ADVCODE, PSN_ADVFEE, PSN_APPGRACEDAY, PSC_ALLOWREGISTRATION) VALUES (@p0, 'U1', @p0, 'Y', 'REG', 100, 'CON', 300, 'ADV', 50, 0, 'N')", s.Hospital)
         Sql("INSERT INTO OPCOUNTER VALUES (@p0, 'OP', 'BL1', @p0)", s.Hospital)
         Sql("INSERT INTO DEPARTMENT VALUES (@p0, 'Cardiology', 'CARD', NULL, NULL)", s.Department)
         Sql("INSERT INTO DOCTOR (DO_CODE, DOC_NAME, DP_CODE, DOC_QUAL) VALUES (@p0, 'Dr. Anil', @p1, 'MD')", s.Doctor, s.Department)
@@ -46,7 +47,7 @@ Public Class ChatbotAPITests
     End Sub
 
     Private Shared Function Post(s As Site, path As String, body As Object) As JToken
-        Return Json("POST", Url & path, body, New With {.app_token = s.Token})
+        Return Json("POST", Url & path, body, New With {.app_token = s.Token, .userToken = s.User})
     End Function
 
     ''' <summary>A day ahead (at least tomorrow) that is not a Sunday, as yyyy/MM/dd.</summary>
@@ -86,7 +87,7 @@ Public Class ChatbotAPITests
         Assert.Equal(102, Post(s, "user/check_mrd", New With {.MRDNo = "UNKNOWN", .dateOfBirth = "", .mobNo = s.Mobile})("errorinfo")("code").Value(Of Integer))
         Dim noToken = Json("POST", Url & "user/check_mrd", New With {.MRDNo = s.Patient, .mobNo = s.Mobile})
         Assert.Equal(101, noToken("errorinfo")("code").Value(Of Integer))
-        Dim wrongToken = Json("POST", Url & "user/check_mrd", New With {.MRDNo = s.Patient, .mobNo = s.Mobile}, New With {.app_token = "WRONG"})
+        Dim wrongToken = Json("POST", Url & "user/check_mrd", New With {.MRDNo = s.Patient, .mobNo = s.Mobile}, New With {.app_token = "WRONG", .userToken = s.User})
         Assert.Equal(101, wrongToken("errorinfo")("code").Value(Of Integer))
     End Sub
 
@@ -263,7 +264,8 @@ Public Class ChatbotAPITests
             Sql("UPDATE MOBAPPSETTINGS SET MSC_CHATBOTSENDURL = @p0, MSC_HOSTIPADDRESS = 'http://portal' WHERE MSC_APPID = 'PatientApp'", $"http://127.0.0.1:{port}/send")
             Sql("INSERT INTO BILLMAST (BL_SLNO, MH_CODE, BLD_DATE, BLC_TYPE, PT_NO, BLC_BILLNO, BLC_PTNAME, BLC_MOBILENO) VALUES (@p0, @p1, now(), 'LB', @p2, @p3, 'Ravi', @p4)",
                 bill, s.Hospital, s.Patient, billNo, s.Mobile)
-            Sql("INSERT INTO LABRESULT (BL_SLNO, PD_CODE, LRC_RESULT) VALUES (@p0, 'CBC', 'normal'), (@p0, 'LFT', 'normal')", bill)
+            Sql("INSERT INTO BILLDETL (BMC_SLNO, BMC_CNT, PD_CODE) VALUES (@p0, '1', 'CBC'), (@p0, '2', 'LFT'), (@p0, '3', 'XRAY')", bill)
+            Sql("INSERT INTO LABRESULT (SMC_SLNO, BMC_SLNO, BMC_CNT, PD_CODE, TSC_PDCODESUB, TSC_RESULT) VALUES ('S1', @p0, '1', 'CBC', 'HB', '14'), ('S1', @p0, '2', 'LFT', 'ALT', '30')", bill)
             Dim answer = Post(s, "patient/sendlabresults", New With {.PatientId = s.Patient, .BillNo = billNo, .MobileNo = s.Mobile})
             Assert.True(answer("success").Value(Of Boolean), answer.ToString())
             Assert.Equal("CBC,LFT", answer("PDCode").ToString())

@@ -5,13 +5,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Partial Public Class LabResultBLL
 
         ''' <summary>
-        ''' 1 when sAppToken is the token of an app (APPTOKEN) and sUserToken, when given, a token
-        ''' that a user of that same app got at login (USERTOKEN); else 0.
+        ''' How many interface users have the name and authorisation id (the REST services pass the
+        ''' userToken and app-token headers).
         ''' </summary>
-        Public Function AuthenticateUser(ByVal sUserToken As String, ByVal sAppToken As String) As Integer
-            Return CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM (SELECT DISTINCT A.AT_APPID FROM APPTOKEN A WHERE A.AT_TOKEN = @p0 " &
-                                                 "AND (@p1 = '' OR EXISTS (SELECT 1 FROM USERTOKEN U WHERE U.UT_TOKEN = @p1 AND U.UT_APPID = A.AT_APPID))) T",
-                                                 sAppToken & "", sUserToken & ""))
+        Public Function AuthenticateUser(ByVal sUserName As String, ByVal sAuthorisationId As String) As Object
+            Return DataAccess.ExecuteScalar("SELECT COUNT(*) FROM LABAPIUSER WHERE LAU_USERNAME = @p0 AND LAU_AUTHKEY = @p1", sUserName, sAuthorisationId)
         End Function
 
     End Class

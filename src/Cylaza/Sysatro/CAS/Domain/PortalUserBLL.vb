@@ -42,7 +42,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Private Const PortalSettingsSql As String = "SELECT MH_CODE AS ""MH_CODE"", PSC_DEFPORTALUSCODE AS ""PSC_DEFPORTALUSCODE"", PSC_OPCNTRCODE AS ""PSC_OPCNTRCODE"", " &
             "PSC_DEFBKCCODE AS ""PSC_DEFBKCCODE"", PSC_PAYMENT AS ""PSC_PAYMENT"", PSC_PAYGATEWAY AS ""PSC_PAYGATEWAY"", PSC_REGCODE AS ""PSC_REGCODE"", " &
             "PSN_REGFEE AS ""PSN_REGFEE"", PSC_CONCODE AS ""PSC_CONCODE"", PSN_CONFEE AS ""PSN_CONFEE"", PSC_ADVCODE AS ""PSC_ADVCODE"", PSN_ADVFEE AS ""PSN_ADVFEE"", " &
-            "PSN_APPGRACEDAY AS ""PSN_APPGRACEDAY"", PSC_ALLOWREGISTRATION AS ""PSC_ALLOWREGISTRATION"", PSC_DEFSACODE AS ""PSC_DEFSACODE"" FROM PORTALSETTINGS"
+            "PSN_APPGRACEDAY AS ""PSN_APPGRACEDAY"", PSC_ALLOWREGISTRATION AS ""PSC_ALLOWREGISTRATION"" FROM PORTALSETTINGS"
 
         ''' <summary>
         ''' The portal settings of the hospital (of every hospital when sHospitalCode is empty).
@@ -73,13 +73,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetMobPortalParameterforAPI() As DataTable
             Return DataAccess.GetDataTable("SELECT MH_CODE AS ""MH_CODE"", COALESCE(PSN_APPGRACEDAY, 0) AS ""PSN_APPGRACEDAY"" FROM PORTALSETTINGS ORDER BY MH_CODE LIMIT 1")
-        End Function
-
-        ''' <summary>
-        ''' The default salutation of the hospital's portal bookings (PSC_DEFSACODE); "" when none.
-        ''' </summary>
-        Public Function GetDefaultSaCode(ByVal sHospitalCode As String) As String
-            Return DataAccess.ExecuteScalar("SELECT PSC_DEFSACODE FROM PORTALSETTINGS WHERE MH_CODE = @p0", sHospitalCode & "") & ""
         End Function
 
         ''' <summary>
@@ -347,14 +340,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The tests (PD_CODE) of the patient's lab bill sBillNo at the hospital that have a
-        ''' result, with the bill's serial (BMC_SLNO). The other arguments are not used by any
+        ''' The tests (PD_CODE) of the patient's lab bill sBillNo at the hospital (its items in
+        ''' BILLDETL) that have a result, with the bill's serial (BMC_SLNO). The other arguments are not used by any
         ''' caller (all pass "").
         ''' </summary>
         Public Function GetLabBillDetailsChatbot(ByVal sBillNo As String, ByVal sPatientNo As String, ByVal sArg3 As String, ByVal sHospitalCode As String,
                                                  ByVal sArg5 As String, ByVal sArg6 As String, ByVal sArg7 As String, ByVal sArg8 As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT R.PD_CODE AS ""PD_CODE"", B.BL_SLNO AS ""BMC_SLNO"" FROM LABRESULT R JOIN BILLMAST B ON B.BL_SLNO = R.BL_SLNO " &
-                                           "WHERE B.BLC_BILLNO = @p0 AND B.PT_NO = @p1 AND B.MH_CODE = @p2 ORDER BY R.LR_SLNO", sBillNo & "", sPatientNo & "", sHospitalCode & "")
+            Return DataAccess.GetDataTable("SELECT D.PD_CODE AS ""PD_CODE"", D.BMC_SLNO AS ""BMC_SLNO"" FROM BILLDETL D JOIN BILLMAST B ON B.BL_SLNO = D.BMC_SLNO " &
+                                           "WHERE B.BLC_BILLNO = @p0 AND B.PT_NO = @p1 AND B.MH_CODE = @p2 AND EXISTS (SELECT 1 FROM LABRESULT R " &
+                                           "WHERE R.BMC_SLNO = D.BMC_SLNO AND R.BMC_CNT = D.BMC_CNT) ORDER BY D.BMC_CNT", sBillNo & "", sPatientNo & "", sHospitalCode & "")
         End Function
 
         ''' <summary>
@@ -383,6 +377,13 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.GetDataTable("SELECT DO_CODE AS ""DO_CODE"", CS_CODE AS ""CS_CODE"", DLD_DATE AS ""DLD_DATE"", DLC_REASON AS ""DLC_REASON"" FROM DOCTORLEAVE " &
                                            "WHERE DLD_DATE::date = @p0::date AND MH_CODE = @p1 AND DO_CODE = @p2 AND (CS_CODE IS NULL OR CS_CODE = @p3)",
                                            dDate, sHospitalCode & "", sDoctorCode & "", sSessionCode & "")
+        End Function
+
+        ''' <summary>
+        ''' The hospital's default salutation (SALUTATION with SAC_DEFAULT Y); "" when it has none.
+        ''' </summary>
+        Public Function GetDefaultSaCode(ByVal sMhCode As String) As String
+            Return DataAccess.ExecuteScalar("SELECT SA_CODE FROM SALUTATION WHERE MH_CODE = @p0 AND SAC_DEFAULT = 'Y' ORDER BY SA_CODE LIMIT 1", sMhCode) & ""
         End Function
 
     End Class
