@@ -286,4 +286,25 @@ Public Class ChatbotAPITests
         Assert.Equal({"Available", "Not Available"}, sessions.Select(Function(x) x("Status").ToString()).ToArray())
     End Sub
 
+    ''' <summary>A reference as ClassDbFunctions.GetEncriptData(text, "K7API") makes it.</summary>
+    Private Shared Function K7Reference(text As String) As String
+        Dim key = Asc("H"c)
+        For Each c In "K7API"
+            key = key Xor Asc(c)
+        Next
+        Return String.Concat(text.Select(Function(c, i) (Asc(c) Xor key Xor (i + 1)).ToString("X2")))
+    End Function
+
+    <Fact>
+    Public Sub WhatsAppReferenceConfirmsThePatientsAppointment()
+        Dim s = MakeSite(), day = Weekday()
+        Sql("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_PTNO, APBK_DOCTORCODE, APBK_LOCALHOSPITALCODE, APBK_APPFROM, APBK_APPCANCEL) VALUES (@p0, @p1, @p2, @p3, @p4, 'N')",
+            day, s.Patient, s.Doctor, s.Hospital, day.AddHours(9).AddMinutes(30))
+        Dim reference = K7Reference($"pa_code=""{s.Patient}"", hs_code=""{s.Hospital}"", date=""{day:yyyy-MM-dd}"", time=""09:30""")
+        Assert.Equal("success", Json("POST", Url & "ConfirmAppoinment?id=" & reference)("status").ToString())
+        Assert.Equal("Y", CStr(Scalar("SELECT APBK_PTCONFIRM FROM APPBOOKING WHERE APBK_PTNO = @p0", s.Patient)))
+        Dim otherTime = K7Reference($"pa_code=""{s.Patient}"", hs_code=""{s.Hospital}"", date=""{day:yyyy-MM-dd}"", time=""11:00""")
+        Assert.Equal("failed", Json("POST", Url & "ConfirmAppoinment?id=" & otherTime)("status").ToString())
+    End Sub
+
 End Class
