@@ -158,7 +158,6 @@ CREATE TABLE PATIENT (
     PTC_LASTNAME VARCHAR(100),
     PTC_PTTYPE VARCHAR(30),
     PTC_LOADD4 VARCHAR(200),
-    PTC_PHONE VARCHAR(30),
     PTC_PRPHONE VARCHAR(30),
     PTC_NATIONCODE VARCHAR(20),
     PTC_EMAIL VARCHAR(200),
@@ -671,7 +670,6 @@ CREATE TABLE HLHIE (
 
 -- ChatbotAPI (patients, appointments, doctors' sessions and schedules, portal settings)
 
-
 CREATE TABLE DEPARTMENT (
     DP_CODE VARCHAR(20) PRIMARY KEY,
     DPC_DESC VARCHAR(200),
@@ -753,7 +751,7 @@ CREATE TABLE MOBAPPSETTINGS (
 -- The patient portal's settings of each hospital: the user code bookings are made under, the OP
 -- counter and bill book of its receipts, the fees (codes and amounts) of registration,
 -- consultation and advance, whether payment is asked, the days ahead that booking opens
--- (PSN_APPGRACEDAY), whether a booking may come without a patient number, the default salutation.
+-- (PSN_APPGRACEDAY), whether a booking may come without a patient number.
 CREATE TABLE PORTALSETTINGS (
     MH_CODE VARCHAR(20) PRIMARY KEY,
     PSC_DEFPORTALUSCODE VARCHAR(20),
@@ -935,8 +933,6 @@ CREATE TABLE RECEIPTDETL (
     US_CODE VARCHAR(20),
     PRIMARY KEY (RP_SLNO, RPC_CNT)
 );
-
--- The results of the tests (PD_CODE) of a lab bill (BILLMAST, BLC_TYPE LB).
 
 -- FinanceAPI
 -- The accounts: companies, their branches, and each branch's ledgers (accounts), cost centres and

@@ -10,9 +10,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function Retrieve(ByVal oCriteria As Criteria) As List(Of PatientDto)
             Dim columns As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-                {"PtNo", "PT_NO"}, {"PtdRenewDate", "PTD_RENEWDATE"}, {"SchemeCode", "SC_CODE"}, {"MultiHospitalCode", "MH_CODE"}}
+                {"PtNo", "PT_NO"}, {"PtdRenewDate", "PTD_RENEWDATE"}, {"SchemeCode", "PTC_SCHEME"}, {"MultiHospitalCode", "MH_CODE"}}
             Dim values As New List(Of Object)
-            Dim sSql As String = "SELECT PT_NO, PTD_RENEWDATE, SC_CODE, MH_CODE FROM PATIENT"
+            Dim sSql As String = "SELECT PT_NO, PTD_RENEWDATE, PTC_SCHEME, MH_CODE FROM PATIENT"
             If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
                 sSql &= " WHERE " & HospitalBLL.CriteriaSql(oCriteria, columns, values)
             End If
@@ -21,7 +21,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 lst.Add(New PatientDto With {
                     .PtNo = dr("PT_NO") & "",
                     .PtdRenewDate = If(IsDBNull(dr("PTD_RENEWDATE")), Date.MinValue, dr("PTD_RENEWDATE")),
-                    .SchemeCode = dr("SC_CODE") & "",
+                    .SchemeCode = dr("PTC_SCHEME") & "",
                     .MultiHospitalCode = dr("MH_CODE") & ""})
             Next
             Return lst
@@ -30,7 +30,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>
         ''' The patient with his admission: with sType IP the admission sIpNo (no row when it is
         ''' not his), else his latest admission if he has one. PatientName is his name with the
-        ''' salutation's alias, SalutationCode his salutation. The last two arguments are not used.
+        ''' salutation's alias, PTC_LOPHONE his phone, SalutationCode his salutation. The last two arguments are not used.
         ''' </summary>
         Public Function GetPatientById(ByVal sPatientId As String, ByVal sType As String, ByVal sIpNo As String, ByVal s1 As String, ByVal s2 As String) As DataTable
             Return DataAccess.GetDataTable("SELECT P.PT_NO AS ""PT_NO"", P.PTC_PTNAME AS ""PTC_PTNAME"", P.PTC_LOADD1 AS ""PTC_LOADD1"", P.PTC_LOADD2 AS ""PTC_LOADD2"", " &

@@ -360,14 +360,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The tests (PD_CODE) of the patient's lab bill sBillNo at the hospital that have a
-        ''' result, with the bill's serial (BMC_SLNO). The other arguments are not used by any
+        ''' The tests (PD_CODE) of the patient's lab bill sBillNo at the hospital (its items in
+        ''' BILLDETL) that have a result, with the bill's serial (BMC_SLNO). The other arguments are not used by any
         ''' caller (all pass "").
         ''' </summary>
         Public Function GetLabBillDetailsChatbot(ByVal sBillNo As String, ByVal sPatientNo As String, ByVal sArg3 As String, ByVal sHospitalCode As String,
                                                  ByVal sArg5 As String, ByVal sArg6 As String, ByVal sArg7 As String, ByVal sArg8 As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT R.PD_CODE AS ""PD_CODE"", B.BL_SLNO AS ""BMC_SLNO"" FROM LABRESULT R JOIN BILLMAST B ON B.BL_SLNO = R.BL_SLNO " &
-                                           "WHERE B.BLC_BILLNO = @p0 AND B.PT_NO = @p1 AND B.MH_CODE = @p2 ORDER BY R.LR_SLNO", sBillNo & "", sPatientNo & "", sHospitalCode & "")
+            Return DataAccess.GetDataTable("SELECT D.PD_CODE AS ""PD_CODE"", D.BMC_SLNO AS ""BMC_SLNO"" FROM BILLDETL D JOIN BILLMAST B ON B.BL_SLNO = D.BMC_SLNO " &
+                                           "WHERE B.BLC_BILLNO = @p0 AND B.PT_NO = @p1 AND B.MH_CODE = @p2 AND EXISTS (SELECT 1 FROM LABRESULT R " &
+                                           "WHERE R.BMC_SLNO = D.BMC_SLNO AND R.BMC_CNT = D.BMC_CNT) ORDER BY D.BMC_CNT", sBillNo & "", sPatientNo & "", sHospitalCode & "")
         End Function
 
         ''' <summary>

@@ -46,7 +46,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             End If
             DataAccess.ExecuteNonQuery("UPDATE PATIENT SET PTC_PROVIDER = @p1, MH_CODE = @p2, PTC_SERVICENO = @p3, PTC_PTNAME = @p4, PTC_FIRSTNAME = @p5, PTC_MIDDLENAME = @p6, " &
                 "PTC_LASTNAME = @p7, PTC_PTTYPE = @p8, SA_CODE = @p9, PTD_DOB = @p10, PTN_YEARAGE = @p11, PTN_MONTHAGE = @p12, PTN_DAYAGE = @p13, PTC_SEX = @p14, " &
-                "PTC_LOADD1 = @p15, PTC_LOADD2 = @p16, PTC_LOADD3 = @p17, PTC_LOADD4 = @p18, PTC_PHONE = @p19, PTC_PRPHONE = @p20, PTC_NATIONALITY = @p21, " &
+                "PTC_LOADD1 = @p15, PTC_LOADD2 = @p16, PTC_LOADD3 = @p17, PTC_LOADD4 = @p18, PTC_LOPHONE = @p19, PTC_PRPHONE = @p20, PTC_NATIONALITY = @p21, " &
                 "PTC_NATIONCODE = @p22, PTC_EMAIL = @p23, PTC_MOBILE = @p24, PTC_FAX = @p25, PTC_REGION = @p26, PTC_RELIGION = @p27, PTC_LANGUAGE = @p28, " &
                 "PTC_OCCUPATION = @p29, PTC_PRADD1 = @p30, PTC_PRADD2 = @p31, PTC_PRADD3 = @p32, PTC_ORGANISATION = @p33, PTC_MARITAL = @p34, PTC_NEXTOFKIN = @p35, " &
                 "PTC_KINRELATION = @p36, PTC_FOREIGNER = @p37, PTC_COUNTRY = @p38, PTC_BLOODGROUP = @p39, PTC_CIVILID = @p40, PTC_SCHEME = @p41, PTC_PINCODE = @p42, " &
