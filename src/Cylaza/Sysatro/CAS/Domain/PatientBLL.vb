@@ -29,13 +29,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The patient sPatientNo: PT_NO, PatientName (with the salutation's alias), PTC_PTNAME,
-        ''' PTC_MOBILE, PTC_EMAIL, PTC_LOPHONE, PTC_LOADD1, SalutationCode. The other arguments are
+        ''' PTC_MOBILE, PTC_EMAIL, PTC_LOPHONE, PTC_LOADD1, SalutationCode, sc_code (his scheme) and
+        ''' scc_onlineappointmentfee (whether the scheme asks a fee for an online appointment). The other arguments are
         ''' not used by any caller (all pass "").
         ''' </summary>
         Public Function GetPatientById(ByVal sPatientNo As String, ByVal sArg2 As String, ByVal sArg3 As String, ByVal sArg4 As String, ByVal sArg5 As String) As DataTable
             Return DataAccess.GetDataTable("SELECT P.PT_NO AS ""PT_NO"", TRIM(COALESCE(S.SAC_ALIAS || ' ', '') || P.PTC_PTNAME) AS ""PatientName"", " &
                                            "P.PTC_PTNAME AS ""PTC_PTNAME"", P.PTC_MOBILE AS ""PTC_MOBILE"", P.PTC_EMAIL AS ""PTC_EMAIL"", P.PTC_LOPHONE AS ""PTC_LOPHONE"", " &
-                                           "P.PTC_LOADD1 AS ""PTC_LOADD1"", P.SA_CODE AS ""SalutationCode"" FROM PATIENT P LEFT JOIN SALUTATION S ON S.SA_CODE = P.SA_CODE " &
+                                           "P.PTC_LOADD1 AS ""PTC_LOADD1"", P.SA_CODE AS ""SalutationCode"", P.SC_CODE AS ""sc_code"", C.SCC_ONLINEAPPOINTMENTFEE AS ""scc_onlineappointmentfee"" " &
+                                           "FROM PATIENT P LEFT JOIN SALUTATION S ON S.SA_CODE = P.SA_CODE LEFT JOIN SCHEME C ON C.SC_CODE = P.SC_CODE " &
                                            "WHERE P.PT_NO = @p0", sPatientNo & "")
         End Function
 

@@ -21,7 +21,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             "M.PTC_NAME AS ""ptc_ptname"", M.PTC_NAME AS ""ptc_name"", M.SA_CODE AS ""sa_code"", S.SAC_DESC AS ""sac_desc"", S.SAC_ALIAS AS ""sac_alias"", " &
             "M.PTC_SEX AS ""ptc_sex"", to_char(M.PTD_DOB, 'DD/MM/YYYY') AS ""ptd_dob"", M.PTC_MOBILE AS ""ptc_mobile"", M.PTC_EMAIL AS ""ptc_email"", " &
             "M.PTC_LOPHONE AS ""ptc_lophone"", M.PTC_ADD1 AS ""ptc_loadd1"", M.PTC_ADD2 AS ""ptc_loadd2"", M.PTC_ADD3 AS ""ptc_loadd3"", " &
-            "M.PTC_ADD4 AS ""ptc_loadd4"", M.PTC_ADD1 AS ""ptc_add1"", M.PTC_LOPIN AS ""ptc_lopin"", COALESCE(M.PPC_PHOTO, '') AS ""ptphoto"", " &
+            "M.PTC_ADD4 AS ""ptc_loadd4"", M.PTC_ADD1 AS ""ptc_add1"", M.PTC_ADD1 AS ""ptc_pradd1"", M.PTC_ADD2 AS ""ptc_pradd2"", M.PTC_ADD3 AS ""ptc_pradd3"", " &
+            "M.PTC_ADD4 AS ""ptc_pradd4"", M.PTC_LOPIN AS ""ptc_lopin"", COALESCE(M.PPC_PHOTO, '') AS ""ptphoto"", " &
             "M.PPC_RELATION AS ""Relation"", M.PPN_ACTIVE AS ""PPN_ACTIVE"", M.PPC_OTP AS ""ppc_otp"", " &
             "to_char(M.PPD_OTPGENTIME, 'YYYY-MM-DD HH24:MI:SS') AS ""ppd_otpgentime"", P.SC_CODE AS ""sc_code"", C.SCC_DESC AS ""sc_name"" " &
             "FROM PORTALUSER U JOIN PORTALPATIENT M ON M.PUN_SLNO = U.PUN_SLNO LEFT JOIN SALUTATION S ON S.SA_CODE = M.SA_CODE " &
@@ -196,11 +197,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The OTP last sent to the user of the name (member 1, or the member given): ppc_otp.
+        ''' The OTP last sent to the user of the id or name (member 1, or the member given): ppc_otp.
         ''' </summary>
         Public Function getuserotp(ByVal sUserName As String, ByVal sMemberId As String) As DataTable
             Return DataAccess.GetDataTable("SELECT M.PPC_OTP AS ""ppc_otp"" FROM PORTALUSER U JOIN PORTALPATIENT M ON M.PUN_SLNO = U.PUN_SLNO " &
-                                           "WHERE UPPER(U.PUC_NAME) = UPPER(@p0) AND M.PPN_MEMBERSLNO::text = @p1 AND M.PPC_OTP IS NOT NULL",
+                                           "WHERE (U.PUN_SLNO::text = @p0 OR UPPER(U.PUC_NAME) = UPPER(@p0)) AND M.PPN_MEMBERSLNO::text = @p1 AND M.PPC_OTP IS NOT NULL",
                                            sUserName & "", If((sMemberId & "").Trim = "", "1", sMemberId.Trim))
         End Function
 
@@ -582,20 +583,19 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The doctors whose name holds sQuery, as GetDoctorListForAPI lists them, with their
-        ''' pictures and hospitals' addresses: doc_imagepath, hospitalshortname, hospitaladdress,
+        ''' hospitals' short names, addresses and pictures: hospitalshortname, hospitaladdress,
         ''' MHC_IMAGEPATH.
         ''' </summary>
         Public Function GetDoctorListSearchForAPI(ByVal sHospitalCode As String, ByVal sDepartmentCode As String, ByVal sSort As String, ByVal sQuery As String) As DataTable
             Dim dt As DataTable = GetDoctorListForAPI(sHospitalCode, sDepartmentCode, sSort, sQuery & "", "")
-            For Each sCol As String In {"doc_imagepath", "hospitalshortname", "hospitaladdress", "MHC_IMAGEPATH"}
+            For Each sCol As String In {"hospitalshortname", "hospitaladdress", "MHC_IMAGEPATH"}
                 dt.Columns.Add(sCol, GetType(String))
             Next
             For Each dr As DataRow In dt.Rows
-                Dim dtH As DataTable = DataAccess.GetDataTable("SELECT (SELECT DOC_IMAGEPATH FROM DOCTOR WHERE DO_CODE = @p1), MHC_ALIAS, MHC_ADDRESS, MHC_IMAGEPATH FROM MULTIHOSPITAL WHERE MH_CODE = @p0",
-                                                               dr("hospitalcode") & "", dr("do_code") & "")
+                Dim dtH As DataTable = DataAccess.GetDataTable("SELECT MHC_ALIAS, MHC_ADDRESS, MHC_IMAGEPATH FROM MULTIHOSPITAL WHERE MH_CODE = @p0", dr("hospitalcode") & "")
                 If dtH.Rows.Count > 0 Then
-                    For i As Integer = 0 To 3
-                        dr(dt.Columns.Count - 4 + i) = dtH.Rows(0)(i)
+                    For i As Integer = 0 To 2
+                        dr(dt.Columns.Count - 3 + i) = dtH.Rows(0)(i)
                     Next
                 End If
             Next
@@ -770,13 +770,13 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>
         ''' The reviews of the doctor at the hospital, 20 a page after the review sNextPageId (the
         ''' newest first, the oldest when sSort is "asc"): drn_slno, pun_slno, puc_name,
-        ''' PPC_IMAGEPATH, do_code, mh_code, don_rate, doc_remarks, drd_eddate.
+        ''' PPC_IMAGEPATH, do_code, mh_code, don_rate, doc_remarks, drd_eddate (yyyy-MM-dd HH:mm:ss).
         ''' </summary>
         Public Function GetDoctorReviewListForApi(ByVal sUserId As String, ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal sNextPageId As String, ByVal sSort As String) As DataTable
             Dim bAsc As Boolean = (sSort & "").Trim.ToUpper = "ASC"
             Return DataAccess.GetDataTable("SELECT R.DRN_SLNO AS ""drn_slno"", R.PUN_SLNO AS ""pun_slno"", COALESCE(U.PUC_DISPLAYNAME, U.PUC_NAME) AS ""puc_name"", " &
                                            "M.PPC_PHOTO AS ""PPC_IMAGEPATH"", R.DO_CODE AS ""do_code"", R.MH_CODE AS ""mh_code"", R.DON_RATE AS ""don_rate"", R.DOC_REMARKS AS ""doc_remarks"", " &
-                                           "to_char(R.DRD_EDDATE, 'DD/MM/YYYY') AS ""drd_eddate"" FROM DOCTORREVIEW R LEFT JOIN PORTALUSER U ON U.PUN_SLNO = R.PUN_SLNO " &
+                                           "to_char(R.DRD_EDDATE, 'YYYY-MM-DD HH24:MI:SS') AS ""drd_eddate"" FROM DOCTORREVIEW R LEFT JOIN PORTALUSER U ON U.PUN_SLNO = R.PUN_SLNO " &
                                            "LEFT JOIN PORTALPATIENT M ON M.PUN_SLNO = R.PUN_SLNO AND M.PPN_MEMBERSLNO = 1 WHERE R.DO_CODE = @p1 AND (@p0 = '' OR R.MH_CODE = @p0) " &
                                            "AND (@p2 IN ('', '0') OR " & If(bAsc, "R.DRN_SLNO > @p2::int", "R.DRN_SLNO < @p2::int") & ") ORDER BY R.DRN_SLNO " & If(bAsc, "ASC", "DESC") & " LIMIT 20",
                                            sHospitalCode & "", sDoctorCode & "", (sNextPageId & "").Trim)
@@ -784,12 +784,13 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The user's last review of the doctor at the hospital: DO_CODE, MH_CODE, DON_RATE,
-        ''' DOC_REMARKS, DRN_SLNO.
+        ''' DOC_REMARKS, DRN_SLNO; Nothing when he has none.
         ''' </summary>
         Public Function getmyreview(ByVal sUserId As String, ByVal sDoctorCode As String, ByVal sHospitalCode As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT DRN_SLNO AS ""DRN_SLNO"", DO_CODE AS ""DO_CODE"", MH_CODE AS ""MH_CODE"", DON_RATE AS ""DON_RATE"", DOC_REMARKS AS ""DOC_REMARKS"" " &
+            Dim dt As DataTable = DataAccess.GetDataTable("SELECT DRN_SLNO AS ""DRN_SLNO"", DO_CODE AS ""DO_CODE"", MH_CODE AS ""MH_CODE"", DON_RATE AS ""DON_RATE"", DOC_REMARKS AS ""DOC_REMARKS"" " &
                                            "FROM DOCTORREVIEW WHERE PUN_SLNO::text = @p0 AND DO_CODE = @p1 AND (@p2 = '' OR MH_CODE = @p2) ORDER BY DRN_SLNO DESC LIMIT 1",
                                            UserKey(sUserId), sDoctorCode & "", sHospitalCode & "")
+            Return If(dt.Rows.Count > 0, dt, Nothing)
         End Function
 
         ''' <summary>
@@ -1048,7 +1049,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Private Const ResultColumns As String = "CASE WHEN B.BLC_TYPE = 'RD' THEN 'radiology' ELSE 'lab_result' END AS ""Type"", B.BLC_BILLNO AS ""BM_NO"", " &
             "to_char(B.BLD_DATE, 'DD/MM/YYYY') AS ""BMD_DATE"", B.BL_SLNO AS ""BMC_SLNO"", B.MH_CODE AS ""mh_code"", B.BLC_PTNAME AS ""PTC_NAME"", " &
             "D.DO_CODE AS ""DO_CODE"", D.DOC_NAME AS ""DOC_NAME"", D.DOC_ALIAS AS ""DOC_ALIAS"", D.DOC_QUAL AS ""DOC_QUAL"", D.DOC_IMAGEPATH AS ""DOC_IMAGEPATH"", " &
-            "D.DON_AVGREVIEW AS ""don_avgreview"", D.DON_REVIEWTOTCOUNT AS ""don_reviewtotcount"", M.MHC_DESC AS ""MHC_DESC"", D.DP_CODE AS ""DP_CODE"", " &
+            "D.DON_AVGREVIEW AS ""don_avgreview"", D.DON_REVIEWTOTCOUNT AS ""don_reviewtotcount"", M.MHC_DESC AS ""MHC_DESC"", M.MHC_ADDRESS AS ""MHC_ADD1"", D.DP_CODE AS ""DP_CODE"", " &
             "P.DPC_DESC AS ""SPC_DESC"", S.SAC_DESC AS ""SAC_DESC"" "
 
         Private Const ResultJoins As String = "LEFT JOIN DOCTOR D ON D.DO_CODE = B.DO_CODE LEFT JOIN MULTIHOSPITAL M ON M.MH_CODE = B.MH_CODE " &
@@ -1065,7 +1066,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim sLine As String = If(bByLine, ", R.LRC_CNT AS ""BMC_CNT"", R.PD_CODE AS ""PD_CODE"", R.TSC_PDCODESUB AS ""TSC_PDCODESUB"", COALESCE(R.TSC_TESTOUTSIDE, 'N') AS ""TSC_TESTOUTSIDE"" ",
                                      ", MIN(R.LRC_CNT) AS ""BMC_CNT"", MIN(R.PD_CODE) AS ""PD_CODE"", MIN(R.TSC_PDCODESUB) AS ""TSC_PDCODESUB"", MAX(COALESCE(R.TSC_TESTOUTSIDE, 'N')) AS ""TSC_TESTOUTSIDE"" ")
             Dim sGroup As String = If(bByLine, "", " GROUP BY B.BL_SLNO, B.BLC_TYPE, B.BLC_BILLNO, B.BLD_DATE, B.MH_CODE, B.BLC_PTNAME, D.DO_CODE, D.DOC_NAME, D.DOC_ALIAS, D.DOC_QUAL, " &
-                                   "D.DOC_IMAGEPATH, D.DON_AVGREVIEW, D.DON_REVIEWTOTCOUNT, M.MHC_DESC, D.DP_CODE, P.DPC_DESC, S.SAC_DESC")
+                                   "D.DOC_IMAGEPATH, D.DON_AVGREVIEW, D.DON_REVIEWTOTCOUNT, M.MHC_DESC, M.MHC_ADDRESS, D.DP_CODE, P.DPC_DESC, S.SAC_DESC")
             Return DataAccess.GetDataTable("SELECT " & ResultColumns & sLine & "FROM BILLMAST B JOIN LABRESULT R ON R.BL_SLNO = B.BL_SLNO " & ResultJoins &
                                            "WHERE B.PT_NO = @p0 AND B.BLC_TYPE IN ('LB', 'RD') AND COALESCE(B.BLC_CANCEL, 'N') <> 'Y' AND (@p1 = '' OR B.MH_CODE = @p1) " &
                                            "AND (@p2::timestamp IS NULL OR B.BLD_DATE::date BETWEEN @p2::date AND COALESCE(@p3::timestamp, 'infinity')::date) " &

@@ -155,14 +155,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' The doctors with sessions at each hospital (the one given, or all), one row a doctor and
         ''' hospital, of the department (DP_CODE) and group given, whose name holds sDoctorName:
         ''' do_code, doc_name, doc_alias, doc_qual, sp_code and spc_desc (his speciality),
-        ''' hospitalcode, hospitalname, don_avgreview, don_reviewtotcount.
+        ''' hospitalcode, hospitalname, don_avgreview, don_reviewtotcount, doc_imagepath, SAC_DESC (his salutation).
         ''' </summary>
         Public Function GetDoctorListForAPI(ByVal sHospitalCode As String, ByVal sDepartmentCode As String, ByVal sSort As String, ByVal sDoctorName As String, ByVal sDeptGroup As String) As DataTable
             Return DataAccess.GetDataTable("SELECT DISTINCT D.DO_CODE AS ""do_code"", D.DOC_NAME AS ""doc_name"", D.DOC_ALIAS AS ""doc_alias"", D.DOC_QUAL AS ""doc_qual"", " &
                                            "D.SP_CODE AS ""sp_code"", C.SPC_DESC AS ""spc_desc"", M.MH_CODE AS ""hospitalcode"", M.MHC_DESC AS ""hospitalname"", " &
-                                           "D.DON_AVGREVIEW AS ""don_avgreview"", D.DON_REVIEWTOTCOUNT AS ""don_reviewtotcount"" FROM DOCTOR D " &
+                                           "D.DON_AVGREVIEW AS ""don_avgreview"", D.DON_REVIEWTOTCOUNT AS ""don_reviewtotcount"", D.DOC_IMAGEPATH AS ""doc_imagepath"", A.SAC_DESC AS ""SAC_DESC"" FROM DOCTOR D " &
                                            "JOIN DOCTORSESSION S ON S.DO_CODE = D.DO_CODE JOIN MULTIHOSPITAL M ON M.MH_CODE = S.MH_CODE " &
-                                           "LEFT JOIN SPECIALITY C ON C.SP_CODE = D.SP_CODE LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE " &
+                                           "LEFT JOIN SPECIALITY C ON C.SP_CODE = D.SP_CODE LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE LEFT JOIN SALUTATION A ON A.SA_CODE = D.SA_CODE " &
                                            "WHERE (@p0 = '' OR S.MH_CODE = @p0) AND (@p1 = '' OR D.DP_CODE = @p1) AND (@p2 = '' OR D.DOC_NAME ILIKE '%' || @p2 || '%') " &
                                            "AND (@p3 = '' OR P.DPC_GROUP = @p3) ORDER BY 2 " & SortWord(sSort) & ", 1, 7",
                                            sHospitalCode & "", sDepartmentCode & "", sDoctorName & "", sDeptGroup & "")
@@ -176,15 +176,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' The doctor at the hospital with his department and the hospital's place: do_code,
         ''' doc_name, doc_alias, doc_qual, doc_imagepath, dp_code, dpc_desc, don_avgreview,
         ''' don_reviewtotcount, hospitalCode, hospitalName, hospitalAddress, mhc_latitude,
-        ''' mhc_longitude, mhc_radius, MHC_IMAGEPATH.
+        ''' mhc_longitude, mhc_radius, MHC_IMAGEPATH, DOC_LANGUAGES, doc_profile, spc_desc (his speciality).
         ''' </summary>
         Public Function GetDoctorProfileForAPI(ByVal sHospitalCode As String, ByVal sDoctorCode As String) As DataTable
             Return DataAccess.GetDataTable("SELECT D.DO_CODE AS ""do_code"", D.DOC_NAME AS ""doc_name"", D.DOC_ALIAS AS ""doc_alias"", D.DOC_QUAL AS ""doc_qual"", " &
                                            "D.DOC_IMAGEPATH AS ""doc_imagepath"", D.DP_CODE AS ""dp_code"", P.DPC_DESC AS ""dpc_desc"", D.DON_AVGREVIEW AS ""don_avgreview"", " &
                                            "D.DON_REVIEWTOTCOUNT AS ""don_reviewtotcount"", M.MH_CODE AS ""hospitalCode"", M.MHC_DESC AS ""hospitalName"", " &
                                            "M.MHC_ADDRESS AS ""hospitalAddress"", M.MHC_LATITUDE AS ""mhc_latitude"", M.MHC_LONGITUDE AS ""mhc_longitude"", " &
-                                           "M.MHC_RADIUS AS ""mhc_radius"", M.MHC_IMAGEPATH AS ""MHC_IMAGEPATH"" FROM DOCTOR D " &
-                                           "JOIN MULTIHOSPITAL M ON M.MH_CODE = @p0 LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE WHERE D.DO_CODE = @p1",
+                                           "M.MHC_RADIUS AS ""mhc_radius"", M.MHC_IMAGEPATH AS ""MHC_IMAGEPATH"", D.DOC_LANGUAGES AS ""DOC_LANGUAGES"", D.DOC_PROFILE AS ""doc_profile"", C.SPC_DESC AS ""spc_desc"" FROM DOCTOR D " &
+                                           "JOIN MULTIHOSPITAL M ON M.MH_CODE = @p0 LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE LEFT JOIN SPECIALITY C ON C.SP_CODE = D.SP_CODE WHERE D.DO_CODE = @p1",
                                            sHospitalCode & "", sDoctorCode & "")
         End Function
 
