@@ -1,0 +1,276 @@
+''' <summary>
+''' PatientAPI (PatientAPI/PatientAPI.svc): sign-up, OTP, login and logout, profile, settings and
+''' family members.
+''' </summary>
+<Collection("PatientAPI")>
+Public Class PatientAPIAccountTests
+
+    Private Shared Function Code(answer As JToken) As Integer
+        Return answer("errorinfo")("code").Value(Of Integer)
+    End Function
+
+    <Fact>
+    Public Sub UserSignUpMakesAnInactiveUserAndRefusesATakenName()
+        EnsureApp()
+        Dim name = Unique("u").ToLower(), mobile = NewMobile()
+        Dim answer = Call1("user/signup", SignUpBody(name, mobile, ""), Headers())
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal(0, CInt(Scalar("SELECT PUN_ACTIVE FROM PORTALUSER WHERE PUN_SLNO::text = @p0", answer("data")("userId").ToString())))
+        Assert.Equal(103, Code(Call1("user/signup", SignUpBody(name, NewMobile(), ""), Headers())))
+        Assert.Equal(103, Code(Call1("user/signup", SignUpBody(Unique("u"), mobile, "NOSUCH"), Headers())))
+        Assert.Equal(101, Code(Call1("user/signup", SignUpBody(Unique("u"), NewMobile(), ""), Headers(appTok:="WRONG"))))
+    End Sub
+
+    <Fact>
+    Public Sub ChecksignupdataTellsATakenMobileNumber()
+        Dim token = "", mobile As String = Nothing
+        NewUser(token, mobile:=mobile)
+        Assert.Equal(113, Code(Call1("user/check_signup_data", SignUpBody("x", mobile, ""), Headers())))
+    End Sub
+
+    <Fact>
+    Public Sub CheckUserNameAvailabilityTellsATakenName()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim name = Scalar("SELECT PUC_NAME FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId).ToString()
+        Assert.Equal(103, Code(Call1("user/check_user_name", New With {.userName = name}, Headers())))
+        Assert.True(Call1("user/check_user_name", New With {.userName = Unique("free")}, Headers())("data")("available").Value(Of Boolean))
+    End Sub
+
+    <Fact>
+    Public Sub GetotpKeepsANewOtpOnTheUser()
+        EnsureApp()
+        Dim mobile = NewMobile()
+        Dim userId = Call1("user/signup", SignUpBody(Unique("u"), mobile, ""), Headers())("data")("userId").ToString()
+        Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = mobile, .email = ""}, Headers(userId))
+        Assert.Matches("^[0-9]{6}$", Scalar("SELECT PPC_OTP FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0", userId).ToString())
+        Assert.Equal(102, Code(Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = NewMobile(), .email = ""}, Headers(userId))))
+    End Sub
+
+    <Fact>
+    Public Sub VerifyOtpActivatesTheUserAndGivesATokenOnlyForTheRightOtp()
+        EnsureApp()
+        Dim mobile = NewMobile()
+        Dim userId = Call1("user/signup", SignUpBody(Unique("u"), mobile, ""), Headers())("data")("userId").ToString()
+        Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = mobile, .email = ""}, Headers(userId))
+        Assert.False(Call1("auth/verify_otp", VerifyBody(userId, mobile, "000000x"), Headers(userId))("success").Value(Of Boolean))
+        Dim answer = Call1("auth/verify_otp", VerifyBody(userId, mobile), Headers(userId))
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM USERTOKEN WHERE US_CODE = @p0 AND UT_TOKEN = @p1", userId, answer("data")("userToken").ToString()))
+        Assert.Equal(1, CInt(Scalar("SELECT PUN_ACTIVE FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId)))
+    End Sub
+
+    <Fact>
+    Public Sub LoginGivesATokenToAnActiveUserAndRefusesAWrongPassword()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim name = Scalar("SELECT PUC_NAME FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId).ToString()
+        Dim answer = Call1("auth/login", New With {.userName = name, .password = "secret1"}, Headers())
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal(userId, answer("data")("userId").ToString())
+        Assert.NotEqual("", answer("data")("userToken").ToString())
+        Assert.Equal(107, Code(Call1("auth/login", New With {.userName = name, .password = "wrong"}, Headers())))
+        Assert.Equal(102, Code(Call1("auth/login", New With {.userName = Unique("nobody"), .password = "x"}, Headers())))
+    End Sub
+
+    <Fact>
+    Public Sub LoginAsksForTheOtpWhileTheUserIsInactive()
+        EnsureApp()
+        Dim name = Unique("u").ToLower()
+        Call1("user/signup", SignUpBody(name, NewMobile(), ""), Headers())
+        Dim answer = Call1("auth/login", New With {.userName = name, .password = "secret1"}, Headers())
+        Assert.True(answer("data")("OTPMandatory").Value(Of Boolean), answer.ToString())
+        Assert.Equal("", answer("data")("userToken").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LogoutEndsTheToken()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Assert.True(Call1("user/logout", New With {.deviceId = ""}, Headers(userId, token))("success").Value(Of Boolean))
+        Assert.Equal(101, Code(Call1("user/logout", New With {.deviceId = ""}, Headers(userId, token))))
+    End Sub
+
+    <Fact>
+    Public Sub GetUserProfileListsTheMembers()
+        Dim token = "", h1 = "", h2 = ""
+        Dim hospital = MakeHospital(h1, h2)
+        Dim pt = MakePatient("1", "John Doe")
+        Dim userId = NewUser(token, pt)
+        Call1("user/add_member", New With {.action = "add_member", .name = "Baby Doe", .MRDNumber = "", .gender = "M", .email = "baby@example.com", .mobNo = NewMobile(), .dateOfBirth = "2020/01/01",
+                                            .address1 = "1 Main", .address2 = "", .address3 = "", .address4 = "", .pinCode = "", .saCode = "MR", .memberId = ""}, Headers(userId, token))
+        Dim answer = Call1("user/my_profile", Nothing, Headers(userId, token))
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal(pt, answer("data")("userProfile")("MRDNumber").ToString())
+        Assert.Equal(2, answer("data")("memberList").Count())
+        Assert.Equal(101, Code(Call1("user/my_profile", Nothing, Headers(userId, "WRONG"))))
+    End Sub
+
+    <Fact>
+    Public Sub ValidateUserGivesTheStaffUser()
+        EnsureApp()
+        Dim code = Unique("US")
+        Sql("INSERT INTO USERS (US_CODE, USC_NAME, USC_PASS, USC_REALNAME) VALUES (@p0, @p0, @p1, 'Front desk')", code, New String("secret".Select(Function(c) ChrW(AscW(c) + 10)).ToArray()))
+        ' (an anonymous type would take the casing of another one with a "password")
+        Dim answer = Call1("ValidateUser", New Dictionary(Of String, String) From {{"userName", code.ToLower()}, {"passWord", "secret"}}, Headers())
+        Assert.Equal(code, answer(0)("UserCode").ToString())
+        Assert.Empty(Call1("ValidateUser", New Dictionary(Of String, String) From {{"userName", code.ToLower()}, {"passWord", "wrong"}}, Headers()))
+    End Sub
+
+    <Fact>
+    Public Sub GetAppSettingsGivesTheAppsSettingsAndEmergencyContacts()
+        EnsureApp()
+        Sql("INSERT INTO EMERGENCYCONTACT (ECC_DESC, ECC_IMGPATH, ECC_PHONENO) VALUES (@p0, 'a.png', '108,102')", Unique("Ambulance"))
+        Sql("INSERT INTO PORTALSETTINGS (MH_CODE, PSN_APPGRACEDAY) VALUES (@p0, 0)", Unique("H"))
+        Dim answer = Call1("auth/app_settings", Nothing, Headers())
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.NotEmpty(answer("data")("emergencyServiceList"))
+    End Sub
+
+    <Fact>
+    Public Sub GetSalutationListGivesTheSalutations()
+        EnsureApp()
+        Sql("INSERT INTO SALUTATION (SA_CODE, SAC_DESC, SAC_ALIAS, SAC_SEX) VALUES ('MR', 'Mister', 'Mr.', 'M'), ('MS', 'Miss', 'Ms.', 'F') ON CONFLICT DO NOTHING")
+        Dim answer = Call1("user/signup_info", Nothing, Headers())
+        Assert.Contains(answer("data")("saCodeList"), Function(s) s("saCode").ToString() = "MS")
+    End Sub
+
+    <Fact>
+    Public Sub GetMRDNumberDetailsFindsThePatientByMobileAndBirthDate()
+        EnsureApp()
+        Dim mobile = NewMobile()
+        Dim pt = MakePatient(mobile, "John Doe")
+        Dim answer = Call1("user/check_mrd", New With {.mobNo = mobile, .dateOfBirth = "1980/05/06", .MRDNo = pt}, Headers())
+        Assert.Equal(pt, answer("data")("MRDNo").ToString())
+        Assert.Equal(102, Code(Call1("user/check_mrd", New With {.mobNo = mobile, .dateOfBirth = "1990/01/01", .MRDNo = pt}, Headers())))
+    End Sub
+
+    <Fact>
+    Public Sub SetDeleteUserDeletesTheUserForTheDeletingApp()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Assert.Equal(101, Code(Call1("deleteUserId", Nothing, Headers(userId, token))))
+        Assert.True(Call1("deleteUserId", Nothing, Headers(userId, token, appTok:="YOUR-DELETE-USER-APP-TOKEN"))("success").Value(Of Boolean))
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId))
+    End Sub
+
+    <Fact>
+    Public Sub GetOtpTestGivesTheKeptOtp()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim otp = Scalar("SELECT PPC_OTP FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 1", userId).ToString()
+        Assert.Equal(otp, Call1("GetOtp", Nothing, Headers(userId, appTok:="APP_TOKEN_PLACEHOLDER"))("Otp").ToString())
+        Assert.Equal(101, Code(Call1("GetOtp", Nothing, Headers(userId))))
+    End Sub
+
+    <Fact>
+    Public Sub EditAppSettingSavesTheAppsSettings()
+        EnsureApp()
+        Dim body = New With {.loginType = "passAuth", .appointmentBookingType = "tokenBased", .OTPMandatory = False, .appointmentCancelAvailable = True, .markArrivalAvailable = True,
+                             .onlinePaymentRequired = False, .memberOTPMandatory = False, .signupMRDMandatory = False, .appointmentDateLimit = "45"}
+        Assert.True(Call1("booking/editAppSettings", body, Headers(appTok:="APP_TOKEN_PLACEHOLDER"))("success").Value(Of Boolean))
+        Assert.Equal("Y", SqlText("SELECT MSC_BOOKINGTYPE FROM MOBAPPSETTINGS WHERE MSC_APPID = 'PatientApp'"))
+        Assert.Equal(45, CInt(Scalar("SELECT MSN_DATELIMIT FROM MOBAPPSETTINGS WHERE MSC_APPID = 'PatientApp'")))
+        Assert.Equal(101, Code(Call1("booking/editAppSettings", body, Headers())))
+        Sql("UPDATE MOBAPPSETTINGS SET MSC_BOOKINGTYPE = 'T', MSC_MARKARRIVAL = 'Y' WHERE MSC_APPID = 'PatientApp'")
+    End Sub
+
+    <Fact>
+    Public Sub SaveUserSettingsAndGetUserSettingKeepTheNotificationFlags()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Assert.True(Call1("user/save_user_settings", New With {.userNotification = True, .memberNotification = False}, Headers(userId, token))("success").Value(Of Boolean))
+        Dim answer = Call1("user/get_user_settings", Nothing, Headers(userId, token))
+        Assert.True(answer("data")("userNotification").Value(Of Boolean))
+        Assert.False(answer("data")("memberNotification").Value(Of Boolean))
+    End Sub
+
+    <Fact>
+    Public Sub GetWebSettingsGivesAnAuthToken()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim answer = Call1("user/get_web_settings", New With {.reqType = "all"}, Headers(userId, token))
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.NotEqual("", answer("data")("authToken").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PushNotificationRegistrationSavesThenUpdatesTheDevice()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Assert.Equal("Device Id saved successfully", Call1("user/reg_fcm_id", New With {.deviceId = "dev1", .fcmId = "f1"}, Headers(userId, token))("message").ToString())
+        Assert.Equal("Device Id updated successfully", Call1("user/reg_fcm_id", New With {.deviceId = "dev1", .fcmId = "f2"}, Headers(userId, token))("message").ToString())
+        Assert.Equal("f2", SqlText("SELECT PPC_FCMID FROM PORTALPUSH WHERE PUN_SLNO::text = @p0", userId))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateUsersForApiChangesTheMember()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim answer = Call1("user/update_profile", New With {.memberId = "1", .type = "basic", .name = "John Q Doe", .gender = "M", .address1 = "9 Elm", .address2 = "", .address3 = "",
+                                                            .address4 = "", .pinCode = "54321", .saCode = "MR"}, Headers(userId, token))
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal("John Q Doe", SqlText("SELECT PTC_NAME FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 1", userId))
+    End Sub
+
+    <Fact>
+    Public Sub AddRemoveUserForApiAddsAPatientAndRemovesHim()
+        Dim token = "", mobile As String = Nothing
+        Dim userId = NewUser(token, mobile:=mobile)
+        Dim pt = MakePatient(mobile, "Jane Doe", "1985-03-07")
+        Dim member = New With {.action = "add_member", .name = "Jane Doe", .MRDNumber = pt, .gender = "F", .email = "jane@example.com", .mobNo = mobile, .dateOfBirth = "1985/03/07",
+                               .address1 = "1 Main", .address2 = "", .address3 = "", .address4 = "", .pinCode = "", .saCode = "MS", .memberId = ""}
+        Dim answer = Call1("user/add_member", member, Headers(userId, token))
+        Assert.Equal("2", answer("data")("memberId").ToString())
+        Assert.Equal("Email Id Exists.", Call1("user/add_member", member, Headers(userId, token))("errorinfo")("message").ToString())
+        Assert.True(Call1("user/add_member", New With {.action = "remove_member", .memberId = "2"}, Headers(userId, token))("success").Value(Of Boolean))
+        Assert.Equal(0, CInt(Scalar("SELECT PPN_ACTIVE FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 2", userId)))
+    End Sub
+
+    <Fact>
+    Public Sub GetotpMemberKeepsAnOtpOnTheMember()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Sql("INSERT INTO PORTALPATIENT (PUN_SLNO, PPN_MEMBERSLNO, PTC_NAME, PTC_MOBILE) VALUES (@p0::int, 2, 'Jane', '9111111111')", userId)
+        Call1("user/get_otp_member", New With {.actionType = "update_mobile", .mobNo = NewMobile(), .email = "", .memberId = "2"}, Headers(userId, token, "2"))
+        Assert.Matches("^[0-9]{6}$", Scalar("SELECT PPC_OTP FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 2", userId).ToString())
+    End Sub
+
+    <Fact>
+    Public Sub VerifyotpMemberChangesTheMembersMobileOnlyForTheRightOtp()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim mobile = NewMobile()
+        Sql("INSERT INTO PORTALPATIENT (PUN_SLNO, PPN_MEMBERSLNO, PTC_NAME, PTC_MOBILE, PPC_OTP, PPD_OTPGENTIME) VALUES (@p0::int, 2, 'Jane', '9111111111', '123456', date_trunc('second', localtimestamp))", userId)
+        Dim time = Scalar("SELECT to_char(PPD_OTPGENTIME, 'YYYY-MM-DD HH24:MI:SS') FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 2", userId).ToString()
+        Dim body = Function(otp As String) New With {.actionType = "update_mobile", .mobNo = mobile, .email = "", .memberId = "2", .otp = otp,
+                                                      .otpSignature = Md5("OTP_SIGNATURE_SALT" & userId & time & otp & "2update_mobile" & mobile)}
+        Assert.False(Call1("user/verify_member", body("654321"), Headers(userId, token, "2"))("success").Value(Of Boolean))
+        Assert.True(Call1("user/verify_member", body("123456"), Headers(userId, token, "2"))("success").Value(Of Boolean))
+        Assert.Equal(mobile, SqlText("SELECT PTC_MOBILE FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 2", userId))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateUserdpForApiNeedsTheImageServer()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim request As New HttpRequestMessage(HttpMethod.Post, PatientUrl & "user/update_dp_file") With {.Content = New ByteArrayContent(Convert.FromBase64String(
+            "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAIAAACQd1PeAAAADElEQVR4nGP4z8AAAAMBAQDJ/pLvAAAAAElFTkSuQmCC"))}
+        request.Content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/octet-stream")
+        For Each h In Headers(userId, token)
+            request.Headers.TryAddWithoutValidation(h.Key, h.Value)
+        Next
+        Dim answer = JToken.Parse(New HttpClient With {.BaseAddress = New Uri(If(Environment.GetEnvironmentVariable("CYLAZA_URL"), "http://127.0.0.1:8080"))}.SendAsync(request).Result.Content.ReadAsStringAsync().Result)
+        Assert.Equal("Image not updated!", answer("errorinfo")("message").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub SetDefaultHospitalMakesTheHospitalTheUsers()
+        Dim token = "", d1 = "", d2 = ""
+        Dim hospital = MakeHospital(d1, d2)
+        Dim userId = NewUser(token)
+        Assert.True(Call1("booking/set_default_hospital", New With {.hospitalCode = hospital}, Headers(userId, token))("success").Value(Of Boolean))
+        Assert.Equal(hospital, SqlText("SELECT MH_CODE FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId))
+    End Sub
+
+End Class

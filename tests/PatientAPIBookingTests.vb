@@ -1,0 +1,205 @@
+''' <summary>
+''' PatientAPI: hospitals, departments, doctors and search; time slots, tokens, blocked
+''' appointments, confirmation, history, cancellation, arrival and token tracking.
+''' </summary>
+<Collection("PatientAPI")>
+Public Class PatientAPIBookingTests
+
+    Private Shared Function Code(answer As JToken) As Integer
+        Return answer("errorinfo")("code").Value(Of Integer)
+    End Function
+
+    ''' <summary>A hospital with two doctors and a user who is its patient: the headers of his calls.</summary>
+    Private Shared Function Setup(ByRef hospital As String, ByRef d1 As String, ByRef d2 As String, Optional ByRef pt As String = Nothing) As Dictionary(Of String, String)
+        hospital = MakeHospital(d1, d2)
+        pt = MakePatient("1", "John Doe")
+        Dim token = ""
+        Dim userId = NewUser(token, pt)
+        Return Headers(userId, token)
+    End Function
+
+    ''' <summary>Books (blocks, then confirms) a token of the doctor tomorrow: the booking id.</summary>
+    Private Shared Function Book(h As Dictionary(Of String, String), hospital As String, doctor As String) As String
+        SetMode("Token")
+        Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", doctor).ToString()
+        Dim blocked = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = doctor, .appointmentDate = Tomorrow(), .memberId = "1",
+                                                                       .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)
+        Assert.True(blocked("success").Value(Of Boolean), blocked.ToString())
+        Dim id = blocked("data")("bookingId").ToString()
+        Dim confirmed = Call1("booking/appointment_confirm", New With {.hospitalCode = hospital, .doctorCode = doctor, .memberId = "1", .bookingType = "tokenBased", .bookingId = id,
+                                                                        .transactionId = "", .transactionStatus = "Y", .collectedAmount = 0}, h)
+        Assert.True(confirmed("success").Value(Of Boolean), confirmed.ToString())
+        Return id
+    End Function
+
+    <Fact>
+    Public Sub GetHospitalListHasTheDoctorsHospitals()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim answer = Call1("booking/hospital_list", New With {.doctorCode = d1, .departmentCode = "", .pageNo = "1", .sort = "asc"}, h)
+        Assert.Equal(hospital, answer("data")("hospitalList")(0)("hospitalCode").ToString())
+        Assert.Equal(102, Code(Call1("booking/hospital_list", New With {.doctorCode = d1}, h)))
+    End Sub
+
+    <Fact>
+    Public Sub GetDepartmentListAnswers()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Assert.True(Call1("booking/department_list", New With {.hospitalCode = hospital, .doctorCode = "", .pageNo = "1", .sort = "asc"}, h)("success").Value(Of Boolean))
+    End Sub
+
+    <Fact>
+    Public Sub GetDoctorListHasTheHospitalsTwoDoctors()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim answer = Call1("booking/doctor_list", New With {.hospitalCode = hospital, .departmentCode = "", .pageNo = "1", .sort = "asc"}, h)
+        Assert.Equal({d1, d2}, answer("data")("doctorList").Select(Function(d) d("doctorCode").ToString()).ToArray())
+        Assert.Equal("Miss", answer("data")("doctorList")(0)("doctorSalutation").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub SearchFindsDoctorsByName()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim answer = Call1("booking/search", New With {.sort = "asc", .context = "all", .query = "asha", .departmentCode = "", .doctorCode = "", .hospitalCode = hospital}, h)
+        Assert.Contains(answer("data")("doctorList"), Function(d) d("doctorCode").ToString() = d1)
+        Assert.DoesNotContain(answer("data")("doctorList"), Function(d) d("doctorCode").ToString() = d2)
+    End Sub
+
+    <Fact>
+    Public Sub GetDoctorProfileGivesTheDoctorAtTheHospital()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim answer = Call1("doctor/profile", New With {.hospitalCode = hospital, .doctorCode = d1}, h)
+        Assert.Equal("Asha Rao", answer("data")("doctorName").ToString())
+        Assert.Equal("General Medicine", answer("data")("departmentName").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub GetOffersForApiListsTheActiveOffers()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim o1 = Unique("O"), o2 = Unique("O")
+        Sql("INSERT INTO OFFERS VALUES (@p0, 'Health check', 'Full body', 'i.png', 't.png', 'Y'), (@p1, 'Dental', 'Camp', 'i.png', 't.png', 'Y')", o1, o2)
+        Dim ids = Call1("booking/offers", Nothing, Headers(userId, token))("data")("offers").Select(Function(o) o("id").ToString()).ToList()
+        Assert.Contains(o1, ids)
+        Assert.Contains(o2, ids)
+    End Sub
+
+    <Fact>
+    Public Sub GetDoctorLeaveListTellsWhoIsOnLeave()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim day = Date.Today.AddDays(3)
+        Sql("INSERT INTO DOCTORLEAVE (DO_CODE, MH_CODE, CS_CODE, DLD_DATE, DLC_REASON) SELECT DO_CODE, MH_CODE, CS_CODE, @p1, 'Conference' FROM DOCTORSESSION WHERE DO_CODE = @p0", d2, day)
+        Dim answer = Call1("patient/doctorLeaveList", New With {.HospitalCode = hospital, .LeaveDate = day.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture), .listCount = 10, .pageIndex = 1}, h)
+        Dim doctors = answer("data")("doctorLeaveListdtl")
+        Assert.Equal("Available", doctors.Children().First(Function(d) d("doc_Code").ToString() = d1)("consultationSessions")(0)("Status").ToString())
+        Assert.Equal("Not Available", doctors.Children().First(Function(d) d("doc_Code").ToString() = d2)("consultationSessions")(0)("Status").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub GetDoctorTimeSlotsListsTheScheduleSlots()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        SetMode("Session_View")
+        Dim answer = Call1("doctor/time_slots", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
+        Assert.True(answer("data")("bookingAvailable").Value(Of Boolean), answer.ToString())
+        Assert.True(answer("data")("timeSlotList").Count() > 2)
+    End Sub
+
+    <Fact>
+    Public Sub GetDoctorTokensGivesTheSessionsFreeTokens()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        SetMode("Token_View")
+        Dim answer = Call1("doctor/tokens", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
+        Assert.Equal("10", answer("data")("tokenList")(0)("availableTokenCount").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub GetDoctorTokenTimeslotsGivesEachTokenItsTime()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        SetMode("TokenNumber")
+        Dim answer = Call1("doctor/token_time_list", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
+        Dim tokens = answer("data")("tokenList")
+        Assert.Equal(10, tokens.Count())
+        Assert.Equal("12:01 AM", tokens(0)("timeSlot").ToString())
+        Assert.Equal("12:11 AM", tokens(1)("timeSlot").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CreateblockedappointmentHoldsTheTokenUntilConfirmed()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        SetMode("Token")
+        Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", d1).ToString()
+        Dim answer = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1",
+                                                                      .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal("Y", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", answer("data")("bookingId").ToString()))
+        Assert.Equal(101, Code(Call1("booking/appointment_initiate", New With {.hospitalCode = hospital}, Headers(h("userId"), "WRONG"))))
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmAppointmentMakesTheBlockedOneAnAppointment()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim id = Book(h, hospital, d1)
+        Assert.Equal("N", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentHistoryListsTheUpcomingAppointments()
+        Dim hospital = "", d1 = "", d2 = "", pt As String = Nothing
+        Dim h = Setup(hospital, d1, d2, pt)
+        Dim id = Book(h, hospital, d1)
+        Dim answer = Call1("booking/appointment_history", New With {.memberId = "1", .type = "upcoming", .startDate = "", .hospitalCode = "", .doctorCode = "", .showCancelled = "N"}, h)
+        Dim item = answer("data")("appointmentTokenList")(0)
+        Assert.Equal(id, item("bookingId").ToString())
+        Assert.Equal(pt, item("patientId").ToString())
+        Assert.Equal("booked", item("status").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CancelAppointmentCancelsOnce()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim id = Book(h, hospital, d1)
+        Assert.True(Call1("booking/cancel_appointment", New With {.bookingId = id, .hospitalCode = hospital}, h)("success").Value(Of Boolean))
+        Assert.Equal("Y", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
+        Assert.Equal(103, Code(Call1("booking/cancel_appointment", New With {.bookingId = id, .hospitalCode = hospital}, h)))
+        Assert.Equal(102, Code(Call1("booking/cancel_appointment", New With {.bookingId = "999999", .hospitalCode = hospital}, h)))
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentMarkArrivalSavesTheVisit()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim id = Book(h, hospital, d1)
+        Dim answer = Call1("booking/mark_arrival", New With {.hospitalCode = hospital, .bookingId = id, .memberId = "1", .doctorCode = d1}, h)
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal("Y", SqlText("SELECT APBK_APPARRIVALMARK FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM VISITMAST WHERE APBK_SLNO::text = @p0", id))
+    End Sub
+
+    <Fact>
+    Public Sub RecentDoctorListHasTheBookedDoctor()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Book(h, hospital, d2)
+        Dim answer = Call1("booking/recent_doctor_list", Nothing, h)
+        Assert.Equal(d2, answer("data")("recentDoctorList")(0)("doctorCode").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub GetNextCallingTokenAnswersForTheBooking()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = Setup(hospital, d1, d2)
+        Dim id = Book(h, hospital, d1)
+        Assert.True(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, h)("success").Value(Of Boolean))
+        Assert.False(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, Headers(h("userId"), "WRONG"))("success").Value(Of Boolean))
+    End Sub
+
+End Class
