@@ -176,13 +176,21 @@ Public Class PatientAPIAccountTests
     End Sub
 
     <Fact>
-    Public Sub SaveUserSettingsAndGetUserSettingKeepTheNotificationFlags()
+    Public Sub SaveUserSettingsKeepsTheNotificationFlags()
         Dim token = ""
         Dim userId = NewUser(token)
         Assert.True(Call1("user/save_user_settings", New With {.userNotification = True, .memberNotification = False}, Headers(userId, token))("success").Value(Of Boolean))
+        Assert.Equal("N", SqlText("SELECT PUC_MEMBERNOTIFY FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId))
+    End Sub
+
+    <Fact>
+    Public Sub GetUserSettingGivesTheNotificationFlags()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Sql("UPDATE PORTALUSER SET PUC_USERNOTIFY = 'N' WHERE PUN_SLNO::text = @p0", userId)
         Dim answer = Call1("user/get_user_settings", Nothing, Headers(userId, token))
-        Assert.True(answer("data")("userNotification").Value(Of Boolean))
-        Assert.False(answer("data")("memberNotification").Value(Of Boolean))
+        Assert.False(answer("data")("userNotification").Value(Of Boolean))
+        Assert.True(answer("data")("memberNotification").Value(Of Boolean))
     End Sub
 
     <Fact>

@@ -202,4 +202,16 @@ Public Class PatientAPIBookingTests
         Assert.False(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, Headers(h("userId"), "WRONG"))("success").Value(Of Boolean))
     End Sub
 
+    <Fact>
+    Public Sub AppointmentHistoryFindsTheBookingsOfAUserWithoutAPatientNumber()
+        Dim d1 = "", d2 = "", token = ""
+        Dim hospital = MakeHospital(d1, d2)
+        Dim userId = NewUser(token)
+        Dim h = Headers(userId, token)
+        Dim id = Book(h, hospital, d1)
+        Dim answer = Call1("booking/appointment_history", New With {.memberId = "1", .type = "upcoming", .startDate = "", .hospitalCode = "", .doctorCode = "", .showCancelled = "N"}, h)
+        Assert.Equal(id, answer("data")("appointmentTokenList")(0)("bookingId").ToString())
+        Assert.Equal(d1, Call1("booking/recent_doctor_list", Nothing, h)("data")("recentDoctorList")(0)("doctorCode").ToString())
+    End Sub
+
 End Class

@@ -46,13 +46,21 @@ Public Class PatientAPIRecordTests
     End Sub
 
     <Fact>
-    Public Sub LabResultChartListAndViewGiveTheTestsSeries()
+    Public Sub LabResultChartListListsTheTestsWithNumbers()
         Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
         Dim h = Setup(hospital, d1, d2, pt, visits)
         Dim list = Call1("patient/lab_result_chart_list", New With {.memberId = "1", .startDate = "", .endDate = ""}, h)
         Assert.Equal("HB", list("data")("results")(0)("chartId").ToString())
+        Assert.Equal("Haemoglobin", list("data")("results")(0)("title").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LabResultChartViewGivesTheTestsSeries()
+        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
+        Dim h = Setup(hospital, d1, d2, pt, visits)
         Dim view = Call1("patient/lab_result_chart_view", New With {.memberId = "1", .chartId = "HB", .startDate = "", .endDate = ""}, h)
         Assert.Equal({13.5, 12.9}, view("data")("series")(0)("data").Select(Function(p) p("value").Value(Of Double)).ToArray())
+        Assert.Equal("g/dL", view("data")("unit").ToString())
     End Sub
 
     <Fact>
@@ -291,18 +299,30 @@ Public Class PatientAPIRecordTests
         Assert.Equal(102, Code(Call1("patient/savePackage", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = "", .memberID = "1"}, h)))
     End Sub
 
-    <Fact>
-    Public Sub PackageHistoryAndPackageCancel()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+    ''' <summary>Both packages booked on a day two days ahead: the history's items.</summary>
+    Private Shared Function BookBoth(hospital As String, h As Dictionary(Of String, String)) As JToken
         MakePackages(hospital)
         Dim day = Date.Today.AddDays(2).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
         For Each pk In {"PK1", "PK2"}
             Call1("patient/savePackage", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = pk, .memberID = "1"}, h)
         Next
-        Dim history = Call1("patient/packageHistory", New With {.HospitalCode = hospital, .memberID = "1"}, h)("data")("packageHistorydtl")
+        Return Call1("patient/packageHistory", New With {.HospitalCode = hospital, .memberID = "1"}, h)("data")("packageHistorydtl")
+    End Function
+
+    <Fact>
+    Public Sub PackageHistoryListsTheMembersBookings()
+        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
+        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim history = BookBoth(hospital, h)
         Assert.Equal(2, history.Count())
-        Dim slno = history(0)("pack_slno").ToString()
+        Assert.All(history, Sub(b) Assert.Equal(pt, b("patientID").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub PackageCancelCancelsTheBooking()
+        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
+        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim slno = BookBoth(hospital, h)(0)("pack_slno").ToString()
         Assert.True(Call1("patient/packageCancel", New With {.prSlno = "", .pack_slno = slno, .Isnewpat = "N"}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT PBC_CANCEL FROM PACKAGEBOOKING WHERE PB_SLNO::text = @p0", slno))
     End Sub

@@ -612,7 +612,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The doctors the patient saw or booked lately, the last first: do_code, doc_name,
+        ''' The doctors the patient (or the user, APBK_MEMBERSLNO) booked lately, the last first: do_code, doc_name,
         ''' doc_alias, doc_qual, doc_imagepath, dp_code, SPC_DESC (his department), SAC_DESC,
         ''' don_avgreview, don_reviewtotcount, mh_code, hospitalName, hospitalAddress, imagepath.
         ''' </summary>
@@ -622,7 +622,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "D.DON_AVGREVIEW AS ""don_avgreview"", D.DON_REVIEWTOTCOUNT AS ""don_reviewtotcount"", M.MH_CODE AS ""mh_code"", " &
                                            "M.MHC_DESC AS ""hospitalName"", M.MHC_ADDRESS AS ""hospitalAddress"", M.MHC_IMAGEPATH AS ""imagepath"" " &
                                            "FROM (SELECT APBK_DOCTORCODE AS DO_CODE, APBK_LOCALHOSPITALCODE AS MH_CODE, MAX(APBK_APPDATE) AS LASTDATE FROM APPBOOKING " &
-                                           "WHERE APBK_APPCANCEL = 'N' AND ((@p1 <> '' AND APBK_PTNO = @p1) OR APBK_APPUSERCODE = @p0) " &
+                                           "WHERE APBK_APPCANCEL = 'N' AND ((@p1 <> '' AND APBK_PTNO = @p1) OR APBK_MEMBERSLNO = @p0) " &
                                            "GROUP BY APBK_DOCTORCODE, APBK_LOCALHOSPITALCODE) R JOIN DOCTOR D ON D.DO_CODE = R.DO_CODE JOIN MULTIHOSPITAL M ON M.MH_CODE = R.MH_CODE " &
                                            "LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE LEFT JOIN SALUTATION S ON S.SA_CODE = D.SA_CODE ORDER BY R.LASTDATE DESC, D.DO_CODE",
                                            UserKey(sUserId), sPatientNo & "")
@@ -817,13 +817,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             "to_char(C.CSN_STIME, 'HH12:MI AM') AS ""sessionStartTime"", to_char(C.CSN_ETIME, 'HH12:MI AM') AS ""sessionEndTime"", "
 
         ''' <summary>
-        ''' The member's appointments (by his patient number, or the user's bookings for a member
-        ''' without one): "upcoming" from today on, "historyRecent" before today, "historyByStartDate"
-        ''' from sStartDate to sEndDate (yyyy/MM/dd); at the hospital and with the doctor when given;
+        ''' The member's appointments (by his patient number; for a member without one, the bookings
+        ''' in his name that carry the user as APBK_MEMBERSLNO, as GenerateCancelledAppointment sets
+        ''' it): "upcoming" from today on, "historyRecent" before today, "historyByStartDate" from
+        ''' sStartDate to sEndDate (yyyy/MM/dd); at the hospital and with the doctor when given;
         ''' cancelled ones only when sShowCancelled is "Y" or "true". A booking still blocked
         ''' (cancelled without a remark) is never listed.
         ''' </summary>
-        Private Function AppointmentHistory(ByVal sTimeSlot As String, ByVal sPatientNo As String, ByVal sUserId As String, ByVal sType As String, ByVal sStartDate As String,
+        Private Function AppointmentHistory(ByVal sTimeSlot As String, ByVal sPatientNo As String, ByVal sUserId As String, ByVal sMemberId As String, ByVal sType As String, ByVal sStartDate As String,
                                             ByVal sEndDate As String, ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal sShowCancelled As String) As DataTable
             Dim bCancelled As Boolean = {"Y", "TRUE"}.Contains((sShowCancelled & "").Trim.ToUpper)
             Dim sType2 As String = (sType & "").Trim
@@ -838,10 +839,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.GetDataTable("SELECT " & HistoryColumns & sTimeSlot & " AS ""TIMESLOT"" FROM APPBOOKING A JOIN DOCTOR D ON D.DO_CODE = A.APBK_DOCTORCODE " &
                                            "JOIN MULTIHOSPITAL M ON M.MH_CODE = A.APBK_LOCALHOSPITALCODE LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE " &
                                            "LEFT JOIN SALUTATION S ON S.SA_CODE = D.SA_CODE LEFT JOIN CONSULTSESSION C ON C.CS_CODE = A.APBK_SESSIONCODE " &
-                                           "WHERE ((@p0 <> '' AND A.APBK_PTNO = @p0) OR (@p0 = '' AND A.APBK_APPUSERCODE = @p1 AND COALESCE(A.APBK_PTNO, '') = '')) " &
+                                           "WHERE ((@p0 <> '' AND A.APBK_PTNO = @p0) OR (@p0 = '' AND A.APBK_MEMBERSLNO = @p1 AND COALESCE(A.APBK_PTNO, '') = '' AND UPPER(A.APBK_PTNAME) = " &
+                                           "(SELECT UPPER(M.PTC_NAME) FROM PORTALPATIENT M WHERE M.PUN_SLNO::text = @p1 AND M.PPN_MEMBERSLNO::text = @p7))) " &
                                            "AND (A.APBK_APPCANCEL = 'N' OR (@p6 AND COALESCE(A.APBK_APPCANCELREMARK, '') <> '')) AND (@p2 = '' OR A.APBK_LOCALHOSPITALCODE = @p2) " &
                                            "AND (@p3 = '' OR A.APBK_DOCTORCODE = @p3) AND " & sPeriod & " ORDER BY A.APBK_APPDATE " & If(sType2 = "upcoming", "ASC", "DESC") & ", A.APBK_SLNO",
-                                           sPatientNo & "", UserKey(sUserId), sHospitalCode & "", sDoctorCode & "", ToDob(sStartDate), ToDob(sEndDate), bCancelled)
+                                           sPatientNo & "", UserKey(sUserId), sHospitalCode & "", sDoctorCode & "", ToDob(sStartDate), ToDob(sEndDate), bCancelled, (sMemberId & "").Trim)
         End Function
 
         ''' <summary>
@@ -851,7 +853,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetappointmenthistorytimeForAPI(ByVal sPatientNo As String, ByVal sUserId As String, ByVal sMemberId As String, ByVal sType As String, ByVal sStartDate As String,
                                                         ByVal sEndDate As String, ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal sShowCancelled As String) As DataTable
-            Return AppointmentHistory("to_char(A.APBK_APPFROM, 'HH12:MI AM')", sPatientNo, sUserId, sType, sStartDate, sEndDate, sHospitalCode, sDoctorCode, sShowCancelled)
+            Return AppointmentHistory("to_char(A.APBK_APPFROM, 'HH12:MI AM')", sPatientNo, sUserId, sMemberId, sType, sStartDate, sEndDate, sHospitalCode, sDoctorCode, sShowCancelled)
         End Function
 
         ''' <summary>
@@ -860,7 +862,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetappointmenthistorytokenForAPI(ByVal sPatientNo As String, ByVal sUserId As String, ByVal sMemberId As String, ByVal sType As String, ByVal sStartDate As String,
                                                          ByVal sEndDate As String, ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal sShowCancelled As String) As DataTable
-            Return AppointmentHistory("to_char(C.CSN_STIME, 'HH12:MI AM')", sPatientNo, sUserId, sType, sStartDate, sEndDate, sHospitalCode, sDoctorCode, sShowCancelled)
+            Return AppointmentHistory("to_char(C.CSN_STIME, 'HH12:MI AM')", sPatientNo, sUserId, sMemberId, sType, sStartDate, sEndDate, sHospitalCode, sDoctorCode, sShowCancelled)
         End Function
 
         ''' <summary>
