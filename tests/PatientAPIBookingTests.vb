@@ -42,10 +42,13 @@ Public Class PatientAPIBookingTests
     End Sub
 
     <Fact>
-    Public Sub GetDepartmentListAnswers()
+    Public Sub GetDepartmentListListsTheDepartmentsOfItsGroup()
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = Setup(hospital, d1, d2)
-        Assert.True(Call1("booking/department_list", New With {.hospitalCode = hospital, .doctorCode = "", .pageNo = "1", .sort = "asc"}, h)("success").Value(Of Boolean))
+        ' The operation passes "N" as GetDepartmentListForAPI's department group.
+        Sql("UPDATE DEPARTMENT SET DPC_GROUP = 'N' WHERE DP_CODE = @p0", hospital & "GM")
+        Dim answer = Call1("booking/department_list", New With {.hospitalCode = hospital, .doctorCode = "", .pageNo = "1", .sort = "asc"}, h)
+        Assert.Equal(hospital & "GM", answer("data")("departmentList")(0)("departmentCode").ToString())
     End Sub
 
     <Fact>
