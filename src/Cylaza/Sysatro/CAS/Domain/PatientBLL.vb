@@ -30,7 +30,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>
         ''' The patient with his admission: with sType IP the admission sIpNo (no row when it is
         ''' not his), else his latest admission if he has one. PatientName is his name with the
-        ''' salutation's alias, PTC_LOPHONE his phone, SalutationCode his salutation. The last two arguments are not used.
+        ''' salutation's alias, PTC_LOPHONE his phone, SalutationCode his salutation, sc_code his scheme and
+        ''' scc_onlineappointmentfee whether it asks a fee for an online appointment. The last two arguments are not used.
         ''' </summary>
         Public Function GetPatientById(ByVal sPatientId As String, ByVal sType As String, ByVal sIpNo As String, ByVal s1 As String, ByVal s2 As String) As DataTable
             Return DataAccess.GetDataTable("SELECT P.PT_NO AS ""PT_NO"", P.PTC_PTNAME AS ""PTC_PTNAME"", P.PTC_LOADD1 AS ""PTC_LOADD1"", P.PTC_LOADD2 AS ""PTC_LOADD2"", " &
@@ -41,10 +42,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "P.PTC_NATIONALITY AS ""PTC_NATIONALITY"", P.PTC_OCCUPATION AS ""OCCUPATION"", N.NSC_DESC AS ""NURSTATION"", I.DO_CODE AS ""DOCTORCODE"", " &
                                            "D.DOC_NAME AS ""DOC_NAME"", T.PTC_DESC AS ""PTC_DESC"", P.PTC_KIN AS ""NEXTOFKIN"", P.PTC_KINRELATION AS ""KINRELATION"", " &
                                            "P.PTC_RELIGION AS ""RELIGION"", P.PTC_PHOTO AS ""PATIENTPHOTO"", P.PTC_DISTRICT AS ""DT_DESC"", P.PTC_PTTYPE AS ""PTC_PTTYPE"", " &
-                                           "TRIM(COALESCE(S.SAC_ALIAS || ' ', '') || P.PTC_PTNAME) AS ""PatientName"", P.PTC_LOPHONE AS ""PTC_LOPHONE"", P.SA_CODE AS ""SalutationCode"" " &
+                                           "TRIM(COALESCE(S.SAC_ALIAS || ' ', '') || P.PTC_PTNAME) AS ""PatientName"", P.PTC_LOPHONE AS ""PTC_LOPHONE"", P.SA_CODE AS ""SalutationCode"", " &
+                                           "P.PTC_SCHEME AS ""sc_code"", SC.SCC_ONLINEAPPOINTMENTFEE AS ""scc_onlineappointmentfee"" " &
                                            "FROM PATIENT P LEFT JOIN LATERAL (SELECT * FROM IPADMISSION A WHERE A.PT_NO = P.PT_NO AND (@p1 <> 'IP' OR A.IP_NO = @p2) " &
                                            "ORDER BY A.IPD_DATE DESC LIMIT 1) I ON TRUE LEFT JOIN DOCTOR D ON D.DO_CODE = I.DO_CODE LEFT JOIN NURSESTATION N ON N.NS_CODE = I.NS_CODE " &
-                                           "LEFT JOIN PATIENTTYPE T ON T.PT_CODE = P.PT_CODE LEFT JOIN CUSTOMER C ON C.CU_CODE = I.CU_CODE LEFT JOIN SALUTATION S ON S.SA_CODE = P.SA_CODE " &
+                                           "LEFT JOIN PATIENTTYPE T ON T.PT_CODE = P.PT_CODE LEFT JOIN CUSTOMER C ON C.CU_CODE = I.CU_CODE LEFT JOIN SALUTATION S ON S.SA_CODE = P.SA_CODE LEFT JOIN SCHEME SC ON SC.SC_CODE = P.PTC_SCHEME " &
                                            "WHERE P.PT_NO = @p0 AND (@p1 <> 'IP' OR I.IP_NO IS NOT NULL)", sPatientId & "", sType & "", sIpNo & "")
         End Function
 
