@@ -472,7 +472,8 @@ CREATE TABLE BILLDETL (
     PRIMARY KEY (BMC_SLNO, BMC_CNT)
 );
 
--- The procedure (test) master.
+-- The procedure (test) master: PD_TYPE L laboratory, R radiology, I investigative, T treatment;
+-- PDC_EQUIPMENT Y for those charged by the hour on equipment.
 CREATE TABLE PROCEDUREMAST (
     PD_CODE VARCHAR(20) PRIMARY KEY,
     PDC_DESC VARCHAR(200),
@@ -559,34 +560,42 @@ CREATE TABLE EQUIPPROCEDURE (
     PRIMARY KEY (EQ_CODE, PD_CODE)
 );
 
--- The result of a sub test of a sample's bill item.
+-- The result lines of lab (LB) and radiology (RD) bills: BMC_SLNO the bill, BMC_CNT its line,
+-- PD_CODE the test and TSC_PDCODESUB the sub test a result is of (of sample SMC_SLNO when it came
+-- from an analyser), TSC_RESULT / TSN_RESULT the result against the normal range (LRC_NORMTYPE C
+-- text, N numbers: LRC_NORMAL, LRN_FROMNORM, LRN_TONORM), LRC_PANIC Y a panic value,
+-- TSC_TESTOUTSIDE Y for a test done outside (its report a file, LABRESULTFILE), LRC_DRVIEWED Y once
+-- the doctor has viewed it; BMD_COLL when the sample was collected, TSC_MAINGROUP and TSC_GROUP the
+-- test's groups as the result view shows them.
 CREATE TABLE LABRESULT (
     SMC_SLNO VARCHAR(30),
     BMC_SLNO VARCHAR(30),
     BMC_CNT VARCHAR(10),
     PD_CODE VARCHAR(20),
     TSC_PDCODESUB VARCHAR(20),
-    TSC_RESULT VARCHAR(500),
+    TSC_RESULT TEXT,
     TSN_RESULT NUMERIC(18, 4),
     EQ_CODE VARCHAR(4),
     TSC_PORTNO VARCHAR(10),
     TSD_DATE TIMESTAMP NOT NULL DEFAULT now(),
     LR_SLNO SERIAL PRIMARY KEY,
-    BL_SLNO VARCHAR(30),
-    LRC_RESULT TEXT,
-    LRD_DATE TIMESTAMP,
     LRD_SMPACCEPTEDDT TIMESTAMP,
     LRC_NORMTYPE VARCHAR(1),
-    LRN_RESULT NUMERIC(18, 4),
     LRC_NORMAL VARCHAR(200),
     LRN_FROMNORM NUMERIC(18, 4),
     LRN_TONORM NUMERIC(18, 4),
     LRC_REMARKS VARCHAR(500),
     LRC_PANIC VARCHAR(1) DEFAULT 'N',
-    LRC_CNT VARCHAR(3),
     TSC_UNITS VARCHAR(30),
     TSC_TESTOUTSIDE VARCHAR(1) DEFAULT 'N',
     LRC_DRVIEWED VARCHAR(1) DEFAULT 'N',
+    BMD_COLL TIMESTAMP,
+    TSC_ADVICE VARCHAR(500),
+    TSC_ABNORMAL VARCHAR(1),
+    TSC_CHECKED VARCHAR(1),
+    TSC_RESULTHIDE VARCHAR(1),
+    TSC_MAINGROUP VARCHAR(200),
+    TSC_GROUP VARCHAR(200),
     UNIQUE (SMC_SLNO, BMC_SLNO, BMC_CNT, TSC_PDCODESUB)
 );
 
@@ -1050,7 +1059,6 @@ CREATE TABLE APPMENU (
     AM_LEVEL VARCHAR(20)
 );
 
-
 -- A nursing station and the outlet (OU_CODE) it bills under.
 CREATE TABLE NURSESTATION (
     NS_CODE VARCHAR(20) PRIMARY KEY,
@@ -1211,14 +1219,11 @@ CREATE TABLE INVENTORYSETTINGS (
 );
 INSERT INTO INVENTORYSETTINGS (HON_DECIMAL) VALUES (2);
 
--- Outlets: OUC_TYPE PH a pharmacy, LB a laboratory.
-
 CREATE TABLE CUSTOMER (
     CU_CODE VARCHAR(20) PRIMARY KEY,
     CUC_NAME VARCHAR(200),
     MH_CODE VARCHAR(20)
 );
-
 
 CREATE TABLE INSURANCE (
     INS_SLNO VARCHAR(30) PRIMARY KEY,
@@ -1275,9 +1280,6 @@ CREATE TABLE PROCCATEGORY (
     PC_CODE VARCHAR(20) PRIMARY KEY,
     PCC_DESC VARCHAR(200)
 );
-
--- Procedures and investigations: PD_TYPE L laboratory, R radiology, I investigative, T treatment;
--- PDC_EQUIPMENT Y for those charged by the hour on equipment.
 
 CREATE TABLE SCHEMEPROCEDURE (
     SC_CODE VARCHAR(20) NOT NULL,
@@ -1699,7 +1701,6 @@ CREATE TABLE IPVISIT (
     VSD_CANCELDATE TIMESTAMP
 );
 
-
 -- Service entries: the items of an entry share SV_NO; SVC_EQUIPMENT Y for equipment entries.
 CREATE TABLE SERVICEENTRY (
     SV_SLNO SERIAL PRIMARY KEY,
@@ -1837,37 +1838,7 @@ CREATE TABLE PATIENTFILE (
     PFD_DATE TIMESTAMP NOT NULL DEFAULT now()
 );
 
--- Lab test results of patients.
-CREATE TABLE TESTRESULT (
-    TS_SLNO SERIAL PRIMARY KEY,
-    PT_NO VARCHAR(30) NOT NULL,
-    BMD_COLL TIMESTAMP NOT NULL,
-    PD_CODE VARCHAR(20),
-    TSC_RESULT VARCHAR(200),
-    TSC_NORMAL VARCHAR(200),
-    TSC_REMARKS VARCHAR(500),
-    TSC_ADVICE VARCHAR(500),
-    TSC_ABNORMAL VARCHAR(1),
-    TSC_PANIC VARCHAR(1),
-    TSC_CHECKED VARCHAR(1),
-    TSC_RESULTHIDE VARCHAR(1),
-    TSC_UNITS VARCHAR(50),
-    TSC_MAINGROUP VARCHAR(200),
-    TSC_GROUP VARCHAR(200),
-    BMC_SLNO VARCHAR(30)
-);
-
 -- MediwareAPI
--- Hospitals: the address lines, phone, e-mail, web site, and whether the hospital is listed.
--- How many days ahead a hospital takes appointments (GetAppParameters' AdvanceBookingDays).
--- An appointment's remarks.
--- A VIP patient (PTC_VIP Y) is listed to his doctors.
--- The doctor of a bill, and when an admitted patient was discharged (null while admitted).
-
--- The procedure (test) master.
-
--- A lab result: when the sample was accepted, whether the normal range is a text (C) or numbers
--- (N), the number result, the normal range, the remarks, and whether it is a panic value.
 
 -- The studies of a radiology bill (BILLMAST, BLC_TYPE RD), each with its result once written.
 CREATE TABLE RADIOLOGYRESULT (
@@ -1937,9 +1908,6 @@ CREATE TABLE PATIENTIMMUNIZATION (
 
 -- PatientAPI (the patient app: its users and their family members, tokens, push devices,
 -- notifications, offers, doctor reviews, health packages, feedback, immunizations)
-
--- A portal user: PUC_NAME the user name, PUC_PASS the password, PUN_ACTIVE 1 once the mobile
--- number is verified, MH_CODE the default hospital; PT_NO the user's own patient number.
 
 -- The family members of a portal user; member 1 is the user himself. The OTP of the user (and
 -- of a member being added) is kept on member 1, that of a member's new mobile or e-mail on the
@@ -2104,7 +2072,6 @@ CREATE TABLE PATIENTFEEDBACKDETL (
     PFC_ACTIONREQ VARCHAR(1)
 );
 
-
 -- The emergency contacts the patient app shows (ECC_PHONENO: numbers separated by commas).
 CREATE TABLE EMERGENCYCONTACT (
     EC_SLNO SERIAL PRIMARY KEY,
@@ -2112,16 +2079,6 @@ CREATE TABLE EMERGENCYCONTACT (
     ECC_IMGPATH VARCHAR(500),
     ECC_PHONENO VARCHAR(200)
 );
--- A visit's appointment, the user who saved it, cash or credit, where it came from, its
--- scheme and insurance, and whether its feedback came from the app.
-
--- Lab (LB) and radiology (RD) bills: the doctor, the visit (and IP admission) they come from;
--- their result lines (LABRESULT): LRC_CNT the line, TSC_PDCODESUB the test a result is of,
--- LRN_RESULT its value against the normal range (LRN_FROMNORM, LRN_TONORM), TSC_TESTOUTSIDE Y for a test done outside
--- (its report a file, LABRESULTFILE), LRC_DRVIEWED Y once the doctor has viewed it.
--- Whether a hospital shows results to patients only once the doctor has viewed them.
-
--- The procedure (test) master.
 
 -- The PACS scans of a radiology bill.
 CREATE TABLE RADIOLOGYIMAGE (
@@ -2141,13 +2098,6 @@ CREATE TABLE LABRESULTFILE (
     PHY_SLNO VARCHAR(20),
     FTP_FILENAME VARCHAR(500)
 );
-
--- The immunization schedule: each vaccination IMN_NODAYS days after birth (to IMN_ENDNODAYS),
--- of a category (IMC_GROUP), mandatory (M) or optional (O); and the ones given to a patient.
-
-
--- Hospitals: the address lines, phone, e-mail, web site, and whether the hospital is listed.
--- An admission's discharge (null while admitted).
 
 -- The OP prescriptions a doctor wrote at a visit.
 CREATE TABLE PRESCRIPTIONMAST (

@@ -44,7 +44,7 @@ Public Class EMRConnectAPITests
     <Fact>
     Public Sub AServiceRequestForTheDoctorsVisit()
         Dim emr As New Emr, cbc = Unique("PR"), xray = Unique("PR")
-        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE) VALUES (@p0, 'Blood count', 'CBC', 'HAEM'), (@p1, 'X-Ray', 'XR', 'RAD')", cbc, xray)
+        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE, PDC_STATUS, PDC_DEDCONS) VALUES (@p0, 'Blood count', 'CBC', 'HAEM', 'A', 'N'), (@p1, 'X-Ray', 'XR', 'RAD', 'A', 'N')", cbc, xray)
         Dim answer = emr.Post("GenerateServiceRequest", New With {.PatientID = emr.Patient, .DoctorCode = emr.Doctor, .HospitalCode = Hospital, .VisitDate = Today,
                               .ServiceDetailsList = {New With {.ProcedureCode = cbc, .Quantity = 1, .Priority = "Routine"}, New With {.ProcedureCode = xray, .Quantity = 2, .Priority = "Urgent"}}})
         Assert.Equal("Success", answer("errorMessage").ToString())

@@ -69,8 +69,8 @@ Partial Public Class EmrAPITests
     ''' <summary>A procedure charged by the hour on equipment, and one that is not.</summary>
     Private Shared Function MakeServices(w As World) As String()
         Dim p1 = Unique("PD"), p2 = Unique("PD"), eq = Unique("EQ")
-        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PD_TYPE, PDN_RATE, PDC_EQUIPMENT, PDC_HOUR, PDC_ALIAS, PG_CODE) VALUES (@p0, @p0 || ' ventilator', 'T', 300, 'Y', '1', 'VENT', 'PROC'), " &
-            "(@p1, @p0 || ' dressing', 'T', 80, 'N', NULL, 'DRS', 'PROC')", p1, p2)
+        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PD_TYPE, PDN_RATE, PDC_EQUIPMENT, PDC_HOUR, PDC_ALIAS, PG_CODE, PDC_STATUS, PDC_DEDCONS) VALUES (@p0, @p0 || ' ventilator', 'T', 300, 'Y', '1', 'VENT', 'PROC', 'A', 'N'), " &
+            "(@p1, @p0 || ' dressing', 'T', 80, 'N', NULL, 'DRS', 'PROC', 'A', 'N')", p1, p2)
         Sql("INSERT INTO EQUIPMENT (EQ_CODE, EQ_NAME, MH_CODE) VALUES (@p0, @p0 || ' ventilator', @p1)", eq, w.H)
         Return {p1, p2, eq}
     End Function

@@ -6,8 +6,8 @@ Partial Public Class EmrAPITests
         Dim codes = {Unique("PD"), Unique("PD")}
         Dim lab = Unique("LB")
         Sql("INSERT INTO OUTLET (OU_CODE, OUC_DESC, OUC_TYPE, MH_CODE) VALUES (@p0, 'Main lab', 'LB', @p1)", lab, w.H)
-        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PD_TYPE, PDN_RATE, OU_CODE, PDC_REPORTTYPE, PDC_ALIAS, PG_CODE) VALUES (@p0, @p0 || ' haemoglobin', 'L', 100, @p2, 'LAB', 'HB', 'HAEM'), " &
-            "(@p1, @p0 || ' platelets', 'L', 150, @p2, 'LAB', 'PLT', 'HAEM')", codes(0), codes(1), lab)
+        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PD_TYPE, PDN_RATE, OU_CODE, PDC_REPORTTYPE, PDC_ALIAS, PG_CODE, PDC_STATUS, PDC_DEDCONS) VALUES (@p0, @p0 || ' haemoglobin', 'L', 100, @p2, 'LAB', 'HB', 'HAEM', 'A', 'N'), " &
+            "(@p1, @p0 || ' platelets', 'L', 150, @p2, 'LAB', 'PLT', 'HAEM', 'A', 'N')", codes(0), codes(1), lab)
         Return codes
     End Function
 

@@ -91,8 +91,9 @@ Partial Public Class EmrAPITests
     End Sub
 
     Private Shared Sub MakeResults(w As World)
-        Sql("INSERT INTO TESTRESULT (PT_NO, BMD_COLL, PD_CODE, TSC_RESULT, TSC_NORMAL, TSC_UNITS, TSC_MAINGROUP, TSC_GROUP, BMC_SLNO) VALUES " &
-            "(@p0, now() - interval '1 day', 'HB', '12.5', '12-16', 'g/dL', 'Haematology', 'CBC', 'S1'), (@p0, now() - interval '1 day', 'PLT', '250', '150-400', 'x10^3', 'Haematology', 'CBC', 'S1')", w.P1)
+        Sql("INSERT INTO BILLMAST (BL_SLNO, PT_NO, MH_CODE, BLD_DATE, BLC_TYPE) VALUES (@p0 || 'LB', @p0, @p1, now() - interval '1 day', 'LB')", w.P1, w.H)
+        Sql("INSERT INTO LABRESULT (BMC_SLNO, BMC_CNT, BMD_COLL, PD_CODE, TSC_RESULT, LRC_NORMAL, TSC_UNITS, TSC_MAINGROUP, TSC_GROUP) VALUES " &
+            "(@p0 || 'LB', '1', now() - interval '1 day', 'HB', '12.5', '12-16', 'g/dL', 'Haematology', 'CBC'), (@p0 || 'LB', '2', now() - interval '1 day', 'PLT', '250', '150-400', 'x10^3', 'Haematology', 'CBC')", w.P1)
     End Sub
 
     <Fact>

@@ -22,10 +22,10 @@ Public Class MediwareAPIPatientTests
     ''' <summary>A lab bill of the patient by the token doctor with a panic haemoglobin result, and a radiology bill with a report.</summary>
     Private Shared Function Bills(s As MediwareSite) As String
         Dim bill = Unique("B")
-        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE) VALUES ('HB', 'Haemoglobin', 'HB', 'HAEM'), ('XR', 'Chest X-ray', 'XR', 'RAD') ON CONFLICT DO NOTHING")
+        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE, PDC_STATUS, PDC_DEDCONS) VALUES ('HB', 'Haemoglobin', 'HB', 'HAEM', 'A', 'N'), ('XR', 'Chest X-ray', 'XR', 'RAD', 'A', 'N') ON CONFLICT DO NOTHING")
         Sql("INSERT INTO BILLMAST (BL_SLNO, MH_CODE, BLD_DATE, BLC_TYPE, PT_NO, BLC_BILLNO, DO_CODE) VALUES (@p0, @p1, now(), 'LB', @p2, @p0, @p3), (@p0 || 'R', @p1, now(), 'RD', @p2, @p0 || 'R', @p3)",
             bill, s.Hospital, s.Patient, s.TokenDoctor)
-        Sql("INSERT INTO LABRESULT (BL_SLNO, PD_CODE, LRC_RESULT, LRD_DATE, LRC_NORMTYPE, LRN_RESULT, LRN_FROMNORM, LRN_TONORM, LRC_PANIC) VALUES (@p0, 'HB', '5.1', now(), 'N', 5.1, 12, 16, 'Y')", bill)
+        Sql("INSERT INTO LABRESULT (BMC_SLNO, PD_CODE, TSC_RESULT, TSD_DATE, LRC_NORMTYPE, TSN_RESULT, LRN_FROMNORM, LRN_TONORM, LRC_PANIC) VALUES (@p0, 'HB', '5.1', now(), 'N', 5.1, 12, 16, 'Y')", bill)
         Sql("INSERT INTO RADIOLOGYRESULT VALUES (@p0 || 'R', '1', 'XR', 'Normal', now())", bill)
         Return bill
     End Function

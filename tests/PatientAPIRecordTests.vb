@@ -18,19 +18,19 @@ Public Class PatientAPIRecordTests
         Dim token = ""
         Dim userId = NewUser(token, pt)
         visits = {Unique("V"), Unique("V")}
-        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE) VALUES ('HB', 'Haemoglobin', 'HB', 'HAEM'), ('CBC', 'Complete blood count', 'CBC', 'HAEM'), ('XR', 'Chest X-ray', 'XR', 'RAD') ON CONFLICT DO NOTHING")
+        Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE, PDC_STATUS, PDC_DEDCONS) VALUES ('HB', 'Haemoglobin', 'HB', 'HAEM', 'A', 'N'), ('CBC', 'Complete blood count', 'CBC', 'HAEM', 'A', 'N'), ('XR', 'Chest X-ray', 'XR', 'RAD', 'A', 'N') ON CONFLICT DO NOTHING")
         For i = 0 To 1
             Dim days = If(i = 0, 5, 2), doctor = If(i = 0, d1, d2), bill = Unique("B")
             Sql("INSERT INTO VISITMAST (VSC_SLNO, VS_NO, VSD_DATE, MH_CODE, VSC_CANCEL) VALUES (@p0, @p0, now() - @p2 * interval '1 day', @p1, 'N')", visits(i), hospital, days)
             Sql("INSERT INTO VISITDETL VALUES (@p0, @p1, @p2, 'N')", visits(i), pt, doctor)
             Sql("INSERT INTO BILLMAST (BL_SLNO, MH_CODE, BLD_DATE, BLC_TYPE, PT_NO, BLC_BILLNO, BLC_PTNAME, DO_CODE, VSC_SLNO) VALUES (@p0, @p1, now() - @p2 * interval '1 day', 'LB', @p3, @p0, 'John Doe', @p4, @p5)",
                 bill, hospital, days, pt, doctor, visits(i))
-            Sql("INSERT INTO LABRESULT (BL_SLNO, PD_CODE, LRC_RESULT, LRD_DATE, LRC_CNT, TSC_PDCODESUB, LRN_RESULT, LRN_FROMNORM, LRN_TONORM, TSC_UNITS) " &
+            Sql("INSERT INTO LABRESULT (BMC_SLNO, PD_CODE, TSC_RESULT, TSD_DATE, BMC_CNT, TSC_PDCODESUB, TSN_RESULT, LRN_FROMNORM, LRN_TONORM, TSC_UNITS) " &
                 "VALUES (@p0, 'CBC', 'r', now() - @p1 * interval '1 day', '001', 'HB', @p2, 12, 16, 'g/dL')", bill, days, If(i = 0, 13.5, 12.9))
         Next
         Sql("INSERT INTO BILLMAST (BL_SLNO, MH_CODE, BLD_DATE, BLC_TYPE, PT_NO, BLC_BILLNO, BLC_PTNAME, DO_CODE, VSC_SLNO) VALUES (@p0, @p1, now() - interval '2 days', 'RD', @p2, @p0, 'John Doe', @p3, @p4)",
             pt & "R", hospital, pt, d2, visits(1))
-        Sql("INSERT INTO LABRESULT (BL_SLNO, PD_CODE, LRC_RESULT, LRD_DATE, LRC_CNT) VALUES (@p0, 'XR', 'Normal', now(), '001')", pt & "R")
+        Sql("INSERT INTO LABRESULT (BMC_SLNO, PD_CODE, TSC_RESULT, TSD_DATE, BMC_CNT) VALUES (@p0, 'XR', 'Normal', now(), '001')", pt & "R")
         Sql("INSERT INTO RADIOLOGYIMAGE VALUES (@p0, 'XR', 'SC-1'), (@p0, 'XR', 'SC-2')", pt & "R")
         Return Headers(userId, token)
     End Function

@@ -46,6 +46,12 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
                 UserCode = value
             End Set
         End Property
+
+        ''' <summary>
+        ''' The scheme (SC_CODE) of the member the appointment is for.
+        ''' </summary>
+        Public Property adc_sccode As String = ""
+
     End Class
 
 End Namespace

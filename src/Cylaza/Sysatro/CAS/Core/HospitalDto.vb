@@ -5,6 +5,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
     ''' </summary>
     Partial Public Class HospitalDto
         Inherits DTO
+
+        Public Property HospitalCode As String = ""
+        Public Property HospitalName As String = ""
+
     End Class
 
 End Namespace

@@ -15,6 +15,12 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         Public Property Mobile As String = ""
         Public Property IsNewPatient As Boolean
         Public Property SubPatientNo As String = ""
+
+        Public Property PatientNo As String = ""
+        Public Property FamilyName As String = ""
+        Public Property civilcardno As String = ""
+        Public Property Doctor As String = ""
+
     End Class
 
 End Namespace

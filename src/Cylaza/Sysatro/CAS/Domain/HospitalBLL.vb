@@ -44,6 +44,49 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return sb.ToString
         End Function
 
+        ''' <summary>The tax settings of a hospital (MULTIHOSPITAL): GST mode, tax on net, GSTIN.</summary>
+        Public Function GetTaxSettings(ByVal sHospitalCode As String) As DataTable
+            Return DataAccess.GetDataTable("SELECT MH_CODE AS ""MH_CODE"", MHC_GST AS ""MHC_GST"", MHC_TAXONNET AS ""MHC_TAXONNET"", MHC_GSTIN AS ""MHC_GSTIN"" FROM MULTIHOSPITAL WHERE MH_CODE = @p0",
+                                           sHospitalCode & "")
+        End Function
+
+        ''' <summary>The taxes, by description or alias.</summary>
+        Public Function GetTaxes(ByVal sSearchTerm As String) As DataTable
+            Return DataAccess.GetDataTable("SELECT TX_CODE AS ""TX_CODE"", TXC_DESC AS ""TXC_DESC"", TXC_ALIAS AS ""TXC_ALIAS"", COALESCE(TXN_SALPER, 0) AS ""TXN_SALPER"", " &
+                                           "COALESCE(TXN_MRPPER, 0) AS ""TXN_MRPPER"", COALESCE(TXN_PURPER, 0) AS ""TXN_PURPER"", COALESCE(TXN_CESSPER, 0) AS ""TXN_CESSPER"", " &
+                                           "COALESCE(TXC_FREEQTYTAX, 'N') AS ""TXC_FREEQTYTAX"" FROM TAX WHERE COALESCE(@p0, '') = '' OR TXC_DESC ILIKE '%' || @p0 || '%' OR TXC_ALIAS ILIKE '%' || @p0 || '%' " &
+                                           "ORDER BY TXC_DESC", sSearchTerm & "")
+        End Function
+
+        ''' <summary>
+        ''' The hospitals (HOSPITAL) that meet the criteria, whose fields are HospitalDto's
+        ''' properties; all of them for an empty criteria.
+        ''' </summary>
+        Public Function Retrieve(ByVal oCriteria As Criteria) As List(Of HospitalDto)
+            Dim columns As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"HospitalCode", "HO_CODE"}, {"HospitalName", "HOC_DESC"}}
+            Dim sWhere As String = "", values As New List(Of Object)
+            For Each c As Criteria.Condition In oCriteria.Conditions
+                sWhere &= If(values.Count = 0, " WHERE ", " " & oCriteria.Conditions(values.Count - 1).Joiner & " ") & columns(c.Field) & " " & c.Operator & " @p" & values.Count
+                values.Add(c.Value)
+            Next
+            Dim oList As New List(Of HospitalDto)
+            For Each dr As DataRow In DataAccess.GetDataTable("SELECT HO_CODE, HOC_DESC FROM HOSPITAL" & sWhere & " ORDER BY HO_CODE", values.ToArray()).Rows
+                oList.Add(New HospitalDto With {.HospitalCode = dr("HO_CODE") & "", .HospitalName = dr("HOC_DESC") & ""})
+            Next
+            Return oList
+        End Function
+
+        ''' <summary>
+        ''' The hospitals of MULTIHOSPITAL with their address lines and contacts: HospitalCode,
+        ''' HospitalName, HospitalShortName, HospitalAddress, HospitalAddress1 to HospitalAddress4,
+        ''' HospitalPhone, HospitalEmail.
+        ''' </summary>
+        Public Function RetrieveAsDt() As DataTable
+            Return DataAccess.GetDataTable("SELECT MH_CODE AS ""HospitalCode"", MHC_DESC AS ""HospitalName"", MHC_ALIAS AS ""HospitalShortName"", MHC_ADDRESS AS ""HospitalAddress"", " &
+                                           "MHC_ADDRESS1 AS ""HospitalAddress1"", MHC_ADDRESS2 AS ""HospitalAddress2"", MHC_ADDRESS3 AS ""HospitalAddress3"", MHC_ADDRESS4 AS ""HospitalAddress4"", " &
+                                           "MHC_PHONE AS ""HospitalPhone"", MHC_EMAIL AS ""HospitalEmail"" FROM MULTIHOSPITAL ORDER BY MH_CODE")
+        End Function
+
     End Class
 
 End Namespace
