@@ -7,8 +7,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The hospital sHospitalCode of MULTIHOSPITAL (all when it is empty): HospitalCode,
-        ''' HospitalName, HospitalShortName, HospitalAddress. The criteria's fields are those
-        ''' names, their conditions joined as given.
+        ''' HospitalName, HospitalShortName, HospitalAddress, HospitalAddress1 to HospitalAddress4,
+        ''' HospitalPhone, HospitalEmail. The criteria's fields are the first four names, their
+        ''' conditions joined as given.
         ''' </summary>
         Public Function RetrieveAsDt(ByVal oCriteria As Criteria, ByVal sHospitalCode As String) As DataTable
             Dim columns As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
@@ -18,8 +19,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
                 sWhere &= " AND (" & CriteriaSql(oCriteria, columns, values) & ")"
             End If
-            Return DataAccess.GetDataTable("SELECT MH_CODE AS ""HospitalCode"", MHC_DESC AS ""HospitalName"", MHC_ALIAS AS ""HospitalShortName"", " &
-                                           "MHC_ADDRESS AS ""HospitalAddress"" FROM MULTIHOSPITAL WHERE " & sWhere & " ORDER BY MH_CODE", values.ToArray)
+            Return DataAccess.GetDataTable("SELECT MH_CODE AS ""HospitalCode"", MHC_DESC AS ""HospitalName"", MHC_ALIAS AS ""HospitalShortName"", MHC_ADDRESS AS ""HospitalAddress"", " &
+                                           "MHC_ADDRESS1 AS ""HospitalAddress1"", MHC_ADDRESS2 AS ""HospitalAddress2"", MHC_ADDRESS3 AS ""HospitalAddress3"", MHC_ADDRESS4 AS ""HospitalAddress4"", " &
+                                           "MHC_PHONE AS ""HospitalPhone"", MHC_EMAIL AS ""HospitalEmail"" FROM MULTIHOSPITAL WHERE " & sWhere & " ORDER BY MH_CODE", values.ToArray)
         End Function
 
         ''' <summary>
@@ -74,14 +76,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The hospitals of MULTIHOSPITAL with their address lines and contacts: HospitalCode,
-        ''' HospitalName, HospitalShortName, HospitalAddress, HospitalAddress1 to HospitalAddress4,
-        ''' HospitalPhone, HospitalEmail.
+        ''' Every hospital of MULTIHOSPITAL with its address lines and contacts, as RetrieveAsDt(Nothing, "").
         ''' </summary>
         Public Function RetrieveAsDt() As DataTable
-            Return DataAccess.GetDataTable("SELECT MH_CODE AS ""HospitalCode"", MHC_DESC AS ""HospitalName"", MHC_ALIAS AS ""HospitalShortName"", MHC_ADDRESS AS ""HospitalAddress"", " &
-                                           "MHC_ADDRESS1 AS ""HospitalAddress1"", MHC_ADDRESS2 AS ""HospitalAddress2"", MHC_ADDRESS3 AS ""HospitalAddress3"", MHC_ADDRESS4 AS ""HospitalAddress4"", " &
-                                           "MHC_PHONE AS ""HospitalPhone"", MHC_EMAIL AS ""HospitalEmail"" FROM MULTIHOSPITAL ORDER BY MH_CODE")
+            Return RetrieveAsDt(Nothing, "")
         End Function
 
     End Class

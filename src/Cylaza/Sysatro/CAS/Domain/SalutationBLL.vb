@@ -6,21 +6,21 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Partial Public Class SalutationBLL
 
         ''' <summary>
-        ''' Every salutation: SaCode, SaDesc, SaAlias.
+        ''' Every salutation, as RetrieveAsDt(Nothing).
         ''' </summary>
         Public Function RetrieveAsDt() As DataTable
-            Return DataAccess.GetDataTable("SELECT SA_CODE AS ""SaCode"", SAC_DESC AS ""SaDesc"", SAC_ALIAS AS ""SaAlias"" FROM SALUTATION ORDER BY SA_CODE")
+            Return RetrieveAsDt(Nothing)
         End Function
 
         ''' <summary>
         ''' The salutations that match the criteria (fields SaCode, SaName, SaAlias, Active):
-        ''' SaCode, SaName, SaAlias.
+        ''' SaCode, SaName (and as SaDesc), SaAlias.
         ''' </summary>
         Public Function RetrieveAsDt(ByVal oCriteria As Criteria) As DataTable
             Dim columns As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
                 {"SaCode", "SA_CODE"}, {"SaName", "SAC_DESC"}, {"SaAlias", "SAC_ALIAS"}, {"Active", "COALESCE(SAC_ACTIVE, 'Y')"}}
             Dim values As New List(Of Object)
-            Dim sSql As String = "SELECT SA_CODE AS ""SaCode"", SAC_DESC AS ""SaName"", SAC_ALIAS AS ""SaAlias"" FROM SALUTATION"
+            Dim sSql As String = "SELECT SA_CODE AS ""SaCode"", SAC_DESC AS ""SaName"", SAC_DESC AS ""SaDesc"", SAC_ALIAS AS ""SaAlias"" FROM SALUTATION"
             If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
                 sSql &= " WHERE " & HospitalBLL.CriteriaSql(oCriteria, columns, values)
             End If
