@@ -40,8 +40,9 @@ Partial Public Class EmrAPITests
         Sql("INSERT INTO OUTLET (OU_CODE, OUC_DESC, OUC_TYPE, MH_CODE) VALUES (@p0, 'Ward outlet', 'NS', @p1)", w.OU, w.H)
         Sql("INSERT INTO NURSESTATION (NS_CODE, NSC_DESC, NSC_ALIAS, MH_CODE, OU_CODE) VALUES (@p0, 'Ward A', 'WA', @p2, @p3), (@p1, 'Ward B', 'WB', @p2, @p3)", w.NS1, w.NS2, w.H, w.OU)
         Sql("INSERT INTO BED (BD_CODE, BDC_NO, NS_CODE) VALUES (@p0, '101', @p1), (@p2, '102', @p3)", w.NS1 & "B", w.NS1, w.NS2 & "B", w.NS2)
-        Sql("INSERT INTO PATIENT (PT_NO, PTC_PTNAME, PTN_YEARAGE, PTC_SEX, PTC_SALUTATION, MH_CODE, PTC_MOBILE) VALUES (@p0, 'Asha Rao', 40, 'F', 'Mrs', @p2, '900'), " &
-            "(@p1, 'Ravi Nair', 52, 'M', 'Mr', @p2, '901')", w.P1, w.P2, w.H)
+        Sql("INSERT INTO SALUTATION (SA_CODE, SAC_DESC, SAC_ALIAS) VALUES ('0MRS', 'Mrs', 'Mrs'), ('0MR2', 'Mr', 'Mr') ON CONFLICT DO NOTHING")
+        Sql("INSERT INTO PATIENT (PT_NO, PTC_PTNAME, PTN_YEARAGE, PTC_SEX, SA_CODE, MH_CODE, PTC_MOBILE) VALUES (@p0, 'Asha Rao', 40, 'F', '0MRS', @p2, '900'), " &
+            "(@p1, 'Ravi Nair', 52, 'M', '0MR2', @p2, '901')", w.P1, w.P2, w.H)
         Sql("INSERT INTO IPADMISSION (IP_NO, PT_NO, DO_CODE, MH_CODE, IPD_DATE, NS_CODE, BD_CODE, DP_CODE, RSC_DESC) VALUES " &
             "(@p0, @p1, @p4, @p5, now() - interval '2 day', @p6, @p7, @p8, 'Fever'), (@p2, @p3, @p4, @p5, now() - interval '1 day', @p9, @p10, @p8, 'Chest pain')",
             w.IP1, w.P1, w.IP2, w.P2, w.D1, w.H, w.NS1, w.NS1 & "B", w.DP1, w.NS2, w.NS2 & "B")

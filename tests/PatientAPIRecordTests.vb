@@ -121,7 +121,7 @@ Public Class PatientAPIRecordTests
     Public Sub GetDischargeSummaryListsTheAdmissions()
         Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
         Dim h = Setup(hospital, d1, d2, pt, visits)
-        Sql("INSERT INTO IPADMISSION (IP_NO, PT_NO, DO_CODE, MH_CODE, IPD_DATE, IPD_DISCHARGEDATE) VALUES (@p0, @p1, @p2, @p3, now() - interval '20 days', now() - interval '15 days'), " &
+        Sql("INSERT INTO IPADMISSION (IP_NO, PT_NO, DO_CODE, MH_CODE, IPD_DATE, IPD_DISC) VALUES (@p0, @p1, @p2, @p3, now() - interval '20 days', now() - interval '15 days'), " &
             "(@p4, @p1, @p2, @p3, now() - interval '3 days', NULL)", pt & "I1", pt, d1, hospital, pt & "I2")
         Dim answer = Call1("patient/dischargesummary", New With {.HospitalCode = hospital, .MemberID = "1", .DO_CODE = "", .DischargeTo = "", .DischargeFrom = "", .ListCount = 10, .PageIndex = 1}, h)
         Dim list = answer("data")("dischargeRequestList")

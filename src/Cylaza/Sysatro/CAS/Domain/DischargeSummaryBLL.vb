@@ -36,7 +36,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "N.NSC_ALIAS AS ""NSC_ALIAS"", I.IPC_STATUS AS ""IPC_STATUS"", I.IPD_DISC AS ""IPD_DISC"", NULL::timestamp AS ""TRD_DATE"", S.CV_SLNO AS ""CV_SLNO"", " &
                                            "'N' AS ""CVC_CLOSE"", S.TR_SLNO AS ""TR_SLNO"", N.NSC_DESC AS ""NSC_DESC"", P.PTC_PTNAME AS ""PTC_PTNAME"", I.PT_NO AS ""PTNO"", P.PTD_DOB AS ""PTD_DOB"", " &
                                            "P.PTC_MOBILE AS ""PTC_MOBILE"", '' AS ""PATIENTPHOTO"", CASE WHEN I.IPC_STATUS IS NULL THEN 'Admitted' ELSE 'Discharged' END AS ""PATSTATUS"", " &
-                                           "'N' AS ""DISPREPAID"", S.DS_SLNO AS ""DS_SLNO"", P.PTC_SALUTATION AS ""SAC_ALIAS"", COALESCE(S.DSC_APPROVAL, 'N') AS ""SC_STATUS"", I.CU_CODE AS ""CU_CODE"" " &
+                                           "'N' AS ""DISPREPAID"", S.DS_SLNO AS ""DS_SLNO"", (SELECT SA.SAC_ALIAS FROM SALUTATION SA WHERE SA.SA_CODE = P.SA_CODE) AS ""SAC_ALIAS"", COALESCE(S.DSC_APPROVAL, 'N') AS ""SC_STATUS"", I.CU_CODE AS ""CU_CODE"" " &
                                            "FROM DISCHARGESUMMARY S JOIN IPADMISSION I ON I.IP_NO = S.IP_NO JOIN PATIENT P ON P.PT_NO = I.PT_NO LEFT JOIN DOCTOR D ON D.DO_CODE = I.DO_CODE " &
                                            "LEFT JOIN BED B ON B.BD_CODE = I.BD_CODE LEFT JOIN NURSESTATION N ON N.NS_CODE = I.NS_CODE " &
                                            "WHERE (COALESCE(@p0, '') = '' OR I.PT_NO = @p0) AND (COALESCE(@p1, '') = '' OR S.DO_CODE = @p1) AND (COALESCE(@p2, '') = '' OR I.MH_CODE = @p2) " &
@@ -139,13 +139,13 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                                ByVal sArg6 As String, ByVal sHospitalCode As String, ByVal iListCount As Integer, ByVal iPageIndex As Integer) As DataTable
             Dim sPage As String = If(iListCount > 0 AndAlso iPageIndex > 0, " LIMIT " & iListCount & " OFFSET " & (iPageIndex - 1) * iListCount, "")
             Return DataAccess.GetDataTable("SELECT I.IP_NO AS ""IP_NO"", to_char(I.IPD_DATE, 'DD-MM-YYYY HH24:MI:SS') AS ""IPD_DATE"", " &
-                                           "to_char(COALESCE(I.IPD_DISCHARGEDATE, '8000-01-01 23:59:59'), 'DD-MM-YYYY HH24:MI:SS') AS ""IPD_DISC"", " &
-                                           "CASE WHEN I.IPD_DISCHARGEDATE IS NULL THEN 'A' ELSE 'D' END AS ""IPC_STATUS"", CASE WHEN I.IPD_DISCHARGEDATE IS NULL THEN 'A' ELSE 'D' END AS ""PATSTATUS"", " &
+                                           "to_char(COALESCE(I.IPD_DISC, '8000-01-01 23:59:59'), 'DD-MM-YYYY HH24:MI:SS') AS ""IPD_DISC"", " &
+                                           "CASE WHEN I.IPD_DISC IS NULL THEN 'A' ELSE 'D' END AS ""IPC_STATUS"", CASE WHEN I.IPD_DISC IS NULL THEN 'A' ELSE 'D' END AS ""PATSTATUS"", " &
                                            "I.PT_NO AS ""PTNO"", P.PTC_PTNAME AS ""PTC_PTNAME"", D.DO_CODE AS ""DO_CODE"", D.DOC_NAME AS ""Doc_Name"", D.DOC_ALIAS AS ""DOC_ALIAS"", " &
                                            "D.DOC_QUAL AS ""doc_qual"", D.DOC_MOBILE AS ""doc_mobile"", D.DOC_IMAGEPATH AS ""doc_imagepath"" FROM IPADMISSION I " &
                                            "LEFT JOIN PATIENT P ON P.PT_NO = I.PT_NO LEFT JOIN DOCTOR D ON D.DO_CODE = I.DO_CODE " &
                                            "WHERE I.PT_NO = @p0 AND (@p1 = '' OR I.DO_CODE = @p1) AND (@p4 = '' OR I.MH_CODE = @p4) " &
-                                           "AND (@p2::timestamp IS NULL OR I.IPD_DISCHARGEDATE::date >= @p2::date) AND (@p3::timestamp IS NULL OR I.IPD_DISCHARGEDATE::date <= @p3::date) " &
+                                           "AND (@p2::timestamp IS NULL OR I.IPD_DISC::date >= @p2::date) AND (@p3::timestamp IS NULL OR I.IPD_DISC::date <= @p3::date) " &
                                            "ORDER BY I.IPD_DATE DESC" & sPage, sPatientNo & "", sDoctorCode & "",
                                            If(dFrom = Date.MinValue, CObj(DBNull.Value), dFrom), If(dTo = Date.MinValue, CObj(DBNull.Value), dTo), sHospitalCode & "")
         End Function

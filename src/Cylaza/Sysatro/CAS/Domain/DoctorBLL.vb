@@ -57,7 +57,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' The doctor's patients admitted now (not discharged): ADMITCNT.
         ''' </summary>
         Public Function getAdmittedPatient(ByVal sDoctorCode As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT COUNT(*) AS ""ADMITCNT"" FROM IPADMISSION WHERE DO_CODE = @p0 AND IPD_DISCHARGEDATE IS NULL", sDoctorCode & "")
+            Return DataAccess.GetDataTable("SELECT COUNT(*) AS ""ADMITCNT"" FROM IPADMISSION WHERE DO_CODE = @p0 AND IPD_DISC IS NULL", sDoctorCode & "")
         End Function
 
         ''' <summary>
@@ -79,7 +79,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetVIPPatientDetails(ByVal sDoctorCode As String) As DataTable
             Return DataAccess.GetDataTable("SELECT P.PT_NO AS ""PT_NO"", P.PTC_PTNAME AS ""PTC_PTNAME"", 'VIP' AS ""PATIENTTYPE"", T.IPOP AS ""IPOP"" FROM (" &
-                                           "SELECT I.PT_NO, 'IP' AS IPOP FROM IPADMISSION I WHERE I.DO_CODE = @p0 AND I.IPD_DISCHARGEDATE IS NULL UNION " &
+                                           "SELECT I.PT_NO, 'IP' AS IPOP FROM IPADMISSION I WHERE I.DO_CODE = @p0 AND I.IPD_DISC IS NULL UNION " &
                                            "SELECT V.PT_NO, 'OP' FROM VISITDETL V JOIN VISITMAST M ON M.VSC_SLNO = V.VSC_SLNO WHERE V.DO_CODE = @p0 " &
                                            "AND M.VSD_DATE::date = current_date AND COALESCE(M.VSC_CANCEL, 'N') <> 'Y') T " &
                                            "JOIN PATIENT P ON P.PT_NO = T.PT_NO WHERE P.PTC_VIP = 'Y' ORDER BY T.IPOP, P.PT_NO", sDoctorCode & "")

@@ -89,7 +89,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                          ByVal sPatientTypes As String, ByVal sPatientId As String, ByVal sPatientName As String, ByVal iListCount As Integer, ByVal iPageIndex As Integer,
                                          ByVal sSearchTerm As String, ByVal sGroupBy As String, ByVal sOrderBy As String, ByVal iDays As Integer,
                                          ByVal bWithRefer As Boolean, ByVal bAdmitted As Boolean, ByVal bDischarged As Boolean, ByVal sCustomers As String) As DataTable
-            Dim sSql As String = "SELECT * FROM (SELECT I.PT_NO AS ""PT_NO"", I.IP_NO AS ""IP_NO"", P.PTC_SALUTATION AS ""SAC_ALIAS"", P.PTC_PTNAME AS ""PTNAME"", " &
+            Dim sSql As String = "SELECT * FROM (SELECT I.PT_NO AS ""PT_NO"", I.IP_NO AS ""IP_NO"", (SELECT SA.SAC_ALIAS FROM SALUTATION SA WHERE SA.SA_CODE = P.SA_CODE) AS ""SAC_ALIAS"", P.PTC_PTNAME AS ""PTNAME"", " &
                 "COALESCE(I.NS_CODE, '') AS ""ns_code"", COALESCE(N.NSC_DESC, '') AS ""NURSTATION"", COALESCE(B.BDC_NO, '') AS ""BDC_NO"", COALESCE(P.PTN_YEARAGE, 0) AS ""PTN_YEARAGE"", COALESCE(P.PTN_MONTHAGE, 0) AS ""ptn_monthage"", " &
                 "COALESCE(P.PTN_DAYAGE, 0) AS ""ptn_dayage"", COALESCE(P.PTC_SEX, '') AS ""PTC_SEX"", P.PTC_NATIONALITY AS ""PTC_NATIONALITY"", I.RSC_DESC AS ""rsc_desc"", I.IPD_DATE AS ""IPD_DATE"", " &
                 "I.DO_CODE AS ""Docode"", D.DOC_NAME AS ""DOC_NAME"", D.DOC_QUAL AS ""DocQualification"", I.DP_CODE AS ""DP_CODE"", DP.DPC_DESC AS ""DPC_DESC"", " &

@@ -40,7 +40,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "P.PTC_GUARDIAN AS ""PTC_GUARDIAN"", P.MH_CODE AS ""PT_MH_CODE"", C.CUC_NAME AS ""INSURANCENAME"", I.IP_NO AS ""IP_NO"", " &
                                            "D.DOC_NAME AS ""LASTVISITEDDOCTOR"", P.PTC_MARITAL AS ""MARRITALSTATUS"", P.PTC_MOBILE AS ""PTC_MOBILE"", P.PTC_MOTHERNAME AS ""PTC_MOTHERNAME"", " &
                                            "P.PTC_NATIONALITY AS ""PTC_NATIONALITY"", P.PTC_OCCUPATION AS ""OCCUPATION"", N.NSC_DESC AS ""NURSTATION"", I.DO_CODE AS ""DOCTORCODE"", " &
-                                           "D.DOC_NAME AS ""DOC_NAME"", T.PTC_DESC AS ""PTC_DESC"", P.PTC_KIN AS ""NEXTOFKIN"", P.PTC_KINRELATION AS ""KINRELATION"", " &
+                                           "D.DOC_NAME AS ""DOC_NAME"", T.PTC_DESC AS ""PTC_DESC"", P.PTC_NEXTOFKIN AS ""NEXTOFKIN"", P.PTC_KINRELATION AS ""KINRELATION"", " &
                                            "P.PTC_RELIGION AS ""RELIGION"", P.PTC_PHOTO AS ""PATIENTPHOTO"", P.PTC_DISTRICT AS ""DT_DESC"", P.PTC_PTTYPE AS ""PTC_PTTYPE"", " &
                                            "TRIM(COALESCE(S.SAC_ALIAS || ' ', '') || P.PTC_PTNAME) AS ""PatientName"", P.PTC_LOPHONE AS ""PTC_LOPHONE"", P.SA_CODE AS ""SalutationCode"", " &
                                            "P.PTC_SCHEME AS ""sc_code"", SC.SCC_ONLINEAPPOINTMENTFEE AS ""scc_onlineappointmentfee"" " &
