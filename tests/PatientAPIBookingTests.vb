@@ -42,11 +42,11 @@ Public Class PatientAPIBookingTests
     End Sub
 
     <Fact>
-    Public Sub GetDepartmentListListsTheDepartmentsOfItsGroup()
+    Public Sub GetDepartmentListListsTheDepartmentsOfEveryGroup()
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = Setup(hospital, d1, d2)
-        ' The operation passes "N" as GetDepartmentListForAPI's department group.
-        Sql("UPDATE DEPARTMENT SET DPC_GROUP = 'N' WHERE DP_CODE = @p0", hospital & "GM")
+        ' The operation passes "N" as GetDepartmentListForAPI's department group: no group.
+        Sql("UPDATE DEPARTMENT SET DPC_GROUP = 'CHAT' WHERE DP_CODE = @p0", hospital & "GM")
         Dim answer = Call1("booking/department_list", New With {.hospitalCode = hospital, .doctorCode = "", .pageNo = "1", .sort = "asc"}, h)
         Assert.Equal(hospital & "GM", answer("data")("departmentList")(0)("departmentCode").ToString())
     End Sub

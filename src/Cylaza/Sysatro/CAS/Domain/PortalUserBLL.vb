@@ -157,12 +157,13 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The departments of the doctors who have sessions at the hospital (any when empty), only
-        ''' the doctor's when sDoctorCode is given, only of the group sDeptGroup when given:
+        ''' the doctor's when sDoctorCode is given, only of the group sDeptGroup when given ("N",
+        ''' as PatientAPI passes it, is no group):
         ''' dp_code, dpc_desc, dpc_alias, dpc_imagepath; by name, descending when sSort is "desc".
         ''' </summary>
         Public Function GetDepartmentListForAPI(ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal sSort As String, ByVal sDeptGroup As String) As DataTable
             Return DataAccess.GetDataTable("SELECT P.DP_CODE AS ""dp_code"", P.DPC_DESC AS ""dpc_desc"", P.DPC_ALIAS AS ""dpc_alias"", P.DPC_IMAGEPATH AS ""dpc_imagepath"" " &
-                                           "FROM DEPARTMENT P WHERE (@p2 = '' OR P.DPC_GROUP = @p2) AND EXISTS (SELECT 1 FROM DOCTOR D JOIN DOCTORSESSION S ON S.DO_CODE = D.DO_CODE " &
+                                           "FROM DEPARTMENT P WHERE (@p2 IN ('', 'N') OR P.DPC_GROUP = @p2) AND EXISTS (SELECT 1 FROM DOCTOR D JOIN DOCTORSESSION S ON S.DO_CODE = D.DO_CODE " &
                                            "WHERE D.DP_CODE = P.DP_CODE AND (@p0 = '' OR S.MH_CODE = @p0) AND (@p1 = '' OR D.DO_CODE = @p1)) " &
                                            "ORDER BY P.DPC_DESC " & SortWord(sSort) & ", P.DP_CODE", sHospitalCode & "", sDoctorCode & "", sDeptGroup & "")
         End Function
@@ -180,7 +181,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "JOIN DOCTORSESSION S ON S.DO_CODE = D.DO_CODE JOIN MULTIHOSPITAL M ON M.MH_CODE = S.MH_CODE " &
                                            "LEFT JOIN SPECIALITY C ON C.SP_CODE = D.SP_CODE LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE LEFT JOIN SALUTATION A ON A.SA_CODE = D.SA_CODE " &
                                            "WHERE (@p0 = '' OR S.MH_CODE = @p0) AND (@p1 = '' OR D.DP_CODE = @p1) AND (@p2 = '' OR D.DOC_NAME ILIKE '%' || @p2 || '%') " &
-                                           "AND (@p3 = '' OR P.DPC_GROUP = @p3) ORDER BY 2 " & SortWord(sSort) & ", 1, 7",
+                                           "AND (@p3 IN ('', 'N') OR P.DPC_GROUP = @p3) ORDER BY 2 " & SortWord(sSort) & ", 1, 7",
                                            sHospitalCode & "", sDepartmentCode & "", sDoctorName & "", sDeptGroup & "")
         End Function
 
