@@ -1,11 +1,15 @@
 #!/usr/bin/env bash
-# Shared by start.sh and test.sh: PostgreSQL and the web host (Mono's fastcgi server behind nginx),
-# each in a run directory of its own under /tmp, on ports of these scripts' own.
+# Shared by start.sh and test.sh: PostgreSQL, the web host (Mono's fastcgi server behind nginx) and
+# the SMTP stand-in (stubs/Smtp), each in a run directory of its own under /tmp, on ports of these
+# scripts' own.
 ROOT=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 RUN=${CYLAZA_RUN:-/tmp/cylaza-run}
 PG_PORT=${CYLAZA_PG_PORT:-55432}
 FCGI_PORT=${CYLAZA_FCGI_PORT:-9100}
 HTTP_PORT=${CYLAZA_HTTP_PORT:-8080}
+# src/Web.config's SmtpPort; each mail the stand-in takes is a file in MAIL_DIR.
+SMTP_PORT=${CYLAZA_SMTP_PORT:-2525}
+MAIL_DIR=$RUN/mail
 PG_BIN=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -1)
 export MONO_IOMAP=all
 
@@ -13,6 +17,7 @@ psql_run() { runuser -u postgres -- "$PG_BIN/psql" -h 127.0.0.1 -p $PG_PORT -U p
 
 build() {
   dotnet build "$ROOT/src/CylazaSysatroRestAPI.vbproj" -nologo -v q -clp:ErrorsOnly
+  dotnet build "$ROOT/stubs/Smtp/SmtpStub.vbproj" -nologo -v q -clp:ErrorsOnly -o "$ROOT/stubs/Smtp/bin"
 }
 
 # start_db fresh: a new database with the schema; start_db: the schema only where the database is missing.
@@ -96,8 +101,20 @@ CONF
   return 1
 }
 
+start_smtp() {
+  mkdir -p "$MAIL_DIR"
+  dotnet "$ROOT/stubs/Smtp/bin/SmtpStub.dll" --port "$SMTP_PORT" --folder "$MAIL_DIR" >"$RUN/smtp.log" 2>&1 &
+  echo $! > "$RUN/smtp.pid"
+  for _ in $(seq 1 30); do
+    if (exec 3<>"/dev/tcp/127.0.0.1/$SMTP_PORT") 2>/dev/null; then return 0; fi
+    sleep 0.5
+  done
+  echo "the SMTP stand-in did not answer: see $RUN/smtp.log" >&2
+  return 1
+}
+
 stop_all() {
-  for p in nginx fastcgi; do
+  for p in nginx fastcgi smtp; do
     if [ -f "$RUN/$p.pid" ]; then kill "$(cat "$RUN/$p.pid")" 2>/dev/null || true; rm -f "$RUN/$p.pid"; fi
   done
   if [ -d "$RUN/pg" ]; then runuser -u postgres -- "$PG_BIN/pg_ctl" -D "$RUN/pg" -m fast stop >/dev/null 2>&1 || true; fi

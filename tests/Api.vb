@@ -40,6 +40,14 @@ Public Module Api
         Return JToken.Parse(text)
     End Function
 
+    ''' <summary>The mails the SMTP stand-in took for the address (each as received, its envelope
+    ''' first), from its folder CYLAZA_MAIL_DIR, which scripts/test.sh passes.</summary>
+    Public Function MailsTo(address As String) As String()
+        Dim folder = If(Environment.GetEnvironmentVariable("CYLAZA_MAIL_DIR"), "/tmp/cylaza-run/mail")
+        Return IO.Directory.GetFiles(folder, "*.eml").Order().Select(Function(f) IO.File.ReadAllText(f)).
+            Where(Function(m) m.Split(vbCrLf)(1).Contains("<" & address & ">")).ToArray()
+    End Function
+
     Public Sub Sql(command As String, ParamArray values As Object())
         Scalar(command, values)
     End Sub

@@ -164,7 +164,8 @@ Public Class MediwareAPIPatientTests
         Assert.Equal({"PK1:2", "PK2:1"}, list.Select(Function(p) p("Code").ToString() & ":" & p("Bookingno").ToString()).ToArray())
         Dim available = Function() s.Call("GetPackageAvailability", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "PackageCode", "PK2"))
         Assert.True(available()("Success").Value(Of Boolean))
-        ' No mail server here: the booking is saved and its confirmation fails.
+        ' The booking is saved; its confirmation mail reads the portal's session user (Session("PortalUserCode")), which no call
+        ' of this service sets, so it is not sent.
         Dim booked = s.Call("CreatePackageBooking", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "PatientID", s.Patient,
             "PortalUserCode", "", "PortalUserMemberSlno", "", "PackageCode", "PK2", "IsNewUser", "N"))
         Assert.Equal("True Sending Failed to john@example.org", booked("Success").ToString() & " " & booked("ReturnMessage").ToString())

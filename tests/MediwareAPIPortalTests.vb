@@ -53,7 +53,8 @@ Public Class MediwareAPIPortalTests
     Public Sub FindMRDNumberFindsThePatientAndMailsHisNumber()
         Dim s As New MediwareSite
         Dim find = Function(name As String, dob As String, mobile As String) s.Call("FindMRDNumber", MediwareSite.Args("Name", name, "DateOfBirth", dob, "MobileNumber", mobile))
-        ' No mail server here: the patient is found and the sending fails.
+        ' The patient is found; the mail's template is read from Server.MapPath(".."), above the application root, which
+        ' Mono refuses ("Cannot use a leading .. to exit above the top directory."), so it is not sent.
         Dim found = find("John Doe", "04/05/1990", s.Mobile)
         Assert.Equal("Sending Failed to john@example.org", found("ReturnMessage").ToString())
         Assert.Equal("john@example.org", found("EmailAddress").ToString())

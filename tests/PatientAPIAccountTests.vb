@@ -38,12 +38,21 @@ Public Class PatientAPIAccountTests
     End Sub
 
     <Fact>
-    Public Sub GetotpKeepsANewOtpOnTheUser()
+    Public Sub GetotpTextsTheOtpItKeepsOnTheUser()
         EnsureApp()
         Dim mobile = NewMobile()
         Dim userId = Call1("user/signup", SignUpBody(Unique("u"), mobile, ""), Headers())("data")("userId").ToString()
-        Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = mobile, .email = ""}, Headers(userId))
-        Assert.Matches("^[0-9]{6}$", Scalar("SELECT PPC_OTP FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0", userId).ToString())
+        Dim listener As New Net.HttpListener
+        Try
+            Dim sms = SmsGateway(listener)
+            Dim answer = Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = mobile, .email = ""}, Headers(userId))
+            Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+            Dim otp = Scalar("SELECT PPC_OTP FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0", userId).ToString()
+            Assert.Matches("^[0-9]{6}$", otp)
+            Assert.Equal(mobile & ": Your code is " & otp, sms.Result("Mobileno") & ": " & sms.Result("Message"))
+        Finally
+            listener.Stop()
+        End Try
         Assert.Equal(102, Code(Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = NewMobile(), .email = ""}, Headers(userId))))
     End Sub
 
@@ -236,12 +245,26 @@ Public Class PatientAPIAccountTests
     End Sub
 
     <Fact>
-    Public Sub GetotpMemberKeepsAnOtpOnTheMember()
+    Public Sub GetotpMemberTextsANewMobileAndMailsANewEmailTheMembersOtp()
         Dim token = ""
         Dim userId = NewUser(token)
         Sql("INSERT INTO PORTALPATIENT (PUN_SLNO, PPN_MEMBERSLNO, PTC_NAME, PTC_MOBILE) VALUES (@p0::int, 2, 'Jane', '9111111111')", userId)
-        Call1("user/get_otp_member", New With {.actionType = "update_mobile", .mobNo = NewMobile(), .email = "", .memberId = "2"}, Headers(userId, token, "2"))
-        Assert.Matches("^[0-9]{6}$", Scalar("SELECT PPC_OTP FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 2", userId).ToString())
+        Dim otp = Function() Scalar("SELECT PPC_OTP FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 2", userId).ToString()
+        Dim mobile = NewMobile(), listener As New Net.HttpListener
+        Try
+            Dim sms = SmsGateway(listener)
+            Dim answer = Call1("user/get_otp_member", New With {.actionType = "update_mobile", .mobNo = mobile, .email = "", .memberId = "2"}, Headers(userId, token, "2"))
+            Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+            Assert.Equal(mobile & ": Your code is " & otp(), sms.Result("Mobileno") & ": " & sms.Result("Message"))
+        Finally
+            listener.Stop()
+        End Try
+        Dim email = Unique("jane").ToLower() & "@example.com"
+        Dim mailed = Call1("user/get_otp_member", New With {.actionType = "update_email", .mobNo = "", .email = email, .memberId = "2"}, Headers(userId, token, "2"))
+        Assert.Equal("Verification code sent to your email!", mailed("message").ToString())
+        Dim mail = MailsTo(email).Single()
+        Assert.Contains("Subject: Verification Code", mail)
+        Assert.EndsWith("Your code is " & otp(), mail.TrimEnd())
     End Sub
 
     <Fact>
@@ -259,9 +282,11 @@ Public Class PatientAPIAccountTests
     End Sub
 
     <Fact>
-    Public Sub UpdateUserdpForApiNeedsTheImageServer()
+    Public Sub UpdateUserdpForApiSendsTheImageToTheImageServer()
         Dim token = ""
         Dim userId = NewUser(token)
+        Sql("DELETE FROM HOSPITALSETTINGS WHERE HS_NAME IN ('FtpImagePath', 'FtpUserName', 'FtpPassword')")
+        Sql("INSERT INTO HOSPITALSETTINGS (HS_NAME, HS_VALUE) VALUES ('FtpImagePath', @p0), ('FtpUserName', 'ftp'), ('FtpPassword', 'pw')", FtpStub.Instance.Url)
         Dim request As New HttpRequestMessage(HttpMethod.Post, PatientUrl & "user/update_dp_file") With {.Content = New ByteArrayContent(Convert.FromBase64String(
             "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAIAAACQd1PeAAAADElEQVR4nGP4z8AAAAMBAQDJ/pLvAAAAAElFTkSuQmCC"))}
         request.Content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/octet-stream")
@@ -269,7 +294,10 @@ Public Class PatientAPIAccountTests
             request.Headers.TryAddWithoutValidation(h.Key, h.Value)
         Next
         Dim answer = JToken.Parse(New HttpClient With {.BaseAddress = New Uri(If(Environment.GetEnvironmentVariable("CYLAZA_URL"), "http://127.0.0.1:8080"))}.SendAsync(request).Result.Content.ReadAsStringAsync().Result)
-        Assert.Equal("Image not updated!", answer("errorinfo")("message").ToString())
+        Assert.Equal("Image updated successfully!", answer("message").ToString())
+        Dim photo = SqlText("SELECT PPC_PHOTO FROM PORTALPATIENT WHERE PUN_SLNO::text = @p0 AND PPN_MEMBERSLNO = 1", userId)
+        Assert.StartsWith("/MobileImages/" & userId & "_", photo)
+        Assert.Equal("PNG", Text.Encoding.ASCII.GetString(FtpStub.Instance.Files(photo), 1, 3))
     End Sub
 
     <Fact>

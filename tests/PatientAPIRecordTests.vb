@@ -296,6 +296,12 @@ Public Class PatientAPIRecordTests
         Dim day = Date.Today.AddDays(2).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
         Assert.True(Call1("patient/savePackage", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = "PK1", .memberID = "1"}, h)("success").Value(Of Boolean))
         Assert.Equal(pt, SqlText("SELECT PT_NO FROM PACKAGEBOOKING WHERE MH_CODE = @p0", hospital))
+        ' The confirmation from the template src/PatientAPI/html/PackageBookingDetails.html.
+        Dim mail = MailsTo(SqlText("SELECT PUC_EMAIL FROM PORTALUSER WHERE PUN_SLNO::text = @p0", h("userId"))).Single()
+        Assert.Contains("Subject: Package Booking Confirmation", mail)
+        Assert.Contains("<p>Date: " & day & "</p>", mail)
+        Assert.Contains("<td>Basic Check</td><td>Rs. 1500.00/- </td>", mail)
+        Assert.Contains("<p>CBC</p>", mail)
         Assert.Equal(102, Code(Call1("patient/savePackage", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = "", .memberID = "1"}, h)))
     End Sub
 

@@ -15,6 +15,22 @@ Public Module PatientApi
             "MSC_MEMBEROTPREQ = 'N', MSC_MULTIPLEAPPOINMENTENABLED = 'Y', MSC_MARKARRIVAL = 'Y', MSC_PASSPROTECTED = 'N' WHERE MSC_APPID = 'PatientApp'")
     End Sub
 
+    ''' <summary>Points the app's SMS gateway (MSC_MSGURL) at a listener on this machine that takes
+    ''' one message, answers as the gateway does ("OTP Sent Successfully") and gives the message's
+    ''' query (Mobileno, Message). The caller stops the listener.</summary>
+    Public Function SmsGateway(listener As Net.HttpListener) As Task(Of Specialized.NameValueCollection)
+        Dim port = 19000 + New Random().Next(1000)
+        listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+        listener.Start()
+        Sql("UPDATE MOBAPPSETTINGS SET MSC_MSGURL = @p0 WHERE MSC_APPID = 'PatientApp'", $"http://127.0.0.1:{port}/sms")
+        Return listener.GetContextAsync().ContinueWith(Function(t)
+                                                           Dim bytes = Text.Encoding.UTF8.GetBytes("OTP Sent Successfully")
+                                                           t.Result.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                                           t.Result.Response.Close()
+                                                           Return t.Result.Request.QueryString
+                                                       End Function)
+    End Function
+
     ''' <summary>The hospitals' appointment mode (HOSPITALSETTINGS AppointmentMode).</summary>
     Public Sub SetMode(mode As String)
         Sql("DELETE FROM HOSPITALSETTINGS WHERE HS_NAME = 'AppointmentMode'")
