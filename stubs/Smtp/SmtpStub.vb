@@ -1,7 +1,7 @@
 ' Stand-in for the mail server (SMTP) that GenFunction.SendMail sends through (appSettings SmtpHost,
 ' SmtpPort), which can't be had here. It speaks just enough SMTP for SmtpClient: the greeting,
 ' EHLO/HELO, MAIL FROM, RCPT TO, DATA, RSET, NOOP and QUIT, and writes each message it takes, as
-' received (headers and body), to a file NNNN.eml of the folder given.
+' received (headers and body, after its envelope), to a file NNNN.eml of the folder given.
 ' Run: dotnet SmtpStub.dll --port P --folder DIR
 Imports System.IO
 Imports System.Net
@@ -17,6 +17,8 @@ Module SmtpStub
         Dim port = CInt(Arg(args, "--port", "2525"))
         Folder = Arg(args, "--folder", "mail")
         Directory.CreateDirectory(Folder)
+        ' Numbers go on from the mail already in the folder.
+        Count = Directory.GetFiles(Folder, "*.eml").Length
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
         Console.WriteLine($"SMTP stand-in on 127.0.0.1:{port}, mail to {Path.GetFullPath(Folder)}")
@@ -52,7 +54,7 @@ Module SmtpStub
                             Loop
                             Dim name = Path.Combine(Folder, Interlocked.Increment(Count).ToString("D4") & ".eml")
                             File.WriteAllText(name & ".part", $"X-Envelope-From: {sender}{vbCrLf}X-Envelope-To: {String.Join(", ", recipients)}{vbCrLf}{message}")
-                            File.Move(name & ".part", name, True)
+                            File.Move(name & ".part", name)
                             Console.WriteLine($"{sender} -> {String.Join(", ", recipients)}: {name}")
                             recipients.Clear()
                             writer.WriteLine("250 OK")
