@@ -883,6 +883,7 @@ CREATE TABLE APPBLOCK (
 
 -- Appointments. A booking from the portal or an app is first blocked (APBK_APPCANCEL Y) and
 -- becomes an appointment (N) when confirmed; RP_SLNO is then its receipt, if fees were paid.
+-- PUN_SLNO is the portal user a MediwareAPI booking is made for (its confirmation mail goes to him).
 CREATE TABLE APPBOOKING (
     APBK_SLNO SERIAL PRIMARY KEY,
     APBK_APPDATE TIMESTAMP NOT NULL,
@@ -912,6 +913,7 @@ CREATE TABLE APPBOOKING (
     APBK_APPFROMMODULE VARCHAR(10),
     APBK_APPTELECONSULTATION VARCHAR(1) DEFAULT 'N',
     APBK_MEMBERSLNO VARCHAR(20),
+    PUN_SLNO VARCHAR(20),
     APBK_REFNUMBER VARCHAR(100),
     APBK_RESPONSE TEXT,
     APBK_CONSULTFEE VARCHAR(1),

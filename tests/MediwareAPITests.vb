@@ -291,4 +291,25 @@ Public Class MediwareAPITests
         Assert.Equal("AD:50.00 CN:300.00", CStr(Scalar("SELECT string_agg(D.RPC_CODE || ':' || D.RPN_NETAMT, ' ' ORDER BY D.RPC_CNT) FROM RECEIPTDETL D JOIN APPBOOKING A ON A.RP_SLNO = D.RP_SLNO WHERE A.APBK_SLNO = @p0", CInt(slno))))
     End Sub
 
+    ''' <summary>The slip of src/html/AppointmentConfirmMail.html goes to the portal user the booking was blocked for.</summary>
+    <Fact>
+    Public Sub UpdateAppointmentWithFeeMailsTheSlipToThePortalUser()
+        Dim s As New MediwareSite
+        MediwareSite.Mode("Token")
+        Dim email = Unique("u").ToLower() & "@example.com"
+        Dim pun = Scalar("INSERT INTO PORTALUSER (PUC_NAME, PUC_EMAIL, PT_NO, PUN_ACTIVE) VALUES ('John Doe', @p0, @p1, 1) RETURNING PUN_SLNO", email, s.Patient).ToString()
+        Dim blocked = s.Call("CreateBlockedAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor,
+            "SessionCode", s.Morning, "PatientID", s.Patient, "SlotTime", "", "Token", "", "IsNewUser", "N", "PortalUserCode", pun, "PortalUserMemberSlno", ""))
+        Assert.True(s.Call("UpdateAppointmentWithFee", MediwareSite.Args("BookingSlno", blocked("AppointmentSerialNumber").ToString(), "HospitalCode", s.Hospital,
+            "RegistrationFee", "0", "BookingFee", "50", "ConsultationFee", "300", "CollectedAmount", "350", "TransactionID", "TX4", "ResponseString", "ok", "Status", "S",
+            "PatientMobile", "", "PatientEmail", ""))("Success").Value(Of Boolean))
+        Dim mail = MailsTo(email).Single()
+        Assert.Contains("Subject: Appointment Confirmation", mail)
+        Assert.Contains("Dear JOHN DOE,", mail)
+        Assert.Contains("<td>Doctor</td><td>Dr. Asha " & s.TokenDoctor & "</td>", mail)
+        Assert.Contains("<td>Speciality</td><td>Cardiology</td>", mail)
+        Assert.Contains("<td>Date</td><td>" & MediwareSite.Tomorrow & "</td>", mail)
+        Assert.Contains("<td>Token</td><td>" & blocked("TokenNumber").ToString() & "</td>", mail)
+    End Sub
+
 End Class

@@ -37,15 +37,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
         ''' <summary>The portal user (PORTALUSER.PUN_SLNO) whose mobile number the booking carries.</summary>
         Public Property MemberSlno As String = ""
 
-        ''' <summary>The portal's own user code: another name of UserCode (the portal settings set it there too).</summary>
-        Public Property PortalUserCode As String
-            Get
-                Return UserCode
-            End Get
-            Set(value As String)
-                UserCode = value
-            End Set
-        End Property
+        ''' <summary>
+        ''' The portal user (PORTALUSER.PUN_SLNO) the booking is made for, kept as APPBOOKING.PUN_SLNO;
+        ''' apart from UserCode, which the portal settings set to the hospital's own user.
+        ''' </summary>
+        Public Property PortalUserCode As String = ""
 
         ''' <summary>
         ''' The scheme (SC_CODE) of the member the appointment is for.

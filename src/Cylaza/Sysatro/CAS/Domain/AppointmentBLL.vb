@@ -62,7 +62,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' The appointment lBookingSlno at the hospital with its session's name, in the columns
         ''' its confirmation reads. TIMESLOT is its time in slot mode ("S"), its session's start in
         ''' token mode ("T"); RPC_SLNO its receipt once confirmed with payment; ApBk_CAppDate its
-        ''' day as dd/MM/yyyy. sArg3 is not used by any caller (all pass "").
+        ''' day as dd/MM/yyyy; PUN_SLNO the portal user it was booked for, DOC_NAME and SPC_DESC its
+        ''' doctor and his speciality. sArg3 is not used by any caller (all pass "").
         ''' </summary>
         Public Function GetAppointmentInfo(ByVal lBookingSlno As Long, ByVal sHospitalCode As String, ByVal sArg3 As String, ByVal sMode As String) As DataTable
             Return DataAccess.GetDataTable("SELECT A.APBK_SLNO AS ""ApBk_SLNO"", A.APBK_PTNO AS ""ApBk_PtNo"", A.APBK_PTNAME AS ""ApBk_PtName"", A.APBK_PTMOBILE AS ""ApBk_PtMobile"", " &
@@ -70,8 +71,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "A.APBK_DOCTORCODE AS ""ApBk_DoctorCode"", A.APBK_SESSIONCODE AS ""ApBk_SessionCode"", C.CSC_DESC AS ""CSC_DESC"", " &
                                            "A.APBK_APPTOKEN AS ""ApBk_AppToken"", A.APBK_APPFROM AS ""ApBk_AppFrom"", " &
                                            "CASE WHEN @p2 = 'T' THEN A.APBK_APPDATE::date + C.CSN_STIME ELSE A.APBK_APPFROM END AS ""TIMESLOT"", " &
-                                           "A.RP_SLNO AS ""RPC_SLNO"", A.APBK_APPTELECONSULTATION AS ""ADC_TELECONSULT"", A.APBK_TELECONSULTID AS ""ADC_TELECONSULTID"" " &
+                                           "A.RP_SLNO AS ""RPC_SLNO"", A.APBK_APPTELECONSULTATION AS ""ADC_TELECONSULT"", A.APBK_TELECONSULTID AS ""ADC_TELECONSULTID"", " &
+                                           "A.PUN_SLNO AS ""PUN_SLNO"", D.DOC_NAME AS ""DOC_NAME"", S.SPC_DESC AS ""SPC_DESC"" " &
                                            "FROM APPBOOKING A LEFT JOIN CONSULTSESSION C ON C.CS_CODE = A.APBK_SESSIONCODE " &
+                                           "LEFT JOIN DOCTOR D ON D.DO_CODE = A.APBK_DOCTORCODE LEFT JOIN SPECIALITY S ON S.SP_CODE = D.SP_CODE " &
                                            "WHERE A.APBK_SLNO = @p0 AND A.APBK_LOCALHOSPITALCODE = @p1", CInt(lBookingSlno), sHospitalCode & "", sMode & "")
         End Function
 
@@ -147,7 +150,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' Saves the appointment as given and returns it with its ApBk_SLNO. The other arguments
+        ''' Saves the appointment as given (its PortalUserCode as PUN_SLNO) and returns it with its ApBk_SLNO. The other arguments
         ''' (messages, a transaction, the caller) are not used.
         ''' </summary>
         Public Function Create(ByVal oApp As AppointmentDto, ByVal bSendSms As Boolean, ByVal bSendMail As Boolean, ByVal oTransaction As Object,
@@ -158,14 +161,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             oApp.ApBk_SLNO = CLng(DataAccess.ExecuteScalar("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_PTNO, APBK_PTNAME, APBK_PTMOBILE, APBK_PTEMAIL, " &
                 "APBK_PTPHONE, APBK_PTADDRESS, APBK_PTSALUTATIONCODE, APBK_DOB, APBK_GENDER, APBK_APPMODE, APBK_SCHEDULESERIAL, APBK_SESSIONCODE, APBK_APPTOKEN, " &
                 "APBK_APPFROM, APBK_APPTO, APBK_DOCTORCODE, APBK_APPHOSPITALCODE, APBK_LOCALHOSPITALCODE, APBK_APPARRIVALMARK, APBK_APPCANCEL, " &
-                "APBK_APPCANCELREMARK, APBK_APPUSERCODE, APBK_APPSTANDBY, APBK_APPFROMMODULE, APBK_APPTELECONSULTATION, APBK_MEMBERSLNO) VALUES " &
+                "APBK_APPCANCELREMARK, APBK_APPUSERCODE, APBK_APPSTANDBY, APBK_APPFROMMODULE, APBK_APPTELECONSULTATION, APBK_MEMBERSLNO, PUN_SLNO) VALUES " &
                 "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8::timestamp, @p9, @p10, @p11, @p12, @p13, @p14::timestamp, @p15::timestamp, @p16, @p17, @p18, " &
-                "@p19, @p20, @p21, @p22, @p23, @p24, @p25, @p26) RETURNING APBK_SLNO",
+                "@p19, @p20, @p21, @p22, @p23, @p24, @p25, @p26, @p27) RETURNING APBK_SLNO",
                 oApp.ApBk_AppDate, oApp.ApBk_PtNo & "", oApp.ApBk_PtName & "", oApp.ApBk_PtMobile & "", oApp.ApBk_PtEmail & "", oApp.ApBk_PtPhone & "",
                 oApp.ApBk_PtAddress & "", oApp.ApBk_PtSalutationCode & "", oDob, oApp.AppBk_Gender & "", oApp.ApBk_AppMode, oApp.ApBk_ScheduleSerial & "",
                 oApp.ApBk_SessionCode & "", oApp.ApBk_AppToken, oFrom, oTo, oApp.ApBk_DoctorCode & "", oApp.ApBk_AppHospitalCode & "", oApp.ApBk_LocalHospitalCode & "",
                 oApp.ApBk_AppArrivalMark & "", oApp.ApBk_AppCancel & "", oApp.ApBk_AppCancelRemark & "", oApp.ApBk_AppUserCode & "", oApp.ApBk_AppStandBy & "",
-                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno & ""))
+                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno & "", oApp.PortalUserCode & ""))
             Return oApp
         End Function
 
