@@ -18,6 +18,9 @@ Public Class HttpContextBehavior
     Inherits BehaviorExtensionElement
     Implements IEndpointBehavior, ICallContextInitializer
 
+    ''' <summary>The request headers that NmcAPI reads under a "_" name.</summary>
+    Private Shared ReadOnly UnderscoreHeaders As String() = {"txn_id", "module_code"}
+
     Public Overrides ReadOnly Property BehaviorType As Type
         Get
             Return GetType(HttpContextBehavior)
@@ -48,13 +51,14 @@ Public Class HttpContextBehavior
     ''' </summary>
     Public Function BeforeInvoke(instanceContext As InstanceContext, channel As IClientChannel, message As Message) As Object Implements ICallContextInitializer.BeforeInvoke
         Dim previous As HttpContext = HttpContext.Current
-        ' FastCGI hands "txn_id" on as HTTP_TXN_ID and Mono's server names it "Txn-Id": each
-        ' request header with "-" is offered under its "_" name as well, as the operations read it.
+        ' FastCGI hands "txn_id" on as HTTP_TXN_ID and Mono's server names it "Txn-Id": the headers
+        ' the operations read under a "_" name are offered under it as well. Only those, so that
+        ' the transaction logs, which write every header, get no unmasked copy of a token.
         Dim oRequest As Object = Nothing
         If message.Properties.TryGetValue(HttpRequestMessageProperty.Name, oRequest) Then
             Dim headers As Net.WebHeaderCollection = CType(oRequest, HttpRequestMessageProperty).Headers
-            For Each sName As String In headers.AllKeys
-                If sName.Contains("-") AndAlso headers(sName.Replace("-", "_")) Is Nothing Then headers.Add(sName.Replace("-", "_"), headers(sName))
+            For Each sName As String In UnderscoreHeaders
+                If headers(sName) Is Nothing AndAlso headers(sName.Replace("_", "-")) IsNot Nothing Then headers.Add(sName, headers(sName.Replace("_", "-")))
             Next
         End If
         ' Mono's MapPath answers Nothing for a request without a worker request: the request is

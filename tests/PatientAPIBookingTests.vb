@@ -185,6 +185,10 @@ Public Class PatientAPIBookingTests
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
         Assert.Equal("Y", SqlText("SELECT APBK_APPARRIVALMARK FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM VISITMAST WHERE APBK_SLNO::text = @p0", id))
+        ' The transaction log masks the tokens, and the host joining adds no copy of them.
+        Dim logged = SqlText("SELECT HEADERDATA FROM MOBAPPTRANSACTIONLOG WHERE APINAME = 'AppointmentMarkArrival' AND MH_CODE = @p0", hospital)
+        Assert.Contains("""app-token"":""***""", logged, StringComparison.OrdinalIgnoreCase)
+        Assert.DoesNotContain(AppToken, logged)
     End Sub
 
     <Fact>
