@@ -155,6 +155,13 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function Create(ByVal oApp As AppointmentDto, ByVal bSendSms As Boolean, ByVal bSendMail As Boolean, ByVal oTransaction As Object,
                                ByVal sArg5 As String, ByVal sArg6 As String) As AppointmentDto
+            Return Insert(oApp, oApp.PortalUserCode & "")
+        End Function
+
+        ''' <summary>
+        ''' Saves the appointment as given, with oPortalUser as PUN_SLNO (null when Nothing), and returns it with its ApBk_SLNO.
+        ''' </summary>
+        Friend Shared Function Insert(ByVal oApp As AppointmentDto, ByVal oPortalUser As Object) As AppointmentDto
             Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
             Dim oTo As Object = If(oApp.ApBk_AppTo = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppTo)
             Dim oDob As Object = If(oApp.AppBk_Dob = Date.MinValue, CObj(DBNull.Value), oApp.AppBk_Dob)
@@ -168,7 +175,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 oApp.ApBk_PtAddress & "", oApp.ApBk_PtSalutationCode & "", oDob, oApp.AppBk_Gender & "", oApp.ApBk_AppMode, oApp.ApBk_ScheduleSerial & "",
                 oApp.ApBk_SessionCode & "", oApp.ApBk_AppToken, oFrom, oTo, oApp.ApBk_DoctorCode & "", oApp.ApBk_AppHospitalCode & "", oApp.ApBk_LocalHospitalCode & "",
                 oApp.ApBk_AppArrivalMark & "", oApp.ApBk_AppCancel & "", oApp.ApBk_AppCancelRemark & "", oApp.ApBk_AppUserCode & "", oApp.ApBk_AppStandBy & "",
-                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno & "", oApp.PortalUserCode & ""))
+                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno & "", oPortalUser))
             Return oApp
         End Function
 

@@ -295,7 +295,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Public Function GenerateCancelledAppointment(ByVal oApp As AppointmentDto, ByVal bSendMessage As Boolean) As AppointmentDto
             If (oApp.ApBk_PtSalutationCode & "").Trim.Length = 0 Then Throw New Exception("Salutation Can't be null")
             Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
-            Dim oTo As Object = If(oApp.ApBk_AppTo = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppTo)
             Dim iTaken As Integer = CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_DOCTORCODE = @p0 AND APBK_LOCALHOSPITALCODE = @p1 " &
                                                                   "AND APBK_APPDATE::date = @p2::date AND APBK_APPCANCEL = 'N' AND " &
                                                                   "(CASE WHEN @p3::timestamp IS NULL THEN APBK_SESSIONCODE = @p4 AND APBK_APPTOKEN = @p5 ELSE APBK_APPFROM = @p3::timestamp END)",
@@ -304,19 +303,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             If iTaken > 0 Then Throw New Exception("Something Went Wrong, Try again.")
             Dim dtUser As DataTable = GetUserId(oApp.ApBk_PtMobile & "")
             oApp.MemberSlno = If(dtUser.Rows.Count > 0, dtUser.Rows(0)("pun_slno").ToString, "")
-            Dim oDob As Object = If(oApp.AppBk_Dob = Date.MinValue, CObj(DBNull.Value), oApp.AppBk_Dob)
-            oApp.ApBk_SLNO = CLng(DataAccess.ExecuteScalar("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_PTNO, APBK_PTNAME, APBK_PTMOBILE, APBK_PTEMAIL, APBK_PTPHONE, " &
-                "APBK_PTADDRESS, APBK_PTSALUTATIONCODE, APBK_DOB, APBK_GENDER, APBK_DOCTORCODE, APBK_SESSIONCODE, APBK_SCHEDULESERIAL, APBK_APPTOKEN, " &
-                "APBK_APPFROM, APBK_APPTO, APBK_APPMODE, APBK_APPHOSPITALCODE, APBK_LOCALHOSPITALCODE, APBK_APPARRIVALMARK, APBK_APPCANCEL, " &
-                "APBK_APPCANCELREMARK, APBK_APPUSERCODE, APBK_APPSTANDBY, APBK_APPFROMMODULE, APBK_APPTELECONSULTATION, APBK_MEMBERSLNO) VALUES " &
-                "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8::timestamp, @p9, @p10, @p11, @p12, @p13, @p14::timestamp, @p15::timestamp, @p16, @p17, @p18, " &
-                "@p19, @p20, @p21, @p22, @p23, @p24, @p25, @p26) RETURNING APBK_SLNO",
-                oApp.ApBk_AppDate, oApp.ApBk_PtNo & "", oApp.ApBk_PtName & "", oApp.ApBk_PtMobile & "", oApp.ApBk_PtEmail & "", oApp.ApBk_PtPhone & "",
-                oApp.ApBk_PtAddress & "", oApp.ApBk_PtSalutationCode, oDob, oApp.AppBk_Gender & "", oApp.ApBk_DoctorCode & "", oApp.ApBk_SessionCode & "",
-                oApp.ApBk_ScheduleSerial & "", oApp.ApBk_AppToken, oFrom, oTo, oApp.ApBk_AppMode, oApp.ApBk_AppHospitalCode & "", oApp.ApBk_LocalHospitalCode & "",
-                oApp.ApBk_AppArrivalMark & "", oApp.ApBk_AppCancel & "", oApp.ApBk_AppCancelRemark & "", oApp.ApBk_AppUserCode & "", oApp.ApBk_AppStandBy & "",
-                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno))
-            Return oApp
+            Return AppointmentBLL.Insert(oApp, Nothing)
         End Function
 
         ''' <summary>
