@@ -1276,14 +1276,16 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetDoctorListSearchForAPI(ByVal sHospitalCode As String, ByVal sDepartmentCode As String, ByVal sSort As String, ByVal sQuery As String) As DataTable
             Dim dt As DataTable = GetDoctorListForAPI(sHospitalCode, sDepartmentCode, sSort, sQuery & "", "")
-            For Each sCol As String In {"hospitalshortname", "hospitaladdress", "MHC_IMAGEPATH"}
+            Dim columns As String() = {"hospitalshortname", "hospitaladdress", "MHC_IMAGEPATH"}
+            For Each sCol As String In columns
                 dt.Columns.Add(sCol, GetType(String))
             Next
+            Dim hospitals As Dictionary(Of String, DataRow) = GetHospitalListForAPI("", "", "").Rows.Cast(Of DataRow).ToDictionary(Function(h) h("hospitalcode").ToString)
             For Each dr As DataRow In dt.Rows
-                Dim dtH As DataTable = DataAccess.GetDataTable("SELECT MHC_ALIAS, MHC_ADDRESS, MHC_IMAGEPATH FROM MULTIHOSPITAL WHERE MH_CODE = @p0", dr("hospitalcode") & "")
-                If dtH.Rows.Count > 0 Then
-                    For i As Integer = 0 To 2
-                        dr(dt.Columns.Count - 3 + i) = dtH.Rows(0)(i)
+                Dim h As DataRow = Nothing
+                If hospitals.TryGetValue(dr("hospitalcode").ToString, h) Then
+                    For Each sCol As String In columns
+                        dr(sCol) = h(sCol)
                     Next
                 End If
             Next
