@@ -519,7 +519,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' True when no portal user has the user name (any case).
         ''' </summary>
         Public Function CheckAvailability(ByVal sUserName As String) As Boolean
-            Return CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM PORTALUSER WHERE UPPER(PUC_NAME) = UPPER(@p0)", (sUserName & "").Trim)) = 0
+            Return CheckUserNameAvailability((sUserName & "").Trim) Is Nothing
         End Function
 
         ''' <summary>
