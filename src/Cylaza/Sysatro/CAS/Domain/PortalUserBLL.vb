@@ -591,7 +591,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return iMember.ToString
         End Function
 
-        Private Shared Function MatchingPatients(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As DataTable
+        ''' <summary>
+        ''' The patient sPatientNo when his mobile number (when given) and birth date (when not
+        ''' Date.MinValue) match: PT_NO, PTC_PTNAME, PTC_MOBILE, PTD_DOB. No row otherwise.
+        ''' </summary>
+        Public Function ValidatePatient(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As DataTable
             Dim oDob As Object = If(dDob = Date.MinValue, CObj(DBNull.Value), dDob)
             Return DataAccess.GetDataTable("SELECT PT_NO AS ""PT_NO"", PTC_PTNAME AS ""PTC_PTNAME"", PTC_MOBILE AS ""PTC_MOBILE"", PTD_DOB AS ""PTD_DOB"" FROM PATIENT " &
                                            "WHERE PT_NO = @p0 AND (@p1 = '' OR PTC_MOBILE = @p1) AND (@p2::timestamp IS NULL OR PTD_DOB::date = @p2::date)",
@@ -599,18 +603,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The patient sPatientNo when his mobile number (when given) and birth date (when not
-        ''' Date.MinValue) match: PT_NO, PTC_PTNAME, PTC_MOBILE, PTD_DOB. No row otherwise.
-        ''' </summary>
-        Public Function ValidatePatient(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As DataTable
-            Return MatchingPatients(sPatientNo, sMobileNo, dDob)
-        End Function
-
-        ''' <summary>
         ''' As ValidatePatient; a message instead of the table when nothing matches.
         ''' </summary>
         Public Function ValidatePatientFromAPI(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As Object
-            Dim dt As DataTable = MatchingPatients(sPatientNo, sMobileNo, dDob)
+            Dim dt As DataTable = ValidatePatient(sPatientNo, sMobileNo, dDob)
             If dt.Rows.Count = 0 Then Return "Patient details are not matching."
             Return dt
         End Function
