@@ -294,7 +294,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GenerateCancelledAppointment(ByVal oApp As AppointmentDto, ByVal bSendMessage As Boolean) As AppointmentDto
             If (oApp.ApBk_PtSalutationCode & "").Trim.Length = 0 Then Throw New Exception("Salutation Can't be null")
-            Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
+            Dim oFrom As Object = ToDateArg(oApp.ApBk_AppFrom)
             Dim iTaken As Integer = CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_DOCTORCODE = @p0 AND APBK_LOCALHOSPITALCODE = @p1 " &
                                                                   "AND APBK_APPDATE::date = @p2::date AND APBK_APPCANCEL = 'N' AND " &
                                                                   "(CASE WHEN @p3::timestamp IS NULL THEN APBK_SESSIONCODE = @p4 AND APBK_APPTOKEN = @p5 ELSE APBK_APPFROM = @p3::timestamp END)",
@@ -556,11 +556,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim iPun As Integer = CInt(Val(oPatient.PunSlno & ""))
             If CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM PORTALUSER WHERE PUN_SLNO = @p0", iPun)) = 0 Then Return False
             Dim iMember As Integer = NextMemberSlno(iPun)
-            Dim oDob As Object = If(oPatient.Dob = Date.MinValue, CObj(DBNull.Value), oPatient.Dob)
             DataAccess.ExecuteNonQuery("INSERT INTO PORTALPATIENT (PUN_SLNO, PPN_MEMBERSLNO, PTC_NAME, SA_CODE, PTC_SEX, PTD_DOB, PTC_MOBILE, PTC_EMAIL, PTC_LOPHONE, " &
                                        "PTC_ADD1, PTC_ADD2, PTC_ADD3, PTC_ADD4, PTC_LOPIN, PPC_RELATION, PPN_ACTIVE) VALUES " &
                                        "(@p0, @p1, @p2, NULLIF(@p3, ''), @p4, @p5::timestamp, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, 1)",
-                                       iPun, iMember, oPatient.PtName & "", oPatient.Salutation & "", oPatient.Gender & "", oDob, oPatient.Mobile & "",
+                                       iPun, iMember, oPatient.PtName & "", oPatient.Salutation & "", oPatient.Gender & "", ToDateArg(oPatient.Dob), oPatient.Mobile & "",
                                        oPatient.Email & "", oPatient.Phone & "", oPatient.Loadd1 & "", oPatient.Loadd2 & "", oPatient.Loadd3 & "",
                                        oPatient.Loadd4 & "", oPatient.LoPin & "", If(iMember = 1, "Self", ""))
             Return iMember.ToString
@@ -596,10 +595,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' Date.MinValue) match: PT_NO, PTC_PTNAME, PTC_MOBILE, PTD_DOB. No row otherwise.
         ''' </summary>
         Public Function ValidatePatient(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As DataTable
-            Dim oDob As Object = If(dDob = Date.MinValue, CObj(DBNull.Value), dDob)
             Return DataAccess.GetDataTable("SELECT PT_NO AS ""PT_NO"", PTC_PTNAME AS ""PTC_PTNAME"", PTC_MOBILE AS ""PTC_MOBILE"", PTD_DOB AS ""PTD_DOB"" FROM PATIENT " &
                                            "WHERE PT_NO = @p0 AND (@p1 = '' OR PTC_MOBILE = @p1) AND (@p2::timestamp IS NULL OR PTD_DOB::date = @p2::date)",
-                                           (sPatientNo & "").Trim, (sMobileNo & "").Trim, oDob)
+                                           (sPatientNo & "").Trim, (sMobileNo & "").Trim, ToDateArg(dDob))
         End Function
 
         ''' <summary>
