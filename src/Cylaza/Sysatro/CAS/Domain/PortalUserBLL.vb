@@ -294,8 +294,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GenerateCancelledAppointment(ByVal oApp As AppointmentDto, ByVal bSendMessage As Boolean) As AppointmentDto
             If (oApp.ApBk_PtSalutationCode & "").Trim.Length = 0 Then Throw New Exception("Salutation Can't be null")
-            Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
-            Dim oTo As Object = If(oApp.ApBk_AppTo = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppTo)
+            Dim oFrom As Object = ToDateArg(oApp.ApBk_AppFrom)
             Dim iTaken As Integer = CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_DOCTORCODE = @p0 AND APBK_LOCALHOSPITALCODE = @p1 " &
                                                                   "AND APBK_APPDATE::date = @p2::date AND APBK_APPCANCEL = 'N' AND " &
                                                                   "(CASE WHEN @p3::timestamp IS NULL THEN APBK_SESSIONCODE = @p4 AND APBK_APPTOKEN = @p5 ELSE APBK_APPFROM = @p3::timestamp END)",
@@ -304,19 +303,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             If iTaken > 0 Then Throw New Exception("Something Went Wrong, Try again.")
             Dim dtUser As DataTable = GetUserId(oApp.ApBk_PtMobile & "")
             oApp.MemberSlno = If(dtUser.Rows.Count > 0, dtUser.Rows(0)("pun_slno").ToString, "")
-            Dim oDob As Object = If(oApp.AppBk_Dob = Date.MinValue, CObj(DBNull.Value), oApp.AppBk_Dob)
-            oApp.ApBk_SLNO = CLng(DataAccess.ExecuteScalar("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_PTNO, APBK_PTNAME, APBK_PTMOBILE, APBK_PTEMAIL, APBK_PTPHONE, " &
-                "APBK_PTADDRESS, APBK_PTSALUTATIONCODE, APBK_DOB, APBK_GENDER, APBK_DOCTORCODE, APBK_SESSIONCODE, APBK_SCHEDULESERIAL, APBK_APPTOKEN, " &
-                "APBK_APPFROM, APBK_APPTO, APBK_APPMODE, APBK_APPHOSPITALCODE, APBK_LOCALHOSPITALCODE, APBK_APPARRIVALMARK, APBK_APPCANCEL, " &
-                "APBK_APPCANCELREMARK, APBK_APPUSERCODE, APBK_APPSTANDBY, APBK_APPFROMMODULE, APBK_APPTELECONSULTATION, APBK_MEMBERSLNO) VALUES " &
-                "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8::timestamp, @p9, @p10, @p11, @p12, @p13, @p14::timestamp, @p15::timestamp, @p16, @p17, @p18, " &
-                "@p19, @p20, @p21, @p22, @p23, @p24, @p25, @p26) RETURNING APBK_SLNO",
-                oApp.ApBk_AppDate, oApp.ApBk_PtNo & "", oApp.ApBk_PtName & "", oApp.ApBk_PtMobile & "", oApp.ApBk_PtEmail & "", oApp.ApBk_PtPhone & "",
-                oApp.ApBk_PtAddress & "", oApp.ApBk_PtSalutationCode, oDob, oApp.AppBk_Gender & "", oApp.ApBk_DoctorCode & "", oApp.ApBk_SessionCode & "",
-                oApp.ApBk_ScheduleSerial & "", oApp.ApBk_AppToken, oFrom, oTo, oApp.ApBk_AppMode, oApp.ApBk_AppHospitalCode & "", oApp.ApBk_LocalHospitalCode & "",
-                oApp.ApBk_AppArrivalMark & "", oApp.ApBk_AppCancel & "", oApp.ApBk_AppCancelRemark & "", oApp.ApBk_AppUserCode & "", oApp.ApBk_AppStandBy & "",
-                oApp.ApBk_AppFromModule & "", oApp.ApBk_Appteleconsultation & "", oApp.MemberSlno))
-            Return oApp
+            Return AppointmentBLL.Insert(oApp, Nothing)
         End Function
 
         ''' <summary>
@@ -532,7 +519,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' True when no portal user has the user name (any case).
         ''' </summary>
         Public Function CheckAvailability(ByVal sUserName As String) As Boolean
-            Return CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM PORTALUSER WHERE UPPER(PUC_NAME) = UPPER(@p0)", (sUserName & "").Trim)) = 0
+            Return CheckUserNameAvailability((sUserName & "").Trim) Is Nothing
         End Function
 
         ''' <summary>
@@ -569,11 +556,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim iPun As Integer = CInt(Val(oPatient.PunSlno & ""))
             If CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM PORTALUSER WHERE PUN_SLNO = @p0", iPun)) = 0 Then Return False
             Dim iMember As Integer = NextMemberSlno(iPun)
-            Dim oDob As Object = If(oPatient.Dob = Date.MinValue, CObj(DBNull.Value), oPatient.Dob)
             DataAccess.ExecuteNonQuery("INSERT INTO PORTALPATIENT (PUN_SLNO, PPN_MEMBERSLNO, PTC_NAME, SA_CODE, PTC_SEX, PTD_DOB, PTC_MOBILE, PTC_EMAIL, PTC_LOPHONE, " &
                                        "PTC_ADD1, PTC_ADD2, PTC_ADD3, PTC_ADD4, PTC_LOPIN, PPC_RELATION, PPN_ACTIVE) VALUES " &
                                        "(@p0, @p1, @p2, NULLIF(@p3, ''), @p4, @p5::timestamp, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, 1)",
-                                       iPun, iMember, oPatient.PtName & "", oPatient.Salutation & "", oPatient.Gender & "", oDob, oPatient.Mobile & "",
+                                       iPun, iMember, oPatient.PtName & "", oPatient.Salutation & "", oPatient.Gender & "", ToDateArg(oPatient.Dob), oPatient.Mobile & "",
                                        oPatient.Email & "", oPatient.Phone & "", oPatient.Loadd1 & "", oPatient.Loadd2 & "", oPatient.Loadd3 & "",
                                        oPatient.Loadd4 & "", oPatient.LoPin & "", If(iMember = 1, "Self", ""))
             Return iMember.ToString
@@ -604,26 +590,21 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return iMember.ToString
         End Function
 
-        Private Shared Function MatchingPatients(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As DataTable
-            Dim oDob As Object = If(dDob = Date.MinValue, CObj(DBNull.Value), dDob)
-            Return DataAccess.GetDataTable("SELECT PT_NO AS ""PT_NO"", PTC_PTNAME AS ""PTC_PTNAME"", PTC_MOBILE AS ""PTC_MOBILE"", PTD_DOB AS ""PTD_DOB"" FROM PATIENT " &
-                                           "WHERE PT_NO = @p0 AND (@p1 = '' OR PTC_MOBILE = @p1) AND (@p2::timestamp IS NULL OR PTD_DOB::date = @p2::date)",
-                                           (sPatientNo & "").Trim, (sMobileNo & "").Trim, oDob)
-        End Function
-
         ''' <summary>
         ''' The patient sPatientNo when his mobile number (when given) and birth date (when not
         ''' Date.MinValue) match: PT_NO, PTC_PTNAME, PTC_MOBILE, PTD_DOB. No row otherwise.
         ''' </summary>
         Public Function ValidatePatient(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As DataTable
-            Return MatchingPatients(sPatientNo, sMobileNo, dDob)
+            Return DataAccess.GetDataTable("SELECT PT_NO AS ""PT_NO"", PTC_PTNAME AS ""PTC_PTNAME"", PTC_MOBILE AS ""PTC_MOBILE"", PTD_DOB AS ""PTD_DOB"" FROM PATIENT " &
+                                           "WHERE PT_NO = @p0 AND (@p1 = '' OR PTC_MOBILE = @p1) AND (@p2::timestamp IS NULL OR PTD_DOB::date = @p2::date)",
+                                           (sPatientNo & "").Trim, (sMobileNo & "").Trim, ToDateArg(dDob))
         End Function
 
         ''' <summary>
         ''' As ValidatePatient; a message instead of the table when nothing matches.
         ''' </summary>
         Public Function ValidatePatientFromAPI(ByVal sPatientNo As String, ByVal sMobileNo As String, ByVal dDob As Date) As Object
-            Dim dt As DataTable = MatchingPatients(sPatientNo, sMobileNo, dDob)
+            Dim dt As DataTable = ValidatePatient(sPatientNo, sMobileNo, dDob)
             If dt.Rows.Count = 0 Then Return "Patient details are not matching."
             Return dt
         End Function
@@ -1289,14 +1270,16 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetDoctorListSearchForAPI(ByVal sHospitalCode As String, ByVal sDepartmentCode As String, ByVal sSort As String, ByVal sQuery As String) As DataTable
             Dim dt As DataTable = GetDoctorListForAPI(sHospitalCode, sDepartmentCode, sSort, sQuery & "", "")
-            For Each sCol As String In {"hospitalshortname", "hospitaladdress", "MHC_IMAGEPATH"}
+            Dim columns As String() = {"hospitalshortname", "hospitaladdress", "MHC_IMAGEPATH"}
+            For Each sCol As String In columns
                 dt.Columns.Add(sCol, GetType(String))
             Next
+            Dim hospitals As Dictionary(Of String, DataRow) = GetHospitalListForAPI("", "", "").Rows.Cast(Of DataRow).ToDictionary(Function(h) h("hospitalcode").ToString)
             For Each dr As DataRow In dt.Rows
-                Dim dtH As DataTable = DataAccess.GetDataTable("SELECT MHC_ALIAS, MHC_ADDRESS, MHC_IMAGEPATH FROM MULTIHOSPITAL WHERE MH_CODE = @p0", dr("hospitalcode") & "")
-                If dtH.Rows.Count > 0 Then
-                    For i As Integer = 0 To 2
-                        dr(dt.Columns.Count - 3 + i) = dtH.Rows(0)(i)
+                Dim h As DataRow = Nothing
+                If hospitals.TryGetValue(dr("hospitalcode").ToString, h) Then
+                    For Each sCol As String In columns
+                        dr(sCol) = h(sCol)
                     Next
                 End If
             Next
