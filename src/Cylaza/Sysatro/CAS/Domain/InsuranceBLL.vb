@@ -5,9 +5,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
     Partial Public Class InsuranceBLL
 
-        ''' <summary>The insurance of an admission (INSURANCE.INS_SLNO); an empty one when there is none.</summary>
+        ''' <summary>The insurance of an admission (INSURANCE.INS_SLNO): InsuranceDto has no members, so an empty one.</summary>
         Public Function GetInsurancesByInsSlNo(ByVal sInsSlNo As String) As InsuranceDto
-            Dim dt As DataTable = DataAccess.GetDataTable("SELECT INS_SLNO FROM INSURANCE WHERE INS_SLNO = @p0", sInsSlNo & "")
             Return New InsuranceDto
         End Function
 
