@@ -47,7 +47,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            sPatientId & "", sDoctorCode & "", sHospitalCode & "", dFrom, dTo, dDisFrom, dDisTo, iHours, sAdmitOnly & "", iListCount, iPageIndex)
         End Function
 
-        Private Shared Function DsSlNo(ByVal sIpNo As String) As Integer
+        ''' <summary>The latest discharge summary (DS_SLNO) of the IP number, 0 when it has none.</summary>
+        Friend Shared Function DsSlNo(ByVal sIpNo As String) As Integer
             Return Val(DataAccess.ExecuteScalar("SELECT MAX(DS_SLNO) FROM DISCHARGESUMMARY WHERE IP_NO = @p0", sIpNo & "") & "")
         End Function
 

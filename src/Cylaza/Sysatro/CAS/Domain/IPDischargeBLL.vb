@@ -33,9 +33,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>Saves the prescription on the discharge summary of the IP number; false when it has none.</summary>
         Public Function SaveDischargePrescription(ByVal oPresc As IPPrescriptionDto, ByVal oConsult As IPConsultDto, ByVal o1 As Object, ByVal o2 As Object) As Boolean
-            Dim oDsSlNo As Object = DataAccess.ExecuteScalar("SELECT MAX(DS_SLNO) FROM DISCHARGESUMMARY WHERE IP_NO = @p0", oConsult.VisitSlNo & "")
-            If oDsSlNo Is Nothing OrElse IsDBNull(oDsSlNo) Then Return False
-            Return IPPrescriptionBLL.SaveMedicines(oPresc, oConsult, oDsSlNo)
+            Dim iDsSlNo As Integer = DischargeSummaryBLL.DsSlNo(oConsult.VisitSlNo)
+            If iDsSlNo = 0 Then Return False
+            Return IPPrescriptionBLL.SaveMedicines(oPresc, oConsult, iDsSlNo)
         End Function
 
     End Class
