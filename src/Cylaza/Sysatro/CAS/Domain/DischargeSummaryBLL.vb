@@ -43,7 +43,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "AND (@p3 = '0001-01-01'::timestamp OR I.IPD_DATE >= @p3) AND (@p4 = '0001-01-01'::timestamp OR I.IPD_DATE < @p4 + INTERVAL '1 day') " &
                                            "AND (@p5 = '0001-01-01'::timestamp OR I.IPD_DISC >= @p5) AND (@p6 = '0001-01-01'::timestamp OR I.IPD_DISC < @p6 + INTERVAL '1 day') " &
                                            "AND (@p7 <= 0 OR I.IPD_DISC IS NULL OR I.IPD_DISC >= now() - @p7 * INTERVAL '1 hour') AND (@p8 <> 'Y' OR I.IPC_STATUS IS NULL) " &
-                                           "ORDER BY I.IPD_DATE DESC LIMIT CASE WHEN @p9 > 0 THEN @p9 END OFFSET CASE WHEN @p9 > 0 AND @p10 > 1 THEN (@p10 - 1) * @p9 ELSE 0 END",
+                                           "ORDER BY I.IPD_DATE DESC" & Paging(9),
                                            sPatientId & "", sDoctorCode & "", sHospitalCode & "", dFrom, dTo, dDisFrom, dDisTo, iHours, sAdmitOnly & "", iListCount, iPageIndex)
         End Function
 
@@ -138,7 +138,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetDischargeSummarydtl(ByVal sPatientNo As String, ByVal sDoctorCode As String, ByVal dFrom As Date, ByVal dTo As Date, ByVal sArg5 As String,
                                                ByVal sArg6 As String, ByVal sHospitalCode As String, ByVal iListCount As Integer, ByVal iPageIndex As Integer) As DataTable
-            Dim sPage As String = If(iListCount > 0 AndAlso iPageIndex > 0, " LIMIT " & iListCount & " OFFSET " & (iPageIndex - 1) * iListCount, "")
             Return DataAccess.GetDataTable("SELECT I.IP_NO AS ""IP_NO"", to_char(I.IPD_DATE, 'DD-MM-YYYY HH24:MI:SS') AS ""IPD_DATE"", " &
                                            "to_char(COALESCE(I.IPD_DISC, '8000-01-01 23:59:59'), 'DD-MM-YYYY HH24:MI:SS') AS ""IPD_DISC"", " &
                                            "CASE WHEN I.IPD_DISC IS NULL THEN 'A' ELSE 'D' END AS ""IPC_STATUS"", CASE WHEN I.IPD_DISC IS NULL THEN 'A' ELSE 'D' END AS ""PATSTATUS"", " &
@@ -147,7 +146,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "LEFT JOIN PATIENT P ON P.PT_NO = I.PT_NO LEFT JOIN DOCTOR D ON D.DO_CODE = I.DO_CODE " &
                                            "WHERE I.PT_NO = @p0 AND (@p1 = '' OR I.DO_CODE = @p1) AND (@p4 = '' OR I.MH_CODE = @p4) " &
                                            "AND (@p2::timestamp IS NULL OR I.IPD_DISC::date >= @p2::date) AND (@p3::timestamp IS NULL OR I.IPD_DISC::date <= @p3::date) " &
-                                           "ORDER BY I.IPD_DATE DESC" & sPage, sPatientNo & "", sDoctorCode & "",
+                                           "ORDER BY I.IPD_DATE DESC" & PageText(iListCount, iPageIndex), sPatientNo & "", sDoctorCode & "",
                                            If(dFrom = Date.MinValue, CObj(DBNull.Value), dFrom), If(dTo = Date.MinValue, CObj(DBNull.Value), dTo), sHospitalCode & "")
         End Function
 

@@ -9,13 +9,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     ''' </summary>
     Partial Public Class EMRAppBLL
 
-        Private Const PAGE As String = " LIMIT CASE WHEN @pL > 0 THEN @pL END OFFSET CASE WHEN @pL > 0 AND @pI > 1 THEN (@pI - 1) * @pL ELSE 0 END"
-
-        ''' <summary>The paging clause with listCount and pageIndex as the parameters numbered iFirst, iFirst + 1.</summary>
-        Private Shared Function Paging(ByVal iFirst As Integer) As String
-            Return PAGE.Replace("@pL", "@p" & iFirst).Replace("@pI", "@p" & (iFirst + 1))
-        End Function
-
         ''' <summary>The menus of an app for the user type (AM_USERTYPE empty: every type) and form.</summary>
         Public Function GetAppMenu(ByVal sAppId As String, ByVal sUserId As String, ByVal sHospitalCode As String, ByVal sUserType As String, ByVal sForm As String,
                                    ByVal iListCount As Integer, ByVal iPageIndex As Integer, ByVal sSearchTerm As String) As DataTable

@@ -50,7 +50,6 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function GetPrescriptionListForApi(ByVal sPatientNo As String, ByVal dFrom As Date, ByVal dTo As Date, ByVal sHospitalCode As String, ByVal sDoctorCode As String,
                                                   ByVal iListCount As Integer, ByVal iPageIndex As Integer) As DataTable
-            Dim sPage As String = If(iListCount > 0 AndAlso iPageIndex > 0, " LIMIT " & iListCount & " OFFSET " & (iPageIndex - 1) * iListCount, "")
             Return DataAccess.GetDataTable("SELECT R.PR_SLNO AS ""PR_SLNO"", R.PRD_DATE AS ""PRD_DATE"", R.VSC_SLNO AS ""vsc_slno"", R.VSC_SLNO AS ""OPN_KEY"", " &
                                            "to_char(COALESCE(V.VSD_DATE, R.PRD_DATE), 'DD/MM/YYYY') AS ""vsd_date"", R.PT_NO AS ""pt_no"", D.DO_CODE AS ""DO_CODE"", D.DOC_NAME AS ""DOC_NAME"", " &
                                            "D.DOC_ALIAS AS ""DOC_ALIAS"", D.DOC_QUAL AS ""DOC_QUAL"", D.DOC_IMAGEPATH AS ""doc_imagepath"", D.DON_AVGREVIEW AS ""don_avgreview"", " &
@@ -58,7 +57,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "M.MHC_DESC AS ""MHC_DESC"", M.MHC_ADDRESS AS ""MHC_ADD1"" FROM PRESCRIPTIONMAST R LEFT JOIN VISITMAST V ON V.VSC_SLNO = R.VSC_SLNO " &
                                            "LEFT JOIN DOCTOR D ON D.DO_CODE = R.DO_CODE LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE LEFT JOIN MULTIHOSPITAL M ON M.MH_CODE = R.MH_CODE " &
                                            "WHERE R.PT_NO = @p0 AND (@p1::timestamp IS NULL OR R.PRD_DATE::date BETWEEN @p1::date AND @p2::date) AND (@p3 = '' OR R.MH_CODE = @p3) " &
-                                           "AND (@p4 = '' OR R.DO_CODE = @p4) ORDER BY R.PRD_DATE DESC, R.PR_SLNO DESC" & sPage,
+                                           "AND (@p4 = '' OR R.DO_CODE = @p4) ORDER BY R.PRD_DATE DESC, R.PR_SLNO DESC" & PageText(iListCount, iPageIndex),
                                            sPatientNo & "", If(dFrom = Date.MinValue, CObj(DBNull.Value), dFrom), If(dTo = Date.MinValue, Date.MaxValue, dTo), sHospitalCode & "", sDoctorCode & "")
         End Function
 
