@@ -92,7 +92,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                               "DSC_SIGNEDUSER = @p6, DSC_EMPPREPARED = @p7, DSC_REFDOCNAME = @p8, DSC_REFDOCODE = @p9, DSD_APPROVEDDATE = now(), DSD_DISCHARGEDATE = @p10 " &
                                               "WHERE DS_SLNO = @p0 AND IP_NO = @p1", iSlNo, sIpNo & "", If(oDto.DisChargeApproval, "Y", "N"), If(oDto.SigAuthorisation, "Y", "N"),
                                               oDto.ApprovedDocode & "", oDto.PreparedDoCode & "", oDto.SignedUserCode & "", oDto.EmpPrepared & "", oDto.RefDocname & "",
-                                              oDto.RefDoCode & "", If(oDto.DischrgeDate = Date.MinValue, CObj(Nothing), oDto.DischrgeDate)) > 0
+                                              oDto.RefDoCode & "", DateOrNull(oDto.DischrgeDate)) > 0
         End Function
 
         ''' <summary>Replaces the departments named on the summary of the IP number.</summary>
@@ -147,7 +147,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "WHERE I.PT_NO = @p0 AND (@p1 = '' OR I.DO_CODE = @p1) AND (@p4 = '' OR I.MH_CODE = @p4) " &
                                            "AND (@p2::timestamp IS NULL OR I.IPD_DISC::date >= @p2::date) AND (@p3::timestamp IS NULL OR I.IPD_DISC::date <= @p3::date) " &
                                            "ORDER BY I.IPD_DATE DESC" & PageText(iListCount, iPageIndex), sPatientNo & "", sDoctorCode & "",
-                                           If(dFrom = Date.MinValue, CObj(DBNull.Value), dFrom), If(dTo = Date.MinValue, CObj(DBNull.Value), dTo), sHospitalCode & "")
+                                           DateOrNull(dFrom), DateOrNull(dTo), sHospitalCode & "")
         End Function
 
     End Class

@@ -86,7 +86,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 Dim values As Object() = {oFound.OpnKey, oConsult.VisitSlNo, oMed.MedicineCode, oMed.MedicineName, oMed.GenericCode, oMed.Strength, CInt(oMed.Frequency), oMed.FMCode,
                                           oMed.Dosage, oMed.Period, oMed.PeriodType, CStr(oMed.Route), oMed.UOM, CStr(oMed.RemarkCode), oMed.Remarks, oMed.TotalQty, oMed.Mrp,
                                           If(oMed.ExternalMedicineCode > 0, oMed.ExternalMedicineCode.ToString(), ""), oMed.OnceOnly, oMed.Status.ToString(),
-                                          If(oMed.PrescDate = Date.MinValue, Now, oMed.PrescDate), If(oMed.ScheduleTime = Date.MinValue, CObj(Nothing), oMed.ScheduleTime),
+                                          DateOrNow(oMed.PrescDate), DateOrNull(oMed.ScheduleTime),
                                           oMed.VSCCatagory, oMed.Scheme, oPresc.PharmacyCode, oPresc.RequestPriority, If(oMed.Billed, "Y", "N"), oMed.MultiDosageMark & "",
                                           oMed.MultiDosageQty, oPresc.UserCode, oConsult.DoctorCode, oDsSlNo, oMed.pdcSlno, oMed.PrescType, iSlNo}
                 If bExists Then

@@ -48,7 +48,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             sServiceNo = iReqNo.ToString()
             For Each o As ProcedureRequestDto In lstItems
                 Dim values As Object() = {iReqNo, o.ProcCode, Val(o.Qty & ""), CDbl(o.UnitAmount), o.Remarks, o.Priority, o.PickUpBy, o.PPCCode,
-                                          If(o.PicupDate = Date.MinValue, CObj(Nothing), o.PicupDate), o.PicupTimeCode, o.LabType, o.ItemSlno,
+                                          DateOrNull(o.PicupDate), o.PicupTimeCode, o.LabType, o.ItemSlno,
                                           If(o.CancelReason & "" <> "", o.CancelReason, oMaster.CancelReason)}
                 Dim oRow As Object = DataAccess.ExecuteScalar("SELECT COALESCE((SELECT PRD_SLNO FROM PROCREQUESTDETL WHERE PR_NO = @p0 AND PRD_SLNO = @p11), " &
                                                               "(SELECT MIN(PRD_SLNO) FROM PROCREQUESTDETL WHERE PR_NO = @p0 AND PD_CODE = @p1))", values)

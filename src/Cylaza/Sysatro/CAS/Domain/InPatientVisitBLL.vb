@@ -83,7 +83,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         Private Shared Function Values(ByVal oDto As InPatientVisitDto, ByVal sHospitalCode As String) As Object()
-            Return {oDto.InPatientNo, oDto.PatientCode, oDto.DoctorCode, oDto.VisitCode, If(oDto.VisitDate = Date.MinValue, Now, oDto.VisitDate), oDto.VisitRate, oDto.DiscountPerecnt,
+            Return {oDto.InPatientNo, oDto.PatientCode, oDto.DoctorCode, oDto.VisitCode, DateOrNow(oDto.VisitDate), oDto.VisitRate, oDto.DiscountPerecnt,
                     oDto.DiscountAmount, oDto.Da_Code, oDto.DC_Code, oDto.CoPayPersent, oDto.CoPayAmount, oDto.VisitConsult, oDto.UserCode, sHospitalCode, oDto.OutletCode,
                     oDto.BedCode, oDto.SVC_PACKAGE, oDto.VSC_PKCODE, oDto.VSN_HOSRATE, oDto.RpcSchem, oDto.TaxCode, oDto.TaxPer, oDto.TotTax, oDto.TotTaxCh, oDto.TotTaxCr,
                     CInt(Val(oDto.VisitSlno & ""))}

@@ -38,7 +38,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                     DataAccess.ExecuteNonQuery("INSERT INTO IPDIAGNOSIS (OPN_KEY, IC_CODE, ICC_VERSION, ICD_TYPE, ICD_LEVEL, DGCAT_CODE, DO_CODE, US_CODE, IDD_DATE) " &
                                                "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8)", oFound.OpnKey, oDiag.ICD_Code, oDiag.ICD_Version & "", oDiag.Type,
                                                Val(oDiag.Level & ""), oDiag.CatCode, oDiag.Do_Code, oDiag.UserCode,
-                                               If(oConsult.VisitDate = Date.MinValue, Now, oConsult.VisitDate))
+                                               DateOrNow(oConsult.VisitDate))
                 End If
             Next
             Return True

@@ -15,7 +15,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                               "@p16, @p17, @p18, @p19, @p20, @p21, @p22)", oConsult.VisitSlNo, oConsult.PatientNo, oNote.IRC_ROUNDSDO_CODE, oConsult.UserCode,
                                               oNote.CV_SLNO, sHospital, oNote.IRC_REMARKS, oNote.CarePlan, oNote.IRC_DIET, oNote.IRC_DRAINAGE, oNote.IRC_DRESSING, oNote.IRC_MOTION,
                                               oNote.IRC_NUTRITION, oNote.IRC_PAIN, oNote.IRC_POSTED, oNote.IRC_DESIRED, oNote.IRC_SLEEP, oNote.IRC_URINE, oNote.IRN_DRAINAGEVOL,
-                                              oNote.IRN_PAINSCORE, oNote.NotesType, oNote.IRD_ROUNDSDATE, If(oConsult.VisitDate = Date.MinValue, Now, oConsult.VisitDate)) = 1
+                                              oNote.IRN_PAINSCORE, oNote.NotesType, oNote.IRD_ROUNDSDATE, DateOrNow(oConsult.VisitDate)) = 1
         End Function
 
     End Class

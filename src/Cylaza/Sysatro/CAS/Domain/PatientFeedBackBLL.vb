@@ -31,7 +31,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             o.SavedSlNo = CInt(DataAccess.ExecuteScalar("INSERT INTO PATIENTFEEDBACK (PT_NO, HO_CODE, VSC_SLNO, DO_CODE, PFD_ADMISSIONDATE, FB_SLNO, PFC_TYPE, US_CODE, PFC_CANCEL) " &
                                                         "VALUES (@p0, @p1, NULLIF(@p2, ''), NULLIF(@p3, ''), @p4, @p5, @p6, @p7, @p8) RETURNING PF_SLNO",
                                                         o.PatientNo & "", o.HoCode & "", o.VisitSlNo & "", o.DoctorCode & "",
-                                                        If(o.AdmissionDate = Date.MinValue, CObj(DBNull.Value), o.AdmissionDate), CInt(o.FeedBackFormSlNo),
+                                                        DateOrNull(o.AdmissionDate), CInt(o.FeedBackFormSlNo),
                                                         o.FeedBackType & "", o.EntryUser & "", If(o.CancelledStatus, "Y", "N")))
             Return o.SavedSlNo
         End Function

@@ -58,7 +58,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "LEFT JOIN DOCTOR D ON D.DO_CODE = R.DO_CODE LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE LEFT JOIN MULTIHOSPITAL M ON M.MH_CODE = R.MH_CODE " &
                                            "WHERE R.PT_NO = @p0 AND (@p1::timestamp IS NULL OR R.PRD_DATE::date BETWEEN @p1::date AND @p2::date) AND (@p3 = '' OR R.MH_CODE = @p3) " &
                                            "AND (@p4 = '' OR R.DO_CODE = @p4) ORDER BY R.PRD_DATE DESC, R.PR_SLNO DESC" & PageText(iListCount, iPageIndex),
-                                           sPatientNo & "", If(dFrom = Date.MinValue, CObj(DBNull.Value), dFrom), If(dTo = Date.MinValue, Date.MaxValue, dTo), sHospitalCode & "", sDoctorCode & "")
+                                           sPatientNo & "", DateOrNull(dFrom), If(dTo = Date.MinValue, Date.MaxValue, dTo), sHospitalCode & "", sDoctorCode & "")
         End Function
 
     End Class

@@ -78,8 +78,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             For Each o As ServiceEntryDto In lstItems
                 Dim iSlNo As Integer = CInt(Val(o.ServiceSlno & ""))
                 Dim dItemDiscount As Double = o.ServiceConcession
-                Dim values As Object() = {sServiceNo, o.IP_No, sFinYear, o.ProcedureCode, o.DoctorCode, o.EquipCode, If(o.ServiceDate = Date.MinValue, Now, o.ServiceDate),
-                                          If(o.ProcedureUsedFromDate = Date.MinValue, CObj(Nothing), o.ProcedureUsedFromDate), If(o.ProcedureUsedToDate = Date.MinValue, CObj(Nothing), o.ProcedureUsedToDate),
+                Dim values As Object() = {sServiceNo, o.IP_No, sFinYear, o.ProcedureCode, o.DoctorCode, o.EquipCode, DateOrNow(o.ServiceDate),
+                                          DateOrNull(o.ProcedureUsedFromDate), DateOrNull(o.ProcedureUsedToDate),
                                           o.ServiceQty, o.ServiceRate, o.ServiceDiscPersnt, o.ServiceConcession, o.DA_Code, o.DC_Code, o.IP_CoPayPercnt, o.IP_coPayamt,
                                           If(o.IsInsured, "Y", "N"), o.svc_pkcode, o.svn_taxcode, o.svc_taxPer, o.svc_tot_tax, Val(o.tot_taxch & ""), Val(o.tot_taxcr & ""),
                                           o.SVN_TAXSPLITPER, sEquipment, o.ProcedureHour, o.ProcedureMinimumHour, o.US_Code, o.MultiHospitalCode, o.OU_Code, o.BD_Code, iSlNo,

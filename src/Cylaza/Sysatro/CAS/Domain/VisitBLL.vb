@@ -14,7 +14,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Public Function SaveVisit(ByVal oVisit As VisitDto, ByVal bEdit As Boolean, ByVal oPatient As PatientDto, ByVal oExtra As Object, ByVal sSource As String) As String
             Dim sSlno As String = DataAccess.ExecuteScalar("SELECT COALESCE(MAX(VSC_SLNO::bigint), 0) + 1 FROM VISITMAST WHERE VSC_SLNO ~ '^[0-9]+$'").ToString
             Dim bRevisit As Boolean = CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM VISITDETL WHERE PT_NO = @p0", oVisit.PatientNo & "")) > 0
-            Dim dDate As Date = If(oVisit.VisitDate = Date.MinValue, Date.Now, oVisit.VisitDate)
+            Dim dDate As Date = DateOrNow(oVisit.VisitDate)
             DataAccess.ExecuteNonQuery("INSERT INTO VISITMAST (VSC_SLNO, VS_NO, VSD_DATE, MH_CODE, VSC_CANCEL, APBK_SLNO, US_CODE, RPC_CACR, VSC_SOURCE, SC_CODE, VSC_INSURANCENO) " &
                                        "VALUES (@p0, @p0, @p1, @p2, 'N', @p3, @p4, @p5, @p6, NULLIF(@p7, ''), NULLIF(@p8, ''))",
                                        sSlno, dDate, oVisit.HospitalCode & "", CInt(oVisit.App_BkSlno), oVisit.UserCode & "", oVisit.rpc_Cacr & "", sSource & "",
