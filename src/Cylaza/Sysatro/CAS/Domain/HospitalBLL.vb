@@ -25,6 +25,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
+        ''' " WHERE " and the conditions as CriteriaSql gives them; "" when there are none.
+        ''' </summary>
+        Friend Shared Function CriteriaWhere(ByVal oCriteria As Criteria, ByVal columns As Dictionary(Of String, String), ByVal values As List(Of Object)) As String
+            If oCriteria Is Nothing OrElse oCriteria.Conditions.Count = 0 Then Return ""
+            Return " WHERE " & CriteriaSql(oCriteria, columns, values)
+        End Function
+
+        ''' <summary>
         ''' The conditions as SQL on the mapped columns, their values added to values as parameters.
         ''' </summary>
         Friend Shared Function CriteriaSql(ByVal oCriteria As Criteria, ByVal columns As Dictionary(Of String, String), ByVal values As List(Of Object)) As String
@@ -66,8 +74,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function Retrieve(ByVal oCriteria As Criteria) As List(Of HospitalDto)
             Dim columns As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"HospitalCode", "HO_CODE"}, {"HospitalName", "HOC_DESC"}}
-            Dim sWhere As String = "", values As New List(Of Object)
-            If oCriteria.Conditions.Count > 0 Then sWhere = " WHERE " & CriteriaSql(oCriteria, columns, values)
+            Dim values As New List(Of Object)
+            Dim sWhere As String = CriteriaWhere(oCriteria, columns, values)
             Dim oList As New List(Of HospitalDto)
             For Each dr As DataRow In DataAccess.GetDataTable("SELECT HO_CODE, HOC_DESC FROM HOSPITAL" & sWhere & " ORDER BY HO_CODE", values.ToArray()).Rows
                 oList.Add(New HospitalDto With {.HospitalCode = dr("HO_CODE") & "", .HospitalName = dr("HOC_DESC") & ""})

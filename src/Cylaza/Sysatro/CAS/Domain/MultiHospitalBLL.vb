@@ -20,9 +20,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim sSql As String = "SELECT MH_CODE AS ""MH_Code"", MHC_DESC AS ""MultiHospitalName"", MHC_ALIAS AS ""MultiHospitalAlias"", " &
                 "MHC_ADDRESS1 AS ""MultiAddress1"", MHC_ADDRESS2 AS ""MultiAddress2"", MHC_ADDRESS3 AS ""MultiAddress3"", MHC_ADDRESS4 AS ""MultiAddress4"", " &
                 "MHC_PHONE AS ""MultiPhone"", MHC_EMAIL AS ""MultiEmail"", MHC_WEB AS ""MultiWeb"" FROM MULTIHOSPITAL"
-            If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
-                sSql &= " WHERE " & HospitalBLL.CriteriaSql(oCriteria, columns, values)
-            End If
+            sSql &= HospitalBLL.CriteriaWhere(oCriteria, columns, values)
             Return DataAccess.GetDataTable(sSql & " ORDER BY MH_CODE", values.ToArray)
         End Function
 

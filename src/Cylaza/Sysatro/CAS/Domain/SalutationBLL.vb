@@ -21,9 +21,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 {"SaCode", "SA_CODE"}, {"SaName", "SAC_DESC"}, {"SaAlias", "SAC_ALIAS"}, {"Active", "COALESCE(SAC_ACTIVE, 'Y')"}}
             Dim values As New List(Of Object)
             Dim sSql As String = "SELECT SA_CODE AS ""SaCode"", SAC_DESC AS ""SaName"", SAC_DESC AS ""SaDesc"", SAC_ALIAS AS ""SaAlias"" FROM SALUTATION"
-            If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
-                sSql &= " WHERE " & HospitalBLL.CriteriaSql(oCriteria, columns, values)
-            End If
+            sSql &= HospitalBLL.CriteriaWhere(oCriteria, columns, values)
             Return DataAccess.GetDataTable(sSql & " ORDER BY SA_CODE", values.ToArray)
         End Function
 

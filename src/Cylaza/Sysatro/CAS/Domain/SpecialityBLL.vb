@@ -17,9 +17,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 {"SpCode", "SP_CODE"}, {"SpName", "SPC_DESC"}, {"SpShortName", "SPC_ALIAS"}, {"Active", "COALESCE(SPC_ACTIVE, 'Y')"}}
             Dim values As New List(Of Object)
             Dim sSql As String = "SELECT SP_CODE AS ""SpCode"", SPC_DESC AS ""SpName"", SPC_ALIAS AS ""SpShortName"" FROM SPECIALITY"
-            If oCriteria IsNot Nothing AndAlso oCriteria.Conditions.Count > 0 Then
-                sSql &= " WHERE " & HospitalBLL.CriteriaSql(oCriteria, columns, values)
-            End If
+            sSql &= HospitalBLL.CriteriaWhere(oCriteria, columns, values)
             Return DataAccess.GetDataTable(sSql & " ORDER BY SP_CODE", values.ToArray)
         End Function
 
