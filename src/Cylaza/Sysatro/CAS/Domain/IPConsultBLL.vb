@@ -34,6 +34,17 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                           .InsuranceNo = dr("INS_SLNO") & "", .CurrentDateTime = Now}
         End Function
 
+        ''' <summary>
+        ''' The consultation GetIPConsultation gives for oConsult, with sText and the user written
+        ''' into its column sColumn (IPC_OTHRADVICE, IPC_OTHRDIAGNOSIS or IPC_OTHRINVESTIGATION);
+        ''' nothing is written when it has no key (the admission is not the patient's).
+        ''' </summary>
+        Friend Shared Function SaveOtherText(ByVal oConsult As IPConsultDto, ByVal sColumn As String, ByVal sText As String) As IPConsultDto
+            Dim oFound As IPConsultDto = New IPConsultBLL().GetIPConsultation(oConsult.VisitSlNo, oConsult.PatientNo, oConsult.DoctorCode, Date.MinValue, oConsult.CVSlno, oConsult.TRSlno)
+            If oFound.OpnKey > 0 Then DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET " & sColumn & " = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, sText, oConsult.UserCode)
+            Return oFound
+        End Function
+
         ''' <summary>The admission of an IP number with its bed, scheme and insurance.</summary>
         Public Function Get_IPAdmissDetails(ByVal sIpNo As String) As DataTable
             Return DataAccess.GetDataTable("SELECT I.IP_NO AS ""IP_NO"", I.PT_NO AS ""PT_NO"", I.IPD_DATE AS ""IPD_DATE"", I.BD_CODE AS ""BD_CODE"", B.BDC_NO AS ""BEDNO"", " &

@@ -76,9 +76,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function Save(ByVal lstItems As List(Of IpInvestigationDTO), ByVal oConsult As IPConsultDto, ByVal bRequest As Boolean, ByVal sMode As String, ByVal sFrom As String,
                              ByVal iFlag As Integer, ByVal oExtra As Object) As Boolean
-            Dim oFound As IPConsultDto = New IPConsultBLL().GetIPConsultation(oConsult.VisitSlNo, oConsult.PatientNo, oConsult.DoctorCode, Date.MinValue, oConsult.CVSlno, oConsult.TRSlno)
+            Dim oFound As IPConsultDto = IPConsultBLL.SaveOtherText(oConsult, "IPC_OTHRINVESTIGATION", oConsult.IPOthrInvestigation)
             If oFound.OpnKey <= 0 Then Return False
-            DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET IPC_OTHRINVESTIGATION = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, oConsult.IPOthrInvestigation, oConsult.UserCode)
             For Each oItem As IpInvestigationDTO In lstItems
                 Dim iPrSlNo As Integer = Val(oItem.PRSlno & "")
                 If oItem.Removed Then

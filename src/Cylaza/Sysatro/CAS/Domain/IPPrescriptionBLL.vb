@@ -73,9 +73,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         Friend Shared Function SaveMedicines(ByVal oPresc As IPPrescriptionDto, ByVal oConsult As IPConsultDto, ByVal oDsSlNo As Object) As Boolean
-            Dim oFound As IPConsultDto = New IPConsultBLL().GetIPConsultation(oConsult.VisitSlNo, oConsult.PatientNo, oConsult.DoctorCode, Date.MinValue, oConsult.CVSlno, oConsult.TRSlno)
+            Dim oFound As IPConsultDto = IPConsultBLL.SaveOtherText(oConsult, "IPC_OTHRADVICE", oConsult.IPOthrAdvice)
             If oFound.OpnKey <= 0 Then Return False
-            DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET IPC_OTHRADVICE = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, oConsult.IPOthrAdvice, oConsult.UserCode)
             For Each oMed As IPPrescMedDto In oPresc.MedicineList
                 Dim iSlNo As Integer = CInt(oMed.SerialNo)
                 Dim bExists As Boolean = oMed.Edited AndAlso iSlNo > 0 AndAlso DataAccess.ExecuteScalar("SELECT COUNT(*) FROM IPPRESCMED WHERE IMD_SLNO = @p0 AND OPN_KEY = @p1", iSlNo, oFound.OpnKey) > 0

@@ -26,9 +26,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' text goes on the consultation. The dropped list is deleted too.
         ''' </summary>
         Public Function Save(ByVal lstDiagnosis As List(Of DiagnosisDto), ByVal oConsult As IPConsultDto, ByVal lstDropped As List(Of DiagnosisDto)) As Boolean
-            Dim oFound As IPConsultDto = New IPConsultBLL().GetIPConsultation(oConsult.VisitSlNo, oConsult.PatientNo, oConsult.DoctorCode, Date.MinValue, oConsult.CVSlno, oConsult.TRSlno)
+            Dim oFound As IPConsultDto = IPConsultBLL.SaveOtherText(oConsult, "IPC_OTHRDIAGNOSIS", oConsult.IPOthrDiagnosis)
             If oFound.OpnKey <= 0 Then Return False
-            DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET IPC_OTHRDIAGNOSIS = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, oConsult.IPOthrDiagnosis, oConsult.UserCode)
             For Each oDiag As DiagnosisDto In If(lstDropped, New List(Of DiagnosisDto))
                 DataAccess.ExecuteNonQuery("DELETE FROM IPDIAGNOSIS WHERE OPN_KEY = @p0 AND IC_CODE = @p1 AND ICC_VERSION = @p2", oFound.OpnKey, oDiag.ICD_Code, oDiag.ICD_Version & "")
             Next
