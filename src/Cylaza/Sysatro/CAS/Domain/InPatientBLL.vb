@@ -47,9 +47,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            sIpNo & "", sInsSlNo & "")
         End Function
 
-        ''' <summary>The bed of the admission.</summary>
+        ''' <summary>The bed of the admission (BedCode, MHCODE ...), as EMRAppBLL.GetPatientBedInfoById gives it.</summary>
         Public Function GetPatientBedInfoById(ByVal sIpNo As String, ByVal sMode As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT I.BD_CODE AS ""BedCode"", I.MH_CODE AS ""MHCODE"" FROM IPADMISSION I WHERE I.IP_NO = @p0", sIpNo & "")
+            Return New EMRAppBLL().GetPatientBedInfoById(sIpNo)
         End Function
 
         ''' <summary>
