@@ -76,9 +76,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function Save(ByVal lstItems As List(Of IpInvestigationDTO), ByVal oConsult As IPConsultDto, ByVal bRequest As Boolean, ByVal sMode As String, ByVal sFrom As String,
                              ByVal iFlag As Integer, ByVal oExtra As Object) As Boolean
-            Dim oFound As IPConsultDto = New IPConsultBLL().GetIPConsultation(oConsult.VisitSlNo, oConsult.PatientNo, oConsult.DoctorCode, Date.MinValue, oConsult.CVSlno, oConsult.TRSlno)
+            Dim oFound As IPConsultDto = IPConsultBLL.SaveOtherText(oConsult, "IPC_OTHRINVESTIGATION", oConsult.IPOthrInvestigation)
             If oFound.OpnKey <= 0 Then Return False
-            DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET IPC_OTHRINVESTIGATION = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, oConsult.IPOthrInvestigation, oConsult.UserCode)
             For Each oItem As IpInvestigationDTO In lstItems
                 Dim iPrSlNo As Integer = Val(oItem.PRSlno & "")
                 If oItem.Removed Then
@@ -86,8 +85,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                     Continue For
                 End If
                 Dim oCheck As RadChecklist = If(oItem.RadChecklist IsNot Nothing AndAlso oItem.RadChecklist.Count > 0, oItem.RadChecklist(0), New RadChecklist)
-                Dim oFuture As Object = If(oItem.FutureReqDate = Date.MinValue, Nothing, CObj(oItem.FutureReqDate))
-                Dim oRequested As Object = If(oItem.Requesteddate = Date.MinValue, Nothing, CObj(oItem.Requesteddate))
+                Dim oFuture As Object = DateOrNull(oItem.FutureReqDate)
+                Dim oRequested As Object = DateOrNull(oItem.Requesteddate)
                 Dim values As Object() = {oFound.OpnKey, oConsult.VisitSlNo, oItem.ProcedureCode, oItem.ProcedureName, oItem.Remarks, oItem.OutletCode, oItem.Rate, oItem.ApprovalReq,
                                           oItem.InsuranceSlno, oItem.Schemecode, oConsult.BedCode, oItem.InsuranceCoverd, oItem.DocRateEdited, oItem.UserCode, oItem.Serialno,
                                           oItem.CVSlno, oItem.TRSlno, oFuture, oRequested, oItem.ProcdPriority, oCheck.Plain, oCheck.IVContrast, oCheck.RectalContrast,
