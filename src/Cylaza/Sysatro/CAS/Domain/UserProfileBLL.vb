@@ -10,7 +10,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Public Class UserProfileBLL
 
         Private Shared Function EncriptPass(ByVal sPass As String) As String
-            Return New String(sPass.Trim.Select(Function(c) ChrW(AscW(c) + 10)).ToArray())
+            Return New Global.Cylaza.Sysatro.RestAPI.ClassDbFunctions().EncriptPass(sPass)
         End Function
 
         ''' <summary>
