@@ -40,6 +40,11 @@ Public Module Api
         Return JToken.Parse(text)
     End Function
 
+    ''' <summary>The error code of a REST answer (errorinfo.code).</summary>
+    Public Function Code(answer As JToken) As Integer
+        Return answer("errorinfo")("code").Value(Of Integer)
+    End Function
+
     ''' <summary>The mails the SMTP stand-in took for the address (each as received, its envelope
     ''' first), from its folder CYLAZA_MAIL_DIR, which scripts/test.sh passes.</summary>
     Public Function MailsTo(address As String) As String()

@@ -58,10 +58,6 @@ Partial Public Class EmrAPITests
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
     End Sub
 
-    Friend Shared Function Code(answer As JToken) As Integer
-        Return answer("errorinfo")("code").Value(Of Integer)
-    End Function
-
     ''' <summary>A dictionary, not an anonymous type: the test assembly gives anonymous types of the same names one spelling.</summary>
     Friend Shared Function Paged(w As World, Optional search As String = "") As Object
         Return New Dictionary(Of String, Object) From {{"hospitalCode", w.H}, {"listCount", 10}, {"pageIndex", 1}, {"searchTerm", search}}

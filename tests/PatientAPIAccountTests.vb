@@ -5,10 +5,6 @@
 <Collection("PatientAPI")>
 Public Class PatientAPIAccountTests
 
-    Private Shared Function Code(answer As JToken) As Integer
-        Return answer("errorinfo")("code").Value(Of Integer)
-    End Function
-
     <Fact>
     Public Sub UserSignUpMakesAnInactiveUserAndRefusesATakenName()
         EnsureApp()

@@ -5,10 +5,6 @@
 <Collection("PatientAPI")>
 Public Class PatientAPIBookingTests
 
-    Private Shared Function Code(answer As JToken) As Integer
-        Return answer("errorinfo")("code").Value(Of Integer)
-    End Function
-
     ''' <summary>A hospital with two doctors and a user who is its patient: the headers of his calls.</summary>
     Private Shared Function Setup(ByRef hospital As String, ByRef d1 As String, ByRef d2 As String, Optional ByRef pt As String = Nothing) As Dictionary(Of String, String)
         hospital = MakeHospital(d1, d2)

@@ -5,10 +5,6 @@
 <Collection("PatientAPI")>
 Public Class PatientAPIRecordTests
 
-    Private Shared Function Code(answer As JToken) As Integer
-        Return answer("errorinfo")("code").Value(Of Integer)
-    End Function
-
     ''' <summary>A hospital, a patient with two visits (to each doctor) five and two days ago, a
     ''' lab bill of each visit with a haemoglobin result and a radiology bill of the second, and a
     ''' user who is the patient: the headers of his calls.</summary>
