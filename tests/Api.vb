@@ -45,6 +45,21 @@ Public Module Api
         Return answer("errorinfo")("code").Value(Of Integer)
     End Function
 
+    ''' <summary>Calls a web method of the .asmx at path by SOAP, its parameters as name, value,
+    ''' name, value ...: the answer's text.</summary>
+    Public Function SoapText(path As String, method As String, ParamArray parameters As String()) As String
+        Dim body As New Text.StringBuilder
+        For i = 0 To parameters.Length - 1 Step 2
+            body.Append($"<{parameters(i)}>{Security.SecurityElement.Escape(parameters(i + 1))}</{parameters(i)}>")
+        Next
+        Dim envelope = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
+                       $"<{method} xmlns=""http://tempuri.org/"">{body}</{method}></soap:Body></soap:Envelope>"
+        Dim response = Send("POST", path, envelope, New With {.SOAPAction = $"""http://tempuri.org/{method}"""})
+        Dim text = response.Content.ReadAsStringAsync().Result
+        Assert.True(response.IsSuccessStatusCode, text)
+        Return text
+    End Function
+
     ''' <summary>The mails the SMTP stand-in took for the address (each as received, its envelope
     ''' first), from its folder CYLAZA_MAIL_DIR, which scripts/test.sh passes.</summary>
     Public Function MailsTo(address As String) As String()

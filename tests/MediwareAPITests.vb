@@ -100,12 +100,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub TheWebMethodsAnswerSoapToo()
         Dim s As New MediwareSite
-        Dim envelope = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
-                       "<GetSalutationDetails xmlns=""http://tempuri.org/""><AuthorizationID>" & s.Token & "</AuthorizationID><UserName>" & s.User & "</UserName>" &
-                       "</GetSalutationDetails></soap:Body></soap:Envelope>"
-        Dim response = Send("POST", "/MediwareAPI.asmx", envelope, New With {.SOAPAction = """http://tempuri.org/GetSalutationDetails"""})
-        Dim answer = response.Content.ReadAsStringAsync().Result
-        Assert.True(response.IsSuccessStatusCode, answer)
+        Dim answer = SoapText("/MediwareAPI.asmx", "GetSalutationDetails", "AuthorizationID", s.Token, "UserName", s.User)
         Assert.Contains("<Success>true</Success>", answer)
         Assert.Contains("<SalutationCode>MR</SalutationCode>", answer)
     End Sub

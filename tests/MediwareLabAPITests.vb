@@ -5,16 +5,7 @@ Public Class MediwareLabAPITests
 
     ''' <summary>Calls a web method with its parameters in order; the items of its result.</summary>
     Private Shared Function Soap(method As String, ParamArray parameters As String()) As List(Of XElement)
-        Dim body As New Text.StringBuilder
-        For i = 0 To parameters.Length - 1 Step 2
-            body.Append($"<{parameters(i)}>{Security.SecurityElement.Escape(parameters(i + 1))}</{parameters(i)}>")
-        Next
-        Dim envelope = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
-                       $"<{method} xmlns=""http://tempuri.org/"">{body}</{method}></soap:Body></soap:Envelope>"
-        Dim response = Send("POST", "/MediwareLabAPI.asmx", envelope, New With {.SOAPAction = $"""http://tempuri.org/{method}"""})
-        Dim text = response.Content.ReadAsStringAsync().Result
-        Assert.True(response.IsSuccessStatusCode, text)
-        Dim result = XDocument.Parse(text).Descendants().First(Function(e) e.Name.LocalName = method & "Result")
+        Dim result = XDocument.Parse(SoapText("/MediwareLabAPI.asmx", method, parameters)).Descendants().First(Function(e) e.Name.LocalName = method & "Result")
         Return If(result.Elements().Any(Function(e) e.Name.LocalName = "Success"), New List(Of XElement) From {result}, result.Elements().ToList())
     End Function
 

@@ -6,12 +6,7 @@
 Public Class ServicesTests
 
     Private Shared Function CheckUserAvailable(authenticationId As String) As String
-        Dim envelope = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
-                       "<CheckUserAvailable xmlns=""http://tempuri.org/""><sAuthenticationId>" & authenticationId & "</sAuthenticationId><sUserName>ADMIN</sUserName>" &
-                       "<bSuccess>false</bSuccess><Ermsg></Ermsg></CheckUserAvailable></soap:Body></soap:Envelope>"
-        Dim response = Send("POST", "/Services.asmx", envelope, New With {.SOAPAction = """http://tempuri.org/CheckUserAvailable"""})
-        Assert.True(response.IsSuccessStatusCode)
-        Return response.Content.ReadAsStringAsync().Result
+        Return SoapText("/Services.asmx", "CheckUserAvailable", "sAuthenticationId", authenticationId, "sUserName", "ADMIN", "bSuccess", "false", "Ermsg", "")
     End Function
 
     <Fact>
