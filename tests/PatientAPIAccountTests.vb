@@ -98,17 +98,15 @@ Public Class PatientAPIAccountTests
 
     <Fact>
     Public Sub GetUserProfileListsTheMembers()
-        Dim token = "", h1 = "", h2 = ""
-        Dim hospital = MakeHospital(h1, h2)
-        Dim pt = MakePatient("1", "John Doe")
-        Dim userId = NewUser(token, pt)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Call1("user/add_member", New With {.action = "add_member", .name = "Baby Doe", .MRDNumber = "", .gender = "M", .email = "baby@example.com", .mobNo = NewMobile(), .dateOfBirth = "2020/01/01",
-                                            .address1 = "1 Main", .address2 = "", .address3 = "", .address4 = "", .pinCode = "", .saCode = "MR", .memberId = ""}, Headers(userId, token))
-        Dim answer = Call1("user/my_profile", Nothing, Headers(userId, token))
+                                            .address1 = "1 Main", .address2 = "", .address3 = "", .address4 = "", .pinCode = "", .saCode = "MR", .memberId = ""}, h)
+        Dim answer = Call1("user/my_profile", Nothing, h)
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
         Assert.Equal(pt, answer("data")("userProfile")("MRDNumber").ToString())
         Assert.Equal(2, answer("data")("memberList").Count())
-        Assert.Equal(101, Code(Call1("user/my_profile", Nothing, Headers(userId, "WRONG"))))
+        Assert.Equal(101, Code(Call1("user/my_profile", Nothing, Headers(h("userId"), "WRONG"))))
     End Sub
 
     <Fact>

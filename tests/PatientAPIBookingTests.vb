@@ -5,15 +5,6 @@
 <Collection("PatientAPI")>
 Public Class PatientAPIBookingTests
 
-    ''' <summary>A hospital with two doctors and a user who is its patient: the headers of his calls.</summary>
-    Private Shared Function Setup(ByRef hospital As String, ByRef d1 As String, ByRef d2 As String, Optional ByRef pt As String = Nothing) As Dictionary(Of String, String)
-        hospital = MakeHospital(d1, d2)
-        pt = MakePatient("1", "John Doe")
-        Dim token = ""
-        Dim userId = NewUser(token, pt)
-        Return Headers(userId, token)
-    End Function
-
     ''' <summary>Books (blocks, then confirms) a token of the doctor tomorrow: the booking id.</summary>
     Private Shared Function Book(h As Dictionary(Of String, String), hospital As String, doctor As String) As String
         SetMode("Token")
@@ -31,7 +22,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetHospitalListHasTheDoctorsHospitals()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("booking/hospital_list", New With {.doctorCode = d1, .departmentCode = "", .pageNo = "1", .sort = "asc"}, h)
         Assert.Equal(hospital, answer("data")("hospitalList")(0)("hospitalCode").ToString())
         Assert.Equal(102, Code(Call1("booking/hospital_list", New With {.doctorCode = d1}, h)))
@@ -40,7 +31,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDepartmentListListsTheDepartmentsOfEveryGroup()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         ' The operation passes "N" as GetDepartmentListForAPI's department group: no group.
         Sql("UPDATE DEPARTMENT SET DPC_GROUP = 'CHAT' WHERE DP_CODE = @p0", hospital & "GM")
         Dim answer = Call1("booking/department_list", New With {.hospitalCode = hospital, .doctorCode = "", .pageNo = "1", .sort = "asc"}, h)
@@ -50,7 +41,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorListHasTheHospitalsTwoDoctors()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("booking/doctor_list", New With {.hospitalCode = hospital, .departmentCode = "", .pageNo = "1", .sort = "asc"}, h)
         Assert.Equal({d1, d2}, answer("data")("doctorList").Select(Function(d) d("doctorCode").ToString()).ToArray())
         Assert.Equal("Miss", answer("data")("doctorList")(0)("doctorSalutation").ToString())
@@ -59,7 +50,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub SearchFindsDoctorsByName()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("booking/search", New With {.sort = "asc", .context = "all", .query = "asha", .departmentCode = "", .doctorCode = "", .hospitalCode = hospital}, h)
         Assert.Contains(answer("data")("doctorList"), Function(d) d("doctorCode").ToString() = d1)
         Assert.DoesNotContain(answer("data")("doctorList"), Function(d) d("doctorCode").ToString() = d2)
@@ -68,7 +59,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorProfileGivesTheDoctorAtTheHospital()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("doctor/profile", New With {.hospitalCode = hospital, .doctorCode = d1}, h)
         Assert.Equal("Asha Rao", answer("data")("doctorName").ToString())
         Assert.Equal("General Medicine", answer("data")("departmentName").ToString())
@@ -88,7 +79,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorLeaveListTellsWhoIsOnLeave()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim day = Date.Today.AddDays(3)
         Sql("INSERT INTO DOCTORLEAVE (DO_CODE, MH_CODE, CS_CODE, DLD_DATE, DLC_REASON) SELECT DO_CODE, MH_CODE, CS_CODE, @p1, 'Conference' FROM DOCTORSESSION WHERE DO_CODE = @p0", d2, day)
         Dim answer = Call1("patient/doctorLeaveList", New With {.HospitalCode = hospital, .LeaveDate = day.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture), .listCount = 10, .pageIndex = 1}, h)
@@ -100,7 +91,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorTimeSlotsListsTheScheduleSlots()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         SetMode("Session_View")
         Dim answer = Call1("doctor/time_slots", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Assert.True(answer("data")("bookingAvailable").Value(Of Boolean), answer.ToString())
@@ -110,7 +101,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorTokensGivesTheSessionsFreeTokens()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         SetMode("Token_View")
         Dim answer = Call1("doctor/tokens", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Assert.Equal("10", answer("data")("tokenList")(0)("availableTokenCount").ToString())
@@ -119,7 +110,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorTokenTimeslotsGivesEachTokenItsTime()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         SetMode("TokenNumber")
         Dim answer = Call1("doctor/token_time_list", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Dim tokens = answer("data")("tokenList")
@@ -131,7 +122,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub CreateblockedappointmentHoldsTheTokenUntilConfirmed()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         SetMode("Token")
         Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", d1).ToString()
         Dim answer = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1",
@@ -144,7 +135,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub ConfirmAppointmentMakesTheBlockedOneAnAppointment()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Assert.Equal("N", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
     End Sub
@@ -152,7 +143,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub AppointmentHistoryListsTheUpcomingAppointments()
         Dim hospital = "", d1 = "", d2 = "", pt As String = Nothing
-        Dim h = Setup(hospital, d1, d2, pt)
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim id = Book(h, hospital, d1)
         Dim answer = Call1("booking/appointment_history", New With {.memberId = "1", .type = "upcoming", .startDate = "", .hospitalCode = "", .doctorCode = "", .showCancelled = "N"}, h)
         Dim item = answer("data")("appointmentTokenList")(0)
@@ -164,7 +155,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub CancelAppointmentCancelsOnce()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Assert.True(Call1("booking/cancel_appointment", New With {.bookingId = id, .hospitalCode = hospital}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
@@ -175,7 +166,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub AppointmentMarkArrivalSavesTheVisit()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Dim answer = Call1("booking/mark_arrival", New With {.hospitalCode = hospital, .bookingId = id, .memberId = "1", .doctorCode = d1}, h)
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
@@ -186,7 +177,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub RecentDoctorListHasTheBookedDoctor()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Book(h, hospital, d2)
         Dim answer = Call1("booking/recent_doctor_list", Nothing, h)
         Assert.Equal(d2, answer("data")("recentDoctorList")(0)("doctorCode").ToString())
@@ -195,7 +186,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetNextCallingTokenAnswersForTheBooking()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Assert.True(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, h)("success").Value(Of Boolean))
         Assert.False(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, Headers(h("userId"), "WRONG"))("success").Value(Of Boolean))

@@ -9,10 +9,7 @@ Public Class PatientAPIRecordTests
     ''' lab bill of each visit with a haemoglobin result and a radiology bill of the second, and a
     ''' user who is the patient: the headers of his calls.</summary>
     Private Shared Function Setup(ByRef hospital As String, ByRef d1 As String, ByRef d2 As String, ByRef pt As String, ByRef visits As String()) As Dictionary(Of String, String)
-        hospital = MakeHospital(d1, d2)
-        pt = MakePatient("1", "John Doe")
-        Dim token = ""
-        Dim userId = NewUser(token, pt)
+        Dim h = PatientUser(hospital, d1, d2, pt)
         visits = {Unique("V"), Unique("V")}
         Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE, PDC_STATUS, PDC_DEDCONS) VALUES ('HB', 'Haemoglobin', 'HB', 'HAEM', 'A', 'N'), ('CBC', 'Complete blood count', 'CBC', 'HAEM', 'A', 'N'), ('XR', 'Chest X-ray', 'XR', 'RAD', 'A', 'N') ON CONFLICT DO NOTHING")
         For i = 0 To 1
@@ -28,7 +25,7 @@ Public Class PatientAPIRecordTests
             pt & "R", hospital, pt, d2, visits(1))
         Sql("INSERT INTO LABRESULT (BMC_SLNO, PD_CODE, TSC_RESULT, TSD_DATE, BMC_CNT) VALUES (@p0, 'XR', 'Normal', now(), '001')", pt & "R")
         Sql("INSERT INTO RADIOLOGYIMAGE VALUES (@p0, 'XR', 'SC-1'), (@p0, 'XR', 'SC-2')", pt & "R")
-        Return Headers(userId, token)
+        Return h
     End Function
 
     <Fact>

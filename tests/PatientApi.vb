@@ -72,6 +72,15 @@ Public Module PatientApi
         Return h
     End Function
 
+    ''' <summary>A hospital with two doctors and a user who is its patient: the headers of his calls.</summary>
+    Public Function PatientUser(ByRef hospital As String, ByRef d1 As String, ByRef d2 As String, Optional ByRef pt As String = Nothing) As Dictionary(Of String, String)
+        hospital = MakeHospital(d1, d2)
+        pt = MakePatient("1", "John Doe")
+        Dim token = ""
+        Dim userId = NewUser(token, pt)
+        Return Headers(userId, token)
+    End Function
+
     ''' <summary>A patient of the hospital with the mobile number; his number.</summary>
     Public Function MakePatient(mobile As String, name As String, Optional dob As String = "1980-05-06") As String
         Dim pt = Unique("P")
