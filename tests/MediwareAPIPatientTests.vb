@@ -26,7 +26,7 @@ Public Class MediwareAPIPatientTests
         Sql("INSERT INTO BILLMAST (BL_SLNO, MH_CODE, BLD_DATE, BLC_TYPE, PT_NO, BLC_BILLNO, DO_CODE) VALUES (@p0, @p1, now(), 'LB', @p2, @p0, @p3), (@p0 || 'R', @p1, now(), 'RD', @p2, @p0 || 'R', @p3)",
             bill, s.Hospital, s.Patient, s.TokenDoctor)
         Sql("INSERT INTO LABRESULT (BMC_SLNO, PD_CODE, TSC_RESULT, TSD_DATE, LRC_NORMTYPE, TSN_RESULT, LRN_FROMNORM, LRN_TONORM, LRC_PANIC) VALUES (@p0, 'HB', '5.1', now(), 'N', 5.1, 12, 16, 'Y')", bill)
-        Sql("INSERT INTO RADIOLOGYRESULT VALUES (@p0 || 'R', '1', 'XR', 'Normal', now())", bill)
+        Sql("INSERT INTO RADIOLOGYRESULT VALUES (@p0 || 'R', '1', 'XR', 'Normal')", bill)
         Return bill
     End Function
 
