@@ -60,6 +60,11 @@ Public Module Api
         Return text
     End Function
 
+    ''' <summary>Sets the hospitals' setting (the HOSPITALSETTINGS row of the name).</summary>
+    Public Sub Setting(name As String, value As String)
+        Sql("INSERT INTO HOSPITALSETTINGS VALUES (@p0, @p1) ON CONFLICT (HS_NAME) DO UPDATE SET HS_VALUE = @p1", name, value)
+    End Sub
+
     ''' <summary>The mails the SMTP stand-in took for the address (each as received, its envelope
     ''' first), from its folder CYLAZA_MAIL_DIR, which scripts/test.sh passes.</summary>
     Public Function MailsTo(address As String) As String()

@@ -42,10 +42,6 @@ Public Class ChatbotAPITests
         Return s
     End Function
 
-    Private Shared Sub Setting(name As String, value As String)
-        Sql("INSERT INTO HOSPITALSETTINGS VALUES (@p0, @p1) ON CONFLICT (HS_NAME) DO UPDATE SET HS_VALUE = @p1", name, value)
-    End Sub
-
     Private Shared Function Post(s As Site, path As String, body As Object) As JToken
         Return Json("POST", Url & path, body, New With {.app_token = s.Token, .userToken = s.User})
     End Function

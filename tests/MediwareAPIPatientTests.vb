@@ -92,7 +92,7 @@ Public Class MediwareAPIPatientTests
     <Fact>
     Public Sub GetPatientLatestInfoGathersVisitAppointmentsAndResults()
         Dim s As New MediwareSite
-        MediwareSite.Mode("Token")
+        Setting("AppointmentMode", "Token")
         Visit(s, s.TokenDoctor, Date.Today.AddDays(-1))
         Booking(s, Date.Today.AddDays(1), 8)
         Bills(s)

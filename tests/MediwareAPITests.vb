@@ -57,10 +57,6 @@ Public Class MediwareSite
         Return Json("POST", "/MediwareAPI.asmx/" & method, body)("d")
     End Function
 
-    Public Shared Sub Mode(value As String)
-        Sql("INSERT INTO HOSPITALSETTINGS VALUES ('AppointmentMode', @p0) ON CONFLICT (HS_NAME) DO UPDATE SET HS_VALUE = @p0", value)
-    End Sub
-
     Public Shared Function Dmy(d As Date) As String
         Return d.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
     End Function
@@ -149,7 +145,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub GetAppAvailabilityInTimeModeGivesTheFreeSlots()
         Dim s As New MediwareSite
-        MediwareSite.Mode("AppontmentByTime")
+        Setting("AppointmentMode", "AppontmentByTime")
         Dim d = s.Call("GetAppAvailability", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TimeDoctor))
         Assert.True(d("Success").Value(Of Boolean), d.ToString())
         Assert.Equal("09:00 AM,09:15 AM,09:30 AM,09:45 AM,10:00 AM", d("TokenList").Single()("TimeSlots").ToString())
@@ -159,7 +155,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub TimeSlotsTakenByABookingOrABlockAreLeftOut()
         Dim s As New MediwareSite
-        MediwareSite.Mode("AppontmentByTime")
+        Setting("AppointmentMode", "AppontmentByTime")
         Dim day = Date.Today.AddDays(1)
         Sql("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_DOCTORCODE, APBK_LOCALHOSPITALCODE, APBK_APPFROM, APBK_APPTO, APBK_APPCANCEL) VALUES (@p0, @p1, @p2, @p0 + time '09:15', @p0 + time '09:15', 'N')",
             day, s.TimeDoctor, s.Hospital)
@@ -172,7 +168,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub AHolidayGivesTheNextDayAndLeaveEndsTheScan()
         Dim s As New MediwareSite
-        MediwareSite.Mode("AppontmentByTime")
+        Setting("AppointmentMode", "AppontmentByTime")
         Sql("INSERT INTO HOLIDAY VALUES (@p0, @p1, 'Festival')", s.Hospital, Date.Today.AddDays(1))
         Dim d = s.Call("GetAppAvailability", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TimeDoctor))
         Assert.True(d("Success").Value(Of Boolean))
@@ -186,7 +182,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub GetAppAvailabilityInTokenModeCountsTheInternetTokensLeft()
         Dim s As New MediwareSite
-        MediwareSite.Mode("Token")
+        Setting("AppointmentMode", "Token")
         Sql("INSERT INTO APPBLOCK (MH_CODE, AB_DOCTORCODE, AB_SESSIONCODE, AB_DATE, APN_FROMTOKEN, APN_TOTOKEN) VALUES (@p0, @p1, @p2, @p3, 1, 15)",
             s.Hospital, s.TokenDoctor, s.Morning, Date.Today.AddDays(1))
         Dim d = s.Call("GetAppAvailability", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor))
@@ -197,7 +193,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub GetAppAvailabilityWithFeeScansToTheNextDayAndPricesANewPatient()
         Dim s As New MediwareSite
-        MediwareSite.Mode("Token")
+        Setting("AppointmentMode", "Token")
         Sql("INSERT INTO HOLIDAY VALUES (@p0, @p1, 'Festival')", s.Hospital, Date.Today.AddDays(1))
         Dim d = s.Call("GetAppAvailabilityWithFee", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "PatientID", "", "DoctorCode",
             s.TokenDoctor))
@@ -213,7 +209,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub CreateAppointmentBooksTheSlotOfARegisteredPatient()
         Dim s As New MediwareSite
-        MediwareSite.Mode("AppontmentByTime")
+        Setting("AppointmentMode", "AppontmentByTime")
         Dim d = s.Call("CreateAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TimeDoctor, "SessionCode",
             "", "PatientID", s.Patient, "SlotTime", "09:30 AM", "Token", "3", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno", ""))
         Assert.True(d("Success").Value(Of Boolean), d.ToString())
@@ -227,7 +223,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub ABookingIsBlockedConfirmedWithPaymentCancelledAndListed()
         Dim s As New MediwareSite
-        MediwareSite.Mode("Token")
+        Setting("AppointmentMode", "Token")
         Dim blocked = s.Call("CreateBlockedAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor,
             "SessionCode", s.Morning, "PatientID", s.Patient, "SlotTime", "", "Token", "", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno", ""))
         Assert.Equal("Appointment Blocked successfully.", blocked("ReturnMessage").ToString())
@@ -259,7 +255,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub AFailedPaymentLeavesTheBookingBlocked()
         Dim s As New MediwareSite
-        MediwareSite.Mode("Token")
+        Setting("AppointmentMode", "Token")
         Dim blocked = s.Call("CreateBlockedAppointmentNew", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode",
             s.TokenDoctor, "SessionCode", s.Evening, "PatientID", s.Patient, "SlotTime", "", "Token", "", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno",
             "", "PatientMobile", "9111111111", "PatientEmail", "NEW@EXAMPLE.ORG"))
@@ -274,7 +270,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub UpdateAppointmentWithFeeChecksTheAmountAndWritesEachFee()
         Dim s As New MediwareSite
-        MediwareSite.Mode("Token")
+        Setting("AppointmentMode", "Token")
         Dim slno = s.Call("CreateBlockedAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor,
             "SessionCode", s.Morning, "PatientID", s.Patient, "SlotTime", "", "Token", "", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno",
             ""))("AppointmentSerialNumber").ToString()
@@ -290,7 +286,7 @@ Public Class MediwareAPITests
     <Fact>
     Public Sub UpdateAppointmentWithFeeMailsTheSlipToThePortalUser()
         Dim s As New MediwareSite
-        MediwareSite.Mode("Token")
+        Setting("AppointmentMode", "Token")
         Dim email = Unique("u").ToLower() & "@example.com"
         Dim pun = Scalar("INSERT INTO PORTALUSER (PUC_NAME, PUC_EMAIL, PT_NO, PUN_ACTIVE) VALUES ('John Doe', @p0, @p1, 1) RETURNING PUN_SLNO", email, s.Patient).ToString()
         Dim blocked = s.Call("CreateBlockedAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor,

@@ -7,7 +7,7 @@ Public Class PatientAPIBookingTests
 
     ''' <summary>Books (blocks, then confirms) a token of the doctor tomorrow: the booking id.</summary>
     Private Shared Function Book(h As Dictionary(Of String, String), hospital As String, doctor As String) As String
-        SetMode("Token")
+        Setting("AppointmentMode", "Token")
         Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", doctor).ToString()
         Dim blocked = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = doctor, .appointmentDate = Tomorrow(), .memberId = "1",
                                                                        .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)
@@ -92,7 +92,7 @@ Public Class PatientAPIBookingTests
     Public Sub GetDoctorTimeSlotsListsTheScheduleSlots()
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = PatientUser(hospital, d1, d2)
-        SetMode("Session_View")
+        Setting("AppointmentMode", "Session_View")
         Dim answer = Call1("doctor/time_slots", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Assert.True(answer("data")("bookingAvailable").Value(Of Boolean), answer.ToString())
         Assert.True(answer("data")("timeSlotList").Count() > 2)
@@ -102,7 +102,7 @@ Public Class PatientAPIBookingTests
     Public Sub GetDoctorTokensGivesTheSessionsFreeTokens()
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = PatientUser(hospital, d1, d2)
-        SetMode("Token_View")
+        Setting("AppointmentMode", "Token_View")
         Dim answer = Call1("doctor/tokens", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Assert.Equal("10", answer("data")("tokenList")(0)("availableTokenCount").ToString())
     End Sub
@@ -111,7 +111,7 @@ Public Class PatientAPIBookingTests
     Public Sub GetDoctorTokenTimeslotsGivesEachTokenItsTime()
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = PatientUser(hospital, d1, d2)
-        SetMode("TokenNumber")
+        Setting("AppointmentMode", "TokenNumber")
         Dim answer = Call1("doctor/token_time_list", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Dim tokens = answer("data")("tokenList")
         Assert.Equal(10, tokens.Count())
@@ -123,7 +123,7 @@ Public Class PatientAPIBookingTests
     Public Sub CreateblockedappointmentHoldsTheTokenUntilConfirmed()
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = PatientUser(hospital, d1, d2)
-        SetMode("Token")
+        Setting("AppointmentMode", "Token")
         Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", d1).ToString()
         Dim answer = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1",
                                                                       .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)

@@ -31,12 +31,6 @@ Public Module PatientApi
                                                        End Function)
     End Function
 
-    ''' <summary>The hospitals' appointment mode (HOSPITALSETTINGS AppointmentMode).</summary>
-    Public Sub SetMode(mode As String)
-        Sql("DELETE FROM HOSPITALSETTINGS WHERE HS_NAME = 'AppointmentMode'")
-        Sql("INSERT INTO HOSPITALSETTINGS (HS_NAME, HS_VALUE) VALUES ('AppointmentMode', @p0)", mode)
-    End Sub
-
     ''' <summary>The request headers of the app for the user (memberId 1 unless given).</summary>
     Public Function Headers(Optional userId As String = "", Optional userToken As String = "", Optional memberId As String = "1", Optional appTok As String = AppToken) As Dictionary(Of String, String)
         Return New Dictionary(Of String, String) From {{"app-token", appTok}, {"userId", userId}, {"userToken", userToken}, {"memberId", memberId},
