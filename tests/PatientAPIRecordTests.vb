@@ -124,8 +124,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub GetNotificationsForApiListsTheMembersNotifications()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Sql("INSERT INTO NOTIFICATION (PT_NO, NOC_TITLE, NOC_ENTITYTYPE, NOC_ENTITYID, NOC_IMPORTANT) VALUES (@p0, 'Result', 'lab_result', 'B1', 'Y'), (@p0, 'Reminder', 'appointment', '1', 'N')", pt)
         Dim answer = Call1("patient/notifications", New With {.nextPageId = "0", .context = "all"}, h)
         Assert.Equal({"Reminder", "Result"}, answer("data")("notifications").Select(Function(n) n("title").ToString()).ToArray())
@@ -133,8 +133,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub UpdateNotificationsForApiMarksOneRead()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim id = Scalar("INSERT INTO NOTIFICATION (PT_NO, NOC_TITLE) VALUES (@p0, 'Result') RETURNING NON_SLNO", pt).ToString()
         Assert.True(Call1("patient/notification_action", New With {.action = "read", .notificationId = id, .memberId = "1", .entityId = ""}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT NOC_READ FROM NOTIFICATION WHERE NON_SLNO::text = @p0", id))
@@ -143,8 +143,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub NotificationCountForUnreadCountsTheUnreadOnes()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Sql("INSERT INTO NOTIFICATION (PT_NO, NOC_TITLE, NOC_ENTITYTYPE, NOC_READ) VALUES (@p0, 'a', 'lab_result', 'N'), (@p0, 'b', 'appointment', 'N'), (@p0, 'c', 'radiology', 'Y')", pt)
         Dim answer = Call1("user/home", Nothing, h)
         Assert.Equal("2", answer("data")("unreadNotificationCount").ToString())
@@ -246,8 +246,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub SubmitGeneralFeedbackSavesTheAnswers()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim form = MakeForm(Unique("GENERAL"))
         Dim answer = Call1("patient/submitGeneralFeedback", New With {.memberId = "1", .fbSlno = form.ToString(), .HoCode = hospital, .feedback = {New With {.groupId = "1",
                            .subGroupId = "1", .questionId = (form * 100 + 1).ToString(), .rating = "5", .comment = "great", .actionRequired = "false"}}}, h)
@@ -262,8 +262,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub GetPackageListListsTheHospitalsPackages()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         MakePackages(hospital)
         Dim answer = Call1("patient/packageList", New With {.HospitalCode = hospital, .BookingDate = ""}, h)
         Assert.Equal(2, answer("data")("packageListdtl").Count())
@@ -271,8 +271,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub CheckPackageAvailabilityCountsTheDaysBookings()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         MakePackages(hospital)
         Dim day = Date.Today.AddDays(2).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
         Dim ask = Function() Call1("patient/checkPackageAvailabilty", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = "PK2"}, h)
@@ -283,8 +283,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub SavePackageBooksThePackage()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         MakePackages(hospital)
         Dim day = Date.Today.AddDays(2).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
         Assert.True(Call1("patient/savePackage", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = "PK1", .memberID = "1"}, h)("success").Value(Of Boolean))
@@ -310,8 +310,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub PackageHistoryListsTheMembersBookings()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim history = BookBoth(hospital, h)
         Assert.Equal(2, history.Count())
         Assert.All(history, Sub(b) Assert.Equal(pt, b("patientID").ToString()))
@@ -319,8 +319,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub PackageCancelCancelsTheBooking()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim slno = BookBoth(hospital, h)(0)("pack_slno").ToString()
         Assert.True(Call1("patient/packageCancel", New With {.prSlno = "", .pack_slno = slno, .Isnewpat = "N"}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT PBC_CANCEL FROM PACKAGEBOOKING WHERE PB_SLNO::text = @p0", slno))
