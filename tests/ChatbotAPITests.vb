@@ -79,12 +79,12 @@ Public Class ChatbotAPITests
     <Fact>
     Public Sub PatientNeedsTwoMatchingFieldsAndAnAppToken()
         Dim s = MakeSite()
-        Assert.Equal(102, Post(s, "user/check_mrd", New With {.MRDNo = s.Patient, .dateOfBirth = "", .mobNo = ""})("errorinfo")("code").Value(Of Integer))
-        Assert.Equal(102, Post(s, "user/check_mrd", New With {.MRDNo = "UNKNOWN", .dateOfBirth = "", .mobNo = s.Mobile})("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(102, Code(Post(s, "user/check_mrd", New With {.MRDNo = s.Patient, .dateOfBirth = "", .mobNo = ""})))
+        Assert.Equal(102, Code(Post(s, "user/check_mrd", New With {.MRDNo = "UNKNOWN", .dateOfBirth = "", .mobNo = s.Mobile})))
         Dim noToken = Json("POST", Url & "user/check_mrd", New With {.MRDNo = s.Patient, .mobNo = s.Mobile})
-        Assert.Equal(101, noToken("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(101, Code(noToken))
         Dim wrongToken = Json("POST", Url & "user/check_mrd", New With {.MRDNo = s.Patient, .mobNo = s.Mobile}, New With {.app_token = "WRONG", .userToken = s.User})
-        Assert.Equal(101, wrongToken("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(101, Code(wrongToken))
     End Sub
 
     <Fact>
@@ -152,9 +152,9 @@ Public Class ChatbotAPITests
         Dim s = MakeSite()
         Setting("AppointmentMode", "Doctor")
         Dim past = Post(s, "doctor/time_list", New With {.doctorCode = s.Doctor, .hospitalCode = s.Hospital, .appointmentDate = Ymd(Date.Today.AddDays(-10)), .patientId = ""})
-        Assert.Equal(107, past("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(107, Code(past))
         Dim noHospital = Post(s, "doctor/time_list", New With {.doctorCode = s.Doctor, .hospitalCode = "", .appointmentDate = Ymd(Weekday()), .patientId = ""})
-        Assert.Equal(102, noHospital("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(102, Code(noHospital))
     End Sub
 
     <Fact>
@@ -212,14 +212,14 @@ Public Class ChatbotAPITests
         Dim first = Post(s, "booking/appointment_initiate", Booking(s, day))("data")("bookingId").ToString()
         Post(s, "booking/appointment_confirm", Confirmation(s, first, "Y"))
         Dim taken = Post(s, "booking/appointment_initiate", Booking(s, day))
-        Assert.Equal(103, taken("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(103, Code(taken))
 
         Dim noPatient = Post(s, "booking/appointment_initiate", Booking(s, day, "4", ""))
         Assert.Equal("appointment without valid patient number not enabled", noPatient("errorinfo")("message").ToString())
 
         Dim second = Post(s, "booking/appointment_initiate", Booking(s, day, "5"))("data")("bookingId").ToString()
         Dim failed = Post(s, "booking/appointment_confirm", Confirmation(s, second, "N"))
-        Assert.Equal(502, failed("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(502, Code(failed))
         Assert.Equal("Payment failed", CStr(Scalar("SELECT APBK_APPCANCELREMARK FROM APPBOOKING WHERE APBK_SLNO = @p0", CInt(second))))
     End Sub
 
@@ -235,7 +235,7 @@ Public Class ChatbotAPITests
         Dim otherDay = Post(s, "booking/appointment_initiate", New With {request.patientId, request.doctorCode, request.hospitalCode, .appointmentDate = Ymd(day.AddDays(1)),
                                                                         request.sessionCode, request.serialNo, request.slotNo, request.timeSlot, request.mobileno,
                                                                         request.firstname, request.lastname, request.gender, request.dob, request.teleConsult})
-        Assert.Equal(103, otherDay("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(103, Code(otherDay))
 
         Setting("AppointmentMode", "Slots")
         Post(s, "booking/appointment_confirm", Confirmation(s, blocked("data")("bookingId").ToString(), "Y"))
@@ -267,7 +267,7 @@ Public Class ChatbotAPITests
             Assert.Equal("CBC,LFT", answer("PDCode").ToString())
             Assert.Contains("ptno=" & s.Patient, sent.Result)
             Dim wrongBill = Post(s, "patient/sendlabresults", New With {.PatientId = s.Patient, .BillNo = "999999", .MobileNo = s.Mobile})
-            Assert.Equal(101, wrongBill("errorinfo")("code").Value(Of Integer))
+            Assert.Equal(101, Code(wrongBill))
         Finally
             listener.Stop()
         End Try

@@ -105,10 +105,10 @@ Public Class FinanceAPITests
         Dim book = NewBook(NewBranch(NewCompany(Unique("CO")), "Main"), "Cash Book")
         Dim none = Json("POST", Url & "voucher/add_voucher", New With {.Vouchers = New Object() {}})
         Assert.False(none("success").Value(Of Boolean))
-        Assert.Equal(107, none("errorinfo")("code").Value(Of Integer))
-        Assert.Equal(107, Json("POST", Url & "voucher/add_voucher")("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(107, Code(none))
+        Assert.Equal(107, Code(Json("POST", Url & "voucher/add_voucher")))
         Assert.Equal("Invalid voucher date", Json("POST", Url & "voucher/add_voucher", New With {.Vouchers = {New With {.BookCode = book, .VoucherDate = "2026-12-14"}}})("errorinfo")("message").ToString())
-        Assert.Equal(500, Json("POST", Url & "voucher/add_voucher", New With {.Vouchers = {New With {.BookCode = -1L, .VoucherDate = "14/12/2026"}}})("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(500, Code(Json("POST", Url & "voucher/add_voucher", New With {.Vouchers = {New With {.BookCode = -1L, .VoucherDate = "14/12/2026"}}})))
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM FINVOUCHER WHERE BK_CODE = @p0", book))
     End Sub
 

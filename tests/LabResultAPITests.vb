@@ -43,7 +43,7 @@ Public Class LabResultAPITests
         Assert.Equal(lab.Hb & "|" & lab.Cbc, answer("data")(0)("testCode").ToString())
         Assert.True(answer("data")(0)("updateStatus").Value(Of Boolean))
         Assert.False(answer("data")(1)("updateStatus").Value(Of Boolean))
-        Assert.Equal(107, answer("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(107, Code(answer))
         Assert.Equal("13.2000|001|" & lab.Analyser, CStr(Scalar("SELECT TSN_RESULT || '|' || BMC_CNT || '|' || EQ_CODE FROM LABRESULT WHERE SMC_SLNO = @p0 AND TSC_PDCODESUB = @p1", lab.Sample, lab.Hb)))
         Dim pending = Post("getLabProcedures", New With {.facilityId = lab.Hospital, .analyzerId = lab.AnalyserId, .sampleId = lab.Sample}, lab.User)
         Assert.Equal("GLUC", pending("data")("labProcedureList").Single()("testCode").ToString())
@@ -85,7 +85,7 @@ Public Class LabResultAPITests
         TheHospital()
         Dim lab As New LabBill
         Dim wrongKey = Post("getLabProcedures", New With {.facilityId = lab.Hospital, .analyzerId = lab.AnalyserId, .sampleId = lab.Sample}, lab.User, "WRONG")
-        Assert.Equal(101, wrongKey("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(101, Code(wrongKey))
         Assert.False(wrongKey("success").Value(Of Boolean))
         Dim noSample = Post("updateResults", New With {.facilityId = lab.Hospital, .analyzerId = lab.AnalyserId, .sampleId = ""}, lab.User)
         Assert.Equal("Invalid Sample Number", noSample("errorinfo")("message").ToString())

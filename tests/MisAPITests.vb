@@ -38,8 +38,8 @@ Public Class MisAPITests
         Assert.Equal("Mis User", answer("data")("userName").ToString())
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM USERTOKEN WHERE UT_APPID = 'MISApp' AND US_CODE = @p0 AND UT_TOKEN = @p1", userCode, answer("data")("userToken").ToString()))
 
-        Assert.Equal(101, Login(userCode, "WRONG")("errorinfo")("code").Value(Of Integer))
-        Assert.Equal(107, Login(userCode, appToken, "wrong")("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(101, Code(Login(userCode, "WRONG")))
+        Assert.Equal(107, Code(Login(userCode, appToken, "wrong")))
     End Sub
 
     <Fact>
@@ -49,7 +49,7 @@ Public Class MisAPITests
         Dim answer = Json("POST", Url & "home/hospital_list", Nothing, headers)
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
         Assert.Equal(hospital, answer("data")("hospitalList")(0)("hospitalCode").ToString())
-        Assert.Equal(101, Json("POST", Url & "home/hospital_list", Nothing, New With {.userToken = "WRONG", .userId = userCode})("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(101, Code(Json("POST", Url & "home/hospital_list", Nothing, New With {.userToken = "WRONG", .userId = userCode})))
     End Sub
 
     <Fact>
@@ -71,9 +71,9 @@ Public Class MisAPITests
         Assert.Equal("1", report("CancelledBills"))
 
         Dim badDate = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = hospital, .filterDate = "05-03-2024"}, headers)
-        Assert.Equal(102, badDate("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(102, Code(badDate))
         Dim otherHospital = Json("POST", Url & "home/dashboard_live", New With {.hospitalCode = "NONE"}, headers)
-        Assert.Equal(106, otherHospital("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(106, Code(otherHospital))
     End Sub
 
     <Fact>
@@ -81,15 +81,15 @@ Public Class MisAPITests
         Dim userCode = "", appToken = "", hospital = ""
         Dim headers = LoggedIn(userCode, appToken, hospital)
         Assert.True(Json("POST", Url & "auth/logout", New With {.deviceId = "d1"}, headers)("success").Value(Of Boolean))
-        Assert.Equal(101, Json("POST", Url & "auth/logout", New With {.deviceId = "d1"}, headers)("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(101, Code(Json("POST", Url & "auth/logout", New With {.deviceId = "d1"}, headers)))
     End Sub
 
     <Fact>
     Public Sub ChangePasswordNeedsTheCurrentOne()
         Dim userCode = "", appToken = "", hospital = ""
         Dim headers = LoggedIn(userCode, appToken, hospital)
-        Assert.Equal(102, Json("POST", Url & "auth/change_password", New With {.currentPassword = "wrong", .newPassword = "next"}, headers)("errorinfo")("code").Value(Of Integer))
-        Assert.Equal(102, Json("POST", Url & "auth/change_password", New With {.currentPassword = "secret", .newPassword = ""}, headers)("errorinfo")("code").Value(Of Integer))
+        Assert.Equal(102, Code(Json("POST", Url & "auth/change_password", New With {.currentPassword = "wrong", .newPassword = "next"}, headers)))
+        Assert.Equal(102, Code(Json("POST", Url & "auth/change_password", New With {.currentPassword = "secret", .newPassword = ""}, headers)))
         Assert.True(Json("POST", Url & "auth/change_password", New With {.currentPassword = "secret", .newPassword = "next"}, headers)("success").Value(Of Boolean))
         Assert.True(Login(userCode, appToken, "next")("success").Value(Of Boolean))
     End Sub
