@@ -5,22 +5,9 @@
 <Collection("PatientAPI")>
 Public Class PatientAPIBookingTests
 
-    Private Shared Function Code(answer As JToken) As Integer
-        Return answer("errorinfo")("code").Value(Of Integer)
-    End Function
-
-    ''' <summary>A hospital with two doctors and a user who is its patient: the headers of his calls.</summary>
-    Private Shared Function Setup(ByRef hospital As String, ByRef d1 As String, ByRef d2 As String, Optional ByRef pt As String = Nothing) As Dictionary(Of String, String)
-        hospital = MakeHospital(d1, d2)
-        pt = MakePatient("1", "John Doe")
-        Dim token = ""
-        Dim userId = NewUser(token, pt)
-        Return Headers(userId, token)
-    End Function
-
     ''' <summary>Books (blocks, then confirms) a token of the doctor tomorrow: the booking id.</summary>
     Private Shared Function Book(h As Dictionary(Of String, String), hospital As String, doctor As String) As String
-        SetMode("Token")
+        Setting("AppointmentMode", "Token")
         Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", doctor).ToString()
         Dim blocked = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = doctor, .appointmentDate = Tomorrow(), .memberId = "1",
                                                                        .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)
@@ -35,7 +22,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetHospitalListHasTheDoctorsHospitals()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("booking/hospital_list", New With {.doctorCode = d1, .departmentCode = "", .pageNo = "1", .sort = "asc"}, h)
         Assert.Equal(hospital, answer("data")("hospitalList")(0)("hospitalCode").ToString())
         Assert.Equal(102, Code(Call1("booking/hospital_list", New With {.doctorCode = d1}, h)))
@@ -44,7 +31,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDepartmentListListsTheDepartmentsOfEveryGroup()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         ' The operation passes "N" as GetDepartmentListForAPI's department group: no group.
         Sql("UPDATE DEPARTMENT SET DPC_GROUP = 'CHAT' WHERE DP_CODE = @p0", hospital & "GM")
         Dim answer = Call1("booking/department_list", New With {.hospitalCode = hospital, .doctorCode = "", .pageNo = "1", .sort = "asc"}, h)
@@ -54,7 +41,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorListHasTheHospitalsTwoDoctors()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("booking/doctor_list", New With {.hospitalCode = hospital, .departmentCode = "", .pageNo = "1", .sort = "asc"}, h)
         Assert.Equal({d1, d2}, answer("data")("doctorList").Select(Function(d) d("doctorCode").ToString()).ToArray())
         Assert.Equal("Miss", answer("data")("doctorList")(0)("doctorSalutation").ToString())
@@ -63,7 +50,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub SearchFindsDoctorsByName()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("booking/search", New With {.sort = "asc", .context = "all", .query = "asha", .departmentCode = "", .doctorCode = "", .hospitalCode = hospital}, h)
         Assert.Contains(answer("data")("doctorList"), Function(d) d("doctorCode").ToString() = d1)
         Assert.DoesNotContain(answer("data")("doctorList"), Function(d) d("doctorCode").ToString() = d2)
@@ -72,7 +59,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorProfileGivesTheDoctorAtTheHospital()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim answer = Call1("doctor/profile", New With {.hospitalCode = hospital, .doctorCode = d1}, h)
         Assert.Equal("Asha Rao", answer("data")("doctorName").ToString())
         Assert.Equal("General Medicine", answer("data")("departmentName").ToString())
@@ -92,7 +79,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorLeaveListTellsWhoIsOnLeave()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim day = Date.Today.AddDays(3)
         Sql("INSERT INTO DOCTORLEAVE (DO_CODE, MH_CODE, CS_CODE, DLD_DATE, DLC_REASON) SELECT DO_CODE, MH_CODE, CS_CODE, @p1, 'Conference' FROM DOCTORSESSION WHERE DO_CODE = @p0", d2, day)
         Dim answer = Call1("patient/doctorLeaveList", New With {.HospitalCode = hospital, .LeaveDate = day.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture), .listCount = 10, .pageIndex = 1}, h)
@@ -104,8 +91,8 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorTimeSlotsListsTheScheduleSlots()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
-        SetMode("Session_View")
+        Dim h = PatientUser(hospital, d1, d2)
+        Setting("AppointmentMode", "Session_View")
         Dim answer = Call1("doctor/time_slots", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Assert.True(answer("data")("bookingAvailable").Value(Of Boolean), answer.ToString())
         Assert.True(answer("data")("timeSlotList").Count() > 2)
@@ -114,8 +101,8 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorTokensGivesTheSessionsFreeTokens()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
-        SetMode("Token_View")
+        Dim h = PatientUser(hospital, d1, d2)
+        Setting("AppointmentMode", "Token_View")
         Dim answer = Call1("doctor/tokens", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Assert.Equal("10", answer("data")("tokenList")(0)("availableTokenCount").ToString())
     End Sub
@@ -123,8 +110,8 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetDoctorTokenTimeslotsGivesEachTokenItsTime()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
-        SetMode("TokenNumber")
+        Dim h = PatientUser(hospital, d1, d2)
+        Setting("AppointmentMode", "TokenNumber")
         Dim answer = Call1("doctor/token_time_list", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1"}, h)
         Dim tokens = answer("data")("tokenList")
         Assert.Equal(10, tokens.Count())
@@ -135,8 +122,8 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub CreateblockedappointmentHoldsTheTokenUntilConfirmed()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
-        SetMode("Token")
+        Dim h = PatientUser(hospital, d1, d2)
+        Setting("AppointmentMode", "Token")
         Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", d1).ToString()
         Dim answer = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = d1, .appointmentDate = Tomorrow(), .memberId = "1",
                                                                       .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)
@@ -148,7 +135,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub ConfirmAppointmentMakesTheBlockedOneAnAppointment()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Assert.Equal("N", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
     End Sub
@@ -156,7 +143,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub AppointmentHistoryListsTheUpcomingAppointments()
         Dim hospital = "", d1 = "", d2 = "", pt As String = Nothing
-        Dim h = Setup(hospital, d1, d2, pt)
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim id = Book(h, hospital, d1)
         Dim answer = Call1("booking/appointment_history", New With {.memberId = "1", .type = "upcoming", .startDate = "", .hospitalCode = "", .doctorCode = "", .showCancelled = "N"}, h)
         Dim item = answer("data")("appointmentTokenList")(0)
@@ -168,7 +155,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub CancelAppointmentCancelsOnce()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Assert.True(Call1("booking/cancel_appointment", New With {.bookingId = id, .hospitalCode = hospital}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
@@ -179,7 +166,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub AppointmentMarkArrivalSavesTheVisit()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Dim answer = Call1("booking/mark_arrival", New With {.hospitalCode = hospital, .bookingId = id, .memberId = "1", .doctorCode = d1}, h)
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
@@ -194,7 +181,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub RecentDoctorListHasTheBookedDoctor()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Book(h, hospital, d2)
         Dim answer = Call1("booking/recent_doctor_list", Nothing, h)
         Assert.Equal(d2, answer("data")("recentDoctorList")(0)("doctorCode").ToString())
@@ -203,7 +190,7 @@ Public Class PatientAPIBookingTests
     <Fact>
     Public Sub GetNextCallingTokenAnswersForTheBooking()
         Dim hospital = "", d1 = "", d2 = ""
-        Dim h = Setup(hospital, d1, d2)
+        Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Assert.True(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, h)("success").Value(Of Boolean))
         Assert.False(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, Headers(h("userId"), "WRONG"))("success").Value(Of Boolean))

@@ -5,18 +5,11 @@
 <Collection("PatientAPI")>
 Public Class PatientAPIRecordTests
 
-    Private Shared Function Code(answer As JToken) As Integer
-        Return answer("errorinfo")("code").Value(Of Integer)
-    End Function
-
     ''' <summary>A hospital, a patient with two visits (to each doctor) five and two days ago, a
     ''' lab bill of each visit with a haemoglobin result and a radiology bill of the second, and a
     ''' user who is the patient: the headers of his calls.</summary>
     Private Shared Function Setup(ByRef hospital As String, ByRef d1 As String, ByRef d2 As String, ByRef pt As String, ByRef visits As String()) As Dictionary(Of String, String)
-        hospital = MakeHospital(d1, d2)
-        pt = MakePatient("1", "John Doe")
-        Dim token = ""
-        Dim userId = NewUser(token, pt)
+        Dim h = PatientUser(hospital, d1, d2, pt)
         visits = {Unique("V"), Unique("V")}
         Sql("INSERT INTO PROCEDUREMAST (PD_CODE, PDC_DESC, PDC_ALIAS, PG_CODE, PDC_STATUS, PDC_DEDCONS) VALUES ('HB', 'Haemoglobin', 'HB', 'HAEM', 'A', 'N'), ('CBC', 'Complete blood count', 'CBC', 'HAEM', 'A', 'N'), ('XR', 'Chest X-ray', 'XR', 'RAD', 'A', 'N') ON CONFLICT DO NOTHING")
         For i = 0 To 1
@@ -32,7 +25,7 @@ Public Class PatientAPIRecordTests
             pt & "R", hospital, pt, d2, visits(1))
         Sql("INSERT INTO LABRESULT (BMC_SLNO, PD_CODE, TSC_RESULT, TSD_DATE, BMC_CNT) VALUES (@p0, 'XR', 'Normal', now(), '001')", pt & "R")
         Sql("INSERT INTO RADIOLOGYIMAGE VALUES (@p0, 'XR', 'SC-1'), (@p0, 'XR', 'SC-2')", pt & "R")
-        Return Headers(userId, token)
+        Return h
     End Function
 
     <Fact>
@@ -131,8 +124,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub GetNotificationsForApiListsTheMembersNotifications()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Sql("INSERT INTO NOTIFICATION (PT_NO, NOC_TITLE, NOC_ENTITYTYPE, NOC_ENTITYID, NOC_IMPORTANT) VALUES (@p0, 'Result', 'lab_result', 'B1', 'Y'), (@p0, 'Reminder', 'appointment', '1', 'N')", pt)
         Dim answer = Call1("patient/notifications", New With {.nextPageId = "0", .context = "all"}, h)
         Assert.Equal({"Reminder", "Result"}, answer("data")("notifications").Select(Function(n) n("title").ToString()).ToArray())
@@ -140,8 +133,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub UpdateNotificationsForApiMarksOneRead()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim id = Scalar("INSERT INTO NOTIFICATION (PT_NO, NOC_TITLE) VALUES (@p0, 'Result') RETURNING NON_SLNO", pt).ToString()
         Assert.True(Call1("patient/notification_action", New With {.action = "read", .notificationId = id, .memberId = "1", .entityId = ""}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT NOC_READ FROM NOTIFICATION WHERE NON_SLNO::text = @p0", id))
@@ -150,8 +143,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub NotificationCountForUnreadCountsTheUnreadOnes()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Sql("INSERT INTO NOTIFICATION (PT_NO, NOC_TITLE, NOC_ENTITYTYPE, NOC_READ) VALUES (@p0, 'a', 'lab_result', 'N'), (@p0, 'b', 'appointment', 'N'), (@p0, 'c', 'radiology', 'Y')", pt)
         Dim answer = Call1("user/home", Nothing, h)
         Assert.Equal("2", answer("data")("unreadNotificationCount").ToString())
@@ -253,8 +246,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub SubmitGeneralFeedbackSavesTheAnswers()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim form = MakeForm(Unique("GENERAL"))
         Dim answer = Call1("patient/submitGeneralFeedback", New With {.memberId = "1", .fbSlno = form.ToString(), .HoCode = hospital, .feedback = {New With {.groupId = "1",
                            .subGroupId = "1", .questionId = (form * 100 + 1).ToString(), .rating = "5", .comment = "great", .actionRequired = "false"}}}, h)
@@ -269,8 +262,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub GetPackageListListsTheHospitalsPackages()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         MakePackages(hospital)
         Dim answer = Call1("patient/packageList", New With {.HospitalCode = hospital, .BookingDate = ""}, h)
         Assert.Equal(2, answer("data")("packageListdtl").Count())
@@ -278,8 +271,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub CheckPackageAvailabilityCountsTheDaysBookings()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         MakePackages(hospital)
         Dim day = Date.Today.AddDays(2).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
         Dim ask = Function() Call1("patient/checkPackageAvailabilty", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = "PK2"}, h)
@@ -290,8 +283,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub SavePackageBooksThePackage()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         MakePackages(hospital)
         Dim day = Date.Today.AddDays(2).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
         Assert.True(Call1("patient/savePackage", New With {.HospitalCode = hospital, .BookingDate = day, .Pack_Code = "PK1", .memberID = "1"}, h)("success").Value(Of Boolean))
@@ -317,8 +310,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub PackageHistoryListsTheMembersBookings()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim history = BookBoth(hospital, h)
         Assert.Equal(2, history.Count())
         Assert.All(history, Sub(b) Assert.Equal(pt, b("patientID").ToString()))
@@ -326,8 +319,8 @@ Public Class PatientAPIRecordTests
 
     <Fact>
     Public Sub PackageCancelCancelsTheBooking()
-        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
-        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim hospital = "", d1 = "", d2 = "", pt = ""
+        Dim h = PatientUser(hospital, d1, d2, pt)
         Dim slno = BookBoth(hospital, h)(0)("pack_slno").ToString()
         Assert.True(Call1("patient/packageCancel", New With {.prSlno = "", .pack_slno = slno, .Isnewpat = "N"}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT PBC_CANCEL FROM PACKAGEBOOKING WHERE PB_SLNO::text = @p0", slno))
