@@ -9,7 +9,7 @@ Imports System.Web
 ''' </summary>
 Public Class ClassDbConnection
 
-    ' Each connection is made in DbConnection when its string picks that driver.
+    ' Each connection is made in DbConnection (the main one also in DbObject) when its string picks that driver.
     Private cnOrl As OleDbConnection
     Private cnSql As SqlConnection
     Private caOrl As OleDbConnection
@@ -138,8 +138,10 @@ Public Class ClassDbConnection
     Public Function DbObject() As Object
         Dim dbCn As Object = ""
         If chkString.StartsWith("Provider") Then
+            If cnOrl Is Nothing Then cnOrl = New OleDbConnection
             dbCn = cnOrl
         ElseIf chkString.StartsWith("Server") Then
+            If cnSql Is Nothing Then cnSql = New SqlConnection
             dbCn = cnSql
         End If
         Return dbCn

@@ -13,7 +13,7 @@ Public Class BankInterfaceAPITests
     Private Shared Function Alert(sequence As String, benef As String, amount As Double) As JToken
         Dim request = New Dictionary(Of String, Object) From {
             {"Alert Sequence No", sequence}, {"BenefDetails2", benef}, {"Accountnumber", "5001"}, {"DebitCredit", "C"}, {"Amount", amount},
-            {"Cheque No", "CH1"}, {"User Reference Number", "UTR" & sequence}, {"Transaction Description", "NEFT credit"}, {"Transaction Date", "2024-05-10 10:30"}}
+            {"Cheque No", "CH1"}, {"User Reference Number", "UTR" & sequence}, {"Transaction Description", "NEFT credit"}, {"Transaction Date", "2024-05-10 18:20"}}
         Return Json("POST", Url, New With {.GenericCorporateAlertRequest = {request}})("GenericCorporateAlertResponse")
     End Function
 
@@ -30,7 +30,7 @@ Public Class BankInterfaceAPITests
         Assert.Equal("Success", answer("errorMessage").ToString())
         Assert.Equal(sequence, answer("domainReferenceNo").ToString())
         Dim key = CStr(Scalar("SELECT OPC_KEY FROM ONLINEPAYMENT WHERE OPC_TRANSID = @p0 AND PT_NO = @p1 AND OPN_AMOUNT = 1500", sequence, "0" & number))
-        Assert.Equal("VAIP|BKVA|NEFT|Q|1500.00|2024-05-10 10:30",
+        Assert.Equal("VAIP|BKVA|NEFT|Q|1500.00|2024-05-10 18:20",
                      CStr(Scalar("SELECT CONCAT_WS('|', OU_CODE, BKC_CODE, OPC_BANKTRANSTYPE, OPC_ADVTYPE, OPN_TOTAMT, TO_CHAR(OPD_DATE, 'YYYY-MM-DD HH24:MI')) FROM OPADVANCE WHERE OPC_KEY = @p0", key)))
     End Sub
 

@@ -118,7 +118,7 @@ Public Class BankInterfaceAPI
                     OPAdvDto.AdvType = paytype
 
                     If Alert.TransactionDate <> "" Then
-                        funclass.ConvertToDate(Alert.TransactionDate, OPAdvDto.AdvDate, "yyyy-MM-dd hh:mm")
+                        funclass.ConvertToDate(Alert.TransactionDate, OPAdvDto.AdvDate, "yyyy-MM-dd HH:mm")
                     End If
 
                     If OPAdvDto.AdvDate = Nothing Then
