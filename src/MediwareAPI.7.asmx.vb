@@ -38,9 +38,8 @@ Partial Public Class MediwareAPI
         Dim FilePath As String
         Dim objGen As New GenFunction
         Try
-            ' ".." resolves against the folder of the current request, while the appointment mail
-            ' uses "~", the application root.
-            FilePath = HttpContext.Current.Server.MapPath("..") & "\Html\"
+            ' The template is in the application root's html folder, as the appointment mail's.
+            FilePath = HttpContext.Current.Server.MapPath("~") & "\html\"
             objFile = New FileInfo(FilePath & "MRDDetails.html")
             ObjRead = objFile.OpenText
             ' The template is HTML-decoded before substitution, so the values below are inserted

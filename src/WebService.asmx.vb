@@ -422,7 +422,7 @@ Partial Public Class MediwareAPI
                 hospitalobj = hospitalbll.Retrieve(crite)(0)
 
                 Dim strpath As String
-                strpath = HttpContext.Current.Server.MapPath("..") & "\html\"
+                strpath = HttpContext.Current.Server.MapPath("~") & "\html\"
                 Dim file As New System.IO.FileInfo(strpath & "PasswordDetails.html")
                 Dim tr As StreamReader = file.OpenText()
                 strMail = HttpContext.Current.Server.HtmlDecode(tr.ReadToEnd)

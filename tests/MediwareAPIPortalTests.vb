@@ -53,11 +53,11 @@ Public Class MediwareAPIPortalTests
     Public Sub FindMRDNumberFindsThePatientAndMailsHisNumber()
         Dim s As New MediwareSite
         Dim find = Function(name As String, dob As String, mobile As String) s.Call("FindMRDNumber", MediwareSite.Args("Name", name, "DateOfBirth", dob, "MobileNumber", mobile))
-        ' The patient is found; the mail's template is read from Server.MapPath(".."), above the application root, which
-        ' Mono refuses ("Cannot use a leading .. to exit above the top directory."), so it is not sent.
+        ' The patient is found and his MRD number is mailed to him.
         Dim found = find("John Doe", "04/05/1990", s.Mobile)
-        Assert.Equal("Sending Failed to john@example.org", found("ReturnMessage").ToString())
+        Assert.Equal("MRD number sent as email to john@example.org", found("ReturnMessage").ToString())
         Assert.Equal("john@example.org", found("EmailAddress").ToString())
+        Assert.Single(MailsTo("john@example.org"), Function(m) m.Contains(s.Patient))
         Assert.Equal("Invalid Patient Information", find("John Doe", "05/05/1990", s.Mobile)("ReturnMessage").ToString())
         Assert.Equal("Date Of Birth is Mandatory.", find("John Doe", "", s.Mobile)("ReturnMessage").ToString())
         Assert.Equal("Invalid Mobile Number.", find("John Doe", "04/05/1990", "123")("ReturnMessage").ToString())
@@ -150,6 +150,20 @@ Public Class MediwareAPIPortalTests
             "AuthorizationID")("Success").Value(Of Boolean))
         Assert.Equal("There is no user in this Email ID", s.Call("ForgotPassword", MediwareSite.Args("HospitalCode", s.Hospital, "Email", "nobody@example.org"),
             "AuthorizationID")("ReturnMessage").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ForgotPasswordMailsTheUserHisNameAndPassword()
+        Dim s As New MediwareSite
+        Dim userName = ""
+        MakePortalUser(s, userName)
+        ' The mail names the first hospital of HOSPITAL, which must have a row.
+        Sql("INSERT INTO HOSPITAL (HO_CODE, HOC_DESC) VALUES (@p0, 'City Hospital')", s.Hospital)
+        Assert.Equal("Password send to your given email.", s.Call("ForgotPassword", MediwareSite.Args("HospitalCode", s.Hospital, "Email", userName & "@example.org"),
+            "AuthorizationID")("ReturnMessage").ToString())
+        Dim mail = MailsTo(userName & "@example.org").Single()
+        Assert.Contains("Priya", mail)
+        Assert.Contains("pw1", mail)
     End Sub
 
     <Fact>
