@@ -30,7 +30,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>The generics of the medicines (of the pharmacy's items), by name.</summary>
         Public Function GetGenericsforNS(ByVal sPharmacyCode As String, ByVal sSearchTerm As String) As DataTable
             Return DataAccess.GetDataTable("SELECT G.GN_CODE AS ""cm_code"", G.GNC_DESC AS ""CMC_DESC"" FROM GENERIC G WHERE (COALESCE(@p0, '') = '' OR G.GNC_DESC ILIKE '%' || @p0 || '%') " &
-                                           "ORDER BY G.GNC_DESC", sSearchTerm & "")
+                                           "AND EXISTS (SELECT 1 FROM ITEM I JOIN ITEMSTOCK S ON S.IT_CODE = I.IT_CODE WHERE I.GN_CODE = G.GN_CODE AND S.OU_CODE = @p1) " &
+                                           "ORDER BY G.GNC_DESC", sSearchTerm & "", sPharmacyCode & "")
         End Function
 
         ''' <summary>The requests on the IP number, latest first.</summary>

@@ -16,7 +16,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>The items of a request.</summary>
         Public Function GetAllDataByPatientNo(ByVal sReqNo As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT D.PRD_SLNO AS ""Slno"", D.PRD_SLNO AS ""PR_SLNO"", D.PR_NO AS ""BMC_SLNO"", D.PD_CODE AS ""ProcedureCode"", P.PDC_DESC AS ""ProcedureName"", " &
+            Return DataAccess.GetDataTable("SELECT D.PRD_SLNO AS ""Slno"", D.PR_NO AS ""PR_SLNO"", D.PR_NO AS ""BMC_SLNO"", D.PD_CODE AS ""ProcedureCode"", P.PDC_DESC AS ""ProcedureName"", " &
                                            "P.PD_TYPE AS ""Proced"", P.PDC_REPORTTYPE AS ""ReportType"", D.PRN_QTY AS ""Qty"", COALESCE(D.PRN_UNITAMOUNT, 0) AS ""UnitAmount"", " &
                                            "COALESCE(D.PRN_QTY, 0) * COALESCE(D.PRN_UNITAMOUNT, 0) AS ""Amount"", D.PRC_REMARKS AS ""Remarks"", D.PRC_PRIORITY AS ""Priority"", D.PRC_PICKBY AS ""PickBy"", " &
                                            "C.PPC_CONTAINER AS ""PickContainer"", D.PPC_CODE AS ""PickContainerCode"", C.PPC_COLOR AS ""PickContainerColor"", to_char(D.PRD_PICKDATE, 'DD/MM/YYYY') AS ""PickDate"", " &

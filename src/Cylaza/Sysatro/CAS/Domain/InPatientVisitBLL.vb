@@ -113,11 +113,17 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return (n = 1).ToString()
         End Function
 
-        ''' <summary>Cancels the visit with the reason; its discount goes back to the patient's discount balance. "True" when it was cancelled.</summary>
+        ''' <summary>
+        ''' Cancels the visit with the reason, by the session's user (UserCode); with a credit limit
+        ''' patient (sCreditPatient) its discount goes back to his discount balance. "True" when it was cancelled.
+        ''' </summary>
         Public Function CancelPatientVisit(ByVal sOutletCode As String, ByVal sVisitSlNo As String, ByVal sPatientCode As String, ByVal sDescription As String,
-                                           ByVal sReason As String, ByVal sUserCode As String) As String
+                                           ByVal sReason As String, ByVal sCreditPatient As String) As String
+            Dim dDiscount As Double = Val(DataAccess.ExecuteScalar("SELECT VSN_DISCAMT FROM IPVISIT WHERE VSN_SLNO = @p0", CInt(Val(sVisitSlNo & ""))) & "")
             Dim n As Integer = DataAccess.ExecuteNonQuery("UPDATE IPVISIT SET VSC_CANCEL = 'Y', VSC_CANCELREASON = @p1, VSC_CANCELUSER = @p2, VSD_CANCELDATE = now() " &
-                                                          "WHERE VSN_SLNO = @p0 AND COALESCE(VSC_CANCEL, 'N') = 'N'", CInt(Val(sVisitSlNo & "")), sReason & "", sUserCode & "")
+                                                          "WHERE VSN_SLNO = @p0 AND COALESCE(VSC_CANCEL, 'N') = 'N'", CInt(Val(sVisitSlNo & "")), sReason & "",
+                                                          System.Web.HttpContext.Current.Session("UserCode") & "")
+            If n = 1 AndAlso Not String.IsNullOrEmpty(sCreditPatient) Then NSPatientSearchBLL.UseDiscount(sCreditPatient, -dDiscount)
             Return (n = 1).ToString()
         End Function
 

@@ -12,7 +12,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.ExecuteNonQuery("INSERT INTO IPROUNDS (IP_NO, PT_NO, DO_CODE, US_CODE, CV_SLNO, IRC_MHCODE, IRC_REMARKS, IRC_CAREPLAN, IRC_DIET, IRC_DRAINAGE, " &
                                               "IRC_DRESSING, IRC_MOTION, IRC_NUTRITION, IRC_PAIN, IRC_POSTED, IRC_DESIRED, IRC_SLEEP, IRC_URINE, IRN_DRAINAGEVOL, IRN_PAINSCORE, " &
                                               "IRC_NOTETYPE, IRD_ROUNDSDATE, ENT_DATE) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, " &
-                                              "@p16, @p17, @p18, @p19, @p20, @p21, @p22)", oConsult.VisitSlNo, oConsult.PatientNo, oNote.IRC_ROUNDSDO_CODE, oConsult.UserCode,
+                                              "@p16, @p17, @p18, @p19, @p20, @p21, @p22)", oConsult.VisitSlNo, oConsult.PatientNo, oNote.IRC_ROUNDSDO_CODE, If(oConsult.UserCode & "" = "", System.Web.HttpContext.Current.Session("UserCode"), oConsult.UserCode),
                                               oNote.CV_SLNO, sHospital, oNote.IRC_REMARKS, oNote.CarePlan, oNote.IRC_DIET, oNote.IRC_DRAINAGE, oNote.IRC_DRESSING, oNote.IRC_MOTION,
                                               oNote.IRC_NUTRITION, oNote.IRC_PAIN, oNote.IRC_POSTED, oNote.IRC_DESIRED, oNote.IRC_SLEEP, oNote.IRC_URINE, oNote.IRN_DRAINAGEVOL,
                                               oNote.IRN_PAINSCORE, oNote.NotesType, oNote.IRD_ROUNDSDATE, DateOrNow(oConsult.VisitDate)) = 1
