@@ -64,6 +64,11 @@ Partial Public Class EmrAPITests
         entry.discountAmount = "60"
         Ok(Emr("inpatient/add_daily_visit_entry", entry, w.Doctor()))
         Assert.Equal(60D, CDec(Scalar("SELECT DLN_USED FROM DISCOUNTLIMIT WHERE PT_NO = @p0", w.P1)))
+        ' Cancelled (by another user), the visit gives its discount back.
+        Dim slNo = CStr(Scalar("SELECT VSN_SLNO::text FROM IPVISIT WHERE IP_NO = @p0", w.IP1))
+        Ok(Emr("inpatient/cancel_daily_visit_entry", New With {.visitSlNo = slNo, .cancelReason = "entered twice"}, w.Nurse()))
+        Assert.Equal(0D, CDec(Scalar("SELECT DLN_USED FROM DISCOUNTLIMIT WHERE PT_NO = @p0", w.P1)))
+        Assert.Equal(w.NurseUser, CStr(Scalar("SELECT VSC_CANCELUSER FROM IPVISIT WHERE VSN_SLNO = @p0::int", slNo)))
     End Sub
 
     ''' <summary>A procedure charged by the hour on equipment, and one that is not.</summary>

@@ -40,6 +40,14 @@ Partial Public Class EmrAPITests
     End Function
 
     <Fact>
+    Public Sub ProgressNoteKeepsTheUserWhoAddedIt()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/progressnote_add", ProgressNote(w, "seen"), w.Nurse()))
+        Dim answer = Emr("inpatient/progressnote_list", New With {.hospitalCode = w.H, .patientId = w.P1, .ipNo = w.IP1, .doCode = w.D1, .listCount = 10, .pageIndex = 1, .noteType = "ProgressNotes"}, w.Doctor())
+        Assert.Equal(w.NurseUser, answer("data")("progressNotes")(0)("createdUser")("userCode").ToString())
+    End Sub
+
+    <Fact>
     Public Sub ProgressNotesAddedComeBackWithTheirDoctor()
         Dim w = MakeWorld()
         Ok(Emr("inpatient/progressnote_add", ProgressNote(w, "day one"), w.Doctor()))

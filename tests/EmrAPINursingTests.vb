@@ -30,9 +30,9 @@ Partial Public Class EmrAPITests
         Assert.True(containers("data")("pickContainerList").Count() >= 2)
     End Sub
 
-    Private Shared Function ProcedureItem(code As String, Optional slNo As String = "0", Optional saved As String = "0", Optional removed As String = "0") As Object
+    Private Shared Function ProcedureItem(code As String, Optional slNo As String = "0", Optional saved As String = "0", Optional removed As String = "0", Optional requestSlNo As String = "") As Object
         Return New With {.slNo = slNo, .procedureName = code, .procedureCode = code, .priority = "R", .pickContainerCode = "", .pickBy = "", .pickDate = Date.Today.ToString("yyyy-MM-dd"), .pickTime = "",
-                         .pickTimeCode = "", .quantity = "1", .amount = "100", .removed = removed, .saved = saved, .edited = "0", .requestSlNo = "", .proced = "P",
+                         .pickTimeCode = "", .quantity = "1", .amount = "100", .removed = removed, .saved = saved, .edited = "0", .requestSlNo = requestSlNo, .proced = "P",
                          .reportType = "LAB", .remarks = "", .unitAmount = "100"}
     End Function
 
@@ -54,6 +54,21 @@ Partial Public Class EmrAPITests
         Assert.Equal(codes(1), details("data")("previousProcedureDetailsList")(0)("procedureCode").ToString())
         Assert.Equal(107, Code(Emr("inpatient/add_procedure_request", New With {.ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .hospitalCode = w.H, .outletCode = lab,
                                                                                 .previousProcedureDetailsList = {ProcedureItem("")}}, w.Nurse())))
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureItemSentBackAsTheDetailsListGaveItIsRemoved()
+        Dim w = MakeWorld()
+        Dim codes = MakeProcedures(w)
+        Dim lab = CStr(Scalar("SELECT OU_CODE FROM PROCEDUREMAST WHERE PD_CODE = @p0", codes(0)))
+        Ok(Emr("inpatient/add_procedure_request", New With {.ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .hospitalCode = w.H, .outletCode = lab, .cancelReason = "",
+                                                            .previousProcedureDetailsList = {ProcedureItem(codes(0)), ProcedureItem(codes(1))}}, w.Nurse()))
+        Dim requestNo = CStr(Scalar("SELECT PR_NO::text FROM PROCREQUEST WHERE IP_NO = @p0", w.IP1))
+        Dim item = Emr("inpatient/previous_procedure_request_details_list", New With {.requestNo = requestNo}, w.Nurse())("data")("previousProcedureDetailsList")(1)
+        Assert.Equal(requestNo, item("requestSlNo").ToString())
+        Ok(Emr("inpatient/add_procedure_request", New With {.ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .hospitalCode = w.H, .outletCode = lab, .cancelReason = "not needed",
+                                                            .previousProcedureDetailsList = {ProcedureItem(codes(1), item("slNo").ToString(), "1", "1", item("requestSlNo").ToString())}}, w.Nurse()))
+        Assert.Equal("Y", CStr(Scalar("SELECT PRC_REMOVED FROM PROCREQUESTDETL WHERE PR_NO::text = @p0 AND PD_CODE = @p1", requestNo, codes(1))))
     End Sub
 
     Private Shared Function RequestItem(code As String, Optional saved As String = "0", Optional removed As String = "0") As Object
@@ -99,6 +114,17 @@ Partial Public Class EmrAPITests
         Ok(generics)
         Assert.Single(generics("data")("nurseGenericList"))
         Assert.Equal(107, Code(Emr("inpatient/nurse_medicine_list", New With {.ipNo = "", .hospitalCode = w.H, .pharmacyCode = m(4)}, w.Nurse())))
+    End Sub
+
+    <Fact>
+    Public Sub NurseGenericListHasOnlyTheGenericsOfThePharmacysItems()
+        Dim w = MakeWorld()
+        Dim m = MakeMedicines(w)
+        Sql("INSERT INTO GENERIC (GN_CODE, GNC_DESC) VALUES (@p0 || 'N', @p0 || ' without an item')", m(0))
+        Dim generics = Function(pharmacy As String) Emr("inpatient/nurse_generic_list", New With {.pharmacyCode = pharmacy, .listCount = 10, .pageIndex = 1, .searchTerm = m(0)},
+                                                         w.Nurse())("data")("nurseGenericList").Select(Function(n) n("genericCode").ToString()).ToArray()
+        Assert.Equal({m(0)}, generics(m(4)))
+        Assert.Empty(generics(Unique("PH")))
     End Sub
 
     <Fact>

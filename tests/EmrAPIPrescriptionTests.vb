@@ -42,6 +42,16 @@ Partial Public Class EmrAPITests
     End Sub
 
     <Fact>
+    Public Sub PharmacyListAndThePrescriptionsPharmacyAreTheHospitals()
+        Dim w = MakeWorld(), other = MakeWorld()
+        Dim m = MakeMedicines(other)
+        Assert.Empty(Emr("inpatient/pharmacy_list", New With {.hospitalCode = w.H}, w.Doctor())("data")("pharmacyList"))
+        Assert.Equal("Pharmacy not set", AddPrescription(w, m, Medicine(m, m(1)))("errorinfo")("message").ToString())
+        Ok(AddPrescription(other, m, Medicine(m, m(1))))
+        Assert.Equal(m(4), CStr(Scalar("SELECT PH_CODE FROM IPPRESCMED WHERE IP_NO = @p0", other.IP1)))
+    End Sub
+
+    <Fact>
     Public Sub PreviousMedicinesAreThoseOfThePatientsOtherAdmissions()
         Dim w = MakeWorld()
         Dim m = MakeMedicines(w)
