@@ -19,6 +19,23 @@ Partial Public Class EmrAPITests
     End Sub
 
     <Fact>
+    Public Sub OutPatientListAndCountsKeepToTheHospital()
+        Dim w = MakeWorld()
+        Dim h2 = Unique("H"), v1 = Unique("V"), v2 = Unique("V")
+        Sql("INSERT INTO MULTIHOSPITAL (MH_CODE, MHC_DESC) VALUES (@p0, 'Town Hospital')", h2)
+        Sql("INSERT INTO VISITMAST (VSC_SLNO, VS_NO, VSD_DATE, MH_CODE, VSC_STATUS, VSN_TOKEN, CSC_DESC) VALUES (@p0, @p0, now(), @p2, 'V', 1, 'Morning'), " &
+            "(@p1, @p1, now(), @p3, 'V', 2, 'Morning')", v1, v2, w.H, h2)
+        Sql("INSERT INTO VISITDETL (VSC_SLNO, PT_NO, DO_CODE, VSC_VISITTYPE) VALUES (@p0, @p2, @p4, 'N'), (@p1, @p3, @p4, 'N')", v1, v2, w.P1, w.P2, w.D1)
+        For Each pair In {New String() {w.H, w.P1}, New String() {h2, w.P2}}
+            Dim answer = Emr("home/outpatient_list", New With {.hospitalCode = pair(0), .doCode = w.D1, .showType = "waiting", .asOnDate = "", .sessionCode = "morning",
+                                                               .listCount = 10, .pageIndex = 1, .searchTerm = ""}, w.Doctor())
+            Assert.Equal({pair(1)}, answer("data")("waitingOutPatientList").Select(Function(n) n("patientId").ToString()).ToArray())
+        Next
+        Dim counts = Emr("home/appointment_list", New With {.hospitalCode = w.H, .doCode = w.D1, .asOnDate = "", .listCount = 10, .pageIndex = 1, .searchTerm = ""}, w.Doctor())
+        Assert.Equal("1", counts("data")("totalOutPatients").ToString())
+    End Sub
+
+    <Fact>
     Public Sub AppointmentListCountsTheDaysAppointmentsAndVisits()
         Dim w = MakeWorld()
         Sql("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_DOCTORCODE, APBK_APPHOSPITALCODE, APBK_PTNO, APBK_PTNAME, APBK_APPTOKEN, APBK_APPCANCEL, APBK_APPCONFIRM) VALUES " &

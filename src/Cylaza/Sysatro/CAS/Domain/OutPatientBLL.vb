@@ -6,7 +6,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Partial Public Class OutPatientBLL
 
         ''' <summary>
-        ''' The OP visits of the doctor between the dates (VISITMAST, VISITDETL) with the patient,
+        ''' The OP visits of the doctor at the session's hospital (Session("hoCode")) between the dates (VISITMAST, VISITDETL) with the patient,
         ''' the visit's status (VSC_STATUS), token, triage and consultation session; text never null.
         ''' </summary>
         Public Function GetOutPatientList(ByVal sDoctorCode As String, ByVal dFrom As Date, ByVal dTo As Date, ByVal s1 As String, ByVal sMode As String, ByVal s2 As String, ByVal s3 As String) As DataTable
@@ -16,8 +16,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "COALESCE(V.VSC_TRIAGE, '') AS ""VSC_TRIAGE"", COALESCE(P.PTC_MOBILE, '') AS ""PTC_MOBILE"", COALESCE(V.CSC_DESC, '') AS ""CSC_DESC"", " &
                                            "COALESCE(to_char(V.VSD_CONSULTSTART, 'HH12:MI AM'), '') AS ""CONSULTSTARTTIME"" FROM VISITMAST V JOIN VISITDETL D ON D.VSC_SLNO = V.VSC_SLNO " &
                                            "JOIN PATIENT P ON P.PT_NO = D.PT_NO LEFT JOIN PATIENTTYPE T ON T.PT_CODE = P.PT_CODE " &
-                                           "WHERE D.DO_CODE = @p0 AND V.VSD_DATE >= @p1 AND V.VSD_DATE < @p2 + INTERVAL '1 day' AND COALESCE(V.VSC_CANCEL, 'N') = 'N' " &
-                                           "ORDER BY V.VSN_TOKEN, V.VSD_DATE", sDoctorCode & "", dFrom.Date, dTo.Date)
+                                           "WHERE D.DO_CODE = @p0 AND V.VSD_DATE >= @p1 AND V.VSD_DATE < @p2 + INTERVAL '1 day' AND COALESCE(V.VSC_CANCEL, 'N') = 'N' AND V.MH_CODE = @p3 " &
+                                           "ORDER BY V.VSN_TOKEN, V.VSD_DATE", sDoctorCode & "", dFrom.Date, dTo.Date, System.Web.HttpContext.Current.Session("hoCode") & "")
         End Function
 
     End Class
