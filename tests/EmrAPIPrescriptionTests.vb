@@ -80,6 +80,30 @@ Partial Public Class EmrAPITests
     End Sub
 
     <Fact>
+    Public Sub MedicineFrequencyWithAutoTimeChangeSpacesTheDosesByTheDosagesHours()
+        Dim w = MakeWorld()
+        Dim m = MakeMedicines(w)
+        Sql("UPDATE DOSAGE SET DSC_AUTOTIMECHANGE = 'Y', DSN_MINHOUR = 10 WHERE DS_CODE = @p0", CInt(m(5)))
+        Dim answer = Emr("inpatient/medicine_frequency_editing_list", New With {.itemCode = m(1), .itemSlNo = "1", .category = "T", .frequency = m(3) & " 1-0-1",
+                                                                                .fmCode = m(3), .frequencyCode = m(5), .firstDoseTime = "07:00 AM"}, w.Doctor())
+        Ok(answer)
+        Assert.Equal({"07:00 AM", "05:00 PM"}, answer("data")("medicineFrequencyList")(0)("frequencyTimeDetails").Select(Function(n) n("frequencyTime").ToString()).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TemplateMedicineTotalIsDoseTimesDosesADayTimesTheDays()
+        Dim w = MakeWorld()
+        Dim m = MakeMedicines(w)
+        Dim t = Unique("CO")
+        Sql("INSERT INTO PRESCTEMPLATE (CO_CODE, COC_DESC, DO_CODE, MH_CODE) VALUES (@p0, 'Fever', @p1, @p2)", t, w.D1, w.H)
+        Sql("INSERT INTO PRESCTEMPLATEMED (CO_CODE, IT_CODE, DS_CODE, PTN_DOSAGE, PTN_PERIOD, PTC_PERIODTYPE) VALUES (@p0, @p1, @p3, 2, 4, 'D'), (@p0, @p2, @p3, 1, 2, 'W')",
+            t, m(1), m(2), CInt(m(5)))
+        Dim medicines = Emr("inpatient/template_medicine_list", New With {.doCode = w.D1, .patientId = w.P1, .hospitalCode = w.H, .pharmacyCode = m(4), .templateCode = t}, w.Doctor())
+        Ok(medicines)
+        Assert.Equal({16.0, 28.0}, medicines("data")("templateMedicines").Select(Function(n) Val(n("totalQuantity").ToString())).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PrescriptionTemplatesAndTheirMedicines()
         Dim w = MakeWorld()
         Dim m = MakeMedicines(w)

@@ -39,9 +39,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.GetDataTable("SELECT UN_CODE AS ""UN_CODE"", UNC_DESC AS ""UNC_DESC"" FROM UNIT WHERE UPPER(UNC_ALIAS) = UPPER(@p0)", sAlias & "")
         End Function
 
-        ''' <summary>The least hours between two doses of a dosage (DOSAGE.DSN_MINHOUR).</summary>
+        ''' <summary>The least hours between two doses of a dosage (DOSAGE.DSN_MINHOUR), one row per dose (FREQUENCYTIME of its frequency).</summary>
         Public Function GetFreqTimeIntrvl(ByVal sDosageCode As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT COALESCE(DSN_MINHOUR, 0) AS ""MinHour"" FROM DOSAGE WHERE DS_CODE::text = @p0", sDosageCode & "")
+            Return DataAccess.GetDataTable("SELECT COALESCE(D.DSN_MINHOUR, 0) AS ""MinHour"" FROM DOSAGE D JOIN FREQUENCYTIME T ON T.FM_CODE = D.FM_CODE " &
+                                           "WHERE D.DS_CODE::text = @p0 ORDER BY T.FMN_SLNO", sDosageCode & "")
         End Function
 
         ''' <summary>The number of prescriptions (consultation keys) on the IP number.</summary>

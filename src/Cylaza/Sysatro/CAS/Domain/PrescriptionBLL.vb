@@ -13,14 +13,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            sHospitalCode & "", sType & "", sDoctorCode & "", sSearchTerm & "")
         End Function
 
-        ''' <summary>The medicines of a template in the columns of a prescription.</summary>
+        ''' <summary>The medicines of a template in the columns of a prescription; the total is dose x doses a day (DSN_COUNT) x period in days (a week 7, a month 30).</summary>
         Public Function LoadTemplateWisePresc(ByVal sPatientId As String, ByVal sTemplateCode As String, ByVal sDoctorCode As String, ByVal s1 As String, ByVal s2 As String,
                                               ByVal sPharmacyCode As String, ByVal sType As String, ByVal bAllergy As Boolean, ByVal sMode As String) As DataTable
             Return DataAccess.GetDataTable("SELECT T.PTM_SLNO AS ""Slno"", T.PTM_SLNO AS ""ItemSlno"", I.IT_CODE AS ""ItemCode"", I.IT_CODE AS ""MedicineDrugCode"", I.ITC_DESC AS ""MedicineName"", " &
                                            "I.GN_CODE AS ""GenericCode"", G.GNC_DESC AS ""GenericName"", I.ITC_STRENGTH AS ""Strength"", T.PTN_DOSAGE AS ""Dosage"", T.PTN_DOSAGE AS ""DosageQty"", " &
                                            "DS.DSC_DESC AS ""Frequency"", T.DS_CODE AS ""FrequencyCode"", DS.FM_CODE AS ""FMCode"", T.PTN_PERIOD AS ""Period"", T.PTC_PERIODTYPE AS ""PeriodType"", " &
                                            "T.PTC_PERIODTYPE AS ""PeriodTypeDesc"", R.MR_DESC AS ""Route"", I.MR_CODE AS ""RouteCode"", I.MR_CODE AS ""ROA_CODE"", U.UNC_DESC AS ""UOM"", " &
-                                           "I.UN_CODE AS ""UOMCode"", T.RM_CODE AS ""RMCode"", T.PTC_REMARKS AS ""Remarks"", COALESCE(T.PTN_DOSAGE, 1) * COALESCE(T.PTN_PERIOD, 1) AS ""Total_Qty"", " &
+                                           "I.UN_CODE AS ""UOMCode"", T.RM_CODE AS ""RMCode"", T.PTC_REMARKS AS ""Remarks"", COALESCE(T.PTN_DOSAGE, 1) * COALESCE(DS.DSN_COUNT, 1) * COALESCE(T.PTN_PERIOD, 1) " &
+                                           "* CASE T.PTC_PERIODTYPE WHEN 'W' THEN 7 WHEN 'M' THEN 30 ELSE 1 END AS ""Total_Qty"", " &
                                            "I.ITN_MRP AS ""MRP"", I.ITN_MRP AS ""TotalValue"", 'N' AS ""ExternalMedicine"", 'N' AS ""OnceOnly"", '' AS ""Time"", I.MC_CODE AS ""Catagory"", " &
                                            "I.MC_CODE AS ""catgalias"", '' AS ""Scheme"", @p1 AS ""PharmacyCode"", 'L' AS ""RequestPriority"", 'N' AS ""Billed"", 'N' AS ""Cancelled"", " &
                                            "'N' AS ""MultiDosage"", 0 AS ""multidosageqty"", 'N' AS ""MultipleFreq"", 0 AS ""Saved"", 0 AS ""Removed"", 'N' AS ""SendRequest"", 'N' AS ""Mark"", " &
