@@ -33,6 +33,19 @@ Partial Public Class EmrAPITests
         Assert.Equal("Invalid Entry Date", Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = "bad"}, w.Nurse())("errorinfo")("message").ToString())
     End Sub
 
+    <Fact>
+    Public Sub DietBookingLeavesTheDatesNotSentEmpty()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = Now.ToString("dd/MM/yyyy"), .DietBookSlNo = "",
+                                                       .DietList = {New With {.DgCode = "DG1", .Qty = "1"}}}, w.Nurse()))
+        Dim slNo = Scalar("SELECT DB_SLNO FROM DIETBOOKING WHERE IP_NO = @p0", w.IP1).ToString()
+        Assert.Equal(0L, CLng(Scalar("SELECT COUNT(*) FROM DIETBOOKING WHERE DB_SLNO = @p0::int AND (DBD_TODATE IS NOT NULL OR DBD_USEREDDATE IS NOT NULL OR DBD_NSEDDATE IS NOT NULL)", slNo)))
+        Sql("UPDATE DIETBOOKING SET DBD_TODATE = now() WHERE DB_SLNO = @p0::int", slNo)
+        Ok(Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = Now.ToString("dd/MM/yyyy"), .DietBookSlNo = slNo,
+                                                       .DietList = {New With {.DgCode = "DG2", .Qty = "1"}}}, w.Nurse()))
+        Assert.True(IsDBNull(Scalar("SELECT DBD_TODATE FROM DIETBOOKING WHERE DB_SLNO = @p0::int", slNo)))
+    End Sub
+
     Private Shared Function ProgressNote(w As World, notes As String) As Object
         Return New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .notes = notes, .notesDate = LongDate(Now), .pain = "", .sleep = "ok",
                          .motion = "", .urine = "", .drainage = "", .drainageVolume = "0", .posted = "", .desired = "", .dressing = "", .diet = "", .painScore = "2",
