@@ -64,6 +64,20 @@ Partial Public Class EmrAPITests
         Assert.Equal(101, Code(Emr("inpatient/progressnote_list", New With {.hospitalCode = w.H, .ipNo = w.IP1}, w.Wrong())))
     End Sub
 
+    <Fact>
+    Public Sub ProgressNotesAndOtherDiagnosisKeepTheirApostrophes()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/progressnote_add", ProgressNote(w, "patient's cast is dry"), w.Doctor()))
+        Dim answer = Emr("inpatient/progressnote_list", New With {.hospitalCode = w.H, .patientId = w.P1, .ipNo = w.IP1, .doCode = w.D1, .listCount = 10, .pageIndex = 1, .noteType = "ProgressNotes"}, w.Doctor())
+        Assert.Equal("patient's cast is dry", answer("data")("progressNotes")(0)("notes").ToString())
+        Dim c1 = Unique("A"), c2 = Unique("B")
+        MakeIcd(c1, c2)
+        Ok(Emr("inpatient/diagnosis_add", New With {.doCode = w.D1, .hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .cvSlNo = "", .trSlNo = "", .visitDate = LongDate(Now),
+                                                    .ipOtherDiagnosis = "it's healing", .icdDescriptionAddList = {New With {.code = c1, .version = "10", .type = "P", .level = "1",
+                                                                                                                             .catCode = "", .removed = "false"}}}, w.Doctor()))
+        Assert.Equal("it's healing", CStr(Scalar("SELECT IPC_OTHRDIAGNOSIS FROM IPCONSULT WHERE IP_NO = @p0", w.IP1)))
+    End Sub
+
     Private Shared Sub MakeIcd(code1 As String, code2 As String)
         Sql("INSERT INTO ICD (IC_CODE, ICC_VERSION, ICC_DESC) VALUES (@p0, '10', @p0 || ' typhoid fever'), (@p1, '10', @p0 || ' typhoid carrier')", code1, code2)
     End Sub

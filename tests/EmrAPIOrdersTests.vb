@@ -66,6 +66,17 @@ Partial Public Class EmrAPITests
     End Sub
 
     <Fact>
+    Public Sub InvestigationRemarksAndOtherTextKeepTheirApostrophes()
+        Dim w = MakeWorld()
+        Dim item = JObject.FromObject(Investigation(MakeProcedures(w)(0), "100"))
+        item("remarks") = "it's swollen"
+        Ok(Emr("inpatient/investigation_add", New With {.ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .hospitalCode = w.H, .visitDate = LongDate(Now), .cvSlNo = "",
+                                                        .trSlNo = "", .insuranceNo = "", .ipOtherInvestigation = "x-ray if it's worse", .investigationList = {item}}, w.Doctor()))
+        Assert.Equal("it's swollen", CStr(Scalar("SELECT PRC_REMARKS FROM IPINVESTIGATION WHERE IP_NO = @p0", w.IP1)))
+        Assert.Equal("x-ray if it's worse", CStr(Scalar("SELECT IPC_OTHRINVESTIGATION FROM IPCONSULT WHERE IP_NO = @p0", w.IP1)))
+    End Sub
+
+    <Fact>
     Public Sub InvestigationTemplateListGivesTheTemplatesProcedures()
         Dim w = MakeWorld()
         Dim codes = MakeProcedures(w)

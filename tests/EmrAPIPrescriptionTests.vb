@@ -69,6 +69,15 @@ Partial Public Class EmrAPITests
     End Sub
 
     <Fact>
+    Public Sub PrescriptionFavouriteRemarksKeepTheirApostrophe()
+        Dim w = MakeWorld()
+        Dim m = MakeMedicines(w)
+        Ok(Emr("inpatient/prescription_favourites_add_remove", New With {.medicineCode = m(1), .frequencyCode = m(5), .doCode = w.D1, .periodType = "D", .period = "5",
+                                                                         .remarksCode = "1", .remarks = "don't crush", .dosage = "1", .favourite = True}, w.Doctor()))
+        Assert.Equal("don't crush", CStr(Scalar("SELECT MFC_REMARKS FROM MEDFAVOURITE WHERE DO_CODE = @p0", w.D1)))
+    End Sub
+
+    <Fact>
     Public Sub MedicineFrequencyEditingListGivesTheDoseTimes()
         Dim w = MakeWorld()
         Dim m = MakeMedicines(w)

@@ -41,7 +41,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Friend Shared Function SaveOtherText(ByVal oConsult As IPConsultDto, ByVal sColumn As String, ByVal sText As String) As IPConsultDto
             Dim oFound As IPConsultDto = New IPConsultBLL().GetIPConsultation(oConsult.VisitSlNo, oConsult.PatientNo, oConsult.DoctorCode, Date.MinValue, oConsult.CVSlno, oConsult.TRSlno)
-            If oFound.OpnKey > 0 Then DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET " & sColumn & " = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, sText, oConsult.UserCode)
+            If oFound.OpnKey > 0 Then DataAccess.ExecuteNonQuery("UPDATE IPCONSULT SET " & sColumn & " = @p1, US_CODE = @p2 WHERE OPN_KEY = @p0", oFound.OpnKey, Unescaped(sText), oConsult.UserCode)
             Return oFound
         End Function
 

@@ -113,7 +113,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 If oMed.Favourites Then
                     DataAccess.ExecuteNonQuery("INSERT INTO MEDFAVOURITE (DO_CODE, IT_CODE, DS_CODE, MFC_PERIODTYPE, MFC_PERIOD, RM_CODE, MFC_REMARKS, MFC_DOSAGE, MFC_CONTYPE, US_CODE, MFN_SORTORDER) " &
                                                "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, (SELECT COUNT(*) + 1 FROM MEDFAVOURITE WHERE DO_CODE = @p0))",
-                                               oMed.DoctorCode, oMed.MedicineCode, CInt(oMed.FrequencyCode), oMed.PeriodType, oMed.Period, oMed.RemarksCode, oMed.Remarks, oMed.Dosage,
+                                               oMed.DoctorCode, oMed.MedicineCode, CInt(oMed.FrequencyCode), oMed.PeriodType, oMed.Period, oMed.RemarksCode, Unescaped(oMed.Remarks), oMed.Dosage,
                                                sConsultType, oMed.UserCode)
                 End If
             Next

@@ -1,7 +1,8 @@
 Namespace Global.Cylaza.Sysatro.CAS.Domain
 
     ''' <summary>
-    ''' Values the BLLs hand to their SQL for a date a DTO or caller left unset (Date.MinValue).
+    ''' Values the BLLs hand to their SQL for a date a DTO or caller left unset (Date.MinValue),
+    ''' and for text a caller escaped (' as '') as for SQL written as text.
     ''' </summary>
     Friend Module SqlValues
 
@@ -13,6 +14,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>The date, or now when it is not set.</summary>
         Friend Function DateOrNow(ByVal dDate As Date) As Date
             Return If(dDate = Date.MinValue, Now, dDate)
+        End Function
+
+        ''' <summary>The text with each '' turned back into '; Nothing stays Nothing.</summary>
+        Friend Function Unescaped(ByVal sText As String) As String
+            Return sText?.Replace("''", "'")
         End Function
 
     End Module
