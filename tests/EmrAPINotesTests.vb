@@ -33,6 +33,19 @@ Partial Public Class EmrAPITests
         Assert.Equal("Invalid Entry Date", Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = "bad"}, w.Nurse())("errorinfo")("message").ToString())
     End Sub
 
+    <Fact>
+    Public Sub DietBookingLeavesTheDatesNotSentEmpty()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = Now.ToString("dd/MM/yyyy"), .DietBookSlNo = "",
+                                                       .DietList = {New With {.DgCode = "DG1", .Qty = "1"}}}, w.Nurse()))
+        Dim slNo = Scalar("SELECT DB_SLNO FROM DIETBOOKING WHERE IP_NO = @p0", w.IP1).ToString()
+        Assert.Equal(0L, CLng(Scalar("SELECT COUNT(*) FROM DIETBOOKING WHERE DB_SLNO = @p0::int AND (DBD_TODATE IS NOT NULL OR DBD_USEREDDATE IS NOT NULL OR DBD_NSEDDATE IS NOT NULL)", slNo)))
+        Sql("UPDATE DIETBOOKING SET DBD_TODATE = now() WHERE DB_SLNO = @p0::int", slNo)
+        Ok(Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = Now.ToString("dd/MM/yyyy"), .DietBookSlNo = slNo,
+                                                       .DietList = {New With {.DgCode = "DG2", .Qty = "1"}}}, w.Nurse()))
+        Assert.True(IsDBNull(Scalar("SELECT DBD_TODATE FROM DIETBOOKING WHERE DB_SLNO = @p0::int", slNo)))
+    End Sub
+
     Private Shared Function ProgressNote(w As World, notes As String) As Object
         Return New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .notes = notes, .notesDate = LongDate(Now), .pain = "", .sleep = "ok",
                          .motion = "", .urine = "", .drainage = "", .drainageVolume = "0", .posted = "", .desired = "", .dressing = "", .diet = "", .painScore = "2",
@@ -57,6 +70,20 @@ Partial Public Class EmrAPITests
         Assert.Equal({"day two", "day one"}, answer("data")("progressNotes").Select(Function(n) n("notes").ToString()).ToArray())
         Assert.Equal("Dr One", answer("data")("progressNotes")(0)("doctorDetails")("doctorName").ToString())
         Assert.Equal(101, Code(Emr("inpatient/progressnote_list", New With {.hospitalCode = w.H, .ipNo = w.IP1}, w.Wrong())))
+    End Sub
+
+    <Fact>
+    Public Sub ProgressNotesAndOtherDiagnosisKeepTheirApostrophes()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/progressnote_add", ProgressNote(w, "patient's cast is dry"), w.Doctor()))
+        Dim answer = Emr("inpatient/progressnote_list", New With {.hospitalCode = w.H, .patientId = w.P1, .ipNo = w.IP1, .doCode = w.D1, .listCount = 10, .pageIndex = 1, .noteType = "ProgressNotes"}, w.Doctor())
+        Assert.Equal("patient's cast is dry", answer("data")("progressNotes")(0)("notes").ToString())
+        Dim c1 = Unique("A"), c2 = Unique("B")
+        MakeIcd(c1, c2)
+        Ok(Emr("inpatient/diagnosis_add", New With {.doCode = w.D1, .hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .cvSlNo = "", .trSlNo = "", .visitDate = LongDate(Now),
+                                                    .ipOtherDiagnosis = "it's healing", .icdDescriptionAddList = {New With {.code = c1, .version = "10", .type = "P", .level = "1",
+                                                                                                                             .catCode = "", .removed = "false"}}}, w.Doctor()))
+        Assert.Equal("it's healing", CStr(Scalar("SELECT IPC_OTHRDIAGNOSIS FROM IPCONSULT WHERE IP_NO = @p0", w.IP1)))
     End Sub
 
     Private Shared Sub MakeIcd(code1 As String, code2 As String)
