@@ -164,7 +164,7 @@ Partial Public Class MediwareAPI
                                     End If
                                 Else
                                     regcode = ""
-                                    regfee = ""
+                                    regfee = 0
                                 End If
                             End If
                         Next

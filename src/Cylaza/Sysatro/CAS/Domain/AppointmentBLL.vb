@@ -81,10 +81,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>
         ''' The fees the patient pays for a consultation with oFee.Doctor on oFee.RequiredDate at
         ''' the patient's MultiHospitalCode, from the hospital's portal settings: RN the
-        ''' registration fee (a new patient, or one whose registration ran out before that day),
-        ''' CN the consultation fee (the doctor's, else the portal's), AD the advance; each a row
-        ''' TYP, PD_CODE, FEE, FeesColumn ("amount,discount %": the patient's scheme discount on
-        ''' the consultation). Fees of 0 give no row. sCallFrom and sFeeType are not used.
+        ''' registration fee (a new patient, or one whose registration ran out before that day;
+        ''' when it is not due, fee 0 and no code), CN the consultation fee (the doctor's, else the
+        ''' portal's), AD the advance; each a row TYP, PD_CODE, FEE, FeesColumn ("amount,discount %":
+        ''' the patient's scheme discount on the consultation). Other fees of 0 give no row.
+        ''' sCallFrom and sFeeType are not used.
         ''' </summary>
         Public Function GetFeesForPatient(ByVal oPatient As PatientDto, ByVal oFee As AppFeeCalcDTO, ByVal sCallFrom As String, ByVal sFeeType As String) As DataTable
             Dim dt As New DataTable
@@ -102,6 +103,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim r As DataRow = dtSet.Rows(0)
             If (oPatient.PtNo & "").Trim.Length = 0 OrElse oPatient.PtdRenewDate.Date < oFee.RequiredDate.Date Then
                 If r("PSN_REGFEE") > 0 Then dt.Rows.Add("RN", r("PSC_REGCODE"), r("PSN_REGFEE"), r("PSN_REGFEE").ToString & ",0")
+            Else
+                dt.Rows.Add("RN", DBNull.Value, 0D, "0,0")
             End If
             If r("CONFEE") > 0 Then dt.Rows.Add("CN", r("PSC_CONCODE"), r("CONFEE"), r("CONFEE").ToString & "," & r("DISCPER").ToString)
             If r("PSN_ADVFEE") > 0 Then dt.Rows.Add("AD", r("PSC_ADVCODE"), r("PSN_ADVFEE"), r("PSN_ADVFEE").ToString & ",0")
