@@ -4,10 +4,10 @@
 ''' </summary>
 Public Class MediwareAPIPatientTests
 
-    ''' <summary>A visit of the patient to the doctor on the day: its serial.</summary>
-    Private Shared Function Visit(s As MediwareSite, doctor As String, day As Date) As String
+    ''' <summary>A visit of the patient to the doctor on the day (for the booking when given): its serial.</summary>
+    Private Shared Function Visit(s As MediwareSite, doctor As String, day As Date, Optional booking As Integer = 0) As String
         Dim slno = Unique("V")
-        Sql("INSERT INTO VISITMAST (VSC_SLNO, VS_NO, VSD_DATE, MH_CODE) VALUES (@p0, @p0, @p1, @p2)", slno, day, s.Hospital)
+        Sql("INSERT INTO VISITMAST (VSC_SLNO, VS_NO, VSD_DATE, MH_CODE, APBK_SLNO) VALUES (@p0, @p0, @p1, @p2, NULLIF(@p3, 0))", slno, day, s.Hospital, booking)
         Sql("INSERT INTO VISITDETL (VSC_SLNO, PT_NO, DO_CODE, VSC_VISITTYPE) VALUES (@p0, @p1, @p2, 'R')", slno, s.Patient, doctor)
         Return slno
     End Function
@@ -55,6 +55,22 @@ Public Class MediwareAPIPatientTests
     End Sub
 
     <Fact>
+    Public Sub AVisitMarksItsBookingArrivedAndIsMatchedByIt()
+        Dim s As New MediwareSite
+        Sql("INSERT INTO USERS (US_CODE, USC_NAME) VALUES ('DSOFT', 'DSOFT') ON CONFLICT DO NOTHING")
+        Dim two = Booking(s, Date.Today, 2)
+        Booking(s, Date.Today, 3)
+        Assert.True(s.Call("PatientMarkArrival", MediwareSite.Args("HospitalCode", s.Hospital, "BookingSlno", two.ToString(), "PatientId", s.Patient, "DoctorCode",
+            s.TokenDoctor))("Success").Value(Of Boolean))
+        Dim list = s.Call("GetAppointmentList", MediwareSite.Args("PatientID", s.Patient, "Usercode", "", "HospitalCode", s.Hospital, "FutureApp", "Y"), "AuthorizationID")
+        Assert.Equal({"3 Booked", "2 Arrived"}, list("AppHistoryList").Select(Function(a) a("AppToken").ToString() & " " & a("Status").ToString()).ToArray())
+        Assert.Equal("2", s.Call("LastConsultedToken", MediwareSite.Args("Doctor", s.TokenDoctor, "Session", s.Morning, "HospitalCode", s.Hospital), "AuthorizationID")("Lasttoken").ToString())
+        Dim visits = s.Call("GetVisitDetails", MediwareSite.Args("FromDate", MediwareSite.Dmy(Date.Today), "Todate", MediwareSite.Dmy(Date.Today), "HospitalCode", s.Hospital),
+            "AuthorizationID")
+        Assert.Equal("2", visits("CancelAppInfoList").Single()("TokenNo").ToString())
+    End Sub
+
+    <Fact>
     Public Sub GetConsultationDetailsListsTheVisitsWithTheirSummaryPath()
         Dim s As New MediwareSite
         Dim first = Visit(s, s.TokenDoctor, Date.Today.AddDays(-2))
@@ -81,8 +97,7 @@ Public Class MediwareAPIPatientTests
     <Fact>
     Public Sub GetVisitDetailsListsTheModulesBookingsThatCameForAVisit()
         Dim s As New MediwareSite
-        Booking(s, Date.Today, 7)
-        Visit(s, s.TokenDoctor, Date.Today)
+        Visit(s, s.TokenDoctor, Date.Today, Booking(s, Date.Today, 7))
         Dim d = s.Call("GetVisitDetails", MediwareSite.Args("FromDate", MediwareSite.Dmy(Date.Today), "Todate", MediwareSite.Dmy(Date.Today), "HospitalCode", s.Hospital),
             "AuthorizationID")
         Dim row = d("CancelAppInfoList").Single()

@@ -204,16 +204,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The appointments at the hospital made from the module sFromModule (the first two
-        ''' letters of the API user's name) whose patient came for a visit to that doctor on that
-        ''' day, the visits from dFrom to dTo: ApBk_PtNo, ApBk_PtName, VSD_DATE (dd/MM/yyyy),
+        ''' letters of the API user's name) whose visit was saved (VISITMAST.APBK_SLNO), the
+        ''' visits from dFrom to dTo: ApBk_PtNo, ApBk_PtName, VSD_DATE (dd/MM/yyyy),
         ''' ApBk_AppToken, CSC_ALIAS, DOC_NAME, ApBk_PtMobile, ptc_lophone, ApBk_AppRemarks.
         ''' </summary>
         Public Function GetVisitDetails(ByVal sHospitalCode As String, ByVal dFrom As Date, ByVal dTo As Date, ByVal sFromModule As String) As DataTable
             Return DataAccess.GetDataTable("SELECT A.APBK_PTNO AS ""ApBk_PtNo"", A.APBK_PTNAME AS ""ApBk_PtName"", to_char(M.VSD_DATE, 'DD/MM/YYYY') AS ""VSD_DATE"", " &
                 "A.APBK_APPTOKEN AS ""ApBk_AppToken"", C.CSC_ALIAS AS ""CSC_ALIAS"", D.DOC_NAME AS ""DOC_NAME"", A.APBK_PTMOBILE AS ""ApBk_PtMobile"", " &
                 "A.APBK_PTPHONE AS ""ptc_lophone"", A.APBK_APPREMARKS AS ""ApBk_AppRemarks"" FROM APPBOOKING A " &
-                "JOIN VISITDETL V ON V.PT_NO = A.APBK_PTNO AND V.DO_CODE = A.APBK_DOCTORCODE " &
-                "JOIN VISITMAST M ON M.VSC_SLNO = V.VSC_SLNO AND M.VSD_DATE::date = A.APBK_APPDATE::date AND COALESCE(M.VSC_CANCEL, 'N') <> 'Y' " &
+                "JOIN VISITMAST M ON M.APBK_SLNO = A.APBK_SLNO AND COALESCE(M.VSC_CANCEL, 'N') <> 'Y' " &
                 "LEFT JOIN DOCTOR D ON D.DO_CODE = A.APBK_DOCTORCODE LEFT JOIN CONSULTSESSION C ON C.CS_CODE = A.APBK_SESSIONCODE " &
                 "WHERE A.APBK_LOCALHOSPITALCODE = @p0 AND A.APBK_APPCANCEL = 'N' AND A.APBK_APPFROMMODULE = @p3 " &
                 "AND M.VSD_DATE::date BETWEEN @p1::date AND @p2::date ORDER BY M.VSD_DATE, A.APBK_SLNO",

@@ -405,13 +405,12 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The highest token of the doctor's session at the hospital today whose patient has come
-        ''' (marked arrived, or a visit to that doctor today); "0" when none has.
+        ''' (marked arrived, or a visit saved for that booking); "0" when none has.
         ''' </summary>
         Public Function GetLastConsultedToken(ByVal sDoctorCode As String, ByVal sSessionCode As String, ByVal sHospitalCode As String) As String
             Return DataAccess.ExecuteScalar("SELECT COALESCE(MAX(A.APBK_APPTOKEN), 0) FROM APPBOOKING A WHERE A.APBK_DOCTORCODE = @p0 AND A.APBK_SESSIONCODE = @p1 " &
                                             "AND A.APBK_LOCALHOSPITALCODE = @p2 AND A.APBK_APPDATE::date = current_date AND A.APBK_APPCANCEL = 'N' " &
-                                            "AND (A.APBK_APPARRIVALMARK = 'Y' OR EXISTS (SELECT 1 FROM VISITDETL V JOIN VISITMAST M ON M.VSC_SLNO = V.VSC_SLNO " &
-                                            "WHERE V.PT_NO = A.APBK_PTNO AND V.DO_CODE = A.APBK_DOCTORCODE AND M.VSD_DATE::date = current_date))",
+                                            "AND (A.APBK_APPARRIVALMARK = 'Y' OR EXISTS (SELECT 1 FROM VISITMAST M WHERE M.APBK_SLNO = A.APBK_SLNO))",
                                             sDoctorCode.Trim, sSessionCode.Trim, sHospitalCode & "").ToString
         End Function
 

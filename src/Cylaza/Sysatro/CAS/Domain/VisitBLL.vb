@@ -7,7 +7,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' Saves the OP visit (VISITMAST, VISITDETL) of oVisit: a new visit (N) when the patient
-        ''' has none before, else a re-visit (R); its number is the visit's serial. bEdit, oPatient
+        ''' has none before, else a re-visit (R); its number is the visit's serial. Its booking
+        ''' App_BkSlno is marked arrived (UpdateAppointmentMarkArrival). bEdit, oPatient
         ''' and oExtra are not used by any caller (all pass False, the patient, Nothing); sSource
         ''' tells where it comes from ("API" ...). Returns the visit's serial.
         ''' </summary>
@@ -21,6 +22,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                        oVisit.SchemeCode & "", oVisit.InsuranceNo & "")
             DataAccess.ExecuteNonQuery("INSERT INTO VISITDETL (VSC_SLNO, PT_NO, DO_CODE, VSC_VISITTYPE) VALUES (@p0, @p1, @p2, @p3)",
                                        sSlno, oVisit.PatientNo & "", oVisit.DoctorCode & "", If(bRevisit, "R", "N"))
+            Call New PortalUserBLL().UpdateAppointmentMarkArrival(oVisit.App_BkSlno.ToString, oVisit.HospitalCode & "")
             Return sSlno
         End Function
 
