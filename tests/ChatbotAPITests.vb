@@ -207,6 +207,17 @@ Public Class ChatbotAPITests
     End Sub
 
     <Fact>
+    Public Sub ConfirmationChargesNoRegistrationBeforeItIsDueAndKeepsTheMobilesUser()
+        Dim s = MakeSite(), day = Weekday()
+        Dim user = Scalar("INSERT INTO PORTALUSER (PUC_NAME, PUC_MOBILE, PUN_ACTIVE) VALUES ('Ravi', @p0, 1) RETURNING PUN_SLNO", s.Mobile).ToString()
+        Dim bookingId = Post(s, "booking/appointment_initiate", Booking(s, day))("data")("bookingId").ToString()
+        Dim confirmed = Post(s, "booking/appointment_confirm", Confirmation(s, bookingId, "Y"))
+        Assert.Equal("0 350", confirmed("data")("regFee").ToString() & " " & confirmed("data")("sumFee").ToString())
+        Assert.Equal("350.00 AD,CN " & user, CStr(Scalar("SELECT R.RPN_GROAMT || ' ' || (SELECT string_agg(D.RPC_CODE, ',' ORDER BY D.RPC_CNT) FROM RECEIPTDETL D " &
+            "WHERE D.RP_SLNO = R.RP_SLNO) || ' ' || A.PUN_SLNO FROM APPBOOKING A JOIN RECEIPTMAST R ON R.RP_SLNO = A.RP_SLNO WHERE A.APBK_SLNO = @p0", CInt(bookingId))))
+    End Sub
+
+    <Fact>
     Public Sub BookingRulesTakenTokenNoPatientFailedPayment()
         Dim s = MakeSite(), day = Weekday()
         Dim first = Post(s, "booking/appointment_initiate", Booking(s, day))("data")("bookingId").ToString()

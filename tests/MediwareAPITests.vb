@@ -191,6 +191,28 @@ Public Class MediwareAPITests
     End Sub
 
     <Fact>
+    Public Sub TheInternetQuotaIsCountedPerModule()
+        Dim s As New MediwareSite
+        Setting("AppointmentMode", "Token")
+        Sql("UPDATE DOCTORSESSION SET SSN_INETTOKEN = 2 WHERE CS_CODE = @p0", s.Evening)
+        Sql("INSERT INTO APPBOOKING (APBK_APPDATE, APBK_DOCTORCODE, APBK_SESSIONCODE, APBK_APPTOKEN, APBK_LOCALHOSPITALCODE, APBK_APPCANCEL, APBK_APPFROMMODULE) " &
+            "SELECT @p0, @p1, @p2, t, @p3, 'N', 'DM' FROM generate_series(1, 2) t", Date.Today.AddDays(1), s.TokenDoctor, s.Evening, s.Hospital)
+        Dim d = s.Call("GetAppAvailability", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor))
+        Assert.Equal({"Morning:10", "Evening:2"}, d("TokenList").Select(Function(t) t("SessionName").ToString() & ":" & t("NoOfTokens").ToString()).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TokenBookingsSkipTheBlockedTokens()
+        Dim s As New MediwareSite
+        Setting("AppointmentMode", "Token")
+        Sql("INSERT INTO APPBLOCK (MH_CODE, AB_DOCTORCODE, AB_SESSIONCODE, AB_DATE, APN_FROMTOKEN, APN_TOTOKEN) VALUES (@p0, @p1, @p2, @p3, 7, 8), (@p0, @p1, @p2, @p3, 1, 5)",
+            s.Hospital, s.TokenDoctor, s.Morning, Date.Today.AddDays(1))
+        Dim book = Function(method As String) s.Call(method, MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor,
+            "SessionCode", s.Morning, "PatientID", s.Patient, "SlotTime", "", "Token", "", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno", ""))("TokenNumber").ToString()
+        Assert.Equal({"6", "9"}, {book("CreateBlockedAppointment"), book("CreateAppointment")})
+    End Sub
+
+    <Fact>
     Public Sub GetAppAvailabilityWithFeeScansToTheNextDayAndPricesANewPatient()
         Dim s As New MediwareSite
         Setting("AppointmentMode", "Token")
@@ -218,6 +240,18 @@ Public Class MediwareAPITests
         Dim unknown = s.Call("CreateAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TimeDoctor,
             "SessionCode", "", "PatientID", "0000000000", "SlotTime", "09:30 AM", "Token", "3", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno", ""))
         Assert.Equal("Invalid Patient ID.", unknown("ReturnMessage").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CreateAppointmentRefusesATimeAlreadyBooked()
+        Dim s As New MediwareSite
+        Setting("AppointmentMode", "AppontmentByTime")
+        Dim book = Function(slot As String) s.Call("CreateAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode",
+            s.TimeDoctor, "SessionCode", "", "PatientID", s.Patient, "SlotTime", slot, "Token", "3", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno", ""))("ReturnMessage").ToString()
+        Assert.Equal("Appointment created successfully.", book("09:30 AM"))
+        Assert.Equal("Error in creating new appointment.", book("09:30 AM"))
+        Assert.Equal("Appointment created successfully.", book("09:45 AM"))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_DOCTORCODE = @p0", s.TimeDoctor))
     End Sub
 
     <Fact>

@@ -5,15 +5,15 @@
 <Collection("PatientAPI")>
 Public Class PatientAPIBookingTests
 
-    ''' <summary>Books (blocks, then confirms) a token of the doctor tomorrow: the booking id.</summary>
-    Private Shared Function Book(h As Dictionary(Of String, String), hospital As String, doctor As String) As String
+    ''' <summary>Books (blocks, then confirms) a token of the doctor tomorrow for the member (1 unless given): the booking id.</summary>
+    Private Shared Function Book(h As Dictionary(Of String, String), hospital As String, doctor As String, Optional member As String = "1") As String
         Setting("AppointmentMode", "Token")
         Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", doctor).ToString()
-        Dim blocked = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = doctor, .appointmentDate = Tomorrow(), .memberId = "1",
+        Dim blocked = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = doctor, .appointmentDate = Tomorrow(), .memberId = member,
                                                                        .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)
         Assert.True(blocked("success").Value(Of Boolean), blocked.ToString())
         Dim id = blocked("data")("bookingId").ToString()
-        Dim confirmed = Call1("booking/appointment_confirm", New With {.hospitalCode = hospital, .doctorCode = doctor, .memberId = "1", .bookingType = "tokenBased", .bookingId = id,
+        Dim confirmed = Call1("booking/appointment_confirm", New With {.hospitalCode = hospital, .doctorCode = doctor, .memberId = member, .bookingType = "tokenBased", .bookingId = id,
                                                                         .transactionId = "", .transactionStatus = "Y", .collectedAmount = 0}, h)
         Assert.True(confirmed("success").Value(Of Boolean), confirmed.ToString())
         Return id
@@ -206,6 +206,21 @@ Public Class PatientAPIBookingTests
         Dim answer = Call1("booking/appointment_history", New With {.memberId = "1", .type = "upcoming", .startDate = "", .hospitalCode = "", .doctorCode = "", .showCancelled = "N"}, h)
         Assert.Equal(id, answer("data")("appointmentTokenList")(0)("bookingId").ToString())
         Assert.Equal(d1, Call1("booking/recent_doctor_list", Nothing, h)("data")("recentDoctorList")(0)("doctorCode").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub AMembersBookingKeepsHerAndTheUserAndIsFoundByThem()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = PatientUser(hospital, d1, d2)
+        Sql("INSERT INTO PORTALPATIENT (PUN_SLNO, PPN_MEMBERSLNO, PTC_NAME, SA_CODE, PTC_SEX, PTD_DOB, PTC_MOBILE) VALUES (@p0::int, 2, 'MEERA', 'MR', 'F', '2015-01-02', @p1)",
+            h("userId"), NewMobile())
+        h("memberId") = "2"
+        Dim id = Book(h, hospital, d1, "2")
+        Assert.Equal("2 " & h("userId"), SqlText("SELECT APBK_MEMBERSLNO || ' ' || PUN_SLNO FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
+        Dim history = Call1("booking/appointment_history", New With {.memberId = "2", .type = "upcoming", .startDate = "", .hospitalCode = "", .doctorCode = "", .showCancelled = "N"}, h)
+        Assert.Equal(id, history("data")("appointmentTokenList").Single()("bookingId").ToString())
+        Assert.Equal(d1, Call1("booking/recent_doctor_list", Nothing, h)("data")("recentDoctorList").Single()("doctorCode").ToString())
+        Assert.Empty(Call1("booking/recent_doctor_list", Nothing, Headers(h("userId"), h("userToken")))("data")("recentDoctorList"))
     End Sub
 
 End Class

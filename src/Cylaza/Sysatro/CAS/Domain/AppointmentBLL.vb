@@ -153,12 +153,30 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' Saves the appointment as given (its PortalUserCode as PUN_SLNO) and returns it with its ApBk_SLNO. The other arguments
+        ''' Saves the appointment as given (its PortalUserCode as PUN_SLNO) and returns it with its ApBk_SLNO; with
+        ''' ApBk_SLNO 0, unsaved, when a booked appointment already holds its time or token (IsTaken). The other arguments
         ''' (messages, a transaction, the caller) are not used.
         ''' </summary>
         Public Function Create(ByVal oApp As AppointmentDto, ByVal bSendSms As Boolean, ByVal bSendMail As Boolean, ByVal oTransaction As Object,
                                ByVal sArg5 As String, ByVal sArg6 As String) As AppointmentDto
+            If IsTaken(oApp) Then
+                oApp.ApBk_SLNO = 0
+                Return oApp
+            End If
             Return Insert(oApp, oApp.PortalUserCode & "")
+        End Function
+
+        ''' <summary>
+        ''' True when a booked appointment (APBK_APPCANCEL N) of the doctor at the hospital on the day already holds
+        ''' the appointment's time, or, when it has none, its session's token.
+        ''' </summary>
+        Friend Shared Function IsTaken(ByVal oApp As AppointmentDto) As Boolean
+            Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
+            Return CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_DOCTORCODE = @p0 AND APBK_LOCALHOSPITALCODE = @p1 " &
+                                                 "AND APBK_APPDATE::date = @p2::date AND APBK_APPCANCEL = 'N' AND " &
+                                                 "(CASE WHEN @p3::timestamp IS NULL THEN APBK_SESSIONCODE = @p4 AND APBK_APPTOKEN = @p5 ELSE APBK_APPFROM = @p3::timestamp END)",
+                                                 oApp.ApBk_DoctorCode & "", oApp.ApBk_LocalHospitalCode & "", oApp.ApBk_AppDate, oFrom,
+                                                 oApp.ApBk_SessionCode & "", oApp.ApBk_AppToken)) > 0
         End Function
 
         ''' <summary>

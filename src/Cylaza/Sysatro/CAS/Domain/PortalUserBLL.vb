@@ -256,13 +256,12 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The booked appointments of the doctor's session at the hospital on the day that came
-        ''' through the portal or an app (APBK_APPFROMMODULE set): the internet tokens used.
-        ''' sMode is not used.
+        ''' through the module sMode (APBK_APPFROMMODULE): the internet tokens it used.
         ''' </summary>
         Public Function GetPortalAppointmentCount_Token(ByVal dDate As Date, ByVal sSessionCode As String, ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal sMode As String) As Integer
             Return CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_APPDATE::date = @p0::date AND APBK_SESSIONCODE = @p1 " &
                                                  "AND APBK_LOCALHOSPITALCODE = @p2 AND APBK_DOCTORCODE = @p3 AND APBK_APPCANCEL = 'N' " &
-                                                 "AND COALESCE(APBK_APPFROMMODULE, '') <> ''", dDate.Date, sSessionCode & "", sHospitalCode & "", sDoctorCode & ""))
+                                                 "AND APBK_APPFROMMODULE = @p4", dDate.Date, sSessionCode & "", sHospitalCode & "", sDoctorCode & "", sMode & ""))
         End Function
 
         ''' <summary>
@@ -277,33 +276,36 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The next token of the doctor's session at the hospital on the day: one more than the
-        ''' highest given. sArg5 is not used by any caller (all pass "").
+        ''' highest given, past every range of tokens blocked for them (APPBLOCK). sArg5 is not used by
+        ''' any caller (all pass "").
         ''' </summary>
         Public Function GenerateToken(ByVal dDate As Date, ByVal sDoctorCode As String, ByVal sSessionCode As String, ByVal sHospitalCode As String, ByVal sArg5 As String) As Integer
-            Return CInt(DataAccess.ExecuteScalar("SELECT COALESCE(MAX(APBK_APPTOKEN), 0) + 1 FROM APPBOOKING WHERE APBK_APPDATE::date = @p0::date " &
-                                                 "AND APBK_DOCTORCODE = @p1 AND APBK_SESSIONCODE = @p2 AND APBK_LOCALHOSPITALCODE = @p3",
-                                                 dDate.Date, sDoctorCode & "", sSessionCode & "", sHospitalCode & ""))
+            Dim iToken As Integer = CInt(DataAccess.ExecuteScalar("SELECT COALESCE(MAX(APBK_APPTOKEN), 0) + 1 FROM APPBOOKING WHERE APBK_APPDATE::date = @p0::date " &
+                                                                  "AND APBK_DOCTORCODE = @p1 AND APBK_SESSIONCODE = @p2 AND APBK_LOCALHOSPITALCODE = @p3",
+                                                                  dDate.Date, sDoctorCode & "", sSessionCode & "", sHospitalCode & ""))
+            For Each r As DataRow In DataAccess.GetDataTable("SELECT APN_FROMTOKEN, APN_TOTOKEN FROM APPBLOCK WHERE AB_DATE::date = @p0::date AND AB_DOCTORCODE = @p1 " &
+                                                             "AND AB_SESSIONCODE = @p2 AND MH_CODE = @p3 AND APN_FROMTOKEN IS NOT NULL AND APN_TOTOKEN IS NOT NULL ORDER BY APN_FROMTOKEN",
+                                                             dDate.Date, sDoctorCode & "", sSessionCode & "", sHospitalCode & "").Rows
+                If iToken >= r("APN_FROMTOKEN") AndAlso iToken <= r("APN_TOTOKEN") Then iToken = r("APN_TOTOKEN") + 1
+            Next
+            Return iToken
         End Function
 
         ''' <summary>
         ''' Blocks the appointment: saves it as given (ApBk_AppCancel "Y" until it is confirmed)
-        ''' and returns it with its ApBk_SLNO, and in MemberSlno the portal user of its mobile
-        ''' number. Throws "Salutation Can't be null" without a salutation, and "Something Went
-        ''' Wrong, Try again." when a booked appointment already holds that token (or that time).
-        ''' bSendMessage is not used.
+        ''' and returns it with its ApBk_SLNO; its PortalUserCode is kept as PUN_SLNO, the portal user
+        ''' of its mobile number when none is given. Throws "Salutation Can't be null" without a
+        ''' salutation, and "Something Went Wrong, Try again." when a booked appointment already holds
+        ''' that token (or that time). bSendMessage is not used.
         ''' </summary>
         Public Function GenerateCancelledAppointment(ByVal oApp As AppointmentDto, ByVal bSendMessage As Boolean) As AppointmentDto
             If (oApp.ApBk_PtSalutationCode & "").Trim.Length = 0 Then Throw New Exception("Salutation Can't be null")
-            Dim oFrom As Object = ToDateArg(oApp.ApBk_AppFrom)
-            Dim iTaken As Integer = CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_DOCTORCODE = @p0 AND APBK_LOCALHOSPITALCODE = @p1 " &
-                                                                  "AND APBK_APPDATE::date = @p2::date AND APBK_APPCANCEL = 'N' AND " &
-                                                                  "(CASE WHEN @p3::timestamp IS NULL THEN APBK_SESSIONCODE = @p4 AND APBK_APPTOKEN = @p5 ELSE APBK_APPFROM = @p3::timestamp END)",
-                                                                  oApp.ApBk_DoctorCode & "", oApp.ApBk_LocalHospitalCode & "", oApp.ApBk_AppDate, oFrom,
-                                                                  oApp.ApBk_SessionCode & "", oApp.ApBk_AppToken))
-            If iTaken > 0 Then Throw New Exception("Something Went Wrong, Try again.")
-            Dim dtUser As DataTable = GetUserId(oApp.ApBk_PtMobile & "")
-            oApp.MemberSlno = If(dtUser.Rows.Count > 0, dtUser.Rows(0)("pun_slno").ToString, "")
-            Return AppointmentBLL.Insert(oApp, Nothing)
+            If AppointmentBLL.IsTaken(oApp) Then Throw New Exception("Something Went Wrong, Try again.")
+            If (oApp.PortalUserCode & "").Trim.Length = 0 Then
+                Dim dtUser As DataTable = GetUserId(oApp.ApBk_PtMobile & "")
+                oApp.PortalUserCode = If(dtUser.Rows.Count > 0, dtUser.Rows(0)("pun_slno").ToString, "")
+            End If
+            Return AppointmentBLL.Insert(oApp, If(oApp.PortalUserCode = "", Nothing, oApp.PortalUserCode))
         End Function
 
         ''' <summary>
@@ -1295,7 +1297,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' The doctors the patient (or the user, APBK_MEMBERSLNO) booked lately, the last first: do_code, doc_name,
+        ''' The doctors the patient booked lately (for a member without a patient number, those of the user's
+        ''' bookings, PUN_SLNO, that have none), the last first: do_code, doc_name,
         ''' doc_alias, doc_qual, doc_imagepath, dp_code, SPC_DESC (his department), SAC_DESC,
         ''' don_avgreview, don_reviewtotcount, mh_code, hospitalName, hospitalAddress, imagepath.
         ''' </summary>
@@ -1305,7 +1308,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "D.DON_AVGREVIEW AS ""don_avgreview"", D.DON_REVIEWTOTCOUNT AS ""don_reviewtotcount"", M.MH_CODE AS ""mh_code"", " &
                                            "M.MHC_DESC AS ""hospitalName"", M.MHC_ADDRESS AS ""hospitalAddress"", M.MHC_IMAGEPATH AS ""imagepath"" " &
                                            "FROM (SELECT APBK_DOCTORCODE AS DO_CODE, APBK_LOCALHOSPITALCODE AS MH_CODE, MAX(APBK_APPDATE) AS LASTDATE FROM APPBOOKING " &
-                                           "WHERE APBK_APPCANCEL = 'N' AND ((@p1 <> '' AND APBK_PTNO = @p1) OR APBK_MEMBERSLNO = @p0) " &
+                                           "WHERE APBK_APPCANCEL = 'N' AND ((@p1 <> '' AND APBK_PTNO = @p1) OR (@p1 = '' AND PUN_SLNO = @p0 AND COALESCE(APBK_PTNO, '') = '')) " &
                                            "GROUP BY APBK_DOCTORCODE, APBK_LOCALHOSPITALCODE) R JOIN DOCTOR D ON D.DO_CODE = R.DO_CODE JOIN MULTIHOSPITAL M ON M.MH_CODE = R.MH_CODE " &
                                            "LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE LEFT JOIN SALUTATION S ON S.SA_CODE = D.SA_CODE ORDER BY R.LASTDATE DESC, D.DO_CODE",
                                            UserKey(sUserId), sPatientNo & "")
@@ -1501,8 +1504,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The member's appointments (by his patient number; for a member without one, the bookings
-        ''' in his name that carry the user as APBK_MEMBERSLNO, as GenerateCancelledAppointment sets
-        ''' it): "upcoming" from today on, "historyRecent" before today, "historyByStartDate" from
+        ''' that carry the user as PUN_SLNO and the member as APBK_MEMBERSLNO, as GenerateCancelledAppointment
+        ''' saves them): "upcoming" from today on, "historyRecent" before today, "historyByStartDate" from
         ''' sStartDate to sEndDate (yyyy/MM/dd); at the hospital and with the doctor when given;
         ''' cancelled ones only when sShowCancelled is "Y" or "true". A booking still blocked
         ''' (cancelled without a remark) is never listed.
@@ -1522,8 +1525,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.GetDataTable("SELECT " & HistoryColumns & sTimeSlot & " AS ""TIMESLOT"" FROM APPBOOKING A JOIN DOCTOR D ON D.DO_CODE = A.APBK_DOCTORCODE " &
                                            "JOIN MULTIHOSPITAL M ON M.MH_CODE = A.APBK_LOCALHOSPITALCODE LEFT JOIN DEPARTMENT P ON P.DP_CODE = D.DP_CODE " &
                                            "LEFT JOIN SALUTATION S ON S.SA_CODE = D.SA_CODE LEFT JOIN CONSULTSESSION C ON C.CS_CODE = A.APBK_SESSIONCODE " &
-                                           "WHERE ((@p0 <> '' AND A.APBK_PTNO = @p0) OR (@p0 = '' AND A.APBK_MEMBERSLNO = @p1 AND COALESCE(A.APBK_PTNO, '') = '' AND UPPER(A.APBK_PTNAME) = " &
-                                           "(SELECT UPPER(M.PTC_NAME) FROM PORTALPATIENT M WHERE M.PUN_SLNO::text = @p1 AND M.PPN_MEMBERSLNO::text = @p7))) " &
+                                           "WHERE ((@p0 <> '' AND A.APBK_PTNO = @p0) OR (@p0 = '' AND A.PUN_SLNO = @p1 AND A.APBK_MEMBERSLNO = @p7 AND COALESCE(A.APBK_PTNO, '') = '')) " &
                                            "AND (A.APBK_APPCANCEL = 'N' OR (@p6 AND COALESCE(A.APBK_APPCANCELREMARK, '') <> '')) AND (@p2 = '' OR A.APBK_LOCALHOSPITALCODE = @p2) " &
                                            "AND (@p3 = '' OR A.APBK_DOCTORCODE = @p3) AND " & sPeriod & " ORDER BY A.APBK_APPDATE " & If(sType2 = "upcoming", "ASC", "DESC") & ", A.APBK_SLNO",
                                            sPatientNo & "", UserKey(sUserId), sHospitalCode & "", sDoctorCode & "", ToDob(sStartDate), ToDob(sEndDate), bCancelled, (sMemberId & "").Trim)
