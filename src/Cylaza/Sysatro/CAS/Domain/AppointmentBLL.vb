@@ -81,10 +81,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>
         ''' The fees the patient pays for a consultation with oFee.Doctor on oFee.RequiredDate at
         ''' the patient's MultiHospitalCode, from the hospital's portal settings: RN the
-        ''' registration fee (a new patient, or one whose registration ran out before that day),
-        ''' CN the consultation fee (the doctor's, else the portal's), AD the advance; each a row
-        ''' TYP, PD_CODE, FEE, FeesColumn ("amount,discount %": the patient's scheme discount on
-        ''' the consultation). Fees of 0 give no row. sCallFrom and sFeeType are not used.
+        ''' registration fee (a new patient, or one whose registration ran out before that day;
+        ''' when it is not due, fee 0 and no code), CN the consultation fee (the doctor's, else the
+        ''' portal's), AD the advance; each a row TYP, PD_CODE, FEE, FeesColumn ("amount,discount %":
+        ''' the patient's scheme discount on the consultation). Other fees of 0 give no row.
+        ''' sCallFrom and sFeeType are not used.
         ''' </summary>
         Public Function GetFeesForPatient(ByVal oPatient As PatientDto, ByVal oFee As AppFeeCalcDTO, ByVal sCallFrom As String, ByVal sFeeType As String) As DataTable
             Dim dt As New DataTable
@@ -102,6 +103,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim r As DataRow = dtSet.Rows(0)
             If (oPatient.PtNo & "").Trim.Length = 0 OrElse oPatient.PtdRenewDate.Date < oFee.RequiredDate.Date Then
                 If r("PSN_REGFEE") > 0 Then dt.Rows.Add("RN", r("PSC_REGCODE"), r("PSN_REGFEE"), r("PSN_REGFEE").ToString & ",0")
+            Else
+                dt.Rows.Add("RN", DBNull.Value, 0D, "0,0")
             End If
             If r("CONFEE") > 0 Then dt.Rows.Add("CN", r("PSC_CONCODE"), r("CONFEE"), r("CONFEE").ToString & "," & r("DISCPER").ToString)
             If r("PSN_ADVFEE") > 0 Then dt.Rows.Add("AD", r("PSC_ADVCODE"), r("PSN_ADVFEE"), r("PSN_ADVFEE").ToString & ",0")
@@ -150,12 +153,30 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' Saves the appointment as given (its PortalUserCode as PUN_SLNO) and returns it with its ApBk_SLNO. The other arguments
+        ''' Saves the appointment as given (its PortalUserCode as PUN_SLNO) and returns it with its ApBk_SLNO; with
+        ''' ApBk_SLNO 0, unsaved, when a booked appointment already holds its time or token (IsTaken). The other arguments
         ''' (messages, a transaction, the caller) are not used.
         ''' </summary>
         Public Function Create(ByVal oApp As AppointmentDto, ByVal bSendSms As Boolean, ByVal bSendMail As Boolean, ByVal oTransaction As Object,
                                ByVal sArg5 As String, ByVal sArg6 As String) As AppointmentDto
+            If IsTaken(oApp) Then
+                oApp.ApBk_SLNO = 0
+                Return oApp
+            End If
             Return Insert(oApp, oApp.PortalUserCode & "")
+        End Function
+
+        ''' <summary>
+        ''' True when a booked appointment (APBK_APPCANCEL N) of the doctor at the hospital on the day already holds
+        ''' the appointment's time, or, when it has none, its session's token.
+        ''' </summary>
+        Friend Shared Function IsTaken(ByVal oApp As AppointmentDto) As Boolean
+            Dim oFrom As Object = If(oApp.ApBk_AppFrom = Date.MinValue, CObj(DBNull.Value), oApp.ApBk_AppFrom)
+            Return CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING WHERE APBK_DOCTORCODE = @p0 AND APBK_LOCALHOSPITALCODE = @p1 " &
+                                                 "AND APBK_APPDATE::date = @p2::date AND APBK_APPCANCEL = 'N' AND " &
+                                                 "(CASE WHEN @p3::timestamp IS NULL THEN APBK_SESSIONCODE = @p4 AND APBK_APPTOKEN = @p5 ELSE APBK_APPFROM = @p3::timestamp END)",
+                                                 oApp.ApBk_DoctorCode & "", oApp.ApBk_LocalHospitalCode & "", oApp.ApBk_AppDate, oFrom,
+                                                 oApp.ApBk_SessionCode & "", oApp.ApBk_AppToken)) > 0
         End Function
 
         ''' <summary>
@@ -201,16 +222,15 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' The appointments at the hospital made from the module sFromModule (the first two
-        ''' letters of the API user's name) whose patient came for a visit to that doctor on that
-        ''' day, the visits from dFrom to dTo: ApBk_PtNo, ApBk_PtName, VSD_DATE (dd/MM/yyyy),
+        ''' letters of the API user's name) whose visit was saved (VISITMAST.APBK_SLNO), the
+        ''' visits from dFrom to dTo: ApBk_PtNo, ApBk_PtName, VSD_DATE (dd/MM/yyyy),
         ''' ApBk_AppToken, CSC_ALIAS, DOC_NAME, ApBk_PtMobile, ptc_lophone, ApBk_AppRemarks.
         ''' </summary>
         Public Function GetVisitDetails(ByVal sHospitalCode As String, ByVal dFrom As Date, ByVal dTo As Date, ByVal sFromModule As String) As DataTable
             Return DataAccess.GetDataTable("SELECT A.APBK_PTNO AS ""ApBk_PtNo"", A.APBK_PTNAME AS ""ApBk_PtName"", to_char(M.VSD_DATE, 'DD/MM/YYYY') AS ""VSD_DATE"", " &
                 "A.APBK_APPTOKEN AS ""ApBk_AppToken"", C.CSC_ALIAS AS ""CSC_ALIAS"", D.DOC_NAME AS ""DOC_NAME"", A.APBK_PTMOBILE AS ""ApBk_PtMobile"", " &
                 "A.APBK_PTPHONE AS ""ptc_lophone"", A.APBK_APPREMARKS AS ""ApBk_AppRemarks"" FROM APPBOOKING A " &
-                "JOIN VISITDETL V ON V.PT_NO = A.APBK_PTNO AND V.DO_CODE = A.APBK_DOCTORCODE " &
-                "JOIN VISITMAST M ON M.VSC_SLNO = V.VSC_SLNO AND M.VSD_DATE::date = A.APBK_APPDATE::date AND COALESCE(M.VSC_CANCEL, 'N') <> 'Y' " &
+                "JOIN VISITMAST M ON M.APBK_SLNO = A.APBK_SLNO AND COALESCE(M.VSC_CANCEL, 'N') <> 'Y' " &
                 "LEFT JOIN DOCTOR D ON D.DO_CODE = A.APBK_DOCTORCODE LEFT JOIN CONSULTSESSION C ON C.CS_CODE = A.APBK_SESSIONCODE " &
                 "WHERE A.APBK_LOCALHOSPITALCODE = @p0 AND A.APBK_APPCANCEL = 'N' AND A.APBK_APPFROMMODULE = @p3 " &
                 "AND M.VSD_DATE::date BETWEEN @p1::date AND @p2::date ORDER BY M.VSD_DATE, A.APBK_SLNO",
