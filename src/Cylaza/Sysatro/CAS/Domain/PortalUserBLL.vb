@@ -6,10 +6,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Public Class PortalUserBLL
 
         ''' <summary>
-        ''' sTokenType is "AppToken" or "UserToken"; the token of any app counts.
+        ''' sTokenType is "AppToken" or "UserToken"; only a token of the patient app counts.
         ''' </summary>
         Public Function VerifyAppToken(ByVal sToken As String, ByVal sTokenType As String) As Boolean
-            Return New MobAppSettingsBLL().VerifyAppToken("", sToken, sTokenType, "")
+            Return New MobAppSettingsBLL().VerifyAppToken(PatientAppId, sToken, sTokenType, "")
         End Function
 
         Public Function InsertTransactionLog(ByVal oLog As MobappTransactionLog) As MobappTransactionLog
@@ -792,7 +792,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Public Function userlogin(ByVal sUserName As String, ByVal sPassword As String) As DataTable
             Return DataAccess.GetDataTable("SELECT CASE WHEN U.PUN_SLNO IS NULL THEN 0 WHEN U.PUC_PASS = @p1 THEN 2 ELSE 1 END AS ""CNT"", " &
                                            "COALESCE(U.PT_NO, '') AS ""puc_ptno"" FROM (SELECT 1) X LEFT JOIN PORTALUSER U ON UPPER(U.PUC_NAME) = UPPER(@p0)",
-                                           sUserName & "", sPassword & "")
+                                           sUserName & "", EncryptPortalPassword(sPassword))
         End Function
 
         ''' <summary>
@@ -821,7 +821,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function patientdetails(ByVal sUserName As String, ByVal sPassword As String, ByVal sPatientNo As String) As DataTable
             Return DataAccess.GetDataTable("SELECT " & MemberColumns & "WHERE UPPER(U.PUC_NAME) = UPPER(@p0) AND U.PUC_PASS = @p1 AND M.PPN_MEMBERSLNO = 1",
-                                           sUserName & "", sPassword & "")
+                                           sUserName & "", EncryptPortalPassword(sPassword))
         End Function
 
         ''' <summary>
@@ -916,7 +916,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' </summary>
         Public Function UpdatePasswordAgainstMobile(ByVal sMobileNo As String, ByVal sPassword As String, ByVal sEmail As String) As Boolean
             Return DataAccess.ExecuteNonQuery("UPDATE PORTALUSER SET PUC_PASS = @p1 WHERE (@p0 <> '' AND PUC_MOBILE = @p0) OR (@p0 = '' AND @p2 <> '' AND LOWER(PUC_EMAIL) = LOWER(@p2))",
-                                              sMobileNo & "", sPassword & "", sEmail & "") > 0
+                                              sMobileNo & "", EncryptPortalPassword(sPassword), sEmail & "") > 0
         End Function
 
         ''' <summary>
@@ -942,13 +942,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         End Function
 
         ''' <summary>
-        ''' Why a sign-up with the mobile number, e-mail and patient number can't go on: "Mob"
-        ''' (the mobile number has an account), "email", "NoMrd" (no such patient), "NoMobAndMrd"
-        ''' (the patient's mobile number is another), "MobAndMrd" (the patient has an account);
-        ''' "NotExisting" when it can.
+        ''' Why a sign-up with the mobile number, e-mail and patient number can't go on, in the
+        ''' codes of its caller (check_signup_data): "Mob" (the mobile number or the patient has an
+        ''' account), "email", "NoMobAndMrd" (no such patient, or the patient's mobile number is
+        ''' another); "NotExisting" when it can.
         ''' </summary>
         Public Function Checksignup(ByVal sMobileNo As String, ByVal sEmail As String, ByVal sPatientNo As String) As String
-            Return SignUpCheck(sMobileNo, sEmail, "", "", sPatientNo)
+            Dim sReason As String = SignUpCheck(sMobileNo, sEmail, "", "", sPatientNo)
+            Return If(sReason = "NoMrd", "NoMobAndMrd", If(sReason = "MobAndMrd", "Mob", sReason))
         End Function
 
         Private Function SignUpCheck(ByVal sMobileNo As String, ByVal sEmail As String, ByVal sUserName As String, ByVal sDob As String, ByVal sPatientNo As String) As String
@@ -969,7 +970,8 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
 
         ''' <summary>
         ''' Checks a sign-up as Checksignup does, the user name ("User") and the patient's birth
-        ''' date ("NoMrdAndDob") too.
+        ''' date ("NoMrdAndDob") too, in user/signup's codes: "NoMrd" (no such patient) and
+        ''' "MobAndMrd" (the patient has an account) apart.
         ''' </summary>
         Public Function UserSignUpVerification(ByVal sMobileNo As String, ByVal sEmail As String, ByVal sName As String, ByVal sDob As String, ByVal sGender As String,
                                                ByVal sUserName As String, ByVal sPassword As String, ByVal sAdd1 As String, ByVal sAdd2 As String, ByVal sAdd3 As String,
@@ -987,7 +989,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Dim sPt As String = (sPatientNo & "").Trim
             Dim iSlno As Integer = CInt(DataAccess.ExecuteScalar("INSERT INTO PORTALUSER (PUC_NAME, PUC_PASS, PUC_DISPLAYNAME, PUC_MOBILE, PUC_EMAIL, PT_NO, PUN_ACTIVE, PUC_REGMODE) " &
                                                                  "VALUES (@p0, @p1, @p2, @p3, @p4, NULLIF(@p5, ''), 0, 'APP') RETURNING PUN_SLNO",
-                                                                 sUserName & "", sPassword & "", sName & "", sMobileNo & "", sEmail & "", sPt))
+                                                                 sUserName & "", EncryptPortalPassword(sPassword), sName & "", sMobileNo & "", sEmail & "", sPt))
             DataAccess.ExecuteNonQuery("INSERT INTO PORTALPATIENT (PUN_SLNO, PPN_MEMBERSLNO, PT_NO, PTC_NAME, SA_CODE, PTC_SEX, PTD_DOB, PTC_MOBILE, PTC_EMAIL, " &
                                        "PTC_ADD1, PTC_ADD2, PTC_ADD3, PTC_ADD4, PTC_LOPIN, PPC_RELATION) VALUES (@p0, 1, NULLIF(@p1, ''), @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, 'Self')",
                                        iSlno, sPt, sName & "", sSaCode & "", sGender & "", ToDob(sDob), sMobileNo & "", sEmail & "", sAdd1 & "", sAdd2 & "", sAdd3 & "", sAdd4 & "", sPinCode & "")
