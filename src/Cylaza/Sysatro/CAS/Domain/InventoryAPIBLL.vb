@@ -5,11 +5,11 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
     Public Class InventoryAPIBLL
 
         ''' <summary>
-        ''' 1 when the user token and the app token are both known, else 0.
+        ''' 1 when the user token was given to a user of the app whose token the app token is, else 0.
         ''' </summary>
         Public Function ValidateUser(ByVal sUserToken As String, ByVal sAppToken As String) As Integer
-            Dim oTokens As New MobAppSettingsBLL
-            Return If(oTokens.VerifyAppToken("", sUserToken, "UserToken", "") AndAlso oTokens.VerifyAppToken("", sAppToken, "AppToken", ""), 1, 0)
+            Return If(CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPTOKEN A JOIN USERTOKEN U ON U.UT_APPID = A.AT_APPID " &
+                                                    "WHERE A.AT_TOKEN = @p0 AND U.UT_TOKEN = @p1", sAppToken & "", sUserToken & "")) > 0, 1, 0)
         End Function
 
         ''' <summary>
