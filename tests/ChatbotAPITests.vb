@@ -88,6 +88,16 @@ Public Class ChatbotAPITests
     End Sub
 
     <Fact>
+    Public Sub ACallWithoutTheUserTokenIsRefusedWhateverTheAppToken()
+        Dim s = MakeSite(), key = Unique("K7")
+        Sql("INSERT INTO APPTOKEN (AT_APPID, AT_TOKEN) VALUES ('K7', @p0)", key)
+        Dim emptyUser = New With {.app_token = key, .userToken = ""}
+        Assert.Equal(101, Code(Json("POST", Url & "user/check_mrd", New With {.MRDNo = s.Patient, .dateOfBirth = "1985/03/07", .mobNo = ""}, emptyUser)))
+        Assert.Equal(101, Code(Json("POST", Url & "doctor/time_list", New With {.doctorCode = s.Doctor, .hospitalCode = s.Hospital, .appointmentDate = Ymd(Weekday()), .patientId = ""}, emptyUser)))
+        Assert.Equal(101, Code(Json("POST", Url & "user/check_mrd", New With {.MRDNo = s.Patient, .dateOfBirth = "1985/03/07", .mobNo = ""}, New With {.app_token = key})))
+    End Sub
+
+    <Fact>
     Public Sub PatientsOfAMobileNumber()
         Dim s = MakeSite()
         Sql("INSERT INTO PATIENT (PT_NO, PTC_PTNAME, PTC_MOBILE) VALUES (@p0, 'Sita', @p1)", Unique("P"), s.Mobile)

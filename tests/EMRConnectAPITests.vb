@@ -164,4 +164,14 @@ Public Class EMRConnectAPITests
         Assert.Equal("Invalid DOB", emr.Post("GeneratePatient", New With {.FirstName = "A", .Gender = "F", .DOB = "1990-04-12", .HospitalCode = Hospital})("errorMessage").ToString())
     End Sub
 
+    <Fact>
+    Public Sub ACallWithoutTheUserTokenIsRefusedWhateverTheAppToken()
+        Dim emr As New Emr, key = Unique("K7")
+        Sql("INSERT INTO APPTOKEN (AT_APPID, AT_TOKEN) VALUES ('K7', @p0)", key)
+        For Each app In {key, "T1"}
+            Assert.Equal("Authentication Failed", Json("POST", Url & "InvoiceDetails", Invoice("10/01/2023"), New With {.app_token = app})("message").ToString())
+            Assert.Equal("Authentication Failed", Json("POST", Url & "InvoiceDetails", Invoice("10/01/2023"), New With {.app_token = app, .userToken = ""})("message").ToString())
+        Next
+    End Sub
+
 End Class

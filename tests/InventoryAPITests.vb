@@ -29,4 +29,15 @@ Public Class InventoryAPITests
         Assert.Equal("101", badToken("errorinfo")("code").ToString())
     End Sub
 
+    <Fact>
+    Public Sub TheUserTokenMustBeOfTheAppOfTheAppToken()
+        Dim emrApp = Unique("APP"), emrUser = Unique("UT"), misApp = Unique("APP"), misUser = Unique("UT")
+        Sql("INSERT INTO APPTOKEN (AT_APPID, AT_TOKEN) VALUES ('EMRApp', @p0), ('MISApp', @p1)", emrApp, misApp)
+        Sql("INSERT INTO USERTOKEN (UT_APPID, UT_TOKEN, US_CODE) VALUES ('EMRApp', @p0, 'U1'), ('MISApp', @p1, 'U2')", emrUser, misUser)
+        Dim body = New With {.fromDate = "01/11/2019", .toDate = "30/11/2019", .hospitalCode = Unique("H")}
+        Assert.True(Json("POST", Url, body, New With {.appToken = emrApp, .userToken = emrUser})("success").Value(Of Boolean))
+        Assert.Equal("101", Json("POST", Url, body, New With {.appToken = misApp, .userToken = emrUser})("errorinfo")("code").ToString())
+        Assert.Equal("101", Json("POST", Url, body, New With {.appToken = emrApp, .userToken = misUser})("errorinfo")("code").ToString())
+    End Sub
+
 End Class

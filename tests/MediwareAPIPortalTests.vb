@@ -125,6 +125,20 @@ Public Class MediwareAPIPortalTests
     End Sub
 
     <Fact>
+    Public Sub AUserOfThePatientAppAndAPortalUserSignInOnBothSides()
+        Dim s As New MediwareSite
+        Dim token = "", userName = ""
+        Dim appUser = NewUser(token)
+        Dim appName = SqlText("SELECT PUC_NAME FROM PORTALUSER WHERE PUN_SLNO::text = @p0", appUser)
+        Dim info = s.Call("GetUserInfo", MediwareSite.Args("UserLoginName", appName, "Password", "secret1", "HosipitalCode", s.Hospital), "AuthorizationID")
+        Assert.True(info("Success").Value(Of Boolean), info.ToString())
+        Dim pun = MakePortalUser(s, userName)
+        Dim login = Call1("auth/login", New With {.userName = userName, .password = "pw1"}, Headers())
+        Assert.True(login("success").Value(Of Boolean), login.ToString())
+        Assert.Equal(pun, login("data")("userId").ToString())
+    End Sub
+
+    <Fact>
     Public Sub UpdateUserProfileWritesTheContactAndPatientNumber()
         Dim s As New MediwareSite
         Dim userName = ""

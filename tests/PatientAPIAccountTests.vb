@@ -25,6 +25,24 @@ Public Class PatientAPIAccountTests
     End Sub
 
     <Fact>
+    Public Sub ChecksignupdataRefusesATakenOrUnknownPatientNumber()
+        Dim token = "", mobile As String = Nothing
+        Dim pt = MakePatient("1", "John Doe")
+        NewUser(token, pt, mobile)
+        Assert.Equal(113, Code(Call1("user/check_signup_data", SignUpBody(Unique("x"), mobile, pt), Headers())))
+        Assert.Equal(115, Code(Call1("user/check_signup_data", SignUpBody(Unique("x"), NewMobile(), "NOSUCH"), Headers())))
+    End Sub
+
+    <Fact>
+    Public Sub ATokenOfAnotherAppIsRefused()
+        EnsureApp()
+        Dim other = Unique("EMR")
+        Sql("INSERT INTO APPTOKEN (AT_APPID, AT_TOKEN) VALUES ('EMRApp', @p0)", other)
+        Assert.Equal(101, Code(Call1("user/signup_info", Nothing, Headers(appTok:=other))))
+        Assert.Equal(101, Code(Call1("user/check_user_name", New With {.userName = Unique("free")}, Headers(appTok:=other))))
+    End Sub
+
+    <Fact>
     Public Sub CheckUserNameAvailabilityTellsATakenName()
         Dim token = ""
         Dim userId = NewUser(token)
@@ -76,6 +94,24 @@ Public Class PatientAPIAccountTests
         Assert.NotEqual("", answer("data")("userToken").ToString())
         Assert.Equal(107, Code(Call1("auth/login", New With {.userName = name, .password = "wrong"}, Headers())))
         Assert.Equal(102, Code(Call1("auth/login", New With {.userName = Unique("nobody"), .password = "x"}, Headers())))
+        ' The password is kept encrypted: what is stored is not a password.
+        Dim stored = SqlText("SELECT PUC_PASS FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId)
+        Assert.Equal(107, Code(Call1("auth/login", New With {.userName = name, .password = stored}, Headers())))
+    End Sub
+
+    <Fact>
+    Public Sub PassResetKeepsTheNewPasswordForLogin()
+        Dim token = "", mobile As String = Nothing
+        Dim userId = NewUser(token, mobile:=mobile)
+        Dim name = SqlText("SELECT PUC_NAME FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId)
+        Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = mobile, .email = ""}, Headers(userId))
+        Dim v = VerifyBody(userId, mobile)
+        Dim reset = Call1("auth/verify_otp", New With {.loginType = "passReset", .mobNo = mobile, .email = "", .otp = v.otp, .otpSignature = v.otpSignature, .userId = userId,
+                                                      .newPassword = "newpw2"}, Headers(userId))
+        Assert.True(reset("success").Value(Of Boolean), reset.ToString())
+        Assert.True(Call1("auth/login", New With {.userName = name, .password = "newpw2"}, Headers())("success").Value(Of Boolean))
+        Dim stored = SqlText("SELECT PUC_PASS FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId)
+        Assert.Equal(107, Code(Call1("auth/login", New With {.userName = name, .password = stored}, Headers())))
     End Sub
 
     <Fact>
