@@ -127,7 +127,8 @@ Public Class MediwareAPIPortalTests
     <Fact>
     Public Sub AUserOfThePatientAppAndAPortalUserSignInOnBothSides()
         Dim s As New MediwareSite
-        Dim token = "", userName = ""
+        Dim token = "", userName = "", d1 = "", d2 = ""
+        MakeHospital(d1, d2)
         Dim appUser = NewUser(token)
         Dim appName = SqlText("SELECT PUC_NAME FROM PORTALUSER WHERE PUN_SLNO::text = @p0", appUser)
         Dim info = s.Call("GetUserInfo", MediwareSite.Args("UserLoginName", appName, "Password", "secret1", "HosipitalCode", s.Hospital), "AuthorizationID")

@@ -101,7 +101,8 @@ Public Class PatientAPIAccountTests
 
     <Fact>
     Public Sub PassResetKeepsTheNewPasswordForLogin()
-        Dim token = "", mobile As String = Nothing
+        Dim token = "", mobile As String = Nothing, d1 = "", d2 = ""
+        MakeHospital(d1, d2)
         Dim userId = NewUser(token, mobile:=mobile)
         Dim name = SqlText("SELECT PUC_NAME FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId)
         Call1("auth/get_otp", New With {.loginType = "phoneAuth", .mobNo = mobile, .email = ""}, Headers(userId))
