@@ -7,8 +7,11 @@ Public Module PatientApi
     Public Const PatientUrl As String = "/PatientAPI/PatientAPI.svc/v1/"
     Public Const AppToken As String = "PATIENTAPP-TEST"
 
-    ''' <summary>The patient app's token and its settings row (OTP text, booking limits).</summary>
+    ''' <summary>The patient app's token and its settings row (OTP text, booking limits), the
+    ''' salutations a sign-up names and a hospital group (auth/login reads the first HOSPITAL row).</summary>
     Public Sub EnsureApp()
+        Sql("INSERT INTO HOSPITAL (HO_CODE, HOC_DESC) VALUES ('HOAPP', 'Group') ON CONFLICT DO NOTHING")
+        Sql("INSERT INTO SALUTATION (SA_CODE, SAC_DESC, SAC_ALIAS, SAC_SEX) VALUES ('MR', 'Mister', 'Mr.', 'M'), ('MS', 'Miss', 'Ms.', 'F') ON CONFLICT DO NOTHING")
         Sql("INSERT INTO APPTOKEN (AT_APPID, AT_TOKEN) SELECT 'PatientApp', @p0 WHERE NOT EXISTS (SELECT 1 FROM APPTOKEN WHERE AT_TOKEN = @p0)", AppToken)
         Sql("INSERT INTO MOBAPPSETTINGS (MSC_APPID) VALUES ('PatientApp') ON CONFLICT (MSC_APPID) DO NOTHING")
         Sql("UPDATE MOBAPPSETTINGS SET MSC_OTPTEXTFORMAT = 'Your code is %s', MSC_MSGURL = 'http://127.0.0.1:9/sms', MSC_HOSTIPADDRESS = 'http://host', " &
@@ -52,7 +55,6 @@ Public Module PatientApi
         Sql("INSERT INTO PORTALSETTINGS (MH_CODE, PSC_DEFPORTALUSCODE, PSC_DEFSACODE, PSC_ALLOWREGISTRATION, PSC_OPCNTRCODE, PSC_DEFBKCCODE, PSC_DEFPORTALDOCODE, PSC_DEFPORTALOUCODE) " &
             "VALUES (@p0, 'PORTAL', 'MR', 'Y', @p1, 'B1', @p2, 'OU1')", h, h & "C", doctor1)
         Sql("INSERT INTO OPCOUNTER (CN_CODE, CNC_DESC, BL_CODE, MH_CODE) VALUES (@p0, 'Counter', 'BL1', @p1)", h & "C", h)
-        Sql("INSERT INTO SALUTATION (SA_CODE, SAC_DESC, SAC_ALIAS, SAC_SEX) VALUES ('MR', 'Mister', 'Mr.', 'M'), ('MS', 'Miss', 'Ms.', 'F') ON CONFLICT DO NOTHING")
         Sql("INSERT INTO DEPARTMENT (DP_CODE, DPC_DESC, DPC_ALIAS) VALUES (@p0, 'General Medicine', 'GM')", h & "GM")
         Sql("INSERT INTO CONSULTSESSION (CS_CODE, CSC_DESC, CSN_STIME, CSN_ETIME) VALUES (@p0, 'Morning', '00:01', '23:59')", session)
         For Each d In {doctor1, doctor2}
