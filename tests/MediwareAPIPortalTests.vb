@@ -199,8 +199,8 @@ Public Class MediwareAPIPortalTests
         Assert.Equal("Invalid policy " & ins & "Z", save(ins & "Z")("ReturnMessage").ToString())
         Dim slno = Scalar("SELECT MAX(PIC_SLNO) FROM PORTALUSERINSURANCE WHERE PIC_CODE = @p0", ins).ToString()
         Assert.Equal("Insurance updated against user successfully", s.Call("UpdateInsuranceForUser", MediwareSite.Args("HospitalCode", s.Hospital, "InsuranceSlNo", slno,
-            "PortalUser", "7"))("ReturnMessage").ToString())
-        Assert.Equal("7", CStr(Scalar("SELECT PUN_SLNO FROM PORTALUSERINSURANCE WHERE PIC_SLNO = @p0", CInt(slno))))
+            "PortalUser", "9007"))("ReturnMessage").ToString())
+        Assert.Equal("9007", CStr(Scalar("SELECT PUN_SLNO FROM PORTALUSERINSURANCE WHERE PIC_SLNO = @p0", CInt(slno))))
     End Sub
 
 End Class
