@@ -42,8 +42,8 @@ Partial Public Class EmrAPITests
         Ok(list)
         Assert.Equal(2, list("data")("dailyVisitEntryList").Count())
         Dim slNo = list("data")("dailyVisitEntryList")(0)("visitSlNo").ToString()
-        Ok(Emr("inpatient/cancel_daily_visit_entry", New With {.visitSlNo = slNo, .cancelReason = "entered twice"}, w.Doctor()))
-        Assert.Equal("Y", CStr(Scalar("SELECT VSC_CANCEL FROM IPVISIT WHERE VSN_SLNO = @p0::int", slNo)))
+        Ok(Emr("inpatient/cancel_daily_visit_entry", New With {.visitSlNo = slNo, .cancelReason = "doctor's round missed"}, w.Doctor()))
+        Assert.Equal("Y|doctor's round missed", CStr(Scalar("SELECT VSC_CANCEL || '|' || VSC_CANCELREASON FROM IPVISIT WHERE VSN_SLNO = @p0::int", slNo)))
         Assert.Equal(107, Code(Emr("inpatient/add_daily_visit_entry", New With {.ipNo = "", .visitCode = v(0), .doctorCode = w.D1}, w.Doctor())))
     End Sub
 

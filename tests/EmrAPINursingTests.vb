@@ -30,9 +30,10 @@ Partial Public Class EmrAPITests
         Assert.True(containers("data")("pickContainerList").Count() >= 2)
     End Sub
 
-    Private Shared Function ProcedureItem(code As String, Optional slNo As String = "0", Optional saved As String = "0", Optional removed As String = "0", Optional requestSlNo As String = "") As Object
-        Return New With {.slNo = slNo, .procedureName = code, .procedureCode = code, .priority = "R", .pickContainerCode = "", .pickBy = "", .pickDate = Date.Today.ToString("yyyy-MM-dd"), .pickTime = "",
-                         .pickTimeCode = "", .quantity = "1", .amount = "100", .removed = removed, .saved = saved, .edited = "0", .requestSlNo = requestSlNo, .proced = "P",
+    Private Shared Function ProcedureItem(code As String, Optional slNo As String = "0", Optional saved As String = "0", Optional removed As String = "0", Optional requestSlNo As String = "",
+                                          Optional pickDate As String = Nothing, Optional edited As String = "0") As Object
+        Return New With {.slNo = slNo, .procedureName = code, .procedureCode = code, .priority = "R", .pickContainerCode = "", .pickBy = "", .pickDate = If(pickDate, Date.Today.ToString("yyyy-MM-dd")), .pickTime = "",
+                         .pickTimeCode = "", .quantity = "1", .amount = "100", .removed = removed, .saved = saved, .edited = edited, .requestSlNo = requestSlNo, .proced = "P",
                          .reportType = "LAB", .remarks = "", .unitAmount = "100"}
     End Function
 
@@ -64,11 +65,15 @@ Partial Public Class EmrAPITests
         Ok(Emr("inpatient/add_procedure_request", New With {.ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .hospitalCode = w.H, .outletCode = lab, .cancelReason = "",
                                                             .previousProcedureDetailsList = {ProcedureItem(codes(0)), ProcedureItem(codes(1))}}, w.Nurse()))
         Dim requestNo = CStr(Scalar("SELECT PR_NO::text FROM PROCREQUEST WHERE IP_NO = @p0", w.IP1))
-        Dim item = Emr("inpatient/previous_procedure_request_details_list", New With {.requestNo = requestNo}, w.Nurse())("data")("previousProcedureDetailsList")(1)
+        Sql("UPDATE PROCREQUESTDETL SET PRD_PICKDATE = '2026-11-15' WHERE PR_NO::text = @p0", requestNo)
+        Dim items = Emr("inpatient/previous_procedure_request_details_list", New With {.requestNo = requestNo}, w.Nurse())("data")("previousProcedureDetailsList")
+        Dim item = items(1), kept = items(0)
         Assert.Equal(requestNo, item("requestSlNo").ToString())
         Ok(Emr("inpatient/add_procedure_request", New With {.ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .hospitalCode = w.H, .outletCode = lab, .cancelReason = "not needed",
-                                                            .previousProcedureDetailsList = {ProcedureItem(codes(1), item("slNo").ToString(), "1", "1", item("requestSlNo").ToString())}}, w.Nurse()))
+                                                            .previousProcedureDetailsList = {ProcedureItem(codes(1), item("slNo").ToString(), "1", "1", item("requestSlNo").ToString(), item("pickDate").ToString()),
+                                                                                             ProcedureItem(codes(0), kept("slNo").ToString(), "1", "0", kept("requestSlNo").ToString(), kept("pickDate").ToString(), "1")}}, w.Nurse()))
         Assert.Equal("Y", CStr(Scalar("SELECT PRC_REMOVED FROM PROCREQUESTDETL WHERE PR_NO::text = @p0 AND PD_CODE = @p1", requestNo, codes(1))))
+        Assert.Equal("2026-11-15", CStr(Scalar("SELECT PRD_PICKDATE::date::text FROM PROCREQUESTDETL WHERE PR_NO::text = @p0 AND PD_CODE = @p1", requestNo, codes(0))))
     End Sub
 
     Private Shared Function RequestItem(code As String, Optional saved As String = "0", Optional removed As String = "0") As Object

@@ -86,12 +86,12 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             If sMode = "CANCEL" Then
                 Return DataAccess.ExecuteNonQuery("UPDATE DISCHARGESUMMARY SET DSC_APPROVAL = 'N', DSC_SIGNAUTH = 'N', DSD_APPRCANCELDATE = now(), DSC_APPRCANCELUSER = @p2, " &
                                                   "DSC_PREPAREDCODE = @p3, DSC_SIGNEDUSER = @p4, DSC_REFDOCNAME = @p5, DSC_REFDOCODE = @p6 WHERE DS_SLNO = @p0 AND IP_NO = @p1",
-                                                  iSlNo, sIpNo & "", oDto.USCode & "", oDto.PreparedDoCode & "", oDto.SignedUserCode & "", oDto.RefDocname & "", oDto.RefDoCode & "") > 0
+                                                  iSlNo, sIpNo & "", oDto.USCode & "", oDto.PreparedDoCode & "", oDto.SignedUserCode & "", Unescaped(oDto.RefDocname) & "", oDto.RefDoCode & "") > 0
             End If
             Return DataAccess.ExecuteNonQuery("UPDATE DISCHARGESUMMARY SET DSC_APPROVAL = @p2, DSC_SIGNAUTH = @p3, DSC_APPROVEDDOCODE = @p4, DSC_PREPAREDCODE = @p5, " &
                                               "DSC_SIGNEDUSER = @p6, DSC_EMPPREPARED = @p7, DSC_REFDOCNAME = @p8, DSC_REFDOCODE = @p9, DSD_APPROVEDDATE = now(), DSD_DISCHARGEDATE = @p10 " &
                                               "WHERE DS_SLNO = @p0 AND IP_NO = @p1", iSlNo, sIpNo & "", If(oDto.DisChargeApproval, "Y", "N"), If(oDto.SigAuthorisation, "Y", "N"),
-                                              oDto.ApprovedDocode & "", oDto.PreparedDoCode & "", oDto.SignedUserCode & "", oDto.EmpPrepared & "", oDto.RefDocname & "",
+                                              oDto.ApprovedDocode & "", oDto.PreparedDoCode & "", oDto.SignedUserCode & "", oDto.EmpPrepared & "", Unescaped(oDto.RefDocname) & "",
                                               oDto.RefDoCode & "", DateOrNull(oDto.DischrgeDate)) > 0
         End Function
 

@@ -65,7 +65,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.GetDataTable("SELECT TX_CODE AS ""TX_CODE"", TXC_DESC AS ""TXC_DESC"", TXC_ALIAS AS ""TXC_ALIAS"", COALESCE(TXN_SALPER, 0) AS ""TXN_SALPER"", " &
                                            "COALESCE(TXN_MRPPER, 0) AS ""TXN_MRPPER"", COALESCE(TXN_PURPER, 0) AS ""TXN_PURPER"", COALESCE(TXN_CESSPER, 0) AS ""TXN_CESSPER"", " &
                                            "COALESCE(TXC_FREEQTYTAX, 'N') AS ""TXC_FREEQTYTAX"" FROM TAX WHERE COALESCE(@p0, '') = '' OR TXC_DESC ILIKE '%' || @p0 || '%' OR TXC_ALIAS ILIKE '%' || @p0 || '%' " &
-                                           "ORDER BY TXC_DESC", sSearchTerm & "")
+                                           "ORDER BY TXC_DESC", Unescaped(sSearchTerm) & "")
         End Function
 
         ''' <summary>

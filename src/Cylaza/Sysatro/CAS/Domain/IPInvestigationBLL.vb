@@ -87,7 +87,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                 Dim oCheck As RadChecklist = If(oItem.RadChecklist IsNot Nothing AndAlso oItem.RadChecklist.Count > 0, oItem.RadChecklist(0), New RadChecklist)
                 Dim oFuture As Object = DateOrNull(oItem.FutureReqDate)
                 Dim oRequested As Object = DateOrNull(oItem.Requesteddate)
-                Dim values As Object() = {oFound.OpnKey, oConsult.VisitSlNo, oItem.ProcedureCode, oItem.ProcedureName, Unescaped(oItem.Remarks), oItem.OutletCode, oItem.Rate, oItem.ApprovalReq,
+                Dim values As Object() = {oFound.OpnKey, oConsult.VisitSlNo, oItem.ProcedureCode, Unescaped(oItem.ProcedureName), Unescaped(oItem.Remarks), oItem.OutletCode, oItem.Rate, oItem.ApprovalReq,
                                           oItem.InsuranceSlno, oItem.Schemecode, oConsult.BedCode, oItem.InsuranceCoverd, oItem.DocRateEdited, oItem.UserCode, oItem.Serialno,
                                           oItem.CVSlno, oItem.TRSlno, oFuture, oRequested, oItem.ProcdPriority, oCheck.Plain, oCheck.IVContrast, oCheck.RectalContrast,
                                           oCheck.OralContrast, oCheck.Mannitol, iPrSlNo, If(bRequest, "Y", "N")}

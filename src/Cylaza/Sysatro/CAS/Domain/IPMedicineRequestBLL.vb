@@ -24,14 +24,14 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            "COALESCE(I.ITC_DOUBLEVERIFY, 'N') AS ""CMC_DOUBLEVERIFICATION"" FROM ITEM I LEFT JOIN GENERIC G ON G.GN_CODE = I.GN_CODE " &
                                            "WHERE (NOT @p3 OR COALESCE(I.ITC_MEDICINE, 'N') = 'Y') AND (COALESCE(@p1, '') = '' OR I.ITC_DESC ILIKE '%' || @p1 || '%' OR I.IT_CODE = @p1) " &
                                            "AND (COALESCE(@p2, '') = '' OR I.GN_CODE = @p2)) X WHERE COALESCE(@p4, '') = '' OR (@p4 = 'Y' AND ""STOCK"" > 0) OR (@p4 = 'B' AND ""STOCK"" >= ""ITN_PACK"") " &
-                                           "ORDER BY ""ITC_DESC""", sPharmacyCode & "", sSearchTerm & "", sGenericCode & "", bMedicinesOnly, sBlock & "")
+                                           "ORDER BY ""ITC_DESC""", sPharmacyCode & "", Unescaped(sSearchTerm) & "", sGenericCode & "", bMedicinesOnly, sBlock & "")
         End Function
 
         ''' <summary>The generics of the medicines (of the pharmacy's items), by name.</summary>
         Public Function GetGenericsforNS(ByVal sPharmacyCode As String, ByVal sSearchTerm As String) As DataTable
             Return DataAccess.GetDataTable("SELECT G.GN_CODE AS ""cm_code"", G.GNC_DESC AS ""CMC_DESC"" FROM GENERIC G WHERE (COALESCE(@p0, '') = '' OR G.GNC_DESC ILIKE '%' || @p0 || '%') " &
                                            "AND EXISTS (SELECT 1 FROM ITEM I JOIN ITEMSTOCK S ON S.IT_CODE = I.IT_CODE WHERE I.GN_CODE = G.GN_CODE AND S.OU_CODE = @p1) " &
-                                           "ORDER BY G.GNC_DESC", sSearchTerm & "", sPharmacyCode & "")
+                                           "ORDER BY G.GNC_DESC", Unescaped(sSearchTerm) & "", sPharmacyCode & "")
         End Function
 
         ''' <summary>The requests on the IP number, latest first.</summary>

@@ -19,7 +19,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.GetDataTable("SELECT D.PRD_SLNO AS ""Slno"", D.PR_NO AS ""PR_SLNO"", D.PR_NO AS ""BMC_SLNO"", D.PD_CODE AS ""ProcedureCode"", P.PDC_DESC AS ""ProcedureName"", " &
                                            "P.PD_TYPE AS ""Proced"", P.PDC_REPORTTYPE AS ""ReportType"", D.PRN_QTY AS ""Qty"", COALESCE(D.PRN_UNITAMOUNT, 0) AS ""UnitAmount"", " &
                                            "COALESCE(D.PRN_QTY, 0) * COALESCE(D.PRN_UNITAMOUNT, 0) AS ""Amount"", D.PRC_REMARKS AS ""Remarks"", D.PRC_PRIORITY AS ""Priority"", D.PRC_PICKBY AS ""PickBy"", " &
-                                           "C.PPC_CONTAINER AS ""PickContainer"", D.PPC_CODE AS ""PickContainerCode"", C.PPC_COLOR AS ""PickContainerColor"", to_char(D.PRD_PICKDATE, 'DD/MM/YYYY') AS ""PickDate"", " &
+                                           "C.PPC_CONTAINER AS ""PickContainer"", D.PPC_CODE AS ""PickContainerCode"", C.PPC_COLOR AS ""PickContainerColor"", to_char(D.PRD_PICKDATE, 'YYYY-MM-DD') AS ""PickDate"", " &
                                            "D.PRC_PICKTIME AS ""PickTime"", D.PRC_PICKTIME AS ""PickTimeCode"", COALESCE(D.PAC_MARK, 'N') AS ""PAC_MARK"", 0 AS ""Edited"", " &
                                            "CASE WHEN COALESCE(D.PRC_REMOVED, 'N') = 'Y' THEN 1 ELSE 0 END AS ""Removed"", 1 AS ""Saved"" FROM PROCREQUESTDETL D " &
                                            "LEFT JOIN PROCEDUREMAST P ON P.PD_CODE = D.PD_CODE LEFT JOIN PICKCONTAINER C ON C.PPC_CODE = D.PPC_CODE WHERE D.PR_NO::text = @p0 ORDER BY D.PRD_SLNO", sReqNo & "")

@@ -121,7 +121,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
                                            ByVal sReason As String, ByVal sCreditPatient As String) As String
             Dim dDiscount As Double = Val(DataAccess.ExecuteScalar("SELECT VSN_DISCAMT FROM IPVISIT WHERE VSN_SLNO = @p0", CInt(Val(sVisitSlNo & ""))) & "")
             Dim n As Integer = DataAccess.ExecuteNonQuery("UPDATE IPVISIT SET VSC_CANCEL = 'Y', VSC_CANCELREASON = @p1, VSC_CANCELUSER = @p2, VSD_CANCELDATE = now() " &
-                                                          "WHERE VSN_SLNO = @p0 AND COALESCE(VSC_CANCEL, 'N') = 'N'", CInt(Val(sVisitSlNo & "")), sReason & "",
+                                                          "WHERE VSN_SLNO = @p0 AND COALESCE(VSC_CANCEL, 'N') = 'N'", CInt(Val(sVisitSlNo & "")), Unescaped(sReason) & "",
                                                           System.Web.HttpContext.Current.Session("UserCode") & "")
             If n = 1 AndAlso Not String.IsNullOrEmpty(sCreditPatient) Then NSPatientSearchBLL.UseDiscount(sCreditPatient, -dDiscount)
             Return (n = 1).ToString()

@@ -10,7 +10,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Public Function GetPrescriptionTemplate(ByVal sType As String, ByVal sHospitalCode As String, ByVal sDoctorCode As String, ByVal sSearchTerm As String) As DataTable
             Return DataAccess.GetDataTable("SELECT CO_CODE AS ""co_code"", COC_DESC AS ""coc_desc"" FROM PRESCTEMPLATE WHERE (MH_CODE IS NULL OR MH_CODE = @p0) " &
                                            "AND (@p1 <> 'D' OR DO_CODE = @p2) AND (COALESCE(@p3, '') = '' OR COC_DESC ILIKE '%' || @p3 || '%') ORDER BY COC_DESC",
-                                           sHospitalCode & "", sType & "", sDoctorCode & "", sSearchTerm & "")
+                                           sHospitalCode & "", sType & "", sDoctorCode & "", Unescaped(sSearchTerm) & "")
         End Function
 
         ''' <summary>The medicines of a template in the columns of a prescription; the total is dose x doses a day (DSN_COUNT) x period in days (a week 7, a month 30).</summary>
