@@ -10,11 +10,18 @@ Public Class BankInterfaceAPITests
         Sql("INSERT INTO OUTLET (OU_CODE, OUC_DESC, MH_CODE, OUC_TYPE) VALUES ('VAIP', 'IP counter', 'VA', 'IP') ON CONFLICT DO NOTHING")
     End Sub
 
-    Private Shared Function Alert(sequence As String, benef As String, amount As Double) As JToken
-        Dim request = New Dictionary(Of String, Object) From {
+    Private Shared Function AlertRequest(sequence As String, benef As String, amount As Double, Optional transactionDate As String = "2024-05-10 18:20") As Dictionary(Of String, Object)
+        Return New Dictionary(Of String, Object) From {
             {"Alert Sequence No", sequence}, {"BenefDetails2", benef}, {"Accountnumber", "5001"}, {"DebitCredit", "C"}, {"Amount", amount},
-            {"Cheque No", "CH1"}, {"User Reference Number", "UTR" & sequence}, {"Transaction Description", "NEFT credit"}, {"Transaction Date", "2024-05-10 18:20"}}
-        Return Json("POST", Url, New With {.GenericCorporateAlertRequest = {request}})("GenericCorporateAlertResponse")
+            {"Cheque No", "CH1"}, {"User Reference Number", "UTR" & sequence}, {"Transaction Description", "NEFT credit"}, {"Transaction Date", transactionDate}}
+    End Function
+
+    Private Shared Function Alert(ParamArray requests As Dictionary(Of String, Object)()) As JToken
+        Return Json("POST", Url, New With {.GenericCorporateAlertRequest = requests})("GenericCorporateAlertResponse")
+    End Function
+
+    Private Shared Function Alert(sequence As String, benef As String, amount As Double) As JToken
+        Return Alert(AlertRequest(sequence, benef, amount))
     End Function
 
     Private Shared Function NewPatientNo() As String
@@ -43,6 +50,18 @@ Public Class BankInterfaceAPITests
         Assert.Equal("0", again("errorCode").ToString())
         Assert.Equal("Duplicate", again("errorMessage").ToString())
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM OPADVANCE A JOIN ONLINEPAYMENT P ON P.OPC_KEY = A.OPC_KEY WHERE P.OPC_TRANSID = @p0", sequence))
+    End Sub
+
+    <Fact>
+    Public Sub EachAlertOfARequestGetsItsOwnPaymentAndAdvance()
+        BankMaster()
+        Dim first = Unique("S"), second = Unique("S"), firstNo = NewPatientNo(), secondNo = NewPatientNo()
+        Dim answer = Alert(AlertRequest(first, "VAPTNO" & firstNo, 100), AlertRequest(second, "VAPTNO" & secondNo, 200, ""))
+        Assert.Equal("Success", answer("errorMessage").ToString())
+        Assert.Equal(first & "|0" & firstNo & "|100.00|2024-05-10," & second & "|0" & secondNo & "|200.00|" & Date.Today.ToString("yyyy-MM-dd"),
+                     CStr(Scalar("SELECT STRING_AGG(CONCAT_WS('|', P.OPC_TRANSID, P.PT_NO, A.OPN_TOTAMT, TO_CHAR(A.OPD_DATE, 'YYYY-MM-DD')), ',' ORDER BY A.OPN_TOTAMT) " &
+                                 "FROM OPADVANCE A JOIN ONLINEPAYMENT P ON P.OPC_KEY = A.OPC_KEY WHERE P.OPC_TRANSID IN (@p0, @p1)", first, second)))
+        Assert.Equal("Duplicate", Alert(first, "VAPTNO" & firstNo, 100)("errorMessage").ToString())
     End Sub
 
     <Fact>

@@ -28,14 +28,12 @@ Public Class BankInterfaceAPI
 
         Dim crSeqNo As String = ""
         Try
-            Dim opDto As New OnlinePaymentDto()
             Dim opBll As New OnlinePaymentBLL()
 
             Dim errormessage As String = ""
             Dim StXml As New GenericCorporateAlert
             Dim dict As New Dictionary(Of String, String)()
             Dim appLog As New ApplogDto
-            Dim OPAdvDto As New OPAdvanceDto()
             Dim paytype As String = "C"
             Dim bptype As String = ""
 
@@ -50,6 +48,8 @@ Public Class BankInterfaceAPI
                 End If
 
                 crSeqNo = Alert.AlertSequenceNo
+                Dim opDto As New OnlinePaymentDto()
+                Dim OPAdvDto As New OPAdvanceDto()
 
                 opDto.PortalUser = 0
                 opDto.PtNo = Mid(Alert.BenefDetails2.Trim, 7).PadLeft(10, "0"c)
