@@ -152,16 +152,15 @@ Namespace ChatbotAPI
 
                                 Dim chatbotLink1 As String = ""
                                 ' Both PD_CODE and BMC_SLNO lists go through GetEncriptData with
-                                ' key "A". Mobile number, patient name, hospital code, patient ID
-                                ' and host address are put into the query string as they are.
-                                chatbotLink1 = chatbotsendurl & "?AuthId=YOUR_AUTH_ID&Mobileno=" & MobileNo1 & "&receivername=" & PatientName + "&HoCode=" & HospitalCode1 + "&ptno=" & patientId + "&sUrlpath=" + hostipadres + "&Pdcode=" & localGenFun.GetEncriptData(BilIds, "A") & "&BmcSlno=" & localGenFun.GetEncriptData(chatbotResult.BmcSlno, "A")
+                                ' key "A". Every value is escaped with Uri.EscapeDataString
+                                ' before it is put into the query string.
+                                chatbotLink1 = chatbotsendurl & "?AuthId=YOUR_AUTH_ID&Mobileno=" & Uri.EscapeDataString(MobileNo1) & "&receivername=" & Uri.EscapeDataString(PatientName) + "&HoCode=" & Uri.EscapeDataString(HospitalCode1) + "&ptno=" & Uri.EscapeDataString(patientId) + "&sUrlpath=" + Uri.EscapeDataString(hostipadres) + "&Pdcode=" & Uri.EscapeDataString(localGenFun.GetEncriptData(BilIds, "A")) & "&BmcSlno=" & Uri.EscapeDataString(localGenFun.GetEncriptData(chatbotResult.BmcSlno, "A"))
                                 ' The link is stored on the result before it is sent, so the
                                 ' response carries it whether or not sending works.
                                 chatbotResult.ChatbotLink = chatbotLink1
-                                ' If SendRequest returns False, neither branch runs. The result is
-                                ' returned with PatientId, Billno, patient fields, PDCode, BmcSlno
-                                ' and ChatbotLink filled in, but success and message are left as
-                                ' they were.
+                                ' If SendRequest returns False, the result is returned with
+                                ' PatientId, Billno, patient fields, PDCode, BmcSlno and
+                                ' ChatbotLink filled in, success False and error code 500.
                                 If localGenFun.SendRequest(chatbotLink1, "", "GET", serviceRes, Nothing) Then
                                     ' Success depends on an exact, case-sensitive match with this
                                     ' reply text. Any other reply is still copied into message,
@@ -177,6 +176,11 @@ Namespace ChatbotAPI
                                         chatbotResult.apiVersion = AssemblyInfo.GetVersionNumber()
                                         chatbotResult.message = serviceRes
                                     End If
+                                Else
+                                    chatbotResult.errorinfo.code = 500
+                                    chatbotResult.errorinfo.message = "Internal Server Error"
+                                    chatbotResult.apiVersion = AssemblyInfo.GetVersionNumber()
+                                    chatbotResult.success = False
                                 End If
                             End If
                         Else
@@ -293,6 +297,7 @@ Namespace ChatbotAPI
                 End If
                 Return res
             Catch ex As Exception
+                If res.errorinfo Is Nothing Then res.errorinfo = New Hospital().errorinfo
                 res.errorinfo.code = 500
                 res.errorinfo.message = "Internal Server Error"
                 res.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -370,6 +375,7 @@ Namespace ChatbotAPI
                 End If
                 Return res
             Catch ex As Exception
+                If res.errorinfo Is Nothing Then res.errorinfo = New Department().errorinfo
                 res.errorinfo.code = 500
                 res.errorinfo.message = "Internal Server Error"
                 res.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -458,6 +464,7 @@ Namespace ChatbotAPI
                 End If
                 Return res
             Catch ex As Exception
+                If res.errorinfo Is Nothing Then res.errorinfo = New Doctor().errorinfo
                 res.errorinfo.code = 500
                 res.errorinfo.message = "Internal Server Error"
                 res.apiVersion = AssemblyInfo.GetVersionNumber()
