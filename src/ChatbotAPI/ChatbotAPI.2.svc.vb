@@ -27,6 +27,7 @@ Namespace ChatbotAPI
             Dim _scheduleBll As New ScheduleBLL()
             Dim _appointment As New AppointmentBLL()
             Dim ddate As DateTime
+            Dim startdate As DateTime
             Dim dt, doctors, dthosholidays As New DataTable()
             Dim doctorList As New List(Of DoctorDto)()
             Dim _doctorBll As New DoctorBLL()
@@ -77,6 +78,7 @@ Namespace ChatbotAPI
                     End If
                 End If
 
+                startdate = ddate
                 Dim dtmobparam As DataTable
                 dtmobparam = New PortalUserBLL().GetMobPortalParameterforAPI()
                 If Not IsNothing(dtmobparam) Then
@@ -228,6 +230,7 @@ Namespace ChatbotAPI
                                         End If
                                         If ssn_tok > total Then
 
+                                            Dim tokenfound As Boolean = False
                                             tokenstart = ssn_tokstart
                                             While tokenstart <= ssn_toklimit
                                                 apptdetails = ""
@@ -268,6 +271,7 @@ Namespace ChatbotAPI
 
                                                     apptTimeToken.data.tokenList.Add(tokentime)
                                                     available = True
+                                                    tokenfound = True
                                                 End If
                                                 ' Tokens advance by the session step, so a step of 2
                                                 ' leaves every other number out of the list.
@@ -276,7 +280,7 @@ Namespace ChatbotAPI
                                             End While
                                             ' From the second pass on, a day with free tokens is
                                             ' recorded as an available date.
-                                            If datenum >= 2 Then
+                                            If datenum >= 2 And tokenfound = True Then
                                                 avaldays = True
                                                 avaldate = True
                                             End If
@@ -345,8 +349,8 @@ Namespace ChatbotAPI
                     End If
 
                 Next
-                ' Code 107 is reported when no pass ended in success.
-                If apptTimeToken.success = False Then
+                ' Code 107 is reported when no pass ended in success and no later day had free tokens.
+                If apptTimeToken.success = False And avaldays = False Then
                     apptTimeToken.success = False
                     apptTimeToken.errorinfo.code = 107
                     apptTimeToken.errorinfo.message = "Appointment booking not available"
@@ -358,7 +362,7 @@ Namespace ChatbotAPI
                     apptTimeToken.data.bookingAvailable = False
                     apptTimeToken.data.doctorCode = doctorcode
                     apptTimeToken.data.hospitalCode = hospitalcode
-                    apptTimeToken.data.requestedDate = _genfun.GetDateString(ddate, "dd/MM/yyyy")
+                    apptTimeToken.data.requestedDate = _genfun.GetDateString(startdate, "dd/MM/yyyy")
                     apptTimeToken.data.currentTimestamp = DateTime.Now.ToString("yyyy-MM-dd'T'HH:mm:ss.fffzzz")
                     apptTimeToken.errorinfo = Nothing
                     apptTimeToken.data.tokenList = Nothing
@@ -474,8 +478,7 @@ Namespace ChatbotAPI
                         ElseIf appointmentrequest.appointmentDate.Trim.Length = 0 Then
                         Else
                             ' The date arrives as yyyy/MM/dd and is passed on as dd/MM/yyyy.
-                            _genFun.ConvertToDate(appointmentrequest.appointmentDate, frmDateyyyymmdd, "yyyy/MM/dd")
-                            dateBookAppointment = _genFun.GetDateString(frmDateyyyymmdd, "dd/MM/yyyy")
+                            If _genFun.ConvertToDate(appointmentrequest.appointmentDate, frmDateyyyymmdd, "yyyy/MM/dd") Then dateBookAppointment = _genFun.GetDateString(frmDateyyyymmdd, "dd/MM/yyyy")
                             validparam = validparam + 1
                         End If
                         If appointmentrequest.sessionCode Is Nothing Then
@@ -491,8 +494,9 @@ Namespace ChatbotAPI
                             ' the consultation check and the save then all use it.
                             appointmentrequest.sessionCode = appointmentrequest.serialNo
                         End If
-                        ' The request goes on when at least one of the five fields is non-blank.
-                        If validparam >= 1 Then
+                        ' The request goes on only when doctor, hospital and session (or serialNo) are non-blank and the date parses.
+                        If Not String.IsNullOrWhiteSpace(appointmentrequest.doctorCode) AndAlso Not String.IsNullOrWhiteSpace(appointmentrequest.hospitalCode) AndAlso
+                           dateBookAppointment <> "" AndAlso Not String.IsNullOrWhiteSpace(appointmentrequest.sessionCode) Then
 
                             Dim _appbooking As New AppointmentBLL()
                             Dim hsdto As New HospitalSettingsDto()
@@ -516,7 +520,7 @@ Namespace ChatbotAPI
                             Dim dtAppVal As New DataTable()
 
 
-                            pnum = appointmentrequest.patientId
+                            pnum = If(appointmentrequest.patientId, "")
 
                             If pnum.Trim.Length > 0 Then
                                 newregister = "N"
@@ -568,7 +572,7 @@ Namespace ChatbotAPI
                                 ' When GetMobAppSettings returns Nothing, neither teleconsult
                                 ' check applies.
                                 If Not IsNothing(dtInterface) Then
-                                    If dtInterface.Rows(0)("MSC_TELECONSULTENABLED") = "Y" Then
+                                    If dtInterface.Rows.Count > 0 AndAlso dtInterface.Rows(0)("MSC_TELECONSULTENABLED").ToString() = "Y" Then
 
                                         ' In time-based mode the flag is looked up per session. In
                                         ' token mode it is looked up per doctor and hospital only.
