@@ -138,10 +138,18 @@ Partial Public Class ChatbotAPI
             Dim sCallcentermail As String
 
 
-            If Not IsNothing(objDta) Then
+            If Not IsNothing(objDta) AndAlso objDta.Rows.Count > 0 Then
                 If objDta.Rows(0)("MSC_ENABLEEMAILAPPOINTMENT") = "Y" Then
                     sCallcentermail = objDta.Rows(0)("MSC_CALLCENTEREMAIL")
-                    SendApntSlipAsMail(sCallcentermail, appointmentInfo.ApBk_PtName, patientid, bookingdate, token, slottime, hospitalcode, doctorcode, appointmentInfo.ApBk_PtMobile)
+                    If Not SendApntSlipAsMail(sCallcentermail, appointmentInfo.ApBk_PtName, patientid, bookingdate, token, slottime, hospitalcode, doctorcode, appointmentInfo.ApBk_PtMobile) Then
+                        appointment.errorinfo.message = "Appointment request could not be sent to call center."
+                        appointment.errorinfo.code = 102
+                        appointment.apiVersion = AssemblyInfo.GetVersionNumber
+                        appointment.success = False
+                        appointment.data = Nothing
+                        appointment.message = Nothing
+                        Return appointment
+                    End If
                     appointment.errorinfo.message = "Appointment send to call center for booking"
                     appointment.errorinfo.code = 112
                     appointment.apiVersion = AssemblyInfo.GetVersionNumber
@@ -268,6 +276,7 @@ Partial Public Class ChatbotAPI
 
             Catch ex As Exception
                 genap.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If appointment.errorinfo Is Nothing Then appointment.errorinfo = New Appointment().errorinfo
                 If ex.Message = "Something Went Wrong, Try again." Then
                     appointment.errorinfo.message = "Appointment already exist."
                     appointment.errorinfo.code = 103
@@ -275,8 +284,8 @@ Partial Public Class ChatbotAPI
                     appointment.errorinfo.message = "Salutation can't be null."
                     appointment.errorinfo.code = 102
                 Else
-                    appointment.errorinfo.code = 103
-                    appointment.errorinfo.message = "Appointment already exist."
+                    appointment.errorinfo.code = 102
+                    appointment.errorinfo.message = "Error in blocking new appointment."
                 End If
                 appointment.apiVersion = AssemblyInfo.GetVersionNumber
                 appointment.success = False
@@ -448,6 +457,7 @@ Partial Public Class ChatbotAPI
             End If
             Return appConfirms
         Catch ex As Exception
+            If appConfirms.errorinfo Is Nothing Then appConfirms.errorinfo = New AppointmentConfirm().errorinfo
             appConfirms.errorinfo.code = 500
             appConfirms.errorinfo.message = "internal server error"
             appConfirms.apiVersion = AssemblyInfo.GetVersionNumber
