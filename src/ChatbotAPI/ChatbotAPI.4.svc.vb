@@ -46,15 +46,15 @@ Partial Public Class ChatbotAPI
                     Dim DistinctRcpts = New DataView(DtPortal).ToTable(True, "PSC_ADVCODE", "PSC_CONCODE", "PSC_REGCODE")
                     dtCounter = DistinctRcpts
 
-                    If Not IsDBNull(DtPortal.Rows(0)("PSC_ADVCODE")) Then
+                    If DtPortal.Rows.Count > 0 AndAlso Not IsDBNull(DtPortal.Rows(0)("PSC_ADVCODE")) Then
                         advCode = DtPortal.Rows(0)("PSC_ADVCODE")
                         advAmt = Val(DtPortal.Rows(0)("PSN_ADVFEE"))
                     End If
-                    If Not IsDBNull(DtPortal.Rows(0)("PSC_CONCODE")) Then
+                    If DtPortal.Rows.Count > 0 AndAlso Not IsDBNull(DtPortal.Rows(0)("PSC_CONCODE")) Then
                         conCode = DtPortal.Rows(0)("PSC_CONCODE")
                         consultFee = Val(DtPortal.Rows(0)("PSN_CONFEE"))
                     End If
-                    If Not IsDBNull(DtPortal.Rows(0)("PSC_REGCODE")) Then
+                    If DtPortal.Rows.Count > 0 AndAlso Not IsDBNull(DtPortal.Rows(0)("PSC_REGCODE")) Then
                         regCode = DtPortal.Rows(0)("PSC_REGCODE")
                         regFee = Val(DtPortal.Rows(0)("PSN_REGFEE"))
                     End If
@@ -223,6 +223,7 @@ Partial Public Class ChatbotAPI
                                         End If
                                         If ConsutltationFee > 0 And CNDiscPer = 0 Then
                                             consultFee = ConsutltationFee
+                                            CNDisc = ConsutltationFee
                                         End If
                                     Else
                                         conCode = ""
@@ -426,7 +427,7 @@ Partial Public Class ChatbotAPI
                     .PatientNumber = If(Not IsDBNull(dtAppInfo.Rows(0)("ApBk_PtNo")), dtAppInfo.Rows(0)("ApBk_PtNo"), "")
                     .DoCode = dtAppInfo.Rows(0)("ApBk_DoctorCode")
                     If consultFee > 0 Then .ADCCONSULTFEE = "Y"
-                    If Val(Amount) = 0 And Status = "S" Then .ADCCONSULTFEE = "N"
+                    If Val(Amount) = 0 And (Status = "SUCCESS" Or Status = "Success" Or Status = "success" Or Status = "S" Or Status = "s") Then .ADCCONSULTFEE = "N"
                     If IsTeleConsult = "Y" Then .ADCCONSULTFEE = "N"
                 End With
 
@@ -471,11 +472,11 @@ Partial Public Class ChatbotAPI
                         objresp.data.bookingDisplayId = BookingSlno & "-" & appDetail.tokenNo
 
                         'append
-                        objresp.data.consultFee = ConsutltationFee
-                        objresp.data.bookingFee = BookingFee
+                        objresp.data.consultFee = Val(consultFee)
+                        objresp.data.bookingFee = advAmt
                         objresp.data.regFee = regFee
 
-                        objresp.data.sumFee = ConsutltationFee + BookingFee + regFee
+                        objresp.data.sumFee = Val(consultFee) + advAmt + Val(regFee)
 
                         If (dtAppInfo.Rows(0)("ADC_TELECONSULT") & "").Trim = "Y" Then
                             objresp.data.teleConsult = True
