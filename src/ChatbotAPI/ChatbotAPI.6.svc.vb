@@ -60,9 +60,10 @@ Namespace ChatbotAPI
                                 Dim dtdate As Date
                                 ' The request date arrives as yyyy/MM/dd. It is re-written as
                                 ' dd/MM/yyyy because appdayview parses that form.
-                                _genFun.ConvertToDate(timeslotrequest.appointmentDate, dtdate, "yyyy/MM/dd")
-                                reqDate = dtdate.ToString("dd/MM/yyyy")
-                                REqInt += 1
+                                If _genFun.ConvertToDate(timeslotrequest.appointmentDate, dtdate, "yyyy/MM/dd") Then
+                                    reqDate = dtdate.ToString("dd/MM/yyyy")
+                                    REqInt += 1
+                                End If
                             End If
                         End If
 
@@ -97,13 +98,11 @@ Namespace ChatbotAPI
                                     Dim dtt As New DateTime
                                     Dim objfeecalc As New AppFeeCalcDTO
                                     Dim objcriteria As New Criteria
-                                    Dim pno As String = timeslotrequest.patientId
+                                    Dim pno As String = timeslotrequest.patientId & ""
 
                                     ' A 10-character patient number is used as it is. Any other
                                     ' non-empty value goes through PatientNoConvert, and & ""
-                                    ' turns a Nothing result into "". A Nothing patientId raises
-                                    ' an exception here, which the Catch turns into the 500
-                                    ' response.
+                                    ' turns a Nothing patientId or result into "".
                                     If Not (pno.Trim().Length = 10) Then
                                         If pno.Trim().Length > 0 Then
                                             Dim portaluserBLL As New PortalUserBLL()
@@ -359,6 +358,7 @@ Namespace ChatbotAPI
                             doctorLeaveTbl = New AppointmentBLL().GetDoctorsLeaveFortheDayForApi(doctorcode, reqDate, hospitalcode.Trim)
 
                             Dim dtParameter As DataTable = New PortalUserBLL().GetPortalGeneralSettings(hospitalcode)
+                            TimeSlot_Status = False
                             ' The doctor code has its quotes escaped because it is placed inside
                             ' the filter string.
                             Dim selScheduleRows() As DataRow = scheduleTbl.Select("[doccode]='" & FilterLiteral(doctorcode.ToString()) & "'")
@@ -388,6 +388,7 @@ Namespace ChatbotAPI
                                         objAppTimeSlot.success = False
                                         objAppTimeSlot.data = Nothing
                                         objAppTimeSlot.message = Nothing
+                                        objAppTimeSlot.errorinfo = New ErrorInfo()
                                         objAppTimeSlot.errorinfo.code = 107
                                         objAppTimeSlot.errorinfo.message = "doctor on leave."
                                         Return objAppTimeSlot
@@ -474,9 +475,9 @@ Namespace ChatbotAPI
 
                                 End While
                                 ' From the second pass on, the day is added in dd-MM-yyyy form,
-                                ' once for each of its schedule rows. priodictor_Fetch then marks
+                                ' once, when it has a free slot. priodictor_Fetch then marks
                                 ' that another date was found.
-                                If k >= 2 Then
+                                If k >= 2 AndAlso TimeSlot_Status AndAlso Not availableDates.Contains(reqDate.ToString("dd-MM-yyyy")) Then
                                     Dim items() As String = availableDates.ToArray()
                                     Dim st As String = reqDate.ToString("dd-MM-yyyy")
                                     availableDates.Add(st)
