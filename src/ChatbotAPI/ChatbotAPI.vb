@@ -101,6 +101,13 @@ Namespace ChatbotAPI
                            })
                             Next
                         End If
+                    Else
+                        serviceresponse.errorinfo.code = 101
+                        serviceresponse.errorinfo.message = "authentication failed"
+                        serviceresponse.apiVersion = AssemblyInfo.GetVersionNumber
+                        serviceresponse.success = False
+                        serviceresponse.data = Nothing
+                        Return serviceresponse
                     End If
 
                     serviceresponse.PageIndex = doctorLeaverequest.pageIndex
@@ -122,6 +129,7 @@ Namespace ChatbotAPI
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & System.Web.HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "") ' this is to write the error object into logfile on server 
 
+                If serviceresponse.errorinfo Is Nothing Then serviceresponse.errorinfo = New DoctorLeaveListResponse().errorinfo
                 serviceresponse.errorinfo.code = 500
                 serviceresponse.errorinfo.message = "Internal server error"
                 serviceresponse.apiVersion = AssemblyInfo.GetVersionNumber
