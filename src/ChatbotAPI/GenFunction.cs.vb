@@ -78,6 +78,7 @@ Namespace ChatbotAPI
                         dreqdate = dttemp
                     End If
                 End If
+                Dim dstartdate As Date = dreqdate
                 Dim dt As DataTable = (New PortalUserBLL).GetMobPortalParameterforAPI()
                 Dim _minDays As Date
                 If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
@@ -382,13 +383,13 @@ Namespace ChatbotAPI
                 ' After a full seven-day run ibreq is 8, and after Exit For on the first day it
                 ' stays 1, so this block never overrides a first-day result. When any later day
                 ' had tokens, it forces success with bookingAvailable False and tokenList Nothing,
-                ' and requestedDate becomes dreqdate after its last AddDays.
+                ' and requestedDate is the date the scan started from.
                 If (ibreq >= 2 And bisisholiday) Then
                     DTtokentime.success = True
                     DTtokentime.data.bookingAvailable = False
                     DTtokentime.data.doctorCode = doctorcode
                     DTtokentime.data.hospitalCode = hospitalcode
-                    DTtokentime.data.requestedDate = objGenFunc.GetDateString(dreqdate, "dd/MM/yyyy")
+                    DTtokentime.data.requestedDate = objGenFunc.GetDateString(dstartdate, "dd/MM/yyyy")
                     DTtokentime.data.currentTimestamp = Date.Now.ToString("yyyy-MM-dd'T'HH:mm:ss.fffzzz")
                     DTtokentime.errorinfo = Nothing
                     DTtokentime.data.tokenList = Nothing
@@ -517,7 +518,7 @@ Namespace ChatbotAPI
                                 Dim dtrequireddate As Date
                                 Dim sPatientNo As String
 
-                                sPatientNo = timeslotrequest.patientId
+                                sPatientNo = timeslotrequest.patientId & ""
 
                                 'filter only 10 char no
                                 If Not sPatientNo.Trim.Length = 10 And sPatientNo.Trim.Length > 0 Then
