@@ -91,7 +91,7 @@ Public Class ClassDbConnection
         End Try
         If chkString.StartsWith("Provider") Then
             If cnOrl Is Nothing Then cnOrl = New OleDbConnection
-            cnOrl.ConnectionString = chkString
+            If cnOrl.State = ConnectionState.Closed Then cnOrl.ConnectionString = chkString
             ' Opening only from Closed or Broken lets this be called repeatedly without reopening
             ' an open connection.
             If cnOrl.State = ConnectionState.Closed Or cnOrl.State = ConnectionState.Broken Then
@@ -99,7 +99,7 @@ Public Class ClassDbConnection
             End If
         ElseIf chkString.StartsWith("Server") Then
             If cnSql Is Nothing Then cnSql = New SqlConnection
-            cnSql.ConnectionString = chkString
+            If cnSql.State = ConnectionState.Closed Then cnSql.ConnectionString = chkString
             If cnSql.State = ConnectionState.Closed Or cnSql.State = ConnectionState.Broken Then
                 cnSql.Open()
             End If
@@ -107,11 +107,11 @@ Public Class ClassDbConnection
 
         If chkClinical.StartsWith("Provider") Then
             If clOrl Is Nothing Then clOrl = New OleDbConnection
-            clOrl.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("ClinicalUser")
+            If clOrl.State = ConnectionState.Closed Then clOrl.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("ClinicalUser")
             Database = "Oracle"
         ElseIf chkClinical.StartsWith("Server") Then
             If clSql Is Nothing Then clSql = New SqlConnection
-            clSql.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("ClinicalUser")
+            If clSql.State = ConnectionState.Closed Then clSql.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("ClinicalUser")
             Database = "Sql"
         End If
 
@@ -119,11 +119,11 @@ Public Class ClassDbConnection
         If Not IsNothing(chkAccounts) Then
             If chkAccounts.StartsWith("Provider") Then
                 If caOrl Is Nothing Then caOrl = New OleDbConnection
-                caOrl.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("cAccounts")
+                If caOrl.State = ConnectionState.Closed Then caOrl.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("cAccounts")
                 Database = "Oracle"
             ElseIf chkAccounts.StartsWith("Server") Then
                 If caSql Is Nothing Then caSql = New SqlConnection
-                caSql.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("cAccounts")
+                If caSql.State = ConnectionState.Closed Then caSql.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("cAccounts")
                 Database = "Sql"
             End If
 
