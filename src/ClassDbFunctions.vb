@@ -76,6 +76,8 @@ Public Class ClassDbFunctions
                 Retstat = ErStr
             Finally
                 ObjConnection.DbConnectionclose()
+                DbCmd.CommandType = System.Data.CommandType.Text
+                DbCmd.Parameters.Clear()
             End Try
         End If
         Return ObjDs1
@@ -579,7 +581,7 @@ Public Class ClassDbFunctions
         End If
         If Not Dtstr.Length > 10 Then
         Else
-            MyTmstr = Dtstr.Substring(10, Dtstr.Length - MyStr.Length)
+            MyTmstr = Dtstr.Substring(MyStr.Length)
             MyTmstr = Trim(MyTmstr)
         End If
         If MyTmstr = String.Empty Then
@@ -677,8 +679,8 @@ Public Class ClassDbFunctions
             End If
 
             If Date.TryParseExact(Dtstr, sFormat, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, parsed) Then
-                Dtstr = parsed
-                If Not IsDate(Dtstr) Then
+                Dtstr = parsed.ToString(sFormat, CultureInfo.InvariantCulture)
+                If Not IsDate(parsed) Then
                     Statstr = "Invalid Day "
                     Return Statstr
                 End If
