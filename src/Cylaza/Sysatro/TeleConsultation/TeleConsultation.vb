@@ -116,10 +116,10 @@ Public Class TeleConsultation
             Dim accessToken As String = GetAccessToken_Zoomv2(teleConsultInfo)
             If accessToken = "" Then Throw New Exception("Failed to get access token")
 
-            ' Converts the local StartTime to UTC by subtracting the offset in effect at the
-            ' current instant. Example: at UTC+05:30 the offset is 330, so 10:00 local is sent as
+            ' Converts the local StartTime to UTC by subtracting the offset in effect at
+            ' StartTime itself. Example: at UTC+05:30 the offset is 330, so 10:00 local is sent as
             ' 04:30.
-            Dim timezoneOffsetInMins As Integer = TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow).TotalMinutes
+            Dim timezoneOffsetInMins As Integer = TimeZoneInfo.Local.GetUtcOffset(teleConsultMeeting.StartTime).TotalMinutes
             ' The body is written with single quotes, and every ' is swapped for " before sending.
             ' JsonQuote escapes quotes inside values, so only delimiters are swapped. Any new text
             ' value added here must go through JsonQuote for the same reason.
@@ -244,7 +244,7 @@ Public Class TeleConsultation
         Dim strData As String = ""
         Dim strResponse As String
         Try
-            Dim timezoneOffsetInMins As Integer = TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow).TotalMinutes
+            Dim timezoneOffsetInMins As Integer = TimeZoneInfo.Local.GetUtcOffset(teleConsultMeeting.StartTime).TotalMinutes
             strData = " { "
             strData = strData & "  'topic': " & JsonQuote(teleConsultMeeting.MeetingSubject) & ", "
             strData = strData & "  'type': 2, " 'Schedule a meeting
