@@ -262,7 +262,10 @@ Partial Public Class MediwareAPI
                             .PtName = Name.Trim()
                             .Gender = Gender.Trim()
                             .Salutation = SalutationCode.Trim()
-                            objbase.ConvertToDate(Dob, .Dob, "dd/MM/yyyy")
+                            If Dob.Trim.Length > 0 AndAlso Not objbase.ConvertToDate(Dob, .Dob, "dd/MM/yyyy") Then
+                                RemovePortalUser(objres1.PunCode)
+                                Throw New Exception("Invalid Date of Birth")
+                            End If
                             .Mobile = Mobile.Trim()
                             .Email = Email.Trim()
                             .Phone = Mobile.Trim()
@@ -292,6 +295,8 @@ Partial Public Class MediwareAPI
                             RemovePortalUser(objres1.PunCode)
                             Throw New Exception("Failed to Add Patient")
                         End If
+                    Else
+                        Throw New Exception("Unable to Register User")
                     End If
                 Else
                     Throw New Exception(objres1.ToString)
