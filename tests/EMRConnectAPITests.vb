@@ -131,7 +131,7 @@ Public Class EMRConnectAPITests
         Assert.Equal("success", answer("status").ToString())
         Dim rows = answer("result_data")
         Assert.Equal(2, rows.Count())
-        Assert.Equal(bill & "|" & emr.Visit & "|OP|Consultation|308|308|0", String.Join("|", {"bill_no", "visit_id", "visit_status", "service_name", "gross_amount", "net_amount", "refund"}.Select(Function(n) rows(0)(n).ToString())))
+        Assert.Equal(bill & "|" & emr.Visit & "|OP|Consultation|318|308|0", String.Join("|", {"bill_no", "visit_id", "visit_status", "service_name", "gross_amount", "net_amount", "refund"}.Select(Function(n) rows(0)(n).ToString())))
         Assert.Equal(cancelled & "|IP|0|1000", String.Join("|", {"bill_no", "visit_status", "net_amount", "refund"}.Select(Function(n) rows(1)(n).ToString())))
         Assert.Equal("Invalid From date", emr.Post("InvoiceDetails", Invoice("2023-01-10"))("message").ToString())
     End Sub

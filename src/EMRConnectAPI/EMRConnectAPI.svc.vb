@@ -20,6 +20,7 @@ Namespace EMRConnectAPI
     Public Class EMRConnectAPI
         Implements IEMRConnectAPI
         Dim _genFun As New GenFunction
+        Private Shared ReadOnly _k7IntervalLock As New Object
 
         Public Function GeneratePatient(_PatientDetails As PatientDetails) As GeneratePatientResponse Implements IEMRConnectAPI.GeneratePatient
             Dim result2 As New GeneratePatientResponse
@@ -220,7 +221,7 @@ Namespace EMRConnectAPI
                 Return result2
             Catch ex As Exception
                 _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-                result2.errorCode = "0"
+                result2.errorCode = "1"
                 result2.errorMessage = "Failed"
                 result2.apiVersion = AssemblyInfo.GetVersionNumber
                 result2.PatientID = ""
@@ -1273,6 +1274,7 @@ Namespace EMRConnectAPI
                         result2.apiVersion = AssemblyInfo.GetVersionNumber
                         result2.PatientID = _ClinicalFile.PatientID
                         _genFunc.AddToLogFile("UpdateClinicalSummaryFile: Failed to Create Folder", Nothing, "", "")
+                        IO.File.Delete(scanFilePath)
                         Return result2
                     End If
 
@@ -1412,7 +1414,7 @@ Namespace EMRConnectAPI
                         _invoiceResult.doctor_name = _SRow.Item("DOC_NAME").ToString
                         _invoiceResult.dept_name = _SRow.Item("spc_desc").ToString
                         _invoiceResult.service_name = _SRow.Item("PCC_DESC").ToString
-                        _invoiceResult.gross_amount = Val(_SRow.Item("GROSSAMT").ToString) + Val(_SRow.Item("TAXAMT").ToString) - Val(_SRow.Item("DISCOUNT").ToString)
+                        _invoiceResult.gross_amount = Val(_SRow.Item("GROSSAMT").ToString) + Val(_SRow.Item("TAXAMT").ToString)
                         _invoiceResult.net_amount = Val(_SRow.Item("GROSSAMT").ToString) + Val(_SRow.Item("TAXAMT").ToString) - Val(_SRow.Item("DISCOUNT").ToString)
                         _invoiceResult.refund = "0"
 
@@ -1488,7 +1490,7 @@ Namespace EMRConnectAPI
                     '' Check if the file exists
                     If Not File.Exists(filePath) Then
                         '' Create the file if it doesn't exist and write initial content
-                        File.WriteAllText(filePath, DateTime.Now.ToString("dd'/'MM'/'yyyy HH:mm:ss", CultureInfo.InvariantCulture))
+                        File.WriteAllText(filePath, DateTime.MinValue.ToString("dd'/'MM'/'yyyy HH:mm:ss", CultureInfo.InvariantCulture))
                     End If
                     Dim RegNo1 As String
 
@@ -1521,6 +1523,7 @@ Namespace EMRConnectAPI
                         condition3 = "  AND hlhie.PT_NO='" & safeRegNo & "' "
                     End If
                     If t = "0" Then
+                        SyncLock _k7IntervalLock
 
                         'Read the last timestamp from the file
                         Dim lastTimestampStr As String = File.ReadAllText(filePath).Trim()
@@ -1577,6 +1580,7 @@ Namespace EMRConnectAPI
                             response.message = "Triggering the API every time is prohibited."
                             response.success = False
                         End If
+                        End SyncLock
                     Else
                         response.status = "200"
                         response.success = True
@@ -1622,7 +1626,7 @@ Namespace EMRConnectAPI
                 Else
                     response.status = "101"
                     response.message = "Authentication Failed."
-                    response.success = True
+                    response.success = False
                 End If
                 Return response
 
