@@ -268,7 +268,7 @@ Namespace EmrAPI
                     objMobAPPTransLog.DO_CODE = doctorTaxDetailsRequest.doctorCode
                     objMobAPPTransLog.MH_CODE = doctorTaxDetailsRequest.hospitalCode
                     objMobAPPTransLog.DESCRIPTION = "/v1/inpatient/doctor_tax_details_list"
-                    Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
+                    Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
                     objMobAPPTransLog.headerData = headerData
                     MobileapptransactioLog(objMobAPPTransLog)
 
@@ -276,7 +276,7 @@ Namespace EmrAPI
 
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(500, "Internal server error."))
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(500, "Internal server error."))
                 response.apiVersion = AssemblyInfo.GetVersionNumber
                 response.success = False
                 response.data = Nothing
@@ -321,14 +321,14 @@ Namespace EmrAPI
                     Dim objServiceBLL As New ServiceEntryBLL
                     Dim searchterm As String
                     If discountAuthorityCategoryListRequest.discountType = "Authority" Then
-                        If discountAuthorityCategoryListRequest.searchTerm.Length > 0 Then
+                        If Not String.IsNullOrEmpty(discountAuthorityCategoryListRequest.searchTerm) Then
                             searchterm = "DISCOUNTAUTHORITY.DAC_DESC like '%" & discountAuthorityCategoryListRequest.searchTerm.ToUpper().Replace("'", "''") & "%'"
                         Else
                             searchterm = ""
                         End If
                         dataresult = objServiceBLL.GetDiscountAuthlist(searchterm)
                     Else
-                        If discountAuthorityCategoryListRequest.searchTerm.Length > 0 Then
+                        If Not String.IsNullOrEmpty(discountAuthorityCategoryListRequest.searchTerm) Then
                             searchterm = " DCC_DESC like '%" & discountAuthorityCategoryListRequest.searchTerm.ToUpper().Replace("'", "''") & "%'"
                         Else
                             searchterm = ""
@@ -362,7 +362,7 @@ Namespace EmrAPI
                     objMobAPPTransLog.DO_CODE = ""
                     objMobAPPTransLog.MH_CODE = ""
                     objMobAPPTransLog.DESCRIPTION = "/v1/inpatient/discount_authority_category_list"
-                    Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
+                    Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
                     objMobAPPTransLog.headerData = headerData
                     MobileapptransactioLog(objMobAPPTransLog)
 
@@ -370,7 +370,7 @@ Namespace EmrAPI
 
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(500, "Internal server error."))
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(500, "Internal server error."))
                 response.apiVersion = AssemblyInfo.GetVersionNumber
                 response.success = False
                 response.data = Nothing
