@@ -52,7 +52,7 @@ Namespace EmrAPI
                         ' dosing pattern.
                         If Not IsDBNull(rw("Frequency")) Then
                             .frequency = rw("Frequency")
-                        ElseIf rw("MultipleFreq") = True Then
+                        ElseIf (rw("MultipleFreq") & "") = "Y" Then
                             If Not IsDBNull(rw("MultiDosage")) Then
                                 .frequency = rw("MultiDosage")
                             Else
