@@ -81,7 +81,7 @@ Namespace EmrAPI
                     mobappTransactionLog.DO_CODE = prescriptionTemplateListRequest.doCode
                     mobappTransactionLog.MH_CODE = prescriptionTemplateListRequest.hospitalCode
                     mobappTransactionLog.DESCRIPTION = "/v1/inpatient/prescription_template_list"
-                    Dim JSONString As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
+                    Dim JSONString As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
                     mobappTransactionLog.headerData = JSONString
                     MobileapptransactioLog(mobappTransactionLog)
                     Return prescriptionTemplateListResponse
@@ -91,7 +91,7 @@ Namespace EmrAPI
                     Return prescriptionTemplateListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(prescriptionTemplateListResponse.errorinfo.message) Then
+                If IsNothing(prescriptionTemplateListResponse.errorinfo) OrElse IsNothing(prescriptionTemplateListResponse.errorinfo.message) Then
                     prescriptionTemplateListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 prescriptionTemplateListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -147,7 +147,7 @@ Namespace EmrAPI
                     End If
                     doctorSettingsDto = settingsBLL.GetDoctorSettings(templateMedicineListRequest.doCode.Replace("'", "''"))
                     allergyDisplay = doctorSettingsDto.AllergyDisplay
-                    templateMedicineDt = prescriptionBLL.LoadTemplateWisePresc(templateMedicineListRequest.patientId.Replace("'", "''"), templateMedicineListRequest.templateCode.Replace("'", "''"), templateMedicineListRequest.doCode.Replace("'", "''"), "", "", templateMedicineListRequest.pharmacyCode.Replace("'", "''"), type, allergyDisplay, "False")
+                    templateMedicineDt = prescriptionBLL.LoadTemplateWisePresc(If(templateMedicineListRequest.patientId, "").Replace("'", "''"), If(templateMedicineListRequest.templateCode, "").Replace("'", "''"), templateMedicineListRequest.doCode.Replace("'", "''"), "", "", If(templateMedicineListRequest.pharmacyCode, "").Replace("'", "''"), type, allergyDisplay, "False")
                     If IsNothing(templateMedicineDt) Then
                         templateMedicineListResponse.errorinfo = SetError(500, "internal server error")
                         Return templateMedicineListResponse
@@ -241,7 +241,7 @@ Namespace EmrAPI
                     mobappTransactionLog.DO_CODE = templateMedicineListRequest.doCode
                     mobappTransactionLog.MH_CODE = templateMedicineListRequest.hospitalCode
                     mobappTransactionLog.DESCRIPTION = "/v1/inpatient/template_medicine_list"
-                    Dim JSONString As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
+                    Dim JSONString As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) httpRequest.Headers(k)))
                     mobappTransactionLog.headerData = JSONString
                     MobileapptransactioLog(mobappTransactionLog)
                     Return templateMedicineListResponse
@@ -250,7 +250,7 @@ Namespace EmrAPI
                     Return templateMedicineListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(templateMedicineListResponse.errorinfo.message) Then
+                If IsNothing(templateMedicineListResponse.errorinfo) OrElse IsNothing(templateMedicineListResponse.errorinfo.message) Then
                     templateMedicineListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 templateMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
