@@ -201,7 +201,7 @@ Namespace EmrAPI
                     Return response
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo.message) Then
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                     response.errorinfo = SetError(500, "Internal server error.")
                 End If
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -297,7 +297,7 @@ Namespace EmrAPI
                     Return response
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo.message) Then
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                     response.errorinfo = SetError(500, "Internal server error.")
                 End If
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
