@@ -623,8 +623,8 @@ Namespace EmrAPI
 
             Catch ex As Exception
                 ' A 107 error set before the throw keeps its code and message here. The 500
-                ' replaces only an errorinfo whose message is Nothing.
-                If IsNothing(vitalsListResp.errorinfo.message) Then
+                ' replaces only an errorinfo that is Nothing or whose message is Nothing.
+                If IsNothing(vitalsListResp.errorinfo) OrElse IsNothing(vitalsListResp.errorinfo.message) Then
                     vitalsListResp.errorinfo = SetError(500, "Internal server error.")
                 End If
                 vitalsListResp.apiVersion = AssemblyInfo.GetVersionNumber()
