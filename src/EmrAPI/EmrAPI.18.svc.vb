@@ -37,11 +37,11 @@ Partial Public Class EmrAPI
             response.apiVersion = AssemblyInfo.GetVersionNumber()
             response.data = New SpecialCareListWrap()
             If ValidateUserToken(userTokenId, userId) Then
-                If String.IsNullOrEmpty(specialCareListRequest.doCode.Replace("'", "''")) Then
+                If String.IsNullOrEmpty(specialCareListRequest.doCode) Then
                     response.errorinfo = SetError(107, "Invalid Doctor Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
-                If String.IsNullOrEmpty(specialCareListRequest.ipNo.Replace("'", "''")) Then
+                If String.IsNullOrEmpty(specialCareListRequest.ipNo) Then
                     response.errorinfo = SetError(107, "Invalid Ip No")
                     Throw New Exception(response.errorinfo.message)
                 End If
@@ -127,7 +127,7 @@ Partial Public Class EmrAPI
             response.errorinfo = SetError(101, "Authentication Failed.")
             Return response
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -190,6 +190,10 @@ Partial Public Class EmrAPI
                     response.errorinfo = SetError(107, "Invalid Hospital Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
+                If IsNothing(specialCareAddListRequest.specialCareList) Then
+                    response.errorinfo = SetError(107, "Invalid Special Care List")
+                    Throw New Exception(response.errorinfo.message)
+                End If
                 scList = specialCareAddListRequest.specialCareList
                 For Each specialcare As SpecialCare In scList
                     spDTO = New SpecialCareInstructionsDto
@@ -244,7 +248,7 @@ Partial Public Class EmrAPI
             response.errorinfo = SetError(101, "Authentication Failed")
             Return response
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
