@@ -301,7 +301,7 @@ Namespace EmrAPI
                     strApilog1.DO_CODE = ""
                     strApilog1.MH_CODE = patientInfoListRequest.hospitalCode
                     strApilog1.DESCRIPTION = "/v1/inpatient/patient_info"
-                    Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) CType(httpRequest.Headers(k), String)))
+                    Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) CType(httpRequest.Headers(k), String)))
                     strApilog1.headerData = headerData
                     MobileapptransactioLog(strApilog1)
                     Return patientListResponse
@@ -309,7 +309,7 @@ Namespace EmrAPI
                 patientListResponse.errorinfo = SetError(101, "Authentication Failed.")
                 Return patientListResponse
             Catch exception As Exception
-                If IsNothing(patientListResponse.errorinfo.message) Then
+                If IsNothing(patientListResponse.errorinfo) OrElse IsNothing(patientListResponse.errorinfo.message) Then
                     patientListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 patientListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
