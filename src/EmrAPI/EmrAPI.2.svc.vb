@@ -180,7 +180,7 @@ Namespace EmrAPI
                         inPatientListResp.data.admittedPatients = inPatientsCountDT.Select("TR_SLNO is null and CV_SLNO is null and ipc_status is null").Count
                         inPatientListResp.data.transferedPatients = inPatientsCountDT.Select("TR_SLNO is not null").Count
                         inPatientListResp.data.dischargedPatients = inPatientsCountDT.Select("ipc_status is not null and CV_SLNO is null and TR_SLNO is null").Count
-                        inPatientListResp.data.referencedPatients = inPatientsCountDT.Select("CV_SLNO is not null  and cvc_close='N'").Count
+                        inPatientListResp.data.referencedPatients = inPatientsCountDT.Select("CV_SLNO is not null  and cvc_close='N' and TR_SLNO is null").Count
                     End If
 
                     ' errorinfo is cleared so a successful response carries no error object.
@@ -195,9 +195,9 @@ Namespace EmrAPI
                     mobileTxn.DO_CODE = ""
                     mobileTxn.MH_CODE = ipListRequest.hospitalCode
                     mobileTxn.DESCRIPTION = "/v1/home/inpatient_list"
-                    ' Every request header is stored as a name-to-value JSON object. Repeated
+                    ' Every request header but userToken is stored as a name-to-value JSON object. Repeated
                     ' headers arrive as one comma-joined value, so header names stay unique.
-                    Dim headReq = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k.ToString(), Function(v) httpRequest.Headers(v).ToString()))
+                    Dim headReq = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k.ToString(), Function(v) httpRequest.Headers(v).ToString()))
                     mobileTxn.headerData = headReq
                     MobileapptransactioLog(mobileTxn)
                     Return inPatientListResp
@@ -295,7 +295,7 @@ Namespace EmrAPI
                     mobileTxn.DO_CODE = ""
                     mobileTxn.MH_CODE = doctorListRequest.hospitalCode
                     mobileTxn.DESCRIPTION = "/v1/home/doctor_list"
-                    Dim headReq = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k.ToString(), Function(v) httpRequest.Headers(v).ToString()))
+                    Dim headReq = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k.ToString(), Function(v) httpRequest.Headers(v).ToString()))
                     mobileTxn.headerData = headReq
                     MobileapptransactioLog(mobileTxn)
                     Return doctorListResp
@@ -361,7 +361,7 @@ Namespace EmrAPI
                     mobileTxn.DO_CODE = ""
                     mobileTxn.MH_CODE = nsListRequest.hospitalCode
                     mobileTxn.DESCRIPTION = "/v1/home/ns_list"
-                    Dim headReq = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k.ToString(), Function(v) httpRequest.Headers(v).ToString()))
+                    Dim headReq = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k.ToString(), Function(v) httpRequest.Headers(v).ToString()))
                     mobileTxn.headerData = headReq
                     MobileapptransactioLog(mobileTxn)
                     Return nsListResp
