@@ -100,23 +100,23 @@ Partial Public Class EmrAPI
                 End If
                 With IpProgressNoteDto
                     .IRC_REMARKS = progressNote.notes.Replace("'", "''")
-                    .CarePlan = progressNote.carePlan.Replace("'", "''")
-                    .IRC_DIET = progressNote.diet.Replace("'", "''")
-                    .IRC_DRAINAGE = progressNote.drainage.Replace("'", "''")
-                    .IRC_DRESSING = progressNote.dressing.Replace("'", "''")
-                    .IRC_MOTION = progressNote.motion.Replace("'", "''")
-                    .IRC_NUTRITION = progressNote.nutrition.Replace("'", "''")
-                    .IRC_PAIN = progressNote.pain.Replace("'", "''")
-                    .IRC_POSTED = progressNote.posted.Replace("'", "''")
-                    .IRC_DESIRED = progressNote.desired.Replace("'", "''")
-                    .IRC_ROUNDSDO_CODE = IIf(progressNote.preparedBy.Replace("'", "''") = "", progressNote.doCode.Replace("'", "''"), progressNote.preparedBy.Replace("'", "''"))
-                    .IRC_SLEEP = progressNote.sleep.Replace("'", "''")
-                    .IRC_URINE = progressNote.urine.Replace("'", "''")
+                    .CarePlan = (progressNote.carePlan & "").Replace("'", "''")
+                    .IRC_DIET = (progressNote.diet & "").Replace("'", "''")
+                    .IRC_DRAINAGE = (progressNote.drainage & "").Replace("'", "''")
+                    .IRC_DRESSING = (progressNote.dressing & "").Replace("'", "''")
+                    .IRC_MOTION = (progressNote.motion & "").Replace("'", "''")
+                    .IRC_NUTRITION = (progressNote.nutrition & "").Replace("'", "''")
+                    .IRC_PAIN = (progressNote.pain & "").Replace("'", "''")
+                    .IRC_POSTED = (progressNote.posted & "").Replace("'", "''")
+                    .IRC_DESIRED = (progressNote.desired & "").Replace("'", "''")
+                    .IRC_ROUNDSDO_CODE = IIf((progressNote.preparedBy & "").Replace("'", "''") = "", progressNote.doCode.Replace("'", "''"), (progressNote.preparedBy & "").Replace("'", "''"))
+                    .IRC_SLEEP = (progressNote.sleep & "").Replace("'", "''")
+                    .IRC_URINE = (progressNote.urine & "").Replace("'", "''")
                     .IRD_ROUNDSDATE = DateTime.Now
                     .PrevVsdDate = DateTime.Now()
-                    .IRN_DRAINAGEVOL = Val(progressNote.drainageVolume.Replace("'", "''"))
-                    .IRN_PAINSCORE = Val(progressNote.painScore.Replace("'", "''"))
-                    .NotesType = progressNote.notesType.Replace("'", "''")
+                    .IRN_DRAINAGEVOL = Val((progressNote.drainageVolume & "").Replace("'", "''"))
+                    .IRN_PAINSCORE = Val((progressNote.painScore & "").Replace("'", "''"))
+                    .NotesType = (progressNote.notesType & "").Replace("'", "''")
                     .CV_SLNO = IIf(IsNothing(cvSlNo), "", cvSlNo)
                 End With
                 With consultDto
@@ -137,7 +137,7 @@ Partial Public Class EmrAPI
                     progressNotes.errorinfo = SetError(500, "internal server error")
                 End If
                 Dim headerData As String = ""
-                Dim headerDict As Dictionary(Of String, String) = requestMessage.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestMessage.Headers(k))
+                Dim headerDict As Dictionary(Of String, String) = requestMessage.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestMessage.Headers(k))
 
                 Dim mobappLog As New MobappTransactionLog
                 mobappLog.APINAME = "AddProgressNote"
@@ -152,7 +152,7 @@ Partial Public Class EmrAPI
                 progressNotes.errorinfo = SetError(101, "Authentication Failed")
             End If
         Catch ex As Exception
-            If IsNothing(progressNotes.errorinfo.message) Then
+            If IsNothing(progressNotes.errorinfo) OrElse IsNothing(progressNotes.errorinfo.message) Then
                 progressNotes.errorinfo = SetError(500, "Internal server error")
             End If
             progressNotes.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -255,7 +255,7 @@ Partial Public Class EmrAPI
                 mobappLog.DESCRIPTION = "/v1/inpatient/icd_list"
 
                 Dim headerData As String = ""
-                Dim headerDict As Dictionary(Of String, String) = requestMessage.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestMessage.Headers(k))
+                Dim headerDict As Dictionary(Of String, String) = requestMessage.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestMessage.Headers(k))
 
                 headerData = JsonConvert.SerializeObject(headerDict)
                 mobappLog.headerData = headerData
@@ -268,7 +268,7 @@ Partial Public Class EmrAPI
                 Return icdDescriptionListResponse
             End If
         Catch ex As Exception
-            If IsNothing(icdDescriptionListResponse.errorinfo.message) Then
+            If IsNothing(icdDescriptionListResponse.errorinfo) OrElse IsNothing(icdDescriptionListResponse.errorinfo.message) Then
                 icdDescriptionListResponse.errorinfo = SetError(500, "Internal server error")
             End If
 
@@ -390,7 +390,7 @@ Partial Public Class EmrAPI
                     .CVSlno = icdDescriptionAddRequestList.cvSlNo.Replace("'", "''")
                     .TRSlno = icdDescriptionAddRequestList.trSlNo.Replace("'", "''")
                     .UserCode = userId
-                    .IPOthrDiagnosis = icdDescriptionAddRequestList.ipOtherDiagnosis.Replace("'", "''")
+                    .IPOthrDiagnosis = (icdDescriptionAddRequestList.ipOtherDiagnosis & "").Replace("'", "''")
                 End With
 
                 Dim Sqlquery As Boolean = myDiagBLL.Save(listDiagnosisDto, IPConsultDto, DropDaignosisDto)
@@ -413,7 +413,7 @@ Partial Public Class EmrAPI
                 mobappLog.DESCRIPTION = "/v1/inpatient/diagnosis_add"
 
                 Dim headerData As String = ""
-                Dim headerDict As Dictionary(Of String, String) = requestMessage.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestMessage.Headers(k))
+                Dim headerDict As Dictionary(Of String, String) = requestMessage.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestMessage.Headers(k))
 
                 headerData = JsonConvert.SerializeObject(headerDict)
                 mobappLog.headerData = headerData
@@ -426,7 +426,7 @@ Partial Public Class EmrAPI
                 Return diagnosisAddList
             End If
         Catch ex As Exception
-            If IsNothing(diagnosisAddList.errorinfo.message) Then
+            If IsNothing(diagnosisAddList.errorinfo) OrElse IsNothing(diagnosisAddList.errorinfo.message) Then
                 diagnosisAddList.errorinfo = SetError(500, "Internal server error")
             End If
 
