@@ -211,7 +211,7 @@ Namespace EmrAPI
                             transactioLog.DO_CODE = ""
                             transactioLog.MH_CODE = outletListRequest.hospitalCode
                             transactioLog.DESCRIPTION = "/v1/inpatient/outlet_list"
-                            Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(a) a, Function(a) httpRequest.Headers(a)))
+                            Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(a) Not String.Equals(a, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(a) a, Function(a) httpRequest.Headers(a)))
                             transactioLog.headerData = json
                             MobileapptransactioLog(transactioLog)
                         End If
@@ -220,7 +220,7 @@ Namespace EmrAPI
                     response.errorinfo = SetError(101, "Authentication Failed.")
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False
                 response.data = Nothing
@@ -274,7 +274,7 @@ Namespace EmrAPI
                         transactioLog.DO_CODE = ""
                         transactioLog.MH_CODE = ""
                         transactioLog.DESCRIPTION = "/v1/inpatient/pick_container_list"
-                        Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(a) a, Function(a) httpRequest.Headers(a)))
+                        Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(a) Not String.Equals(a, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(a) a, Function(a) httpRequest.Headers(a)))
                         transactioLog.headerData = json
                         MobileapptransactioLog(transactioLog)
                     End If
@@ -282,7 +282,7 @@ Namespace EmrAPI
                     response.errorinfo = SetError(101, "Authentication Failed.")
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False
                 response.data = Nothing
@@ -350,7 +350,7 @@ Namespace EmrAPI
                             transactioLog.DO_CODE = ""
                             transactioLog.MH_CODE = ""
                             transactioLog.DESCRIPTION = "/v1/inpatient/previous_procedure_request_list"
-                            Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(a) a, Function(a) httpRequest.Headers(a)))
+                            Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(a) Not String.Equals(a, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(a) a, Function(a) httpRequest.Headers(a)))
                             transactioLog.headerData = json
                             MobileapptransactioLog(transactioLog)
                         End If
@@ -359,7 +359,7 @@ Namespace EmrAPI
                     response.errorinfo = SetError(101, "Authentication Failed.")
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False
                 response.data = Nothing
