@@ -95,7 +95,7 @@ Namespace EmrAPI
                     Return previousProcedureDetailsListResponse
                 End If
             Catch ex As Exception
-                If (IsNothing(previousProcedureDetailsListResponse.errorinfo.message)) Then
+                If (IsNothing(previousProcedureDetailsListResponse.errorinfo) OrElse IsNothing(previousProcedureDetailsListResponse.errorinfo.message)) Then
                     previousProcedureDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 previousProcedureDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -229,13 +229,13 @@ Namespace EmrAPI
                         End If
                         proceduitem.PicupTimeCode = previousProcedureDetails.pickTimeCode
                             proceduitem.ItemSlno = CLng(previousProcedureDetails.slNo)
-                            proceduitem.PicupDate = CDate(previousProcedureDetails.pickDate)
+                            If (Not String.IsNullOrEmpty(previousProcedureDetails.pickDate)) Then proceduitem.PicupDate = CDate(previousProcedureDetails.pickDate)
                             proceduitem.Qty = previousProcedureDetails.quantity
                             proceduitem.PickUpBy = previousProcedureDetails.pickBy
                             proceduitem.UnitAmount = Convert.ToSingle(previousProcedureDetails.unitAmount)
-                            proceduitem.IsEdited = IIf(CDbl(previousProcedureDetails.edited) = 1, True, False)
-                            proceduitem.IsRemoved = IIf(CDbl(previousProcedureDetails.removed) = 1, True, False)
-                            proceduitem.IsSaved = IIf(CDbl(previousProcedureDetails.saved) = 0, False, True)
+                            proceduitem.IsEdited = IIf(Val(previousProcedureDetails.edited) = 1, True, False)
+                            proceduitem.IsRemoved = IIf(Val(previousProcedureDetails.removed) = 1, True, False)
+                            proceduitem.IsSaved = IIf(Val(previousProcedureDetails.saved) = 0, False, True)
                             proceduitem.Remarks = previousProcedureDetails.remarks
                             proceduitem.PatientNo = procedureAddListRequest.patientId
                         If proceduitem.IsRemoved = True And procedureAddListRequest.cancelReason = "" Then
@@ -302,7 +302,7 @@ Namespace EmrAPI
                     Return procedureAddListResponse
                 End If
             Catch ex As Exception
-                If (IsNothing(procedureAddListResponse.errorinfo.message)) Then
+                If (IsNothing(procedureAddListResponse.errorinfo) OrElse IsNothing(procedureAddListResponse.errorinfo.message)) Then
                     procedureAddListResponse.errorinfo = SetError(500, "Internal server error")
                 End If
                 procedureAddListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -348,7 +348,7 @@ Namespace EmrAPI
 
                     Dim medicineRequestBLL As New IPMedicineRequestBLL()
 
-                    dtMedicinesearch = medicineRequestBLL.GetGenericsforNS(nurseGenericListRequest.pharmacyCode.Replace("'", "''"), nurseGenericListRequest.searchTerm.Replace("'", "''"))
+                    dtMedicinesearch = medicineRequestBLL.GetGenericsforNS(nurseGenericListRequest.pharmacyCode.Replace("'", "''"), (nurseGenericListRequest.searchTerm & "").Replace("'", "''"))
                     If (dtMedicinesearch.Rows.Count > 0) Then
                         dtMedicinesearch.Columns.Add("Slno")
                         For Each dataRow As DataRow In dtMedicinesearch.Rows
@@ -357,7 +357,8 @@ Namespace EmrAPI
                         Next
                         Dim rowCount As Integer = (From row As DataRow In dtMedicinesearch Where row("Slno") <= 10).Count()
                         If rowCount > 0 Then
-                            dt_medicineSearchResults = (From row As DataRow In dtMedicinesearch Where row("Slno") >= nurseGenericListRequest.pageIndex And row("Slno") < (nurseGenericListRequest.pageIndex + nurseGenericListRequest.listCount)).CopyToDataTable
+                            Dim pageRows As IEnumerable(Of DataRow) = (From row As DataRow In dtMedicinesearch Where row("Slno") >= nurseGenericListRequest.pageIndex And row("Slno") < (nurseGenericListRequest.pageIndex + nurseGenericListRequest.listCount))
+                            If pageRows.Any() Then dt_medicineSearchResults = pageRows.CopyToDataTable
                         End If
                     End If
 
@@ -390,7 +391,7 @@ Namespace EmrAPI
                     Return nurseGenericListResponse
                 End If
             Catch ex As Exception
-                If (IsNothing(nurseGenericListResponse.errorinfo.message)) Then
+                If (IsNothing(nurseGenericListResponse.errorinfo) OrElse IsNothing(nurseGenericListResponse.errorinfo.message)) Then
                     nurseGenericListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 nurseGenericListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
