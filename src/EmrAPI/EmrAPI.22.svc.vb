@@ -100,10 +100,11 @@ Namespace EmrAPI
                     ElseIf ipNursingNotesDto.BLOCKZEROSTOCKMEDICINE = True Then
                         blockstock = "Y"
                     End If
-                    ' searchTerm, genericCode and schemeCode must not be Nothing. Replace is
-                    ' called on each, and a Nothing value ends the call in the catch block.
+                    ' genericCode and schemeCode must not be Nothing. Replace is called on each,
+                    ' and a Nothing value ends the call in the catch block. A missing searchTerm
+                    ' counts as empty.
                     dtMedicineList = ipMedicineRequestBLL.GetMedicineList(nurseMedicineListRequest.pharmacyCode.Replace("'", "''"),
-                                                           nurseMedicineListRequest.searchTerm.Replace("'", "''"),
+                                                           (nurseMedicineListRequest.searchTerm & "").Replace("'", "''"),
                                                            nurseMedicineListRequest.genericCode.Replace("'", "''"),
                                                            True, blockstock, nurseMedicineListRequest.schemeCode.Replace("'", "''"))
 
@@ -177,7 +178,7 @@ Namespace EmrAPI
                     transactionLog.DESCRIPTION = "/v1/inpatient/nurse_medicine_list"
                     ' AllKeys holds distinct names, so ToDictionary meets no duplicate keys. A
                     ' header sent several times is stored as its comma-joined value.
-                    Dim headerJson As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) httpRequest.Headers(key)))
+                    Dim headerJson As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) If(String.Equals(key, "userToken", StringComparison.OrdinalIgnoreCase), "***", httpRequest.Headers(key))))
                     transactionLog.headerData = headerJson
                     MobileapptransactioLog(transactionLog)
                     Return nurseMedicineListResponse
@@ -190,7 +191,7 @@ Namespace EmrAPI
             Catch ex As Exception
                 ' A message already set by a validation step is kept. Any other exception is
                 ' reported as 500.
-                If IsNothing(nurseMedicineListResponse.errorinfo.message) Then
+                If IsNothing(nurseMedicineListResponse.errorinfo) OrElse IsNothing(nurseMedicineListResponse.errorinfo.message) Then
                     nurseMedicineListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 nurseMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -283,7 +284,7 @@ Namespace EmrAPI
                     ' carries none.
                     transactionLog.MH_CODE = ""
                     transactionLog.DESCRIPTION = "/v1/inpatient/previous_nurse_medicine_request_list"
-                    Dim headerJson As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) httpRequest.Headers(key)))
+                    Dim headerJson As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) If(String.Equals(key, "userToken", StringComparison.OrdinalIgnoreCase), "***", httpRequest.Headers(key))))
                     transactionLog.headerData = headerJson
                     MobileapptransactioLog(transactionLog)
                     Return previousNurseMedicineRequestListResponse
@@ -296,7 +297,7 @@ Namespace EmrAPI
             Catch ex As Exception
                 ' A message already set by a validation step is kept. Any other exception is
                 ' reported as 500.
-                If IsNothing(previousNurseMedicineRequestListResponse.errorinfo.message) Then
+                If IsNothing(previousNurseMedicineRequestListResponse.errorinfo) OrElse IsNothing(previousNurseMedicineRequestListResponse.errorinfo.message) Then
                     previousNurseMedicineRequestListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 previousNurseMedicineRequestListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -338,9 +339,8 @@ Namespace EmrAPI
                 previousNurseMedicineDetailsListResponse.data = New PreviousNurseMedicineRequestDetailsListWrap()
 
                 If ValidateUserToken(strAdminUserToken, strAdminUserId) Then
-                    ' Doubling quotes never makes an empty string non-empty, so this works as a
-                    ' plain empty check on requestNo.
-                    If String.IsNullOrEmpty(previousNurseMedicineDetailsListRequest.requestNo.Replace("'", "''")) Then
+                    ' A plain empty check on requestNo, where Nothing also counts as empty.
+                    If String.IsNullOrEmpty(previousNurseMedicineDetailsListRequest.requestNo) Then
                         previousNurseMedicineDetailsListResponse.errorinfo = SetError(107, "Invalid Request No")
                         Throw New Exception(previousNurseMedicineDetailsListResponse.errorinfo.message)
                     End If
@@ -412,7 +412,7 @@ Namespace EmrAPI
                     transactionLog.DO_CODE = ""
                     transactionLog.MH_CODE = ""
                     transactionLog.DESCRIPTION = "/v1/inpatient/previous_nurse_medicine_request_details_list"
-                    Dim headerJson As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) httpRequest.Headers(key)))
+                    Dim headerJson As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) If(String.Equals(key, "userToken", StringComparison.OrdinalIgnoreCase), "***", httpRequest.Headers(key))))
                     transactionLog.headerData = headerJson
                     MobileapptransactioLog(transactionLog)
                     Return previousNurseMedicineDetailsListResponse
@@ -425,7 +425,7 @@ Namespace EmrAPI
             Catch ex As Exception
                 ' A message already set by a validation step is kept. Any other exception is
                 ' reported as 500.
-                If IsNothing(previousNurseMedicineDetailsListResponse.errorinfo.message) Then
+                If IsNothing(previousNurseMedicineDetailsListResponse.errorinfo) OrElse IsNothing(previousNurseMedicineDetailsListResponse.errorinfo.message) Then
                     previousNurseMedicineDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 previousNurseMedicineDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
