@@ -141,7 +141,7 @@ Namespace EmrAPI
                     objMobileappLog.DO_CODE = ""
                     objMobileappLog.MH_CODE = ""
                     objMobileappLog.DESCRIPTION = "/v1/inpatient/nurse_template_medicine_list"
-                    Dim headerData = JsonConvert.SerializeObject(Enumerable.ToDictionary(requestProperty.Headers.AllKeys, Function(k) k, Function(k) requestProperty.Headers(k)))
+                    Dim headerData = JsonConvert.SerializeObject(Enumerable.ToDictionary(requestProperty.Headers.AllKeys, Function(k) k, Function(k) If(String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", requestProperty.Headers(k))))
                     objMobileappLog.headerData = headerData
                     MobileapptransactioLog(objMobileappLog)
 
@@ -151,7 +151,7 @@ Namespace EmrAPI
                     Return previousNurseMedicineDetailsListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(previousNurseMedicineDetailsListResponse.errorinfo.message) Then
+                If IsNothing(previousNurseMedicineDetailsListResponse.errorinfo) OrElse IsNothing(previousNurseMedicineDetailsListResponse.errorinfo.message) Then
                     previousNurseMedicineDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 previousNurseMedicineDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber
@@ -299,9 +299,9 @@ Namespace EmrAPI
                         medRequestDtoForeach.PhCode = value.pharmacyCode
                         medRequestDtoForeach.UnitAmount = Convert.ToSingle(value.unitAmount)
                         medRequestDtoForeach.SaveOrder = higherCount
-                        medRequestDtoForeach.IsEdited = IIf(value.edited = 1, True, False)
-                        medRequestDtoForeach.IsRemoved = IIf(value.removed = 1, True, False)
-                        medRequestDtoForeach.IsSaved = IIf(value.saved = 0, False, True)
+                        medRequestDtoForeach.IsEdited = IIf(Val(value.edited) = 1, True, False)
+                        medRequestDtoForeach.IsRemoved = IIf(Val(value.removed) = 1, True, False)
+                        medRequestDtoForeach.IsSaved = IIf(Val(value.saved) = 0, False, True)
                         medRequestDtoForeach.MultiHospitalCode = nurseMedicineAddListRequest.hospitalCode
                         medRequestDtoForeach.IsBilled = IIf(value.billNo = "N", False, True)
                         If medRequestDtoForeach.IsRemoved = True And nurseMedicineAddListRequest.cancelReason = "" Then
@@ -362,7 +362,7 @@ Namespace EmrAPI
                     objMobileappLog.US_CODE = UserId
                     objMobileappLog.MH_CODE = nurseMedicineAddListRequest.hospitalCode
                     objMobileappLog.DESCRIPTION = "/v1/inpatient/add_medicine_request"
-                    Dim headerData = JsonConvert.SerializeObject(Enumerable.ToDictionary(requestProperty.Headers.AllKeys, Function(k) k, Function(k) requestProperty.Headers(k)))
+                    Dim headerData = JsonConvert.SerializeObject(Enumerable.ToDictionary(requestProperty.Headers.AllKeys, Function(k) k, Function(k) If(String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", requestProperty.Headers(k))))
                     objMobileappLog.headerData = headerData
                     MobileapptransactioLog(objMobileappLog)
                     Return addMedicineListResponse
@@ -371,7 +371,7 @@ Namespace EmrAPI
                     Return addMedicineListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(addMedicineListResponse.errorinfo.message) Then
+                If IsNothing(addMedicineListResponse.errorinfo) OrElse IsNothing(addMedicineListResponse.errorinfo.message) Then
                     addMedicineListResponse.errorinfo = SetError(500, "Internal server error")
                 End If
                 addMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber
