@@ -57,7 +57,7 @@ Partial Public Class EmrAPI
                     response.errorinfo = SetError(107, "Invalid Hospital Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
-                If (visitTypeListRequest.searchTerm.Length > 0) Then
+                If Not String.IsNullOrEmpty(visitTypeListRequest.searchTerm) Then
                     whereClause = "VISITYPE.VSC_DESC like " + "'%" + visitTypeListRequest.searchTerm.Replace("'", "''").ToUpper() + "%'"
                 Else
                     whereClause = ""
@@ -93,7 +93,7 @@ Partial Public Class EmrAPI
                     log.DO_CODE = ""
                     log.MH_CODE = visitTypeListRequest.hospitalCode
                     log.DESCRIPTION = "/v1/inpatient/visit_type_list"
-                    Dim headerJSON As String = Newtonsoft.Json.JsonConvert.SerializeObject(oHTTPRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) oHTTPRequest.Headers(k)))
+                    Dim headerJSON As String = Newtonsoft.Json.JsonConvert.SerializeObject(oHTTPRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) oHTTPRequest.Headers(k)))
                     log.headerData = headerJSON
                     MobileapptransactioLog(log)
                     Return response
@@ -103,7 +103,7 @@ Partial Public Class EmrAPI
                 Return response
             End If
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber
@@ -158,7 +158,7 @@ Partial Public Class EmrAPI
                 End If
 
                 dt = inpatientVisitBll.GetPatientVisitList(previousDailyVisitEntryListRequest.ipNo.Replace("'", "''"))
-                If dt.Rows.Count > 0 Then
+                If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                     patientVisitDto.VisitSlno = IIf(IsDBNull(dt.Rows(0)("VISITSLNO").ToString()), "", dt.Rows(0)("VISITSLNO").ToString())
                     patientVisitDto = inpatientVisitBll.getVisitDetails(patientVisitDto)
                 End If
@@ -212,7 +212,7 @@ Partial Public Class EmrAPI
                     log.DO_CODE = ""
                     log.MH_CODE = ""
                     log.DESCRIPTION = "/v1/inpatient/previous_daily_visit_entry_list"
-                    Dim headerJSON As String = Newtonsoft.Json.JsonConvert.SerializeObject(oHTTPRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) oHTTPRequest.Headers(k)))
+                    Dim headerJSON As String = Newtonsoft.Json.JsonConvert.SerializeObject(oHTTPRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) oHTTPRequest.Headers(k)))
                     log.headerData = headerJSON
                     MobileapptransactioLog(log)
                     Return response
@@ -222,7 +222,7 @@ Partial Public Class EmrAPI
                 Return response
             End If
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber
@@ -315,7 +315,7 @@ Partial Public Class EmrAPI
                     log.DO_CODE = ""
                     log.MH_CODE = ""
                     log.DESCRIPTION = "/v1/inpatient/tax_head_list"
-                    Dim headerJSON As String = Newtonsoft.Json.JsonConvert.SerializeObject(oHTTPRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) oHTTPRequest.Headers(k)))
+                    Dim headerJSON As String = Newtonsoft.Json.JsonConvert.SerializeObject(oHTTPRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) oHTTPRequest.Headers(k)))
                     log.headerData = headerJSON
                     MobileapptransactioLog(log)
                     Return response
@@ -325,7 +325,7 @@ Partial Public Class EmrAPI
                 Return response
             End If
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber
