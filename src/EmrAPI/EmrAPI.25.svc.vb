@@ -162,7 +162,7 @@ Namespace EmrAPI
                 End If
 
             Catch ex As Exception
-                If IsNothing(multipleOrEquipmentProcedureListResponse.errorinfo.message) Then multipleOrEquipmentProcedureListResponse.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(multipleOrEquipmentProcedureListResponse.errorinfo) OrElse IsNothing(multipleOrEquipmentProcedureListResponse.errorinfo.message) Then multipleOrEquipmentProcedureListResponse.errorinfo = SetError(500, "Internal server error.")
                 multipleOrEquipmentProcedureListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 multipleOrEquipmentProcedureListResponse.success = False
                 multipleOrEquipmentProcedureListResponse.data = Nothing
@@ -199,7 +199,7 @@ Namespace EmrAPI
                 Case "copayPercentage"
                     insuranceResult = InPatientBLL.InsuranceScheme(ipNo, InPatientBLL.getInPatientInsurNo(ipNo, scCode))
                     If insuranceResult.Rows.Count > 0 Then
-                        schemeCopay = insuranceResult.Rows(0)("CoPayPrsnt")
+                        schemeCopay = insuranceResult.Rows(0)("CoPayPrsnt").ToString()
                     End If
                     If schemeCopay.Length <= 0 Or String.IsNullOrEmpty(schemeCopay) = True Then
                         Dim result_copay As New DataTable
@@ -279,7 +279,7 @@ Namespace EmrAPI
                 End If
 
             Catch ex As Exception
-                If IsNothing(equipmentListResponse.errorinfo.message) Then equipmentListResponse.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(equipmentListResponse.errorinfo) OrElse IsNothing(equipmentListResponse.errorinfo.message) Then equipmentListResponse.errorinfo = SetError(500, "Internal server error.")
                 equipmentListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 equipmentListResponse.success = False
                 equipmentListResponse.data = Nothing
