@@ -168,7 +168,7 @@ Namespace EmrAPI
                     Return previousServiceEntryListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(previousServiceEntryListResponse.errorinfo.message) Then
+                If IsNothing(previousServiceEntryListResponse.errorinfo) OrElse IsNothing(previousServiceEntryListResponse.errorinfo.message) Then
                     previousServiceEntryListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousServiceEntryListResponse.apiVersion = AssemblyInfo.GetVersionNumber
