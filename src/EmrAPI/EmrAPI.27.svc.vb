@@ -180,7 +180,7 @@ Partial Public Class EmrAPI
                     End If
 
                     For Each entryDetails In serviceEntryListDetailsList
-                        Dim taxsplit1Amount As Decimal
+                        Dim taxsplit1Amount As Decimal = 2
                         Dim taxsplit2Amount As Double = 0.0
                         Dim svcQty As Double = 0.0
                         Dim copayTaxPercent As Double = 0.0
@@ -319,7 +319,7 @@ Partial Public Class EmrAPI
             End If
 
         Catch ex As Exception
-            If IsNothing(addListResponse.errorinfo.message) Then
+            If IsNothing(addListResponse.errorinfo) OrElse IsNothing(addListResponse.errorinfo.message) Then
                 addListResponse.errorinfo = SetError(500, "Internal server error")
             End If
             addListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
