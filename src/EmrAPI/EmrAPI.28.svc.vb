@@ -78,7 +78,7 @@ Namespace EmrAPI
                     objTransactionLog.MH_CODE = menuListRequest.hospitalCode
                     objTransactionLog.DESCRIPTION = "/v1/inpatient/menu_list"
                     Dim header = objRequest.Headers
-                    Dim h1 = header.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(e) e.ToString())
+                    Dim h1 = header.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(e) If(String.Equals(e, "userToken", StringComparison.OrdinalIgnoreCase), "***", header(e)))
                     Dim headerDetails = JsonConvert.SerializeObject(h1)
                     objTransactionLog.headerData = headerDetails
                     MobileapptransactioLog(objTransactionLog)
@@ -89,7 +89,7 @@ Namespace EmrAPI
                 End If
             Catch ex As Exception
 
-                If IsNothing(objMenuListResponse.errorinfo.message) Then
+                If IsNothing(objMenuListResponse.errorinfo) OrElse IsNothing(objMenuListResponse.errorinfo.message) Then
                     objMenuListResponse.errorinfo = SetError(TransactionStatus.InternalServerError, "Internal server error.")
                 End If
                 objMenuListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
