@@ -121,7 +121,7 @@ Partial Public Class EmrAPI
                         Next
 
                         For Each row As DataRow In (From row124 As DataRow In dtOutpatientList.Rows
-                                                    Where CStr(row124("APBK_PTNAME")).ToLower.Contains(opAppointmentListRequest.searchTerm.ToLower))
+                                                    Where Not CStr(row124("APBK_PTNO")).ToLower.Contains(opAppointmentListRequest.searchTerm.ToLower) AndAlso CStr(row124("APBK_PTNAME")).ToLower.Contains(opAppointmentListRequest.searchTerm.ToLower))
 
                             dt124.ImportRow(row)
                         Next
@@ -163,7 +163,7 @@ Partial Public Class EmrAPI
                     _MobappTransactionLog.DO_CODE = opAppointmentListRequest.doCode
                     _MobappTransactionLog.MH_CODE = opAppointmentListRequest.hospitalCode
                     _MobappTransactionLog.DESCRIPTION = "/v1/home/appointment_list"
-                    Dim headersJson = JsonConvert.SerializeObject(headerMsg.Headers.AllKeys.
+                    Dim headersJson = JsonConvert.SerializeObject(headerMsg.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).
               ToDictionary(Function(k) k, Function(k) headerMsg.Headers(k)))
                     _MobappTransactionLog.headerData = headersJson
                     MobileapptransactioLog(_MobappTransactionLog)
@@ -293,6 +293,7 @@ Partial Public Class EmrAPI
                 If dtUserPrivilages.Rows.Count > 0 Then
                     If (taxCalculationRequest.entryType = "DailyVisit") Then
                         For Each dr As DataRow In dtUserPrivilages.Select()
+                            If IsDBNull(dr("CMENU_UNIQUEID")) Then Continue For
                             If dr("CMENU_UNIQUEID") = "DAILYVISITRATE" Then
                                 If Not String.IsNullOrEmpty(taxCalculationRequest.amount) Then
                                     amount = Convert.ToDouble(taxCalculationRequest.amount)
@@ -429,7 +430,7 @@ Partial Public Class EmrAPI
                 _MobappTransactionLog.DO_CODE = ""
                 _MobappTransactionLog.MH_CODE = taxCalculationRequest.hospitalCode
                 _MobappTransactionLog.DESCRIPTION = "/v1/inpatient/tax_calc"
-                Dim headersJson = JsonConvert.SerializeObject(headerMsg.Headers.AllKeys.
+                Dim headersJson = JsonConvert.SerializeObject(headerMsg.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).
           ToDictionary(Function(k) k, Function(k) headerMsg.Headers(k)))
                 _MobappTransactionLog.headerData = headersJson
                 MobileapptransactioLog(_MobappTransactionLog)
