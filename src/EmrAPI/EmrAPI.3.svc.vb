@@ -218,7 +218,7 @@ Namespace EmrAPI
                         If DietBook.NSEDDATE <> "" Then genFun.ConvertToDate(DietBook.NSEDDATE, .NSEDDATE, "dd/MM/yyyy hh:mm:ss tt")
                         .OutLetCode = DietBook.OutLetCode
                         .Bedcode = DietBook.Bedcode
-                        .UserCode = DietBook.UserCode
+                        .UserCode = userId
                         .DietRemarks = DietBook.DietRemarks
                         .DietType = DietBook.DietType
                         .OutLetCode = DietBook.OutLetCode
@@ -289,7 +289,7 @@ Namespace EmrAPI
                 If IsNothing(DietBookingResponse.errorinfo) Then
                     DietBookingResponse.errorinfo = SetError(500, "internal server error")
                 Else
-                    DietBookingResponse.errorinfo = SetError(500, ex.Message)
+                    DietBookingResponse.errorinfo = SetError(If(IsNothing(DietBookingResponse.errorinfo.message), 500, 107), ex.Message)
                 End If
 
                 DietBookingResponse.apiVersion = AssemblyInfo.GetVersionNumber()
