@@ -177,7 +177,7 @@ Namespace EmrAPI
                 Return procedureListResponse
 
             Catch ex As Exception
-                If IsNothing(procedureListResponse.errorinfo.message) Then
+                If IsNothing(procedureListResponse.errorinfo) OrElse IsNothing(procedureListResponse.errorinfo.message) Then
                     procedureListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 procedureListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
