@@ -84,6 +84,12 @@ Partial Public Class EmrAPI : Implements IEmrAPI
                     Dim curDate As Date = mcolldate.Date
                     strfilter = "BMD_COLL >= #" & curDate.ToString("MM/dd/yyyy") & " 00:00:00#" + " AND BMD_COLL < #" & curDate.AddDays(1).ToString("MM/dd/yyyy") & " 00:00:00#"
                     Dim ldtRow1 As DataRow() = ldtLabresults.Select(strfilter)
+                    procedureData0 = New Procedure_Data
+                    procedureData0.TestType = New List(Of TestType)
+                    testType1 = New TestType
+                    testType1.Tests = New List(Of Test)
+                    Dim pdCodes As String = ""
+                    Dim bmcSlNos As String = ""
 
                     For Each row As DataRow In ldtRow1
                         Dim test1 As Test = New Test
@@ -133,14 +139,16 @@ Partial Public Class EmrAPI : Implements IEmrAPI
 
                         testType1.Tests.Add(test1)
                         testType1.Name = row("TESTMAINGROUPDESC")
-                        procedureData0.TestType.Add(testType1)
                         procedureData0.Name = row("PGC_DESC")
+                        pdCodes = pdCodes + row("PD_CODE").ToString() + ","
+                        bmcSlNos = bmcSlNos + row("BMC_SLNO").ToString() + ","
                     Next
+                    procedureData0.TestType.Add(testType1)
 
                     labresults1 = New LabResults
                     labresults1.ProcedureData = New List(Of Procedure_Data)
                     labresults1.ProcedureData.Add(procedureData0)
-                    labresults1.PrintURL = hostIPAddress + "EMR/PrintPreview.aspx?Page=LAB&PT_NO=&KH00000892&DoCode=0176&VisitNo=&VisitDate=19/11/2024&Tdate=19/11/2024&Fdate=28/08/2017&pdcode=0516,A007,A007,0236,0219&Bmcslno=KH24001298,KH24000818,KH24000818,KH24000818,KH24000818&ViewType=G&Order=&Popup=Y"
+                    labresults1.PrintURL = hostIPAddress + "EMR/PrintPreview.aspx?Page=LAB&PT_NO=" & eMRLabResult.PatientID & "&DoCode=&VisitNo=&VisitDate=" & curDate.ToString("dd/MM/yyyy") & "&Tdate=" & eMRLabResult.DateTo & "&Fdate=" & eMRLabResult.DateFrom & "&pdcode=" & pdCodes.TrimEnd(","c) & "&Bmcslno=" & bmcSlNos.TrimEnd(","c) & "&ViewType=G&Order=&Popup=Y" & "&Session=" & gnfunc.GetHMACSHA256(eMRLabResult.PatientID, "ElAPISession", True)
                     labresults1.result_Date = curDate
 
                     labResultResponse.data.labResults.Add(labresults1)
@@ -158,7 +166,7 @@ Partial Public Class EmrAPI : Implements IEmrAPI
                 log.MH_CODE = ""
                 log.DESCRIPTION = "/v1/inpatient/EMRLabResult"
                 Dim strlogdata As String = JsonConvert.SerializeObject(
-                    objInfo.request.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) objInfo.request.Headers(k)))
+                    objInfo.request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Of String, String)(Function(k) k, Function(k) objInfo.request.Headers(k)))
                 log.headerData = strlogdata
                 MobileapptransactioLog(log)
                 Return labResultResponse
@@ -167,7 +175,7 @@ Partial Public Class EmrAPI : Implements IEmrAPI
                 Return labResultResponse
             End If
         Catch ex As Exception
-            If IsNothing(labResultResponse.errorinfo.message) Then
+            If IsNothing(labResultResponse.errorinfo) OrElse IsNothing(labResultResponse.errorinfo.message) Then
                 labResultResponse.errorinfo = SetError(500, "Internal server error.")
             End If
             labResultResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -241,7 +249,7 @@ CreateDoctorDone:
             log.MH_CODE = ""
             log.DESCRIPTION = "/v1/inpatient/EMRLabResultWeb"
             Dim strlogdata As String = JsonConvert.SerializeObject(
-                objResponse.request.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) objResponse.request.Headers(k)))
+                objResponse.request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Of String, String)(Function(k) k, Function(k) objResponse.request.Headers(k)))
             log.headerData = strlogdata
             MobileapptransactioLog(log)
 
