@@ -108,7 +108,7 @@ Namespace EmrAPI
                     Return result
                 End If
             Catch ex As System.Exception
-                If IsNothing(result.errorinfo.message) Then
+                If IsNothing(result.errorinfo) OrElse IsNothing(result.errorinfo.message) Then
                     result.errorinfo = Me.SetError(500, "Internal server error.")
                 End If
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -165,16 +165,16 @@ Namespace EmrAPI
 
                     Dim dtApp As DataTable = MBL.GetMobAppSettings("EMRApp")
                     Dim HostIP As String = dtApp.Rows(0).Item("MSC_HOSTIPADDRESS").ToString
-                    result = HostIP & "/NS/MedicationSheet.aspx?ReqType=MedicationsheetAPI&Pt_No=" & MedicationSheetRequest.patientId
-                    result = result & "&IpNo=" & MedicationSheetRequest.ipNo
-                    result = result & "&DoCode=" & MedicationSheetRequest.doCode
-                    result = result & "&AdmitDate=" & MedicationSheetRequest.admitDate
-                    result = result & "&CvSlno=" & MedicationSheetRequest.cvSlNo
-                    result = result & "&TrSlno=" & MedicationSheetRequest.trSlNo
+                    result = HostIP & "/NS/MedicationSheet.aspx?ReqType=MedicationsheetAPI&Pt_No=" & Uri.EscapeDataString(MedicationSheetRequest.patientId & "")
+                    result = result & "&IpNo=" & Uri.EscapeDataString(MedicationSheetRequest.ipNo & "")
+                    result = result & "&DoCode=" & Uri.EscapeDataString(MedicationSheetRequest.doCode & "")
+                    result = result & "&AdmitDate=" & Uri.EscapeDataString(MedicationSheetRequest.admitDate & "")
+                    result = result & "&CvSlno=" & Uri.EscapeDataString(MedicationSheetRequest.cvSlNo & "")
+                    result = result & "&TrSlno=" & Uri.EscapeDataString(MedicationSheetRequest.trSlNo & "")
                     result = result & "&OPIP=IP"
                     result = result & "&Cmodule="
-                    result = result & "&HoCode=" & MedicationSheetRequest.hospitalCode
-                    result = result & "&MenuName=Medication Record"
+                    result = result & "&HoCode=" & Uri.EscapeDataString(MedicationSheetRequest.hospitalCode & "")
+                    result = result & "&MenuName=" & Uri.EscapeDataString("Medication Record")
                     result = result & "&Session=" & (common.GetHMACSHA256(MedicationSheetRequest.ipNo, "ElAPISession", True))
 
                     If result <> "" Then
@@ -201,7 +201,7 @@ Namespace EmrAPI
                     Return finalResult
                 End If
             Catch ex As System.Exception
-                If IsNothing(finalResult.errorinfo.message) Then
+                If IsNothing(finalResult.errorinfo) OrElse IsNothing(finalResult.errorinfo.message) Then
                     finalResult.errorinfo = Me.SetError(500, "Internal server error.")
                 End If
                 finalResult.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -291,6 +291,8 @@ Namespace EmrAPI
 
                     result.success = True
                     result.errorinfo = Nothing
+                Else
+                    result.errorinfo = Me.SetError(101, "Authentication Failed.")
                 End If
 
                 Return result
