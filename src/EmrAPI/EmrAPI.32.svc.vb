@@ -88,7 +88,7 @@ Namespace EmrAPI
                         mtlog.DO_CODE = previousrefRequest.doCode
                         mtlog.MH_CODE = previousrefRequest.hospitalCode
                         mtlog.DESCRIPTION = "/v1/inpatient/previousReferenceList"
-                        strDateTime = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
+                        strDateTime = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
                         mtlog.headerData = strDateTime
                         MobileapptransactioLog(mtlog)
 
@@ -99,7 +99,7 @@ Namespace EmrAPI
                     Return previousrefresponse
                 End If
             Catch ex As Exception
-                If IsNothing(previousrefresponse.errorinfo.message) Then
+                If IsNothing(previousrefresponse.errorinfo) OrElse IsNothing(previousrefresponse.errorinfo.message) Then
                     previousrefresponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 previousrefresponse.apiVersion = AssemblyInfo.GetVersionNumber
@@ -176,7 +176,7 @@ Namespace EmrAPI
 
                         If saveReferenceRequests.reqFrom = "IP" Then
                             issuelistDT = strIPConsultBLL.Get_IPAdmissDetails(saveReferenceRequests.ipNo.Trim)
-                            If Not Nothing Is issuelistDT AndAlso Not IsDBNull(issuelistDT.Rows(0)("ISDONOR")) Then
+                            If Not Nothing Is issuelistDT AndAlso issuelistDT.Rows.Count > 0 AndAlso Not IsDBNull(issuelistDT.Rows(0)("ISDONOR")) Then
                                 If issuelistDT.Rows(0)("ISDONOR") = "Y" Then
                                     refDto.IsDonor = True
                                 Else
@@ -205,7 +205,7 @@ Namespace EmrAPI
                             End If
                         End If
 
-                        If ReferenceRequestListDataItem.requestType = "V" And ReferenceRequestListDataItem.requestType = "Y" Then
+                        If ReferenceRequestListDataItem.requestType = "V" And refDto.VisitPresReqApprove = "Y" Then
                             If refDto.AutoVisitConversion = "Y" Then
                                 refDto.AutoVisitConversion = "Y"
                             Else
@@ -216,7 +216,7 @@ Namespace EmrAPI
                                 localDeptDT = docBllObj.GetDoctorDepartment()
                                 Dim localdept As DataRow = (localDeptDT.Select("DocCode='" & saveReferenceRequests.ReqByDoctorCode & "'")).FirstOrDefault
                                 If Not IsDBNull(localdept("DEPARTMENTCODE")) Then localDeptCd = localdept("DEPARTMENTCODE")
-                                Dim towarddept As DataRow = (localDeptDT.Select("DocCode='" & saveReferenceRequests.ReqByDoctorCode & "'")).FirstOrDefault
+                                Dim towarddept As DataRow = (localDeptDT.Select("DocCode='" & ReferenceRequestListDataItem.reqToDoctorCode & "'")).FirstOrDefault
                                 If Not IsDBNull(towarddept("DEPARTMENTCODE")) Then towarddeptCd = towarddept("DEPARTMENTCODE")
                                 If localDeptCd = towarddeptCd Then
                                     refDto.AutoVisitConversion = "Y"
@@ -252,7 +252,7 @@ Namespace EmrAPI
                     mtlog.DO_CODE = saveReferenceRequests.ReqByDoctorCode
                     mtlog.MH_CODE = saveReferenceRequests.hospitalCode
                     mtlog.DESCRIPTION = "/v1/inpatient/saveReferenceRequest"
-                    strDateTime = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
+                    strDateTime = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
                     mtlog.headerData = strDateTime
                     MobileapptransactioLog(mtlog)
 
@@ -334,7 +334,7 @@ Namespace EmrAPI
                     mtlog.DO_CODE = referenceCancelRequest.doCode
                     mtlog.MH_CODE = referenceCancelRequest.mhCode
                     mtlog.DESCRIPTION = "/v1/inpatient/ReferenceCancel"
-                    Dim strDateTime = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
+                    Dim strDateTime = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
                     mtlog.headerData = strDateTime
                     MobileapptransactioLog(mtlog)
 
@@ -344,7 +344,7 @@ Namespace EmrAPI
                     Return refEnqCancelRes
                 End If
             Catch ex As Exception
-                If IsNothing(refEnqCancelRes.errorinfo.message) Then
+                If IsNothing(refEnqCancelRes.errorinfo) OrElse IsNothing(refEnqCancelRes.errorinfo.message) Then
                     refEnqCancelRes.errorinfo = SetError(500, "Internal server error.")
                 End If
                 refEnqCancelRes.apiVersion = AssemblyInfo.GetVersionNumber
