@@ -146,7 +146,7 @@ Namespace EmrAPI
                     mobAppLogdtoAPI.DO_CODE = diagnosisListRequest.doCode
                     mobAppLogdtoAPI.MH_CODE = diagnosisListRequest.hospitalCode
                     mobAppLogdtoAPI.DESCRIPTION = "/v1/inpatient/diagnosis_list"
-                    Dim hData = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(h) h, Function(h) request.Headers(h)))
+                    Dim hData = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(h) Not String.Equals(h, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(h) h, Function(h) request.Headers(h)))
                     mobAppLogdtoAPI.headerData = hData
                     MobileapptransactioLog(mobAppLogdtoAPI)
                     Return listResponse
@@ -155,7 +155,7 @@ Namespace EmrAPI
                 Return listResponse
 
             Catch ex As Exception
-                If IsNothing(listResponse.errorinfo.message) Then
+                If IsNothing(listResponse.errorinfo) OrElse IsNothing(listResponse.errorinfo.message) Then
 
                     listResponse.errorinfo = SetError(500, "Internal server error")
                 End If
@@ -291,7 +291,7 @@ Namespace EmrAPI
                     mobAppLogdtoAPI.DO_CODE = diagnosisListRequest.doCode
                     mobAppLogdtoAPI.MH_CODE = diagnosisListRequest.hospitalCode
                     mobAppLogdtoAPI.DESCRIPTION = "/v1/inpatient/previous_diagnosis_list"
-                    Dim hData = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(h) h, Function(h) request.Headers(h)))
+                    Dim hData = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(h) Not String.Equals(h, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(h) h, Function(h) request.Headers(h)))
                     mobAppLogdtoAPI.headerData = hData
                     MobileapptransactioLog(mobAppLogdtoAPI)
                     Return listResponse
@@ -300,7 +300,7 @@ Namespace EmrAPI
                 Return listResponse
 
             Catch ex As Exception
-                If IsNothing(listResponse.errorinfo.message) Then
+                If IsNothing(listResponse.errorinfo) OrElse IsNothing(listResponse.errorinfo.message) Then
 
                     listResponse.errorinfo = SetError(500, "Internal server error")
                 End If
@@ -393,7 +393,7 @@ Namespace EmrAPI
                     mobAppLogdtoAPI.US_CODE = userId
                     mobAppLogdtoAPI.MH_CODE = ""
                     mobAppLogdtoAPI.DESCRIPTION = "/v1/inpatient/diagnosis_favourites_add_remove"
-                    Dim hData = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(h) h, Function(h) request.Headers(h)))
+                    Dim hData = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(h) Not String.Equals(h, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(h) h, Function(h) request.Headers(h)))
                     mobAppLogdtoAPI.headerData = hData
                     MobileapptransactioLog(mobAppLogdtoAPI)
                     Return favouritesResponse
@@ -402,7 +402,7 @@ Namespace EmrAPI
                 Return favouritesResponse
 
             Catch ex As Exception
-                If IsNothing(favouritesResponse.errorinfo.message) Then
+                If IsNothing(favouritesResponse.errorinfo) OrElse IsNothing(favouritesResponse.errorinfo.message) Then
 
                     favouritesResponse.errorinfo = SetError(500, "Internal server error")
                 End If
