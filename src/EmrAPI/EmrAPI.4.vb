@@ -284,9 +284,9 @@ Partial Public Class EmrAPI
                 mal.DO_CODE = medicineListRequest.doCode
                 mal.MH_CODE = medicineListRequest.hospitalCode
                 mal.DESCRIPTION = "/v1/inpatient/medicine_list"
-                ' Every request header, including userToken, is stored as a JSON object that maps
+                ' Every request header except userToken is stored as a JSON object that maps
                 ' each header name to its value.
-                Dim headerdata As String = JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) request.Headers(k)))
+                Dim headerdata As String = JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) request.Headers(k)))
                 mal.headerData = headerdata
                 MobileapptransactioLog(mal)
                 Return _medicineListResponse
@@ -299,7 +299,7 @@ Partial Public Class EmrAPI
         Catch ex As Exception
             ' The generic 500 error applies only when no message was set before the throw. Every
             ' exception path leaves success False and data Nothing.
-            If IsNothing(_medicineListResponse.errorinfo.message) Then
+            If IsNothing(_medicineListResponse.errorinfo) OrElse IsNothing(_medicineListResponse.errorinfo.message) Then
                 _medicineListResponse.errorinfo = SetError(500, "Internal server error.")
             End If
             _medicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
