@@ -238,7 +238,9 @@ Namespace EmrAPI
                         .IPOthrInvestigation = investigationAddListRequest.ipOtherInvestigation.Replace("'", "''")
 
                     End With
-                    ipcon.BedCode = adt.Rows(0)("BD_CODE")
+                    If Not (adt Is Nothing) AndAlso adt.Rows.Count > 0 Then
+                        ipcon.BedCode = adt.Rows(0)("BD_CODE")
+                    End If
                     hospitalSettings = objHospSettingsBll.GetHospitalSettings()
                     If invstBl.Save(myList, ipcon, hospitalSettings.EnableInvgstRequest, "", "", 0, Nothing) Then
 
@@ -272,7 +274,7 @@ Namespace EmrAPI
                     Return getInvestigationListResponse
                 End If
             Catch ex As Exception
-                If (IsNothing(getInvestigationListResponse.errorinfo.message)) Then
+                If IsNothing(getInvestigationListResponse.errorinfo) OrElse IsNothing(getInvestigationListResponse.errorinfo.message) Then
                     getInvestigationListResponse.errorinfo = SetError(ResponseErrors.InternalServerError, "Internal server error")
                 End If
                 getInvestigationListResponse.apiVersion = AssemblyInfo.GetVersionNumber
