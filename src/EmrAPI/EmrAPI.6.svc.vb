@@ -183,9 +183,10 @@ Namespace EmrAPI
                     objLog.MH_CODE = investigationListRequest.hospitalCode
                     objLog.DESCRIPTION = "/v1/inpatient/investigation_list"
                     Dim headerinfo As String
-                    ' All request headers are stored as one JSON object mapping each header name
-                    ' to its value.
-                    headerinfo = JsonConvert.SerializeObject(restRequest.Headers.AllKeys.ToDictionary(Function(x) x, Function(x) restRequest.Headers(x)))
+                    ' Request headers other than credential headers are stored as one JSON object
+                    ' mapping each header name to its value.
+                    Dim excludedHeaders As String() = {"userToken", "Authorization", "Cookie"}
+                    headerinfo = JsonConvert.SerializeObject(restRequest.Headers.AllKeys.Where(Function(x) Not excludedHeaders.Contains(x, StringComparer.OrdinalIgnoreCase)).ToDictionary(Function(x) x, Function(x) restRequest.Headers(x)))
                     objLog.headerData = headerinfo
                     MobileapptransactioLog(objLog)
 
@@ -198,7 +199,7 @@ Namespace EmrAPI
             Catch ex As Exception
                 ' A message set by the field validation survives; only unexpected failures are
                 ' reported as 500.
-                If IsNothing(investigationListResponse.errorinfo.message) Then
+                If IsNothing(investigationListResponse.errorinfo) OrElse IsNothing(investigationListResponse.errorinfo.message) Then
                     investigationListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 investigationListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
