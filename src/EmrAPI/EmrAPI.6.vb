@@ -158,14 +158,16 @@ Namespace EmrAPI
 
                   Dim vitalDate As DateTime
                   If Not clsGenFn.ConvertToDate(vitalsAddListRequest.vitalDate, vitalDate, LONGDATETIMEFORMAT) Then
-                     Throw New Exception("Date Format is not Valid ")
+                     objVitalsAddListResponse.errorinfo = SetError(107, "Date Format is not Valid ")
+                     Throw New Exception(objVitalsAddListResponse.errorinfo.message)
                   End If
                   objVitalsDto.VitalDate = vitalDate
 
                   ' Do not allow to save 'back dated' records.
                   Dim LimitDate As Date = DateTime.Now.AddHours(Val(HttpContext.Current.Session("HospitalTime")) * -1)
                   If vitalDate <= LimitDate Then
-                     Throw New Exception("Vital Entry is blocked for the selected date")
+                     objVitalsAddListResponse.errorinfo = SetError(107, "Vital Entry is blocked for the selected date")
+                     Throw New Exception(objVitalsAddListResponse.errorinfo.message)
                   Else
                      objVitalsDto.haveDate = True
                   End If
@@ -234,7 +236,7 @@ Namespace EmrAPI
             End If
 
          Catch ex As Exception
-            If IsNothing(objVitalsAddListResponse.errorinfo.message) Then
+            If IsNothing(objVitalsAddListResponse.errorinfo) OrElse IsNothing(objVitalsAddListResponse.errorinfo.message) Then
                objVitalsAddListResponse.errorinfo = SetError(500, "Internal server error")
             End If
             objVitalsAddListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -310,7 +312,7 @@ Namespace EmrAPI
             End If
 
          Catch ex As Exception
-            If IsNothing(objSpecialCareItemListResponse.errorinfo.message) Then
+            If IsNothing(objSpecialCareItemListResponse.errorinfo) OrElse IsNothing(objSpecialCareItemListResponse.errorinfo.message) Then
                objSpecialCareItemListResponse.errorinfo = SetError(500, "Internal server error.")
             End If
             objSpecialCareItemListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -383,7 +385,7 @@ Namespace EmrAPI
             End If
 
          Catch ex As Exception
-            If IsNothing(objSpecialCareTemplateListResponse.errorinfo.message) Then
+            If IsNothing(objSpecialCareTemplateListResponse.errorinfo) OrElse IsNothing(objSpecialCareTemplateListResponse.errorinfo.message) Then
                objSpecialCareTemplateListResponse.errorinfo = SetError(500, "Internal server error.")
             End If
             objSpecialCareTemplateListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
