@@ -55,7 +55,7 @@ Namespace EmrAPI
                                 If Not (String.IsNullOrEmpty(dailyVisitEntryList.visitCode)) Then
                                     If Not (String.IsNullOrEmpty(dailyVisitEntryList.visitName)) Then
                                         If Not (String.IsNullOrEmpty(dailyVisitEntryList.visitRate)) Then
-                                            If Val(dailyVisitEntryList.discountPercentage) > 0 Then
+                                            If Val(dailyVisitEntryList.discountPercentage) > 0 Or Val(dailyVisitEntryList.discountAmount) > 0 Then
                                                 If Not (String.IsNullOrEmpty(dailyVisitEntryList.discountAuthority)) And Not (String.IsNullOrEmpty(dailyVisitEntryList.discountAuthorityCode)) Then
                                                     If Not (String.IsNullOrEmpty(dailyVisitEntryList.discountCategory)) And Not (String.IsNullOrEmpty(dailyVisitEntryList.discountCategoryCode)) Then
                                                     Else
@@ -140,7 +140,7 @@ Namespace EmrAPI
                     '--Discount
                     If Val(dailyVisitEntryList.discountAmount) > 0 Then
                         Dim strDiscountCheck As String = ""
-                        inpatientvisitdto.DiscountPerecnt = Convert.ToDouble(dailyVisitEntryList.discountPercentage)
+                        inpatientvisitdto.DiscountPerecnt = Val(dailyVisitEntryList.discountPercentage)
                         inpatientvisitdto.DiscountAmount = Convert.ToDouble(dailyVisitEntryList.discountAmount)
                         inpatientvisitdto.Da_Code = dailyVisitEntryList.discountAuthorityCode
                         inpatientvisitdto.DC_Code = dailyVisitEntryList.discountCategoryCode
@@ -167,7 +167,7 @@ Namespace EmrAPI
                             End If
                         End If
                     End If
-                    If dailyVisitEntryList.copayAmount.Length > 0 Then
+                    If Not String.IsNullOrEmpty(dailyVisitEntryList.copayAmount) Then
                         inpatientvisitdto.CoPayPersent = Convert.ToDouble(dailyVisitEntryList.copayPercentage)
                         inpatientvisitdto.CoPayAmount = Convert.ToDouble(dailyVisitEntryList.copayAmount)
                     End If
@@ -182,7 +182,7 @@ Namespace EmrAPI
                     Dim taxprecent As String = ""
                     Dim objHospital As New Cylaza.Sysatro.CAS.Domain.HospitalBLL
                     Dim dtGStsetings As New DataTable
-                    dtGStsetings = objHospital.GetTaxSettings(IIf(IsDBNull(dtGetPatientDetailsForEMR.Rows(0).Item("MHCODE").ToString), "", dtGetPatientDetailsForEMR.Rows(0).Item("MHCODE").ToString))
+                    dtGStsetings = objHospital.GetTaxSettings(AcitveMultiHospCode)
                     If Not IsNothing(dtGStsetings) Then
                         If dtGStsetings.Rows.Count > 0 Then
                             strgst = IIf(IsDBNull(dtGStsetings.Rows(0).Item("MHC_GST")), "N", dtGStsetings.Rows(0).Item("MHC_GST"))
@@ -246,7 +246,7 @@ Namespace EmrAPI
                     mobileAppTransaction.MH_CODE = AcitveMultiHospCode
                     mobileAppTransaction.SUBMODULE = "Daily Visit Entry"
                     mobileAppTransaction.DESCRIPTION = "/v1/inpatient/add_daily_visit_entry"
-                    Dim headers = request.Headers.AllKeys.ToDictionary(Function(k) k, Function(v) request.Headers(v))
+                    Dim headers = request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(v) request.Headers(v))
                     Dim jsonstr As String = JsonConvert.SerializeObject(headers)
                     mobileAppTransaction.headerData = jsonstr
                     MobileapptransactioLog(mobileAppTransaction)
@@ -256,7 +256,7 @@ Namespace EmrAPI
                     Return dailyVisitEntryResponse
                 End If
             Catch ex As Exception
-                If (IsNothing(dailyVisitEntryResponse.errorinfo.message)) Then
+                If IsNothing(dailyVisitEntryResponse.errorinfo) OrElse IsNothing(dailyVisitEntryResponse.errorinfo.message) Then
                     dailyVisitEntryResponse.errorinfo = SetError(500, "Internal server error")
                 End If
                 dailyVisitEntryResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -386,7 +386,7 @@ Namespace EmrAPI
                     mobileAppTransaction.MH_CODE = strMulthoscode_cvst
                     mobileAppTransaction.SUBMODULE = "Daily Visit Entry"
                     mobileAppTransaction.DESCRIPTION = "/v1/inpatient/cancel_daily_visit_entry"
-                    Dim headers = request.Headers.AllKeys.ToDictionary(Function(k) k, Function(v) request.Headers(v))
+                    Dim headers = request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(v) request.Headers(v))
                     Dim jsonstr As String = JsonConvert.SerializeObject(headers)
                     mobileAppTransaction.headerData = jsonstr
                     MobileapptransactioLog(mobileAppTransaction)
@@ -396,7 +396,7 @@ Namespace EmrAPI
                     Return cancelDailyVisitEntryResponse
                 End If
             Catch ex As Exception
-                If (IsNothing(cancelDailyVisitEntryResponse.errorinfo.message)) Then
+                If IsNothing(cancelDailyVisitEntryResponse.errorinfo) OrElse IsNothing(cancelDailyVisitEntryResponse.errorinfo.message) Then
                     cancelDailyVisitEntryResponse.errorinfo = SetError(500, "Internal server error")
                 End If
                 cancelDailyVisitEntryResponse.apiVersion = AssemblyInfo.GetVersionNumber()
