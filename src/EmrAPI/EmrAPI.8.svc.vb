@@ -136,11 +136,11 @@ Namespace EmrAPI
                     MobileapptransactioLogobj.DO_CODE = ""
                     MobileapptransactioLogobj.MH_CODE = ""
                     MobileapptransactioLogobj.DESCRIPTION = "/v1/inpatient/route_list"
-                    ' Every request header is logged under its own name, userToken and userId
-                    ' included. Repeated headers come back as one comma-joined value, so the keys
+                    ' Every request header is logged under its own name, with the userToken value
+                    ' masked. Repeated headers come back as one comma-joined value, so the keys
                     ' stay unique for ToDictionary.
                     Dim apiHeader As String = JsonConvert.SerializeObject(
-                            ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) ohttpRequest.Headers(k)))
+                            ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) If(String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", ohttpRequest.Headers(k))))
                     MobileapptransactioLogobj.headerData = apiHeader
                     ' The transaction log is written only on the success path. Authentication
                     ' failures and exceptions are not recorded here.
@@ -154,7 +154,7 @@ Namespace EmrAPI
 
                 ' Any exception ends here, including a failed lookup or a missing column. The 500
                 ' error is written only when no message has been set yet.
-                If IsNothing(routeListResponse.errorinfo.message) Then
+                If IsNothing(routeListResponse.errorinfo) OrElse IsNothing(routeListResponse.errorinfo.message) Then
                     routeListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 routeListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -264,7 +264,7 @@ Namespace EmrAPI
                     MobileapptransactioLogobj.DESCRIPTION = "/v1/inpatient/uom_list"
                     ' The full header set is serialized, the same as for the route list.
                     Dim apiHeader As String = JsonConvert.SerializeObject(
-        ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) ohttpRequest.Headers(k)))
+        ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) If(String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", ohttpRequest.Headers(k))))
                     MobileapptransactioLogobj.headerData = apiHeader
                     MobileapptransactioLog(MobileapptransactioLogobj)
                     Return uomListResponse
@@ -274,7 +274,7 @@ Namespace EmrAPI
                 End If
             Catch ex As Exception
 
-                If IsNothing(uomListResponse.errorinfo.message) Then
+                If IsNothing(uomListResponse.errorinfo) OrElse IsNothing(uomListResponse.errorinfo.message) Then
                     uomListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 uomListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -382,7 +382,7 @@ Namespace EmrAPI
                     MobileapptransactioLogobj.MH_CODE = ""
                     MobileapptransactioLogobj.DESCRIPTION = "/v1/inpatient/remarks_list"
                     Dim apiHeader As String = JsonConvert.SerializeObject(
-    ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) ohttpRequest.Headers(k)))
+    ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) If(String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", ohttpRequest.Headers(k))))
                     MobileapptransactioLogobj.headerData = apiHeader
                     MobileapptransactioLog(MobileapptransactioLogobj)
                     Return remarksListResponse
@@ -392,7 +392,7 @@ Namespace EmrAPI
                 End If
             Catch ex As Exception
 
-                If IsNothing(remarksListResponse.errorinfo.message) Then
+                If IsNothing(remarksListResponse.errorinfo) OrElse IsNothing(remarksListResponse.errorinfo.message) Then
                     remarksListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 remarksListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -536,7 +536,7 @@ Namespace EmrAPI
                     MobileapptransactioLogobj.MH_CODE = frequencyListRequest.hospitalCode
                     MobileapptransactioLogobj.DESCRIPTION = "/v1/inpatient/frequency_list"
                     Dim apiHeader As String = JsonConvert.SerializeObject(
-    ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) ohttpRequest.Headers(k)))
+    ohttpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) If(String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", ohttpRequest.Headers(k))))
                     MobileapptransactioLogobj.headerData = apiHeader
                     MobileapptransactioLog(MobileapptransactioLogobj)
                     Return frequencyListResponse
@@ -548,7 +548,7 @@ Namespace EmrAPI
 
                 ' An error already set before the throw, such as the 107 validation codes, has a
                 ' message and is kept. Only an unexpected exception gets the 500 error.
-                If IsNothing(frequencyListResponse.errorinfo.message) Then
+                If IsNothing(frequencyListResponse.errorinfo) OrElse IsNothing(frequencyListResponse.errorinfo.message) Then
                     frequencyListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 frequencyListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
