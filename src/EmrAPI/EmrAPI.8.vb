@@ -159,7 +159,7 @@ Namespace EmrAPI
                     objMobileInst.DESCRIPTION = "/v1/inpatient/discharge_request_list"
 
                     Dim strHeader As String = JsonConvert.SerializeObject(Request.Headers.AllKeys.
-                        ToDictionary(Function(k) k, Function(k) Request.Headers(k)))
+                        Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) Request.Headers(k)))
                     objMobileInst.headerData = strHeader
                     MobileapptransactioLog(objMobileInst)
 
@@ -170,7 +170,7 @@ Namespace EmrAPI
                     Return objDischargeRequestListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(objDischargeRequestListResponse.errorinfo.message) Then
+                If IsNothing(objDischargeRequestListResponse.errorinfo) OrElse IsNothing(objDischargeRequestListResponse.errorinfo.message) Then
                     objDischargeRequestListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 objDischargeRequestListResponse.apiVersion = AssemblyInfo.GetVersionNumber
