@@ -77,7 +77,7 @@ Namespace EmrAPI
                 End If
 
             Catch ex As Exception
-                If IsNothing(pharmacyListResponse.errorinfo.message) Then
+                If IsNothing(pharmacyListResponse.errorinfo) OrElse IsNothing(pharmacyListResponse.errorinfo.message) Then
                     pharmacyListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 pharmacyListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -164,7 +164,7 @@ Namespace EmrAPI
                         strActiveMed = "Y"
                     End If
                     ipc = ipcBll.GetIPConsultation(prescriptionListRequest.ipNo, prescriptionListRequest.patientId, prescriptionListRequest.doCode, DateTime.MinValue, prescriptionListRequest.cvSlNo, prescriptionListRequest.trSlNo, DateTime.MinValue)
-                    If prescriptionListRequest.PrescriptionMode.ToUpper = "DISCHARGE" Then
+                    If (prescriptionListRequest.PrescriptionMode & "").ToUpper = "DISCHARGE" Then
                         Dim dtDS As New DataTable
                         Dim DsBll As New DischargeSummaryBLL
                         Dim DS_SLNO As Long = 0
@@ -347,7 +347,7 @@ Namespace EmrAPI
                 End If
 
             Catch ex As Exception
-                If IsNothing(prescListResponse.errorinfo.message) Then
+                If IsNothing(prescListResponse.errorinfo) OrElse IsNothing(prescListResponse.errorinfo.message) Then
                     prescListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 prescListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
