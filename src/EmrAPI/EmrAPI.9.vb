@@ -76,7 +76,7 @@ Namespace EmrAPI
                             customerListResponse.data.customerList.Add(customerdata)
                         Next
                     End If
-                    customerListResponse.PageIndex = customerListRequest.listCount
+                    customerListResponse.PageIndex = customerListRequest.pageIndex
                     ' This is the number of rows on the returned page, not the total matching
                     ' count.
                     customerListResponse.ListCount = indentdt.Rows.Count
@@ -195,15 +195,15 @@ Namespace EmrAPI
             Dim obgenfun As New GenFunction
             Dim headerDic As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(_mobtrans.headerData)
             ' The dictionary is rebuilt with a case-insensitive comparer so the header lookups
-            ' below match whatever casing the client sent. A missing key throws
-            ' KeyNotFoundException, which propagates to the caller.
+            ' below match whatever casing the client sent. A missing key gives an empty
+            ' string.
             Dim headers As Dictionary(Of String, String) = New Dictionary(Of String, String)(headerDic, StringComparer.OrdinalIgnoreCase)
             _mobtrans.MODULENAME = "EA"
             _mobtrans.AppID = "EMRApp"
-            _mobtrans.US_CODE = headers("userId")
-            _mobtrans.CLIENTOS = headers("clientType")
-            _mobtrans.DeviceName = headers("deviceName")
-            _mobtrans.AppVersion = headers("appVersionName")
+            _mobtrans.US_CODE = If(headers.ContainsKey("userId"), headers("userId"), "")
+            _mobtrans.CLIENTOS = If(headers.ContainsKey("clientType"), headers("clientType"), "")
+            _mobtrans.DeviceName = If(headers.ContainsKey("deviceName"), headers("deviceName"), "")
+            _mobtrans.AppVersion = If(headers.ContainsKey("appVersionName"), headers("appVersionName"), "")
 
 
             ' IIf evaluates both arguments, so DO_CODE, MH_CODE, PUNSLONO and SUBMODULE must not
