@@ -78,8 +78,8 @@ Partial Public Class EmrAPI
                     Dim dt As DataTable = UserBllObj.GetHospitalList(UserPRofileDto.UserCode, UserPRofileDto.DefaultHospital, 100)
                     If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
                         UserInfo.hospital = New Hospital() With {
-                            .hospitalCode = dt(0).Item("MH_CODE"),
-                            .hospitalName = dt(0).Item("MHC_DESC")
+                            .hospitalCode = dt.Rows(0).Item("MH_CODE"),
+                            .hospitalName = dt.Rows(0).Item("MHC_DESC")
                         }
                     Else
                         apiResp.errorinfo = SetError(101, "No hospital enabled for this user")
