@@ -138,7 +138,7 @@ Namespace EmrAPI
                         Dim frequencyDtolist As New List(Of MedicineFrequency)
                         Dim ipinverstiDto As IpInvestigationDTO = New IpInvestigationDTO
                         Dim ipPresMedDto As New IPPrescMedDto()
-                        If medicine.removed <> 1 Then
+                        If Val(medicine.removed) <> 1 Then
                             If medicine.multipleFrequency = False Then
                                 If Val(medicine.dosage) = 0 Then
                                     If RenameDosageUOM = "Y" Then
@@ -310,8 +310,8 @@ Namespace EmrAPI
                             End If
 
 
-                            .Removed = IIf(medicine.removed = 1, True, False)
-                            .Edited = IIf(medicine.saved = 1, True, False)
+                            .Removed = IIf(Val(medicine.removed) = 1, True, False)
+                            .Edited = IIf(Val(medicine.saved) = 1, True, False)
                             .ItemSlno = medicine.itemSlNo
                             If .FrequencyDesc.ToUpper.Trim = "STAT" Then
                                 Dim freqstats As Integer = IIf(medicine.status = "", 0, medicine.status)
@@ -446,7 +446,7 @@ Namespace EmrAPI
                                         Dim dtFreq As New DataTable
 
                                         dtFreq = medbll.GetFrequency(medicine.frequency, "N")
-                                        Dim dtResultTime As DataTable = drugBll.GetDosageTimeSplit(IIf(Not IsDBNull(dtFreq.Rows(0).Item("FM_CODE")), dtFreq.Rows(0).Item("FM_CODE"), ""))
+                                        Dim dtResultTime As DataTable = If(dtFreq.Rows.Count > 0, drugBll.GetDosageTimeSplit(IIf(Not IsDBNull(dtFreq.Rows(0).Item("FM_CODE")), dtFreq.Rows(0).Item("FM_CODE"), "")), New DataTable())
 
                                         If dtResultTime.Rows.Count > 0 Then
                                             For Each freq As DataRow In dtResultTime.Rows
@@ -472,7 +472,7 @@ Namespace EmrAPI
                                 Dim dtFreq As New DataTable
 
                                 dtFreq = medbll.GetFrequency(medicine.frequency, "N")
-                                Dim dtResultTime As DataTable = drugBll.GetDosageTimeSplit(IIf(Not IsDBNull(dtFreq.Rows(0).Item("FM_CODE")), dtFreq.Rows(0).Item("FM_CODE"), ""))
+                                Dim dtResultTime As DataTable = If(dtFreq.Rows.Count > 0, drugBll.GetDosageTimeSplit(IIf(Not IsDBNull(dtFreq.Rows(0).Item("FM_CODE")), dtFreq.Rows(0).Item("FM_CODE"), "")), New DataTable())
 
                                 If dtResultTime.Rows.Count > 0 Then
                                     Dim counter As Integer = 1
@@ -614,7 +614,7 @@ Namespace EmrAPI
                     transactionLog.MH_CODE = prescriptionAddListRequest.hospitalCode
                     transactionLog.SUBMODULE = "Prescription"
                     transactionLog.DESCRIPTION = "/v1/inpatient/prescription_add"
-                    Dim strheader As String = JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) request.Headers(key)))
+                    Dim strheader As String = JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(key) Not String.Equals(key, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(key) key, Function(key) request.Headers(key)))
                     transactionLog.headerData = strheader
                     MobileapptransactioLog(transactionLog)
 
@@ -624,7 +624,7 @@ Namespace EmrAPI
                     Return prescriptionAddListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(prescriptionAddListResponse.errorinfo.message) Then
+                If IsNothing(prescriptionAddListResponse.errorinfo) OrElse IsNothing(prescriptionAddListResponse.errorinfo.message) Then
                     prescriptionAddListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 prescriptionAddListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
