@@ -119,14 +119,14 @@ Namespace EmrAPI
                                         dr("Slno") = slNo
                                     Next
                                     Dim datatbl = From result In waitingTable
-                                                  Where result.Field(Of String)("CSC_DESC").ToUpper.Contains(outPatientListRequest.sessionCode.ToUpper)
+                                                  Where result.Field(Of String)("CSC_DESC").ToUpper.Contains((outPatientListRequest.sessionCode & "").ToUpper)
                                     If datatbl.Count > 0 Then
                                         activeTable = datatbl.CopyToDataTable
                                     End If
                                     If Not String.IsNullOrEmpty(outPatientListRequest.patientId) Then
                                         Dim viewNewTable As DataTable = waitingTable.Clone()
                                         For Each dr1 As DataRow In
-                                                (From dr As DataRow In waitingTable.Rows
+                                                (From dr As DataRow In activeTable.Rows
                                                     Where CType(dr("PT_NO"), String).ToLower.Contains(outPatientListRequest.patientId.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
@@ -136,7 +136,7 @@ Namespace EmrAPI
                                     If Not String.IsNullOrEmpty(outPatientListRequest.patientName) Then
                                         Dim viewNewTable As DataTable = waitingTable.Clone()
                                         For Each dr1 As DataRow In
-                                                (From dr As DataRow In waitingTable.Rows
+                                                (From dr As DataRow In activeTable.Rows
                                                     Where CType(dr("PATIENTNAME"), String).ToLower.Contains(outPatientListRequest.patientName.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
@@ -145,13 +145,13 @@ Namespace EmrAPI
                                     If Not String.IsNullOrEmpty(outPatientListRequest.searchTerm) Then
                                         Dim viewNewTable As DataTable = waitingTable.Clone()
                                         For Each dr1 As DataRow In
-                                                (From dr As DataRow In waitingTable.Rows
+                                                (From dr As DataRow In activeTable.Rows
                                                     Where CType(dr("PATIENTNAME"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
                                         For Each dr1 As DataRow In
-                                               (From dr As DataRow In waitingTable.Rows
-                                                   Where CType(dr("PT_NO"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower)).ToList
+                                               (From dr As DataRow In activeTable.Rows
+                                                   Where CType(dr("PT_NO"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower) AndAlso Not CType(dr("PATIENTNAME"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
                                         activeTable = viewNewTable
@@ -165,14 +165,14 @@ Namespace EmrAPI
                                         dr("Slno") = slNo
                                     Next
                                     Dim datatbl = From result In consultedTable
-                                                  Where result.Field(Of String)("CSC_DESC").ToUpper.Contains(outPatientListRequest.sessionCode.ToUpper)
+                                                  Where result.Field(Of String)("CSC_DESC").ToUpper.Contains((outPatientListRequest.sessionCode & "").ToUpper)
                                     If datatbl.Count > 0 Then
                                         activeTable = datatbl.CopyToDataTable
                                     End If
                                     If Not String.IsNullOrEmpty(outPatientListRequest.patientId) Then
                                         Dim viewNewTable As DataTable = consultedTable.Clone()
                                         For Each dr1 As DataRow In
-                                                (From dr As DataRow In consultedTable.Rows
+                                                (From dr As DataRow In activeTable.Rows
                                                     Where CType(dr("PT_NO"), String).ToLower.Contains(outPatientListRequest.patientId.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
@@ -182,7 +182,7 @@ Namespace EmrAPI
                                     If Not String.IsNullOrEmpty(outPatientListRequest.patientName) Then
                                         Dim viewNewTable As DataTable = consultedTable.Clone()
                                         For Each dr1 As DataRow In
-                                                (From dr As DataRow In consultedTable.Rows
+                                                (From dr As DataRow In activeTable.Rows
                                                     Where CType(dr("PATIENTNAME"), String).ToLower.Contains(outPatientListRequest.patientName.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
@@ -191,13 +191,13 @@ Namespace EmrAPI
                                     If Not String.IsNullOrEmpty(outPatientListRequest.searchTerm) Then
                                         Dim viewNewTable As DataTable = consultedTable.Clone()
                                         For Each dr1 As DataRow In
-                                                (From dr As DataRow In consultedTable.Rows
+                                                (From dr As DataRow In activeTable.Rows
                                                     Where CType(dr("PATIENTNAME"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
                                         For Each dr1 As DataRow In
-                                               (From dr As DataRow In consultedTable.Rows
-                                                   Where CType(dr("PT_NO"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower)).ToList
+                                               (From dr As DataRow In activeTable.Rows
+                                                   Where CType(dr("PT_NO"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower) AndAlso Not CType(dr("PATIENTNAME"), String).ToLower.Contains(outPatientListRequest.searchTerm.ToLower)).ToList
                                             viewNewTable.ImportRow(dr1)
                                         Next
                                         activeTable = viewNewTable
