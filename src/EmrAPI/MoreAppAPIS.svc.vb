@@ -152,7 +152,7 @@ Partial Public Class EmrAPI
             transactionLog.MH_CODE = deptDoctorList.mhCode
 
             transactionLog.DESCRIPTION = "/v1/inpatient/deptDoctorlist"
-            Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v)))
+            Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v)))
             transactionLog.headerData = headerData
             MobileapptransactioLog(transactionLog)
         Catch ex As Exception
@@ -266,7 +266,7 @@ Partial Public Class EmrAPI
                         dr("Slno") = counter
                     Next
 
-                    If (dtbDischargeListForSummaryApproval.AsEnumerable().Where(Function(row) Convert.ToInt32(row("Slno")) > (pageIndex * listCount)).Count > 0) Then
+                    If (dtbDischargeListForSummaryApproval.AsEnumerable().Where(Function(row) Convert.ToInt32(row("Slno")) > (pageIndex * listCount) AndAlso Convert.ToInt32(row("Slno")) <= ((pageIndex + 1) * listCount)).Count > 0) Then
                         dtStatus = dtbDischargeListForSummaryApproval.AsEnumerable().Where(Function(row) Convert.ToInt32(row("Slno")) > (pageIndex * listCount) AndAlso Convert.ToInt32(row("Slno")) <= ((pageIndex + 1) * listCount)).CopyToDataTable()
                     End If
                 End If
@@ -287,7 +287,7 @@ Partial Public Class EmrAPI
                 transactionLog.DO_CODE = ""
                 transactionLog.MH_CODE = ""
                 transactionLog.DESCRIPTION = "/v1/inpatient/discharge_summary_Cancel"
-                Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.
+                Dim headerData As String = JsonConvert.SerializeObject(httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).
     ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v)))
                 transactionLog.headerData = headerData
                 MobileapptransactioLog(transactionLog)
@@ -296,7 +296,7 @@ Partial Public Class EmrAPI
                 Return CancelDSanctionResponse
             End If
         Catch ex As Exception
-            If IsNothing(CancelDSanctionResponse.errorinfo.message) Then CancelDSanctionResponse.errorinfo = SetError(500, "Internal server error")
+            If IsNothing(CancelDSanctionResponse.errorinfo) OrElse IsNothing(CancelDSanctionResponse.errorinfo.message) Then CancelDSanctionResponse.errorinfo = SetError(500, "Internal server error")
             CancelDSanctionResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             CancelDSanctionResponse.success = False
             CancelDSanctionResponse.data = Nothing
