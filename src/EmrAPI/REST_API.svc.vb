@@ -90,7 +90,7 @@ Namespace EmrAPI
                     Return resultDoctorInfoResponse
                 End If
             Catch ex As Exception
-                If IsNothing(resultDoctorInfoResponse.errorinfo.message) Then
+                If IsNothing(resultDoctorInfoResponse.errorinfo) OrElse IsNothing(resultDoctorInfoResponse.errorinfo.message) Then
                     resultDoctorInfoResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 resultDoctorInfoResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -273,7 +273,7 @@ Namespace EmrAPI
 
 
             Catch ex As Exception
-                If IsNothing(result.errorinfo.message) Then
+                If IsNothing(result.errorinfo) OrElse IsNothing(result.errorinfo.message) Then
                     result.errorinfo = SetError(500, "Internal server error")
                 End If
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
