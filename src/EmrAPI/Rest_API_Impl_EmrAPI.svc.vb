@@ -231,10 +231,12 @@ Namespace EmrAPI
                     Else
                         dtSvPatAdmind = objConsultBll.Get_IPAdmissDetails(previousServiceEntryDetailsListRequest.ipNo.Replace("'", "''"))
                         svqryDtAll = svQryBll.GetInfoOnEquipServiceEntry(svcqry, "N")
+                        If svqryDtAll.Rows.Count > 0 Then
                         svcqry.ServiceNo = IIf(Not IsDBNull(svqryDtAll.Rows(0).Item("ServiceNo")), svqryDtAll.Rows(0).Item("ServiceNo"), "")
                         svcqry.ServiceSlno = ""
                         svcqry.IP_No = svqryDtAll.Rows(0).Item("IpNo")
                         svcqry.Service_FinYear = svqryDtAll.Rows(0).Item("FinYear")
+                        End If
                         svqryDtAll.Dispose()
                         svqryDtAll = svQryBll.GetInfoOnEquipServiceEntry(svcqry, "N")
                         If svqryDtAll.Rows.Count > 0 Then
@@ -449,7 +451,7 @@ Namespace EmrAPI
                     objMobileAppLog.DO_CODE = ""
                     objMobileAppLog.MH_CODE = ""
                     objMobileAppLog.DESCRIPTION = "/v1/inpatient/previous_service_entry_details_list"
-                    strHdrString = JsonConvert.SerializeObject(hrequest.Headers.AllKeys.ToDictionary(Function(hdr) hdr, Function(hdr) hrequest.Headers(hdr)))
+                    strHdrString = JsonConvert.SerializeObject(hrequest.Headers.AllKeys.Where(Function(hdr) Not String.Equals(hdr, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(hdr) hdr, Function(hdr) hrequest.Headers(hdr)))
                     With objMobileAppLog
                         .headerData = strHdrString
                     End With
@@ -460,7 +462,7 @@ Namespace EmrAPI
                     Return previousServiceEntryDetailsListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(previousServiceEntryDetailsListResponse.errorinfo.message) Then
+                If IsNothing(previousServiceEntryDetailsListResponse.errorinfo) OrElse IsNothing(previousServiceEntryDetailsListResponse.errorinfo.message) Then
 
                     previousServiceEntryDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
