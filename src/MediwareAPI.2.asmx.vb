@@ -196,7 +196,7 @@ Partial Public Class MediwareAPI
             End If
             HttpContext.Current.Session("HoCode") = HospitalCode
             If PatientID.Trim.Length <> 10 Then
-                PatientID = New PatientBLL().PatientNumberConvert(PatientID)
+                PatientID = New PatientBLL().PatientNumberConvert(PatientID) & ""
             End If
             Dim Validate As Boolean
             Validate = CheckAuthorizationID(AuthorisationID, UserName)
@@ -250,7 +250,7 @@ Partial Public Class MediwareAPI
             End If
             HttpContext.Current.Session("HoCode") = HospitalCode
             If Not PatientID.Trim.Length = 10 And PatientID.Trim.Length > 0 Then
-                PatientID = New PatientBLL().PatientNumberConvert(PatientID)
+                PatientID = New PatientBLL().PatientNumberConvert(PatientID) & ""
             End If
 
             Dim MBL As New AppointmentBLL
@@ -354,7 +354,7 @@ Partial Public Class MediwareAPI
             End If
             Dim strDate As Date
 
-            I.ConvertToDate(BookingDate, strDate, "dd/MM/yyyy")
+            If Not I.ConvertToDate(BookingDate, strDate, "dd/MM/yyyy") Then Throw New Exception("Invalid booking date.")
             AppDto.ApBk_AppDate = strDate
             Dim sets As New HospitalSettingsDto
             sets = New SettingsBLL().GetHospitalSettings()
@@ -380,7 +380,7 @@ Partial Public Class MediwareAPI
             AppDto.ApBk_PtNo = PatientID.ToString().Trim()
             AppDto.ApBk_DoctorCode = DoctorCode.ToString().Trim()
             AppDto.ApBk_LocalHospitalCode = HospitalCode.ToString()
-            AppDto.ApBk_AppUserCode = AppDto.PortalUserCode
+            AppDto.ApBk_AppUserCode = PortalUserCode
             AppDto.ApBk_AppStandBy = "N"
             AppDto.ApBk_AppFromModule = AppFrom
             AppDto.PortalUserCode = PortalUserCode
