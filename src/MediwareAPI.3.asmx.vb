@@ -53,7 +53,7 @@ Partial Public Class MediwareAPI
             Dim crit As New Cylaza.Sysatro.CAS.Core.Criteria
             Dim feeCalcDto As New Cylaza.Sysatro.CAS.Core.AppFeeCalcDTO
             pattDto.MultiHospitalCode = HospitalCode
-            If CDbl(CollectedAmount) <> Val(RegistrationFee) + Val(ConsultationFee) + Val(BookingFee) Then
+            If CDec(CDbl(CollectedAmount)) <> CDec(Val(RegistrationFee)) + CDec(Val(ConsultationFee)) + CDec(Val(BookingFee)) Then
                 Throw New Exception("Collected amount is not matching with fee details.")
             Else
                 retInfo = UpdateAppointment_Token(BookingSlno, HospitalCode, CollectedAmount, TransactionID, ResponseString, Status, PatientMobile, PatientEmail, "HOSPFEE", Val(RegistrationFee), Val(ConsultationFee), Val(BookingFee))
