@@ -45,7 +45,7 @@ Partial Public Class MediwareAPI
             Dim FNN As Decimal
             Try
                 _dtPortalSettings = New PortalUserBLL().GetPortalSettings(HospitalCode.Trim())
-                If (Not IsNothing(_dtPortalSettings)) Then
+                If (Not IsNothing(_dtPortalSettings)) AndAlso _dtPortalSettings.Rows.Count > 0 Then
                     If _dtPortalSettings.Rows.Count > 0 Then
                         cncode = _dtPortalSettings.Rows(0)("PSC_OPCNTRCODE")
                     End If
@@ -57,6 +57,7 @@ Partial Public Class MediwareAPI
                     If Not IsDBNull(_dtPortalSettings.Rows(0)("PSC_CONCODE")) Then
                         concode = _dtPortalSettings.Rows(0)("PSC_CONCODE")
                         confee = Val(_dtPortalSettings.Rows(0)("PSN_CONFEE"))
+                        FNN = Val(confee)
                     End If
                     If Not IsDBNull(_dtPortalSettings.Rows(0)("PSC_REGCODE")) Then
                         regcode = _dtPortalSettings.Rows(0)("PSC_REGCODE")
@@ -132,7 +133,7 @@ Partial Public Class MediwareAPI
                                     End If
                                 Else
                                     advcode = ""
-                                    advfee = ""
+                                    advfee = 0.0
                                 End If
                             End If
                             If dt.Rows(i)("TYP") = ("CN") Then
@@ -146,12 +147,13 @@ Partial Public Class MediwareAPI
                                     disamount = FormatNumber(Convert.ToDecimal(value(0)) * Convert.ToDecimal(value(1)) / 100, 2)
                                     If ConsutltationFee > 0 And Disperc = 0 Then
                                         confee = ConsutltationFee
+                                        FNN = ConsutltationFee
                                     Else
                                         confee = Val(dt.Rows(i)("FEE"))
                                     End If
                                 Else
                                     concode = ""
-                                    confee = ""
+                                    confee = 0.0
                                 End If
                             End If
                             If dt.Rows(i)("TYP") = ("RN") Then
@@ -190,7 +192,7 @@ Partial Public Class MediwareAPI
                         .Ptname = _dtAppInfo.Rows(0)("ApBk_PtName").ToString().Replace(SaAlias & " ", "").ToString().Trim()
                         patname = .Ptname
                     End If
-                    .RPMGROAMT = Val(advfee + confee + regfee)
+                    .RPMGROAMT = Val(advfee + confee + If(.PtNo.Trim().Length = 0 OrElse CallFrom <> "", Val(regfee), 0))
                     .RPNDISAMT = Val(disamount)
                     .RPNNETAMT = Val(Amount)
                     .RPNCARD = Val(Amount)
@@ -231,7 +233,7 @@ Partial Public Class MediwareAPI
                         End With
                         _ReceiptDetlDto.Add(_Dtorddetlmast)
                     End If
-                    If (.PtNo.Trim().Length = 0 AndAlso regcode.Trim().Length > 0) Then
+                    If ((.PtNo.Trim().Length = 0 OrElse (CallFrom <> "" AndAlso Val(regfee) > 0)) AndAlso regcode.Trim().Length > 0) Then
                         Dim _Dtorddetlmast As New PortalReceiptDetlDTO
                         With _Dtorddetlmast
                             .PD_CODE = regcode
