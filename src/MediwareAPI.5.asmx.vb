@@ -158,8 +158,8 @@ Partial Public Class MediwareAPI
         Dim cancelappDetls As CancellDetls
         Try
             Dim dtcanceled As New DataTable
-            GenFn.ConvertToDate(sFromDate, FromDate, "dd/MM/yyyy")
-            GenFn.ConvertToDate(sTodate, Todate, "dd/MM/yyyy")
+            If Not GenFn.ConvertToDate(sFromDate, FromDate, "dd/MM/yyyy") Then Throw New Exception("Invalid From Date.")
+            If Not GenFn.ConvertToDate(sTodate, Todate, "dd/MM/yyyy") Then Throw New Exception("Invalid To Date.")
 
             If FromDate > Todate Then Throw New Exception("To date must be greater than From date.")
             Dim fromapp As String = ""
@@ -250,8 +250,8 @@ Partial Public Class MediwareAPI
         Dim cancelappDetls As CancellDetls
         Try
             Dim dtcanceled As New DataTable
-            GenFn.ConvertToDate(sFromDate, FromDate, "dd/MM/yyyy")
-            GenFn.ConvertToDate(sTodate, Todate, "dd/MM/yyyy")
+            If Not GenFn.ConvertToDate(sFromDate, FromDate, "dd/MM/yyyy") Then Throw New Exception("Invalid From Date.")
+            If Not GenFn.ConvertToDate(sTodate, Todate, "dd/MM/yyyy") Then Throw New Exception("Invalid To Date.")
 
             If FromDate > Todate Then Throw New Exception("To date must be greater than From date.")
             Dim fromapp As String = ""
