@@ -223,9 +223,8 @@ Partial Public Class MediwareAPI
                         Dim labtestprofile As New LastLabResult
                         labtestprofile.TestDate = If(Not IsDBNull(row("TSD_SMPACCEPTEDDT")), row("TSD_SMPACCEPTEDDT").ToString(), "")
                         labtestprofile.TestResultName = If(Not IsDBNull(row("PDC_DESC")), row("PDC_DESC").ToString(), "")
-                        ' A result value is set only when TSC_RESULT is not DBNull, even for type
-                        ' "N" rows that read the value from TSN_RESULT.
-                        If Not IsDBNull(row("TSC_RESULT")) Then
+                        ' A result value is set only when TSC_RESULT or TSN_RESULT is not DBNull.
+                        If Not IsDBNull(row("TSC_RESULT")) OrElse Not IsDBNull(row("TSN_RESULT")) Then
                             ' Type "N" rows take the value from TSN_RESULT. All other types take
                             ' it from TSC_RESULT.
                             If row("TSC_NORMTYPE") = "N" Then
