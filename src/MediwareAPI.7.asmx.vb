@@ -361,7 +361,7 @@ Partial Public Class MediwareAPI
         Dim BookingDates As Date
         Try
             If CheckAuthorizationID(AuthorisationID, UserName) Then
-                objGen.ConvertToDate(BookingDate, BookingDates, "dd/MM/yyyy")
+                If Not objGen.ConvertToDate(BookingDate, BookingDates, "dd/MM/yyyy") Then Throw New Exception("Invalid booking date.")
 
                 Dim BookedCount As Integer = (New PortalUserBLL).CheckAvailabiltyofPackage(PackageCode, HospitalCode, BookingDates)
                 ' Quotes are doubled for the DataTable.Select filter, so code O'X becomes
