@@ -200,7 +200,7 @@ Partial Public Class MediwareAPI
             ' Unlike the fee lookup, an empty ID is also passed through the conversion. The
             ' registration check below tests the converted value.
             If PatientID.Trim.Length <> 10 Then
-                PatientID = New PatientBLL().PatientNumberConvert(PatientID)
+                PatientID = New PatientBLL().PatientNumberConvert(PatientID) & ""
             End If
 
             Dim AppointmentBLL As New AppointmentBLL
