@@ -140,9 +140,10 @@ Public Class MediwareLabAPI
                 _Outlet = _DtOutlets.Rows(0)("LABOUTLET")
             End If
             Dim DDate As Date
-            ' Expected format is day first with a 12-hour clock and an AM/PM marker. The return
-            ' value of the conversion is not checked here.
+            ' Expected format is day first with a 12-hour clock and an AM/PM marker. A date left
+            ' at its default value after the conversion is rejected.
             _Genf.ConvertToDate(SampleDate, DDate, "dd/MM/yyyy hh:mm:ss tt")
+            If DDate = Date.MinValue Then Throw New Exception("Invalid Sample Date.")
             _DtPendingProcedures = New LabResultBLL().GetPendingLabProceduresForInterface(DDate, _Outlet)
             Return GeneratePendingProcdureList(_DtPendingProcedures)
 
@@ -274,13 +275,14 @@ Public Class MediwareLabAPI
                     .Success = True
                     .ReturnMessage = "Success"
                 End With
-                ' Rows already added stay in the list if a later row fails, so a failure can
-                ' return the good items followed by one item with Success set to False at the end.
+                ' Rows already added are discarded if a later row fails, so a failure returns
+                ' only one item with Success set to False.
                 _labList.Add(Labpending)
             Next
             Return _labList
         Catch ex As Exception
             _genf.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            _labList.Clear()
             Dim LabPendingPro As New PendingLabProcedures()
             LabPendingPro.Success = False
             LabPendingPro.ReturnMessage = ex.Message
@@ -656,6 +658,7 @@ Public Class MediwareLabAPI
             Return _labList
         Catch ex As Exception
             _genf.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            _labList.Clear()
             Dim LabPro As New LabProcedureList()
             LabPro.Success = False
             LabPro.ReturnMessage = ex.Message
