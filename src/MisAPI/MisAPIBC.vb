@@ -88,13 +88,13 @@ Namespace MisAPI
                 If IsNothing(_AppToken) Then _AppToken = ""
                 _response.apiVersion = AssemblyInfo.GetVersionNumber()
                 _response.data = New HospitalListWrap
-                If _AppToken.Trim.Length <= 0 Or _UserId.Trim.Length <= 0 Then
+                If _AppToken.Trim.Length <= 0 OrElse IsNothing(_UserId) OrElse _UserId.Trim.Length <= 0 Then
                     _response.errorinfo = SetError(101, "Authentication Failed")
                     Return _response
                 End If
 
                 If _AppToken.Trim.Length >= 0 Then
-                    _isVer = _mobBAL.VerifyAppToken(_FormName, _AppToken, "UserToken", "")
+                    _isVer = _mobBAL.VerifyAppToken(_FormName, _AppToken, "UserToken", _UserId)
                     If _isVer = True Then
                         _dtMhData = _mobBAL.GetHospitalList(_UserId, "", 100)
                         If IsNothing(_dtMhData) Then
@@ -141,13 +141,13 @@ Namespace MisAPI
                 If IsNothing(_AppToken) Then _AppToken = ""
                 _response.apiVersion = AssemblyInfo.GetVersionNumber()
                 _response.data = New LiveDbWrap
-                If _AppToken.Trim.Length <= 0 Or _userId.Trim.Length <= 0 Then
+                If _AppToken.Trim.Length <= 0 OrElse IsNothing(_userId) OrElse _userId.Trim.Length <= 0 Then
                     _response.errorinfo = SetError(101, "Authentication Failed")
                     Return _response
                 End If
 
                 If _AppToken.Trim.Length >= 0 Then
-                    _isVer = _mobBAL.VerifyAppToken(_FormName, _AppToken, "UserToken", "")
+                    _isVer = _mobBAL.VerifyAppToken(_FormName, _AppToken, "UserToken", _userId)
                     If _isVer = True Then
 
                         If String.IsNullOrEmpty(liveDbRequest.filterDate) Then
@@ -183,6 +183,10 @@ Namespace MisAPI
                         _response.data.dashboard = New LiveDashboard With {.filterDate = liveDbRequest.filterDate, .reportStatus = "Live"}
                         _dtMhData = _misBAL.GetLiveDashboard(_response.data.hospital.hospitalCode, _fltrDate)
                         _response.data.dashboard.report = GetLiveDashboardReport(_dtMhData)
+                        If IsNothing(_response.data.dashboard.report) Then
+                            _response.errorinfo = SetError(500, "internal server error")
+                            Return _response
+                        End If
 
                         _response.success = True
                         _response.errorinfo = Nothing
