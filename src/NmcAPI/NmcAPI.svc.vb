@@ -71,6 +71,15 @@ Namespace NmcAPI
                     Throw New Exception("Invalid To Date.")
                 End If
 
+                If String.IsNullOrEmpty(_authorization) Then
+                    Throw New Exception("Invalid Authorization.")
+                End If
+
+                ' Check Token Validity 
+                If Not IsTokenValid(_authorization.Replace("Bearer", "").Trim) Then
+                    Throw New Exception("Invalid Token.")
+                End If
+
                 dtTemp = _buNMC.GetMultihospitalDetails(hfidABDM)
 
                 For Each dr As DataRow In dtTemp.Rows
@@ -88,15 +97,6 @@ Namespace NmcAPI
 
                 'Fill Response data result part
                 result = FillResultData(txn_id, _genFun.GetDateString(_ptFromDate, "dd/MM/yyyy HH:mm:ss"), _genFun.GetDateString(_ptToDate, "dd/MM/yyyy HH:mm:ss"), hfidHMIS, hfidABDM, _hosp_legal_name)
-
-                If String.IsNullOrEmpty(_authorization) Then
-                    Throw New Exception("Invalid Authorization.")
-                End If
-
-                ' Check Token Validity 
-                If Not IsTokenValid(_authorization.Replace("Bearer", "").Trim) Then
-                    Throw New Exception("Invalid Token.")
-                End If
 
                 _dtOP = _buNMC.GetVisitDataList(_ptFromDate, _ptToDate, _dt_hmis)
                 _dtIP = _buNMC.GetVisitDataListforIP(_ptFromDate, _ptToDate, _dt_hmis)
