@@ -186,10 +186,11 @@ Partial Public Class PatientAPI
             Dim datedob As New DateTime
             Dim dateFormateDob As New DateTime
             ' The birth date is parsed as yyyy/MM/dd, reformatted as dd/MM/yyyy and parsed again.
-            ' Only the second parse decides validity. For example, 1990/12/25 becomes 25/12/1990.
-            GenFun.ConvertToDate(Dob, dateFormateDob, "yyyy/MM/dd")
+            ' A birth date that is given must pass both parses, and an empty one is kept as no
+            ' date. For example, 1990/12/25 becomes 25/12/1990.
+            Dim isDobParsed As Boolean = GenFun.ConvertToDate(Dob, dateFormateDob, "yyyy/MM/dd")
             refined_Dobdate = dateFormateDob.ToString("dd/MM/yyyy")
-            If GenFun.ConvertToDate(refined_Dobdate, datedob, "dd/MM/yyyy") = False Then
+            If (isDobParsed = False AndAlso Dob.Trim.Length > 0) OrElse GenFun.ConvertToDate(refined_Dobdate, datedob, "dd/MM/yyyy") = False Then
                 addremove.data = Nothing
                 addremove.success = False
                 addremove.message = Nothing
@@ -310,6 +311,14 @@ Partial Public Class PatientAPI
                             ' memberId is resolved to the member's PT_NO within this UserId's
                             ' account, and all history is fetched by that number.
                             memberdetaills = (New Cylaza.Sysatro.CAS.Domain.PortalUserBLL).GetpatientID(InitalUserId, consultationreq.memberId)
+                            If memberdetaills.Rows.Count = 0 Then
+                                dt.errorinfo.code = 102
+                                dt.errorinfo.message = "Invalid Patient"
+                                dt.apiVersion = AssemblyInfo.GetVersionNumber()
+                                dt.success = False
+                                dt.data = Nothing
+                                Return dt
+                            End If
                             patientNumber = memberdetaills.Rows(0).Item("PT_NO").ToString.Trim
 
                             If patientNumber <> "" Then
@@ -318,8 +327,15 @@ Partial Public Class PatientAPI
                                 ' on the 15th three months later, unless that is later than now.
                                 If consultationreq.startDate <> "" Then
 
-                                    GetFunc.ConvertToDate(consultationreq.startDate, datedob, "yyyy/MM/dd")
-                                    Dim date1 As DateTime = Convert.ToDateTime(consultationreq.startDate)
+                                    If GetFunc.ConvertToDate(consultationreq.startDate, datedob, "yyyy/MM/dd") = False Then
+                                        dt.errorinfo.code = 102
+                                        dt.errorinfo.message = "Invalid date"
+                                        dt.apiVersion = AssemblyInfo.GetVersionNumber()
+                                        dt.success = False
+                                        dt.data = Nothing
+                                        Return dt
+                                    End If
+                                    Dim date1 As DateTime = datedob
                                     datedob = date1.AddMonths(3)
                                     If DateTime.Compare(datedob, Datedeom) > 0 Then
 
@@ -467,6 +483,7 @@ Partial Public Class PatientAPI
             ' Unlike the add-member methods, the exception text goes only to the log. The response
             ' carries a generic code 500.
             GetFunc.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & System.Web.HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+            If dt.errorinfo Is Nothing Then dt.errorinfo = New ErrorInfo
             dt.errorinfo.code = 500
             dt.errorinfo.message = "Internal Server Error"
             dt.apiVersion = AssemblyInfo.GetVersionNumber()
