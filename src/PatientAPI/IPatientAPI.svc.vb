@@ -230,10 +230,11 @@ Namespace PatientAPI
 
 
                             Else
-                                appMarkArrive.success = True
+                                appMarkArrive.errorinfo.code = 101
+                                appMarkArrive.errorinfo.message = "Authentication Failed"
                                 appMarkArrive.apiVersion = AssemblyInfo.GetVersionNumber()
+                                appMarkArrive.success = False
                                 appMarkArrive.message = ""
-                                appMarkArrive.errorinfo = Nothing
 
                             End If
 
@@ -273,6 +274,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 objgen.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If appMarkArrive.errorinfo Is Nothing Then appMarkArrive.errorinfo = New ErrorInfo
                 appMarkArrive.errorinfo.code = 500
                 appMarkArrive.errorinfo.message = "Internal Server Error"
                 appMarkArrive.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -407,6 +409,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If pushregistration.errorinfo Is Nothing Then pushregistration.errorinfo = New pushnotificationRegistration().errorinfo
                 pushregistration.errorinfo.code = 500
                 pushregistration.errorinfo.message = "Internal Server Error"
                 pushregistration.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -522,6 +525,7 @@ Namespace PatientAPI
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
 
+                If objgetUserSetting.errorinfo Is Nothing Then objgetUserSetting.errorinfo = New getUserSettings().errorinfo
                 objgetUserSetting.errorinfo.code = 500
                 objgetUserSetting.errorinfo.message = "Internal Server Error"
                 objgetUserSetting.apiVersion = AssemblyInfo.GetVersionNumber()
