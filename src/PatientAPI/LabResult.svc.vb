@@ -111,8 +111,16 @@ Partial Public Class PatientAPI
 
                             ' The patient is looked up by both the calling user and memberId, so
                             ' only members linked to that user resolve. If no row comes back,
-                            ' Rows(0) throws and the call ends in the 500 branch.
+                            ' the call answers 102.
                             Dim getpatidval As DataTable = New PortalUserBLL().GetpatientID(auth, labreq.memberId)
+                            If getpatidval.Rows.Count = 0 Then
+                                result.errorinfo.code = 102
+                                result.errorinfo.message = "Invalid Patient"
+                                result.apiVersion = AssemblyInfo.GetVersionNumber()
+                                result.success = False
+                                result.data = Nothing
+                                Return result
+                            End If
                             getpatid = getpatidval.Rows(0)("PT_NO").ToString().Trim()
                             ' An empty PT_NO is not an error: the call still reports success, with
                             ' an empty result list.
@@ -131,10 +139,16 @@ Partial Public Class PatientAPI
                                     ' The period always ends three months after startDate. For
                                     ' example, 2022/01/15 gives an end of 2022/04/15. AddMonths
                                     ' clamps to the last day of the month, so 2022/11/30 gives
-                                    ' 2023/02/28. Convert.ToDateTime parses with the current
-                                    ' culture, and text it cannot parse ends in the 500 branch.
-                                    objgetminutes.ConvertToDate(labreq.startDate, dsdt, "yyyy/MM/dd")
-                                    Dim convdepdate As Date = Convert.ToDateTime(labreq.startDate)
+                                    ' 2023/02/28. Text that is not yyyy/MM/dd answers 102.
+                                    If objgetminutes.ConvertToDate(labreq.startDate, dsdt, "yyyy/MM/dd") = False Then
+                                        result.errorinfo.code = 102
+                                        result.errorinfo.message = "Invalid date"
+                                        result.apiVersion = AssemblyInfo.GetVersionNumber()
+                                        result.success = False
+                                        result.data = Nothing
+                                        Return result
+                                    End If
+                                    Dim convdepdate As Date = dsdt
                                     dsdt = convdepdate.AddMonths(3)
                                 End If
                                 ' The queries get the end date with slashes, while the response
@@ -201,11 +215,13 @@ Partial Public Class PatientAPI
                                                     ' from the result preview page. Only the first bill
                                                     ' detail row feeds that link.
                                                     If drrr("TSC_TESTOUTSIDE").ToString() = "Y" Then
+                                                        pdfBuilderLink = ""
                                                         If consolidated = "separate" Then
                                                             ' In consolidated mode outside tests are not looked
-                                                            ' up again, so labbilldetails still holds whatever
-                                                            ' an earlier row left in it.
+                                                            ' up again, so this row gets no print link.
                                                             labbilldetails = New PortalUserBLL().GetOutsideLabBillDetails(drrr("BM_NO").ToString(), drrr("BMD_DATE").ToString(), getpatid.ToString(), drrr("PTC_NAME").ToString(), drrr("mh_code").ToString(), "", "", "", "")
+                                                        Else
+                                                            labbilldetails = Nothing
                                                         End If
                                                         If Not IsNothing(labbilldetails) Then
                                                             If labbilldetails.Rows.Count > 0 Then
@@ -244,6 +260,7 @@ Partial Public Class PatientAPI
                                                                         labbillslno = drr("BMC_SLNO")
                                                                     End If
                                                                 Next
+                                                            End If
                                                                 If consolidated = "separate" Then
                                                                     ' Pdcode and BmcSlno are passed through
                                                                     ' GetEncriptData with "A". HoCode, IsPasswordProtect
@@ -254,7 +271,6 @@ Partial Public Class PatientAPI
                                                                 Else
                                                                     pdfBuilderLink = vr_baseurl & "/Labresult/ResultPrintPreview.aspx?Page=APICombinedPrint&Pdcode=" & objgetminutes.GetEncriptData(Prescriptioncodedr, "A") & "&BmcSlno=" & objgetminutes.GetEncriptData(labbillslno, "A") & "&PrintStat=N&Mode=P&HoCode=" & drrr("mh_code") & "&IsPasswordProtect=" & vr_issetpass & "&ptno=" & getpatid
                                                                 End If
-                                                            End If
                                                         End If
                                                     End If
 
@@ -415,8 +431,11 @@ Partial Public Class PatientAPI
                                                 ' will return different links.
                                                 If drrr("type") = "lab_result" Then
                                                     If drrr("TSC_TESTOUTSIDE").ToString() = "Y" Then
+                                                        pdfBuilderLink = ""
                                                         If consolidated = "separate" Then
                                                             labbilldetails = New PortalUserBLL().GetOutsideLabBillDetails(drrr("BM_NO").ToString(), drrr("BMD_DATE").ToString(), getpatid.ToString(), drrr("PTC_NAME").ToString(), drrr("mh_code").ToString(), "", "", "", "")
+                                                        Else
+                                                            labbilldetails = Nothing
                                                         End If
                                                         If Not IsNothing(labbilldetails) Then
                                                             If labbilldetails.Rows.Count > 0 Then
@@ -678,10 +697,11 @@ Partial Public Class PatientAPI
             itemslist.DO_CODE = labreq.doctorCode
             itemslist.MH_CODE = labreq.hospitalCode
             Dim jsonStringwrite As String
-            ' Every request header is stored as one JSON object keyed by header name. AllKeys
+            ' Every request header is stored as one JSON object keyed by header name, with the
+            ' app-token and userToken values masked. AllKeys
             ' holds each name once, so ToDictionary does not meet duplicate keys. Repeated headers
             ' come through as one comma-joined value.
-            jsonStringwrite = JsonConvert.SerializeObject(httpRequestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) httpRequestProperty.Headers(k)))
+            jsonStringwrite = JsonConvert.SerializeObject(httpRequestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) If(String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", httpRequestProperty.Headers(k))))
             itemslist.headerData = jsonStringwrite
             MobileapptransactioLog(itemslist)
             Return result
@@ -690,9 +710,9 @@ Partial Public Class PatientAPI
             ' HttpContext.Current is only set when the service runs with ASP.NET compatibility.
             ' Without it, building this message would itself throw inside the catch block.
             objgetminutes.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
-            ' Every exception maps to the same code 500 with no detail. Missing rows, unparsable
-            ' dates and failed lookups all look alike to the client and can only be told apart
-            ' from the log file.
+            ' Every exception maps to the same code 500 with no detail. Missing rows and failed
+            ' lookups all look alike to the client and can only be told apart from the log file.
+            If result.errorinfo Is Nothing Then result.errorinfo = New ErrorInfo
             result.errorinfo.code = 500
             result.errorinfo.message = "Internal Server Error"
             result.apiVersion = AssemblyInfo.GetVersionNumber()
