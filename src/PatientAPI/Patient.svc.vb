@@ -67,6 +67,14 @@ Namespace PatientAPI
                                 Dim _sercalizeHeader As String
                                 Dim PTNO As String
                                 Dim userdt As DataTable = apptobj.GetpatientID(userId, RadiologyImagesreq.memberId)
+                                If userdt.Rows.Count = 0 Then
+                                    radiolodyImage.errorinfo.code = 102
+                                    radiolodyImage.errorinfo.message = ("Invalid Patient")
+                                    radiolodyImage.apiVersion = AssemblyInfo.GetVersionNumber()
+                                    radiolodyImage.success = False
+                                    radiolodyImage.data = Nothing
+                                    Return radiolodyImage
+                                End If
                                 PTNO = userdt.Rows(0)("PT_NO").ToString().Trim()
 
                                 radiolodyImgDt = apptobj.GetRadiologyImageDetails(PTNO, RadiologyImagesreq.billNo)
@@ -108,6 +116,12 @@ Namespace PatientAPI
 
                                 MobileapptransactioLog(dataTransactionObj)
                                 Return radiolodyImage
+                            Else
+                                radiolodyImage.errorinfo.code = 101
+                                radiolodyImage.errorinfo.message = ("Authentication Failed")
+                                radiolodyImage.apiVersion = AssemblyInfo.GetVersionNumber()
+                                radiolodyImage.success = False
+                                radiolodyImage.data = Nothing
                             End If
                         Else
                             radiolodyImage.errorinfo.code = 101
@@ -133,6 +147,7 @@ Namespace PatientAPI
                 Return radiolodyImage
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If radiolodyImage.errorinfo Is Nothing Then radiolodyImage.errorinfo = New ErrorInfo
                 radiolodyImage.errorinfo.code = 500
                 radiolodyImage.errorinfo.message = "Internal Server Error"
                 radiolodyImage.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -180,6 +195,14 @@ Namespace PatientAPI
                                 Dim _sercalizeHeader As String
                                 Dim PTNO As String
                                 Dim userdt As DataTable = apptobj.GetpatientID(userId, immunizationreq.memberId)
+                                If userdt.Rows.Count = 0 Then
+                                    immunization.errorinfo.code = 102
+                                    immunization.errorinfo.message = ("Invalid Patient")
+                                    immunization.apiVersion = AssemblyInfo.GetVersionNumber()
+                                    immunization.success = False
+                                    immunization.data = Nothing
+                                    Return immunization
+                                End If
                                 PTNO = userdt.Rows(0)("PT_NO").ToString().Trim()
 
                                 immunizationDt = apptobj.GetImmunizationChartDetails(PTNO, immunizationreq.showOptional)
@@ -259,6 +282,12 @@ Namespace PatientAPI
 
                                 MobileapptransactioLog(dataTransactionObj)
                                 Return immunization
+                            Else
+                                immunization.errorinfo.code = 101
+                                immunization.errorinfo.message = ("Authentication Failed")
+                                immunization.apiVersion = AssemblyInfo.GetVersionNumber()
+                                immunization.success = False
+                                immunization.data = Nothing
                             End If
                         Else
                             immunization.errorinfo.code = 101
@@ -284,6 +313,7 @@ Namespace PatientAPI
                 Return immunization
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If immunization.errorinfo Is Nothing Then immunization.errorinfo = New ErrorInfo
                 immunization.errorinfo.code = 500
                 immunization.errorinfo.message = "Internal Server Error"
                 immunization.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -333,24 +363,28 @@ Namespace PatientAPI
                                     dctor.success = False
                                     dctor.message = "Invalid Request"
                                     dctor.errorinfo = Nothing
+                                    Return dctor
                                 End If
                                 If (addEditRequest.hospitalCode = "") Then
                                     dctor.apiVersion = AssemblyInfo.GetVersionNumber()
                                     dctor.success = False
                                     dctor.message = "Invalid Request"
                                     dctor.errorinfo = Nothing
+                                    Return dctor
                                 End If
                                 If (addEditRequest.consultationId = "") Then
                                     dctor.apiVersion = AssemblyInfo.GetVersionNumber()
                                     dctor.success = False
                                     dctor.message = "Invalid Request"
                                     dctor.errorinfo = Nothing
+                                    Return dctor
                                 End If
                                 If (addEditRequest.rating = "") Then
                                     dctor.apiVersion = AssemblyInfo.GetVersionNumber()
                                     dctor.success = False
                                     dctor.message = "Invalid Request"
                                     dctor.errorinfo = Nothing
+                                    Return dctor
                                 End If
                                 updateReviews = apptokenobj.AddEditDoctor(addEditRequest.hospitalCode, addEditRequest.doctorCode, addEditRequest.consultationId, addEditRequest.rating, userId, addEditRequest.comment, addEditRequest.reviewId)
                                 If updateReviews = True Then
@@ -404,6 +438,7 @@ Namespace PatientAPI
                 Return dctor
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If dctor.errorinfo Is Nothing Then dctor.errorinfo = New ErrorInfo
                 dctor.errorinfo.code = 500
                 dctor.errorinfo.message = "internal server error"
                 dctor.apiVersion = AssemblyInfo.GetVersionNumber()
