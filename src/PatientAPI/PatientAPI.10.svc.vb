@@ -119,10 +119,16 @@ Namespace PatientAPI
                                     ' VB string "=" treats Nothing as "", so a null startDate
                                     ' follows the same path as an empty one.
                                     If appointmentreq.startDate <> "" Then
-                                        dbdata.ConvertToDate(appointmentreq.startDate, endDate, "yyyy/MM/dd")
-                                        ' startDate is parsed with the server culture. An
-                                        ' unparsable value throws and yields the 500 response.
-                                        seven_old_date = Convert.ToDateTime(appointmentreq.startDate)
+                                        ' startDate must be yyyy/MM/dd. Any other value
+                                        ' answers 102.
+                                        If Not dbdata.ConvertToDate(appointmentreq.startDate, seven_old_date, "yyyy/MM/dd") Then
+                                            response.errorinfo.code = 102
+                                            response.errorinfo.message = "Invalid date"
+                                            response.apiVersion = AssemblyInfo.GetVersionNumber
+                                            response.success = False
+                                            response.data = Nothing
+                                            Return response
+                                        End If
                                         ' The window is three months after startDate, capped at
                                         ' the moment the request arrived. For example, a start six
                                         ' months ago gives an end three months ago, while a start
@@ -262,16 +268,15 @@ Namespace PatientAPI
 
                                                 ElseIf dtReceipt.Rows.Count > 0 Then
                                                     ' In this branch tokenNo is always sent empty. All
-                                                    ' values are appended to the URL exactly as they
-                                                    ' are.
-                                                    strCMD = hostIP & "/IP/PrintReceipt.aspx?ReqType=APIAppointmentPrint&memberId=" & appointmentreq.memberId
-                                                    strCMD += "&appointmentDate=" & _appointmentInfoTime.appointmentDate
+                                                    ' values are URL-encoded before they are appended.
+                                                    strCMD = hostIP & "/IP/PrintReceipt.aspx?ReqType=APIAppointmentPrint&memberId=" & HttpUtility.UrlEncode(appointmentreq.memberId & "")
+                                                    strCMD += "&appointmentDate=" & HttpUtility.UrlEncode(_appointmentInfoTime.appointmentDate & "")
                                                     strCMD += "&tokenNo="
-                                                    strCMD += "&bookingId=" & _appointmentInfoTime.bookingId
-                                                    strCMD += "&doCode=" & _appointmentInfoTime.doctorDetails.doctorCode & ""
-                                                    strCMD += "&patientId=" & pt_no
-                                                    strCMD += "&HoCode=" & _appointmentInfoTime.doctorDetails.hospitalCode
-                                                    strCMD += "&docName=" & _appointmentInfoTime.doctorDetails.doctorName & ""
+                                                    strCMD += "&bookingId=" & HttpUtility.UrlEncode(_appointmentInfoTime.bookingId & "")
+                                                    strCMD += "&doCode=" & HttpUtility.UrlEncode(_appointmentInfoTime.doctorDetails.doctorCode & "")
+                                                    strCMD += "&patientId=" & HttpUtility.UrlEncode(pt_no)
+                                                    strCMD += "&HoCode=" & HttpUtility.UrlEncode(_appointmentInfoTime.doctorDetails.hospitalCode & "")
+                                                    strCMD += "&docName=" & HttpUtility.UrlEncode(_appointmentInfoTime.doctorDetails.doctorName & "")
                                                     ' Of this row's values, Session depends only on
                                                     ' bookingId.
                                                     strCMD += "&Session=" & dbdata.GetHMACSHA256(_appointmentInfoTime.bookingId, "ElAPISession", True)
@@ -306,8 +311,14 @@ Namespace PatientAPI
                                     End If
                                 ElseIf hopitalsettings.AppointmentMode = HospitalSettingsDto.AppointmentModes.Token Then
                                     If appointmentreq.startDate <> "" Then
-                                        dbdata.ConvertToDate(appointmentreq.startDate, endDate, "yyyy/MM/dd")
-                                        seven_old_date = Convert.ToDateTime(appointmentreq.startDate)
+                                        If Not dbdata.ConvertToDate(appointmentreq.startDate, seven_old_date, "yyyy/MM/dd") Then
+                                            response.errorinfo.code = 102
+                                            response.errorinfo.message = "Invalid date"
+                                            response.apiVersion = AssemblyInfo.GetVersionNumber
+                                            response.success = False
+                                            response.data = Nothing
+                                            Return response
+                                        End If
                                         endDate = seven_old_date.AddMonths(3)
                                         If endDate > mytoday Then
                                             endDate = mytoday
@@ -429,16 +440,16 @@ Namespace PatientAPI
 
                                                 Else
                                                     If dtReceipt.Rows.Count > 0 Then
-                                                        strCMD = hostIP & "/IP/PrintReceipt.aspx?ReqType=APIAppointmentPrint&memberId=" & appointmentreq.memberId
-                                                        strCMD += "&appointmentDate=" & _appointmentInfotoken.appointmentDate
+                                                        strCMD = hostIP & "/IP/PrintReceipt.aspx?ReqType=APIAppointmentPrint&memberId=" & HttpUtility.UrlEncode(appointmentreq.memberId & "")
+                                                        strCMD += "&appointmentDate=" & HttpUtility.UrlEncode(_appointmentInfotoken.appointmentDate & "")
                                                         ' Token mode passes the real token number, while the
                                                         ' time-slot branch leaves tokenNo empty.
-                                                        strCMD += "&tokenNo=" & _appointmentInfotoken.tokenNo
-                                                        strCMD += "&bookingId=" & _appointmentInfotoken.bookingId
-                                                        strCMD += "&doCode=" & _appointmentInfotoken.doctorDetails.doctorCode & ""
-                                                        strCMD += "&patientId=" & pt_no
-                                                        strCMD += "&HoCode=" & _appointmentInfotoken.doctorDetails.hospitalCode
-                                                        strCMD += "&docName=" & _appointmentInfotoken.doctorDetails.doctorName & ""
+                                                        strCMD += "&tokenNo=" & HttpUtility.UrlEncode(_appointmentInfotoken.tokenNo & "")
+                                                        strCMD += "&bookingId=" & HttpUtility.UrlEncode(_appointmentInfotoken.bookingId & "")
+                                                        strCMD += "&doCode=" & HttpUtility.UrlEncode(_appointmentInfotoken.doctorDetails.doctorCode & "")
+                                                        strCMD += "&patientId=" & HttpUtility.UrlEncode(pt_no)
+                                                        strCMD += "&HoCode=" & HttpUtility.UrlEncode(_appointmentInfotoken.doctorDetails.hospitalCode & "")
+                                                        strCMD += "&docName=" & HttpUtility.UrlEncode(_appointmentInfotoken.doctorDetails.doctorName & "")
                                                         strCMD += "&Session=" & dbdata.GetHMACSHA256(_appointmentInfotoken.bookingId, "ElAPISession", True)
 
                                                     End If
@@ -517,6 +528,9 @@ Namespace PatientAPI
                 ' trace. The client sees only the generic 500 text.
                 dbdata.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
 
+                If response.errorinfo Is Nothing Then
+                    response = New appointmentData
+                End If
                 response.errorinfo.code = 500
                 response.errorinfo.message = "Internal Server Error"
                 response.apiVersion = AssemblyInfo.GetVersionNumber
