@@ -48,6 +48,7 @@ Namespace PatientAPI
             Dim datestr As String
             Dim ldmxdate As Date
             Dim ldBookingDate As Date
+            Dim ldRequestedDate As Date
 
             Dim dcvelue As New DoctorToken
 
@@ -71,6 +72,7 @@ Namespace PatientAPI
                 ElseIf Not gen.ConvertToDate(bookingdate, ldBookingDate, "yyyy/MM/dd") Then
                     ldBookingDate = System.DateTime.Today
                 End If
+                ldRequestedDate = ldBookingDate
 
                 Dim dtOnLineBooking As DataTable = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetMobPortalParameterforAPI()
                 If Not IsNothing(dtOnLineBooking) AndAlso dtOnLineBooking.Rows.Count > 0 Then
@@ -308,7 +310,7 @@ Namespace PatientAPI
 
                     dcvelue.data.doctorCode = doctorcode
                     dcvelue.data.hospitalCode = hospitalcode
-                    dcvelue.data.requestedDate = gen.GetDateString(ldBookingDate, "dd/MM/yyyy")
+                    dcvelue.data.requestedDate = gen.GetDateString(ldRequestedDate, "dd/MM/yyyy")
                     dcvelue.data.currentTimestamp = System.DateTime.Now.ToString("yyyy-MM-dd'T'HH:mm:ss.fffzzz")
                     dcvelue.errorinfo = Nothing
                     dcvelue.data.tokenList = Nothing
