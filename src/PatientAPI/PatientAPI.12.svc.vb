@@ -95,6 +95,7 @@ Namespace PatientAPI
                         temp_dt = System.DateTime.Today
                     End If
                 End If
+                Dim searchStart As Date = temp_dt
 
                 Dim dtPortdefaultsetting As New DataTable
                 Dim _undobll As New Cylaza.Sysatro.CAS.Domain.PortalUserBLL
@@ -191,6 +192,7 @@ Namespace PatientAPI
                                     _docAppday.success = False
                                     _docAppday.data = Nothing
                                     _docAppday.message = Nothing
+                                    If _docAppday.errorinfo Is Nothing Then _docAppday.errorinfo = New DoctorTimeSlot().errorinfo
                                     _docAppday.errorinfo.code = 107
                                     _docAppday.errorinfo.message = "doctor on leave."
                                     Return _docAppday
@@ -305,7 +307,7 @@ Namespace PatientAPI
                         ElseIf _docAppday.data.timeSlotList.Count > 0 And counter >= 2 Then
                             _docAppday.success = True
                             _docAppday.data.bookingAvailable = False
-                            _genFun.ConvertToDate(bookingdate, nextValidDatetemp, "dd/MM/yyyy")
+                            nextValidDatetemp = searchStart
                             _docAppday.data.requestedDate = nextValidDatetemp.ToString("yyyy-MM-dd")
                             _docAppday.errorinfo = Nothing
                             _docAppday.data.doctorCode = doctorcode
@@ -358,7 +360,7 @@ Namespace PatientAPI
                     _docAppday.data.bookingAvailable = False
                     _docAppday.data.doctorCode = doctorcode
                     _docAppday.data.hospitalCode = hospitalcode
-                    _genFun.ConvertToDate(bookingdate, nextValidDatetemp, "dd/MM/yyyy")
+                    nextValidDatetemp = searchStart
                     _docAppday.data.requestedDate = nextValidDatetemp.ToString("yyyy-MM-dd")
                     _docAppday.errorinfo = Nothing
                     _docAppday.data.timeSlotList = Nothing
@@ -439,8 +441,8 @@ Namespace PatientAPI
                             dt = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().VerifyUserId(user_id, user_token)
                             If dt.Rows.Count > 0 Then
                                 ' Each non-blank field adds one to count_param. The request goes
-                                ' on when at least one is present, so other fields may still be
-                                ' blank when passed on.
+                                ' on only when doctor, hospital and session (or serialNo) are
+                                ' non-blank and the date converts.
                                 If (appointmentrequest.doctorCode Is Nothing) Then
                                 ElseIf appointmentrequest.doctorCode.Trim.Length = 0 Then
                                 Else
@@ -459,8 +461,7 @@ Namespace PatientAPI
                                     ' appointmentDate arrives as yyyy/MM/dd and is passed on as
                                     ' dd/MM/yyyy, the form used by the duplicate check and the
                                     ' save.
-                                    _genFun.ConvertToDate(appointmentrequest.appointmentDate, dob, "yyyy/MM/dd")
-                                    approvedate = _genFun.GetDateString(dob, "dd/MM/yyyy")
+                                    If _genFun.ConvertToDate(appointmentrequest.appointmentDate, dob, "yyyy/MM/dd") Then approvedate = _genFun.GetDateString(dob, "dd/MM/yyyy")
                                     count_param = count_param + 1
                                 End If
 
@@ -487,7 +488,8 @@ Namespace PatientAPI
 
 
 
-                                If count_param >= 1 Then
+                                If Not String.IsNullOrWhiteSpace(appointmentrequest.doctorCode) AndAlso Not String.IsNullOrWhiteSpace(appointmentrequest.hospitalCode) AndAlso
+                                   approvedate <> "" AndAlso Not String.IsNullOrWhiteSpace(appointmentrequest.sessionCode) Then
 
                                     Dim _appbll = New Cylaza.Sysatro.CAS.Domain.AppointmentBLL
                                     Dim newpatient As String = ""
@@ -551,7 +553,7 @@ Namespace PatientAPI
                                         Dim dtTemp As New DataTable
                                         dtTemp = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetMobAppSettings("PatientApp")
                                         If Not IsNothing(dtTemp) Then
-                                            If dtTemp.Rows(0)("MSC_TELECONSULTENABLED") = "Y" Then
+                                            If dtTemp.Rows(0)("MSC_TELECONSULTENABLED").ToString() = "Y" Then
                                                 If Hospitalsettings.AppointmentMode = Core.HospitalSettingsDto.AppointmentModes.TokenMode Then
                                                     Dim dtTemp2 As New DataTable
                                                     dtTemp2 = New Cylaza.Sysatro.CAS.Domain.PortalUserBLL().GetTeleconsultEnabled(appointmentrequest.doctorCode, appointmentrequest.hospitalCode, appointmentrequest.sessionCode)
