@@ -60,15 +60,15 @@ Private Function UpdateAppointment_Token(ByVal BookingSlno As String, ByVal Doct
                     End If
                     Dim dv As DataView = New DataView(dt1)
                     Consultdiscamt = dv.ToTable(True, New String() {"PSC_ADVCODE", "PSC_CONCODE", "PSC_REGCODE"})
-                    If Not IsDBNull(dt1.Rows(0)("PSC_ADVCODE")) Then
+                    If dt1.Rows.Count > 0 AndAlso Not IsDBNull(dt1.Rows(0)("PSC_ADVCODE")) Then
                         AdviceFeeCode = dt1.Rows(0)("PSC_ADVCODE")
                         AdviceFee = Val(dt1.Rows(0)("PSN_ADVFEE"))
                     End If
-                    If Not IsDBNull(dt1.Rows(0)("PSC_CONCODE")) Then
+                    If dt1.Rows.Count > 0 AndAlso Not IsDBNull(dt1.Rows(0)("PSC_CONCODE")) Then
                         ConsultationFeeCode = dt1.Rows(0)("PSC_CONCODE")
                         ConsultationFee = Val(dt1.Rows(0)("PSN_CONFEE"))
                     End If
-                    If Not IsDBNull(dt1.Rows(0)("PSC_REGCODE")) Then
+                    If dt1.Rows.Count > 0 AndAlso Not IsDBNull(dt1.Rows(0)("PSC_REGCODE")) Then
                         RegistrationFeeCode = dt1.Rows(0)("PSC_REGCODE")
                         RegistrationFees = Val(dt1.Rows(0)("PSN_REGFEE"))
                     End If
@@ -219,6 +219,7 @@ Private Function UpdateAppointment_Token(ByVal BookingSlno As String, ByVal Doct
                                         End If
                                         If ConsutltationFee > 0 And Discper_disc = 0 Then
                                             ConsultationFee = ConsutltationFee
+                                            Discamt = ConsutltationFee
                                         End If
                                     Else
                                         ConsultationFeeCode = ""
@@ -433,10 +434,10 @@ Private Function UpdateAppointment_Token(ByVal BookingSlno As String, ByVal Doct
                         objError.data.memberName = ObjAppointmentDTO.PatientName
                         objError.data.bookingId = BookingSlno
                         objError.data.bookingDisplayId = BookingSlno & "-" & CStr(ObjAppointmentDTO.tokenNo)
-                        objError.data.consultFee = ConsutltationFee
-                        objError.data.bookingFee = BookingFee
+                        objError.data.consultFee = Val(ConsultationFee)
+                        objError.data.bookingFee = AdviceFee
                         objError.data.regFee = RegistrationFees
-                        objError.data.sumFee = ConsutltationFee + BookingFee + RegistrationFees
+                        objError.data.sumFee = Val(ConsultationFee) + AdviceFee + Val(RegistrationFees)
                         If (Tokendt.Rows(0)("ADC_TELECONSULT") & "").Trim() = "Y" Then
                             objError.data.teleConsult = True
                             objError.data.teleConsultUrl = GenXpress.GetConfiguration("TeleConsultMobileUrl")
