@@ -113,7 +113,7 @@ Namespace PatientAPI
                                                     ' rather than a bare folder path.
                                                     If Not IsDBNull(dr("doc_imagepath")) Then
                                                         consultationListobj.doctorDetails.dpThumbUrl = getdoctorpath(imagepath, consultationListobj.doctorDetails.doctorCode) + (dr("doc_imagepath") & "").Trim
-                                                        consultationListobj.doctorDetails.dpUrl = getdoctorpath(imagepath, recentdoctorobjs.doctorCode) + (dr("doc_imagepath") & "").Trim
+                                                        consultationListobj.doctorDetails.dpUrl = getdoctorpath(imagepath, consultationListobj.doctorDetails.doctorCode) + (dr("doc_imagepath") & "").Trim
                                                     Else
                                                         consultationListobj.doctorDetails.dpThumbUrl = ""
                                                         consultationListobj.doctorDetails.dpUrl = ""
@@ -277,9 +277,9 @@ Namespace PatientAPI
                                 Dim appTrnsLog = New MobappTransactionLog
                                 appTrnsLog.APINAME = "consultationDetails"
                                 appTrnsLog.DESCRIPTION = "/v1/patient/consultation_details"
-                                ' Every request header, including the tokens, is stored as a JSON
+                                ' Every request header except the app and user tokens is stored as a JSON
                                 ' object keyed by header name.
-                                Dim headerdata As String = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) request.Headers(k)))
+                                Dim headerdata As String = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) request.Headers(k)))
                                 appTrnsLog.headerData = headerdata
                                 MobileapptransactioLog(appTrnsLog)
                                 Return resultResponse
@@ -310,6 +310,7 @@ Namespace PatientAPI
                 ' HttpContext.Current is only available when WCF runs in ASP.NET compatibility
                 ' mode.
                 genfunc.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , exception name: " & ex.Message() & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source(), Nothing, "", "")
+                If resultResponse.errorinfo Is Nothing Then resultResponse.errorinfo = New ErrorInfo
                 resultResponse.errorinfo.code = 500
                 resultResponse.errorinfo.message = "Internal Server Error"
                 resultResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -375,7 +376,7 @@ Namespace PatientAPI
                                 Dim appTrnsLog = New MobappTransactionLog
                                 appTrnsLog.APINAME = "UpdateNotificationsForApi"
                                 appTrnsLog.DESCRIPTION = "/v1/patient/notification_action"
-                                Dim headerdata As String = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) request.Headers(k)))
+                                Dim headerdata As String = Newtonsoft.Json.JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) request.Headers(k)))
                                 appTrnsLog.headerData = headerdata
                                 MobileapptransactioLog(appTrnsLog)
                                 ' Action names are compared case-sensitively, so only "read",
@@ -471,6 +472,7 @@ Namespace PatientAPI
                 Return updatecontentresponse
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , exception name: " & ex.Message() & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source(), Nothing, "", "")
+                If updatecontentresponse.errorinfo Is Nothing Then updatecontentresponse.errorinfo = New NotifictionUpdate().errorinfo
                 updatecontentresponse.errorinfo.code = 500
                 updatecontentresponse.errorinfo.message = "Internal Server Error "
                 updatecontentresponse.apiVersion = AssemblyInfo.GetVersionNumber()
