@@ -152,6 +152,7 @@ Namespace PatientAPI
                 ' HttpContext.Current is set under WCF only in ASP.NET compatibility mode. Without
                 ' it, this line throws out of the Catch block itself.
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If objcconprofile.errorinfo Is Nothing Then objcconprofile.errorinfo = New ErrorInfo
                 objcconprofile.errorinfo.code = 500
                 objcconprofile.errorinfo.message = "internal server error"
                 objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -196,7 +197,15 @@ Namespace PatientAPI
                             If (obj.Rows.Count > 0) Then
                                 Dim obj1 As DataTable = New PortalUserBLL().GetpatientID(userid, labresultchartreq.memberId)
                                 ' Only the first matching patient row is used. If no row comes
-                                ' back, Rows(0) throws and the caller gets the 500 response.
+                                ' back, the caller gets code 102.
+                                If obj1.Rows.Count = 0 Then
+                                    objcconprofile.errorinfo.code = 102
+                                    objcconprofile.errorinfo.message = "Invalid Patient"
+                                    objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
+                                    objcconprofile.success = False
+                                    objcconprofile.data = Nothing
+                                    Return objcconprofile
+                                End If
                                 Dim ptno As String = obj1.Rows(0).Item("PT_NO").ToString.Trim
                                 Dim _chartlist As DataTable = New PortalUserBLL().GetLabResultChartnew(ptno, labresultchartreq.startDate, labresultchartreq.endDate)
                                 ' A table with zero rows still takes this branch and answers
@@ -240,6 +249,12 @@ Namespace PatientAPI
                                 ' This return is the only path in this method that writes a log
                                 ' entry.
                                 Return objcconprofile
+                            Else
+                                objcconprofile.errorinfo.code = 101
+                                objcconprofile.errorinfo.message = "Authentication Failed"
+                                objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
+                                objcconprofile.success = False
+                                objcconprofile.data = Nothing
                             End If
                         Else
                             objcconprofile.errorinfo.code = 101
@@ -267,6 +282,7 @@ Namespace PatientAPI
                 Return objcconprofile
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If objcconprofile.errorinfo Is Nothing Then objcconprofile.errorinfo = New ErrorInfo
                 objcconprofile.errorinfo.code = 500
                 objcconprofile.errorinfo.message = "Internal Server Error"
                 objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -310,6 +326,14 @@ Namespace PatientAPI
                             Dim obj As DataTable = New PortalUserBLL().VerifyUserId(userid, usertoken)
                             If (obj.Rows.Count > 0) Then
                                 Dim obj1 As DataTable = New PortalUserBLL().GetpatientID(userid, labresultchartviewreq.memberId)
+                                If obj1.Rows.Count = 0 Then
+                                    objcconprofile.errorinfo.code = 102
+                                    objcconprofile.errorinfo.message = "Invalid Patient"
+                                    objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
+                                    objcconprofile.success = False
+                                    objcconprofile.data = Nothing
+                                    Return objcconprofile
+                                End If
                                 Dim ptno As String = obj1.Rows(0).Item("PT_NO").ToString.Trim
                                 Dim chart_data As DataTable = New PortalUserBLL().GetLabResultChartList(ptno, labresultchartviewreq.startDate, labresultchartviewreq.endDate, labresultchartviewreq.chartId)
                                 If (Not IsNothing(chart_data)) Then
@@ -363,6 +387,12 @@ Namespace PatientAPI
                                 dr2.headerData = headerData
                                 MobileapptransactioLog(dr2)
                                 Return objcconprofile
+                            Else
+                                objcconprofile.errorinfo.code = 101
+                                objcconprofile.errorinfo.message = "Authentication Failed"
+                                objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
+                                objcconprofile.success = False
+                                objcconprofile.data = Nothing
                             End If
                         Else
                             objcconprofile.errorinfo.code = 101
@@ -390,6 +420,7 @@ Namespace PatientAPI
                 Return objcconprofile
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If objcconprofile.errorinfo Is Nothing Then objcconprofile.errorinfo = New ErrorInfo
                 objcconprofile.errorinfo.code = 500
                 objcconprofile.errorinfo.message = "Internal Server Error"
                 objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -441,8 +472,10 @@ Namespace PatientAPI
                                 scrObj = o.GetHospitalSettingsForApi
                                 ' A stream that is not a readable image makes the Bitmap
                                 ' constructor throw, which ends in the 500 response.
-                                Dim b As Bitmap = New Bitmap(mobimage)
-                                Dim barr() As Byte = ImageToByte(b)
+                                Dim barr() As Byte
+                                Using b As Bitmap = New Bitmap(mobimage)
+                                    barr = ImageToByte(b)
+                                End Using
                                 ' The stored path is relative: "/MobileImages/", then the user id,
                                 ' an underscore, a timestamp and ".jpeg". hh in the format is the
                                 ' 12-hour clock.
@@ -510,6 +543,7 @@ Namespace PatientAPI
                 Return objcconprofile
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If objcconprofile.errorinfo Is Nothing Then objcconprofile.errorinfo = New ErrorInfo
                 objcconprofile.errorinfo.code = 500
                 objcconprofile.errorinfo.message = "internal server error"
                 objcconprofile.apiVersion = AssemblyInfo.GetVersionNumber()
