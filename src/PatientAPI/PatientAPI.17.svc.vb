@@ -207,10 +207,10 @@ Namespace PatientAPI
                                     AuditLog.DO_CODE = notificationRequest.doctorCode
 
                                     AuditLog.DESCRIPTION = "/v1/doctor/reviews"
-                                    ' Every header name maps to its value in a JSON object.
-                                    ' AllKeys holds each name once, and a header sent several
+                                    ' Every header name maps to its value in a JSON object, app-token and
+                                    ' userToken masked. AllKeys holds each name once, and a header sent several
                                     ' times comes back from the indexer as one comma-joined value.
-                                    t = JsonConvert.SerializeObject(req.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) req.Headers(k)))
+                                    t = JsonConvert.SerializeObject(req.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) If(String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", req.Headers(k))))
 
                                     AuditLog.headerData = t
                                     MobileapptransactioLog(AuditLog)
@@ -252,6 +252,7 @@ Namespace PatientAPI
                 ' This logs the method name, message, raw URL and source. HttpContext.Current is
                 ' set only when the WCF service runs in ASP.NET compatibility mode.
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If DoctorReviewData.errorinfo Is Nothing Then DoctorReviewData.errorinfo = New ErrorInfo
                 DoctorReviewData.errorinfo.code = 500
                 DoctorReviewData.errorinfo.message = "Internal Server Error "
                 DoctorReviewData.apiVersion = AssemblyInfo.GetVersionNumber
@@ -425,7 +426,7 @@ Namespace PatientAPI
                                     AuditLog.PUNSLONO = UserId
 
                                     AuditLog.DESCRIPTION = "/v1/patient/GetGeneralFeedback"
-                                    t = JsonConvert.SerializeObject(req.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) req.Headers(k)))
+                                    t = JsonConvert.SerializeObject(req.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) If(String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", req.Headers(k))))
 
                                     AuditLog.headerData = t
                                     MobileapptransactioLog(AuditLog)
@@ -463,6 +464,7 @@ Namespace PatientAPI
                 Return Feedback1
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If Feedback1.errorinfo Is Nothing Then Feedback1.errorinfo = New ErrorInfo
                 Feedback1.errorinfo.code = 500
                 Feedback1.errorinfo.message = "Internal Server Error "
                 Feedback1.apiVersion = AssemblyInfo.GetVersionNumber
@@ -562,7 +564,7 @@ Namespace PatientAPI
                                 AuditLog.APINAME = "submitFeedback"
 
                                 AuditLog.DESCRIPTION = "/v1/patient/submit_feedback"
-                                t = JsonConvert.SerializeObject(req.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) req.Headers(k)))
+                                t = JsonConvert.SerializeObject(req.Headers.AllKeys.ToDictionary(Of String, String)(Function(k) k, Function(k) If(String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase), "***", req.Headers(k))))
 
                                 AuditLog.headerData = t
                                 MobileapptransactioLog(AuditLog)
@@ -611,7 +613,7 @@ Namespace PatientAPI
                                         ' ends in a 500.
                                         FeedbackDto.GroupId = CType(feed_.groupId.ToString, Int64)
                                         FeedbackDto.SubGroupId = CType(feed_.subGroupId.ToString, Int64)
-                                        FeedbackDto.Remarks = feed_.comment.ToString
+                                        FeedbackDto.Remarks = If(feed_.comment, "").ToString
                                         FeedbackDto.OptionSlNo = CType(feed_.questionId.ToString, Int64)
                                         FeedbackDto.ActionReq = feed_.actionRequired.ToString
                                         ' Val reads the leading numeric part of the rating, and
@@ -688,6 +690,12 @@ Namespace PatientAPI
                                     feedbackResponse.success = False
                                     feedbackResponse.message = Nothing
                                 End If
+                            Else
+                                feedbackResponse.errorinfo.code = 101
+                                feedbackResponse.errorinfo.message = "Authentication Failed"
+                                feedbackResponse.apiVersion = AssemblyInfo.GetVersionNumber
+                                feedbackResponse.success = False
+                                feedbackResponse.message = Nothing
                             End If
                         Else
                             feedbackResponse.errorinfo.code = 101
@@ -714,6 +722,7 @@ Namespace PatientAPI
                 Return feedbackResponse
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If feedbackResponse.errorinfo Is Nothing Then feedbackResponse.errorinfo = New submitFeedbackDetails().errorinfo
                 feedbackResponse.errorinfo.code = 500
                 feedbackResponse.errorinfo.message = "Internal Server Error"
                 feedbackResponse.apiVersion = AssemblyInfo.GetVersionNumber
