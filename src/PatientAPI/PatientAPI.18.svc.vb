@@ -90,7 +90,7 @@ Partial Public Class PatientAPI
                                         End If
                                         Dim Responseformat As String = txtFormat.Replace("%s", OtpValue)
 
-                                        Dim url As String = gtlnk.Rows(0).Item("msc_msgurl").ToString().Trim + "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" + getOtpType.mobNo + "&Message=" + Responseformat
+                                        Dim url As String = gtlnk.Rows(0).Item("msc_msgurl").ToString().Trim + "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" + HttpUtility.UrlEncode(getOtpType.mobNo) + "&Message=" + HttpUtility.UrlEncode(Responseformat)
 
                                         If _genFun.SendRequest(url, "", "GET", resptt, Nothing) Then
                                             If (resptt = "OTP Sent Successfully") Then
@@ -109,6 +109,13 @@ Partial Public Class PatientAPI
                                                 dResponse.errorinfo.code = 105
                                                 dResponse.errorinfo.message = "Usage limit exceeded. Try again later."
                                             End If
+                                        Else
+                                            dResponse.success = False
+                                            dResponse.apiVersion = AssemblyInfo.GetVersionNumber()
+                                            dResponse.message = ""
+                                            dResponse.data = Nothing
+                                            dResponse.errorinfo.code = 500
+                                            dResponse.errorinfo.message = "Internal Server Error"
                                         End If
                                     Else
                                         dResponse.errorinfo.code = 103
@@ -293,7 +300,7 @@ Partial Public Class PatientAPI
                                                 End If
                                                 Dim Responseformat As String = txtFormat.Replace("%s", OtpValue)
 
-                                                Dim url As String = gtlnk.Rows(0).Item("msc_msgurl").ToString().Trim + "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" + getOtpType.mobNo + "&Message=" + Responseformat
+                                                Dim url As String = gtlnk.Rows(0).Item("msc_msgurl").ToString().Trim + "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" + HttpUtility.UrlEncode(getOtpType.mobNo) + "&Message=" + HttpUtility.UrlEncode(Responseformat)
 
                                                 If _genFun.SendRequest(url, "", "GET", resptt, Nothing) Then
                                                     If (resptt = "OTP Sent Successfully") Then
@@ -313,6 +320,13 @@ Partial Public Class PatientAPI
                                                         dResponse.errorinfo.message = "Usage limit exceeded. Try again later."
                                                         Return dResponse
                                                     End If
+                                                Else
+                                                    dResponse.success = False
+                                                    dResponse.apiVersion = AssemblyInfo.GetVersionNumber()
+                                                    dResponse.message = ""
+                                                    dResponse.data = Nothing
+                                                    dResponse.errorinfo.code = 500
+                                                    dResponse.errorinfo.message = "Internal Server Error"
                                                 End If
                                             End If
                                         Else
@@ -363,6 +377,7 @@ Partial Public Class PatientAPI
             Return dResponse
         Catch ex As Exception
             _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+            If dResponse.errorinfo Is Nothing Then dResponse.errorinfo = New GetOtpMemberResponse().errorinfo
             dResponse.errorinfo.code = 500
             dResponse.errorinfo.message = "Internal Server Error"
             dResponse.apiVersion = AssemblyInfo.GetVersionNumber()
