@@ -545,19 +545,21 @@ Namespace PatientAPI
                                                                     result.data.userId = userId
                                                                     Return result
                                                                 Else
-                                                                    result.success = True
+                                                                    result.success = False
                                                                     result.apiVersion = AssemblyInfo.GetVersionNumber
                                                                     result.message = "Member not added!"
-                                                                    result.errorinfo = Nothing
+                                                                    result.errorinfo.code = 102
+                                                                    result.errorinfo.message = "Member not added!"
                                                                     result.data.memberId = ""
                                                                     result.data.userId = ""
                                                                     Return result
                                                                 End If
                                                             Else
-                                                                result.success = True
+                                                                result.success = False
                                                                 result.apiVersion = AssemblyInfo.GetVersionNumber
                                                                 result.message = "Member Not added successfully!"
-                                                                result.errorinfo = Nothing
+                                                                result.errorinfo.code = 102
+                                                                result.errorinfo.message = "Member Not added!"
                                                                 result.data.memberId = ""
                                                                 result.data.userId = ""
                                                                 Return result
@@ -578,14 +580,24 @@ Namespace PatientAPI
                                                                     result.data.userId = userId
                                                                     Return result
                                                                 Else
-                                                                    result.success = True
+                                                                    result.success = False
                                                                     result.apiVersion = AssemblyInfo.GetVersionNumber
                                                                     result.message = "Member Not added successfully!"
-                                                                    result.errorinfo = Nothing
+                                                                    result.errorinfo.code = 102
+                                                                    result.errorinfo.message = "Member Not added!"
                                                                     result.data.memberId = ""
                                                                     result.data.userId = ""
                                                                     Return result
                                                                 End If
+                                                            Else
+                                                                result.success = False
+                                                                result.apiVersion = AssemblyInfo.GetVersionNumber
+                                                                result.message = "Member Not added successfully!"
+                                                                result.errorinfo.code = 102
+                                                                result.errorinfo.message = "Member Not added!"
+                                                                result.data.memberId = ""
+                                                                result.data.userId = ""
+                                                                Return result
 
                                                             End If
 
@@ -670,6 +682,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & System.Web.HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If result.errorinfo Is Nothing Then result.errorinfo = New VerifyOtpMemberResponse().errorinfo
                 result.errorinfo.code = 500
                 result.errorinfo.message = "Internal Server Error"
                 result.apiVersion = AssemblyInfo.GetVersionNumber
