@@ -255,6 +255,9 @@ Namespace PatientAPI
                 ' 500 response below is never returned. _genFun must also be assigned before any
                 ' exception reaches here.
                 _genFun.AddToLogFile("method name : " + MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If IsNothing(logindtom.errorinfo) Then
+                    logindtom = New logindto
+                End If
                 logindtom.errorinfo.code = 500
                 logindtom.errorinfo.message = "internal server error"
                 logindtom.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -523,10 +526,13 @@ Namespace PatientAPI
                         ' threshold together. Otherwise this test fails and the request ends in
                         ' the Else branch with 102 "No user found".
                         If Count >= 9 Then
-                            ' MRDNo has no Nothing check, so a request without it throws on Trim
-                            ' and ends as code 500. A trimmed length of exactly 10, or an empty
+                            ' A request without MRDNo is treated as an empty value. A trimmed
+                            ' length of exactly 10, or an empty
                             ' value, is passed on unchanged. Any other length, e.g. "4521", is
                             ' rewritten by PatientNoConvert.
+                            If IsNothing(signUpRequest.MRDNo) Then
+                                signUpRequest.MRDNo = ""
+                            End If
                             If signUpRequest.MRDNo.Trim.Length <> 10 And signUpRequest.MRDNo.Trim.Length > 0 Then
                                 ' Appending "" turns a Nothing result into an empty string, since
                                 ' VB string concatenation treats Nothing as "".
@@ -661,6 +667,7 @@ Namespace PatientAPI
                 ' Same logging as in Login, with the same dependence on HttpContext.Current and
                 ' _genFun.
                 _genFun.AddToLogFile("method name : " + MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If signupdto.errorinfo Is Nothing Then signupdto.errorinfo = New signupdto().errorinfo
                 signupdto.errorinfo.code = 500
                 signupdto.errorinfo.message = "internal server error"
                 signupdto.apiVersion = AssemblyInfo.GetVersionNumber()
