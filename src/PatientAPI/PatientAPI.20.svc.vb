@@ -148,6 +148,7 @@ Namespace PatientAPI
                                " , exception name: " & ex.Message & _
                                " exception path : " & HttpContext.Current.Request.RawUrl & _
                                " exception source : " & ex.Source, Nothing, "", "")
+                If _Response.errorinfo Is Nothing Then _Response.errorinfo = New saveUserSettings().errorinfo
                 _Response.errorinfo.code = 500
                 _Response.errorinfo.message = "Internal Server Error"
                 _Response.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -237,7 +238,7 @@ Namespace PatientAPI
                             ' Conversion runs only when the trimmed patient number is non-empty
                             ' and not exactly 10 characters, so "12345" is converted while a
                             ' 10-character value or a blank one goes to Checksignup unchanged.
-                            If Not signUpRequest.MRDNo.Trim.Length = 10 And signUpRequest.MRDNo.Trim.Length > 0 Then
+                            If signUpRequest.MRDNo IsNot Nothing AndAlso Not signUpRequest.MRDNo.Trim.Length = 10 AndAlso signUpRequest.MRDNo.Trim.Length > 0 Then
                                 Dim PatientWebNo As String = (New PortalUserBLL()).PatientNoConvert(signUpRequest.MRDNo)
                                 ' Concatenating with "" turns a Nothing result into "", so a
                                 ' Nothing and an empty conversion are both rejected below as an
@@ -310,6 +311,7 @@ Namespace PatientAPI
                                      " , exception name: " & ex.Message & _
                                      " exception path : " & HttpContext.Current.Request.RawUrl & _
                                      " exception source : " & ex.Source, Nothing, "", "")
+                If _Response.errorinfo Is Nothing Then _Response.errorinfo = New signupdto().errorinfo
                 _Response.errorinfo.code = 500
                 _Response.errorinfo.message = "internal server error"
                 _Response.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -432,6 +434,7 @@ Namespace PatientAPI
                                      " , exception name: " & ex.Message & _
                                      " exception path : " & HttpContext.Current.Request.RawUrl & _
                                      " exception source : " & ex.Source, Nothing, "", "")
+                If _Response.errorinfo Is Nothing Then _Response.errorinfo = New webSettings().errorinfo
                 _Response.errorinfo.code = 500
                 _Response.errorinfo.message = "Internal Server Error"
                 _Response.apiVersion = AssemblyInfo.GetVersionNumber()
