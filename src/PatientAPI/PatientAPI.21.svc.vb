@@ -129,6 +129,13 @@ Partial Public Class PatientAPI
                                 Next
 
                             End If
+                        Else
+                            doctorleave.errorinfo.code = 101
+                            doctorleave.errorinfo.message = "authentication failed"
+                            doctorleave.apiVersion = AssemblyInfo.GetVersionNumber()
+                            doctorleave.success = False
+                            doctorleave.data = Nothing
+                            Return doctorleave
                         End If
                         doctorleave.PageIndex = doctorLeaverequest.pageIndex
                         ' ListCount is the number of doctors returned for this page, not a total
@@ -167,10 +174,11 @@ Partial Public Class PatientAPI
 
                 Else
                     '//* code for invalid token*//
-                    doctorleave.success = True
+                    doctorleave.errorinfo.code = 101
+                    doctorleave.errorinfo.message = "authentication failed"
                     doctorleave.apiVersion = AssemblyInfo.GetVersionNumber()
+                    doctorleave.success = False
                     doctorleave.data = Nothing
-                    doctorleave.errorinfo = Nothing
                 End If
             Else
                 doctorleave.success = True
@@ -183,6 +191,7 @@ Partial Public Class PatientAPI
             ' Only the message, source, method name and raw URL are written, with no stack trace.
             ' The caller sees a generic 500.
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+            If doctorleave.errorinfo Is Nothing Then doctorleave.errorinfo = New DoctorLeaveListResponse().errorinfo
             doctorleave.errorinfo.code = 500
             doctorleave.errorinfo.message = "Internal server error"
             doctorleave.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -307,21 +316,24 @@ Partial Public Class PatientAPI
                         End If
 
                     Else
-                        packageList.success = True
+                        packageList.errorinfo.code = 101
+                        packageList.errorinfo.message = "authentication failed"
                         packageList.apiVersion = AssemblyInfo.GetVersionNumber()
+                        packageList.success = False
                         packageList.data = Nothing
-                        packageList.errorinfo = Nothing
                     End If
                 Else
-                    packageList.success = True
+                    packageList.errorinfo.code = 101
+                    packageList.errorinfo.message = "authentication failed"
                     packageList.apiVersion = AssemblyInfo.GetVersionNumber()
+                    packageList.success = False
                     packageList.data = Nothing
-                    packageList.errorinfo = Nothing
                 End If
             End If
             Return packageList
         Catch ex As Exception
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+            If packageList.errorinfo Is Nothing Then packageList.errorinfo = New PackageListResponse().errorinfo
             packageList.errorinfo.code = 500
             packageList.errorinfo.message = "Internal server error"
             packageList.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -445,8 +457,8 @@ Partial Public Class PatientAPI
                             MobileapptransactioLog(log)
                             Return response
                         Else
-                            response.errorinfo.code = 102
-                            response.errorinfo.message = "internal server error"
+                            response.errorinfo.code = 101
+                            response.errorinfo.message = "authentication failed"
                             response.apiVersion = AssemblyInfo.GetVersionNumber()
                             response.success = False
                         End If
@@ -462,10 +474,11 @@ Partial Public Class PatientAPI
 
                 Else
                     '//* code for invalid token*//
-                    response.success = True
+                    response.errorinfo.code = 101
+                    response.errorinfo.message = "authentication failed"
                     response.apiVersion = AssemblyInfo.GetVersionNumber()
+                    response.success = False
                     response.data = Nothing
-                    response.errorinfo = Nothing
 
                 End If
             Else
@@ -477,6 +490,7 @@ Partial Public Class PatientAPI
             Return response
         Catch ex As Exception
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+            If response.errorinfo Is Nothing Then response.errorinfo = New PackageAvailabilityResponse().errorinfo
             response.errorinfo.code = 500
             response.errorinfo.message = "Internal server error"
             response.apiVersion = AssemblyInfo.GetVersionNumber()
