@@ -64,8 +64,8 @@ Partial Public Class PatientAPI
                             Dim punslnoRecord = objPortalUserBLL.VerifyUserId(userId, User_Token)
                             If punslnoRecord.Rows.Count > 0 Then
 
-                                Dim IsNewPatient As String
-                                Dim PtNo As String
+                                Dim IsNewPatient As String = "Y"
+                                Dim PtNo As String = ""
                                 Dim patientsearch = objPortalUserBLL.GetpatientID(userId, savePackagerequest.memberID)
 
                                 ' A non-blank PT_NO marks an existing patient, and only then is
@@ -104,9 +104,14 @@ Partial Public Class PatientAPI
                                     Return savePackageData
                                 End If
                                 ' BookingDate must be dd/MM/yyyy. When it is empty, bkddate keeps
-                                ' its default Date value.
-                                If Not String.IsNullOrEmpty(savePackagerequest.BookingDate) Then
-                                    objgen.ConvertToDate(savePackagerequest.BookingDate, bkddate, "dd/MM/yyyy")
+                                ' its default Date value; one that does not convert is refused.
+                                If Not String.IsNullOrEmpty(savePackagerequest.BookingDate) AndAlso Not objgen.ConvertToDate(savePackagerequest.BookingDate, bkddate, "dd/MM/yyyy") Then
+                                    savePackageData.errorinfo.code = 102
+                                    savePackageData.errorinfo.message = "Invalid Booking Date"
+                                    savePackageData.apiVersion = AssemblyInfo.GetVersionNumber
+                                    savePackageData.success = False
+                                    savePackageData.data = Nothing
+                                    Return savePackageData
                                 End If
 
 
@@ -200,17 +205,18 @@ Partial Public Class PatientAPI
                                 savePackageData.data = Nothing
                             End If
                         Else
-                            savePackageData.errorinfo.code = 102
-                            savePackageData.errorinfo.message = "internal server error"
+                            savePackageData.errorinfo.code = 101
+                            savePackageData.errorinfo.message = "authentication failed"
                             savePackageData.apiVersion = AssemblyInfo.GetVersionNumber
                             savePackageData.success = False
                             Return savePackageData
                         End If
                     Else
-                        savePackageData.success = True
+                        savePackageData.errorinfo.code = 101
+                        savePackageData.errorinfo.message = "authentication failed"
                         savePackageData.apiVersion = AssemblyInfo.GetVersionNumber
+                        savePackageData.success = False
                         savePackageData.data = Nothing
-                        savePackageData.errorinfo = Nothing
                     End If
                 Else
                     savePackageData.success = True
@@ -224,6 +230,7 @@ Partial Public Class PatientAPI
         Catch ex As Exception
             ' Any exception becomes code 500. The message, path and source go to the log file.
             objgen.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source)
+            If savePackageData.errorinfo Is Nothing Then savePackageData.errorinfo = New SavePackageResponse().errorinfo
             savePackageData.errorinfo.code = 500
             savePackageData.errorinfo.message = "Internal server error"
             savePackageData.apiVersion = AssemblyInfo.GetVersionNumber
