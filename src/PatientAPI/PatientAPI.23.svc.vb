@@ -81,7 +81,8 @@ Namespace PatientAPI
 
                                         End If
 
-                                        Dim TabpackhistNew As DataTable = Tabpackhist.[Select](condition).CopyToDataTable()
+                                        Dim foundRows As DataRow() = Tabpackhist.[Select](condition)
+                                        Dim TabpackhistNew As DataTable = If(foundRows.Length > 0, foundRows.CopyToDataTable(), Tabpackhist.Clone())
 
                                         patient.data.packageHistorydtl = New List(Of packageHistorydtl)
                                         Dim status As String
@@ -125,7 +126,7 @@ Namespace PatientAPI
                                     mbtlog.ptNo = calcswnpt_no
                                     mbtlog.MH_CODE = packageHistoryrequest.HospitalCode
                                     mbtlog.DESCRIPTION = "/v1/patient/packageHistory"
-                                    Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
+                                    Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
                                     mbtlog.headerData = json
                                     MobileapptransactioLog(mbtlog)
                                     Return patient
@@ -139,8 +140,8 @@ Namespace PatientAPI
                                 End If
                                 Return patient
                             Else
-                                patient.errorinfo.code = 102
-                                patient.errorinfo.message = "internal server error"
+                                patient.errorinfo.code = 101
+                                patient.errorinfo.message = "authentication failed"
                                 patient.apiVersion = AssemblyInfo.GetVersionNumber()
                                 patient.success = False
                                 Return patient
@@ -154,10 +155,11 @@ Namespace PatientAPI
                         End If
                     Else
 
-                        patient.success = True
+                        patient.errorinfo.code = 101
+                        patient.errorinfo.message = "authentication failed"
                         patient.apiVersion = AssemblyInfo.GetVersionNumber()
+                        patient.success = False
                         patient.data = Nothing
-                        patient.errorinfo = Nothing
                     End If
                 Else
 
@@ -171,6 +173,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 getcon.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " & ex.Message + " exception path : " & HttpContext.Current.Request.RawUrl + " exception source : " & ex.Source, Nothing, "", "")
+                If patient.errorinfo Is Nothing Then patient.errorinfo = New PackageHistoryResponse().errorinfo
                 patient.errorinfo.code = 500
                 patient.errorinfo.message = "Internal server error"
                 patient.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -247,7 +250,7 @@ Namespace PatientAPI
                             mbtlog.APINAME = "PackageCancel"
                             mbtlog.PUNSLONO = userId
                             mbtlog.DESCRIPTION = "/v1/patient/GetGeneralFeedback"
-                            Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
+                            Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
                             mbtlog.headerData = json
                             MobileapptransactioLog(mbtlog)
                             If TypeOf (obj) Is Boolean Then
@@ -278,8 +281,8 @@ Namespace PatientAPI
                             Return patient
                         End If
                     Else
-                        patient.errorinfo.code = 102
-                        patient.errorinfo.message = "internal server error"
+                        patient.errorinfo.code = 101
+                        patient.errorinfo.message = "authentication failed"
                         patient.success = False
                         patient.apiVersion = AssemblyInfo.GetVersionNumber()
                         patient.data = Nothing
@@ -296,6 +299,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 getcon.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " & ex.Message + " exception path : " & HttpContext.Current.Request.RawUrl + " exception source : " & ex.Source, Nothing, "", "")
+                If patient.errorinfo Is Nothing Then patient.errorinfo = New PackageCancelResponse().errorinfo
                 patient.errorinfo.code = 500
                 patient.errorinfo.message = "Internal server error"
                 patient.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -411,7 +415,7 @@ Namespace PatientAPI
                                     mbtlog.PUNSLONO = userId
                                     mbtlog.ptNo = patientID
                                     mbtlog.DESCRIPTION = "/v1/patient/FeedBackPopupStatus"
-                                    Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
+                                    Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
                                     mbtlog.headerData = json
 
                                     MobileapptransactioLog(mbtlog)
@@ -446,8 +450,8 @@ Namespace PatientAPI
                             Return msg
                         End If
                     Else
-                        msg.errorinfo.code = 102
-                        msg.errorinfo.message = "internal server error"
+                        msg.errorinfo.code = 101
+                        msg.errorinfo.message = "authentication failed"
                         msg.success = False
                         msg.apiVersion = AssemblyInfo.GetVersionNumber()
                         msg.data = Nothing
@@ -461,6 +465,7 @@ Namespace PatientAPI
                 Return msg
             Catch ex As Exception
                 getcon.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " & ex.Message + " exception path : " & HttpContext.Current.Request.RawUrl + " exception source : " & ex.Source, Nothing, "", "")
+                If msg.errorinfo Is Nothing Then msg.errorinfo = New FeedBackPopupResponse().errorinfo
                 msg.errorinfo.code = 500
                 msg.errorinfo.message = "Internal server error"
                 msg.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -533,7 +538,7 @@ Namespace PatientAPI
                             mbtlog.APINAME = "FeedBackPopupStatus"
                             mbtlog.PUNSLONO = userId
                             mbtlog.DESCRIPTION = "/v1/patient/FeedBackPopupStatus"
-                            Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
+                            Dim json As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestProperty.Headers(k)))
                             mbtlog.headerData = json
                             MobileapptransactioLog(mbtlog)
 
@@ -552,8 +557,8 @@ Namespace PatientAPI
                                 Return msg
                             End If
                         Else
-                            msg.errorinfo.code = 102
-                            msg.errorinfo.message = "internal server error"
+                            msg.errorinfo.code = 101
+                            msg.errorinfo.message = "authentication failed"
                             msg.apiVersion = AssemblyInfo.GetVersionNumber()
                             msg.success = False
                             msg.data = Nothing
@@ -561,8 +566,8 @@ Namespace PatientAPI
                         End If
 
                     Else
-                        msg.errorinfo.code = 102
-                        msg.errorinfo.message = "internal server error"
+                        msg.errorinfo.code = 101
+                        msg.errorinfo.message = "authentication failed"
                         msg.apiVersion = AssemblyInfo.GetVersionNumber()
                         msg.success = False
                         msg.data = Nothing
@@ -580,6 +585,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 getcon.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " & ex.Message + " exception path : " & HttpContext.Current.Request.RawUrl + " exception source : " & ex.Source, Nothing, "", "")
+                If msg.errorinfo Is Nothing Then msg.errorinfo = New UpdateFBPopupResponse().errorinfo
                 msg.errorinfo.code = 500
                 msg.errorinfo.message = "Internal server error"
                 msg.apiVersion = AssemblyInfo.GetVersionNumber()
