@@ -42,6 +42,14 @@ Namespace PatientAPI
 
                             Dim userVerifcationDtl As DataTable = Nothing
                             userVerifcationDtl = New Domain.PortalUserBLL().VerifyUserId(userId, userToken)
+                            If userVerifcationDtl.Rows.Count = 0 Then
+                                GenFBResponse.errorinfo.code = 101
+                                GenFBResponse.errorinfo.message = "authentication failed"
+                                GenFBResponse.apiVersion = AssemblyInfo.GetVersionNumber()
+                                GenFBResponse.success = False
+                                GenFBResponse.data = Nothing
+                                Return GenFBResponse
+                            End If
                             If (generalFBRequest.HoCode = "") Then
                                 GenFBResponse.errorinfo.code = 102
                                 GenFBResponse.errorinfo.message = "Invalid Ho_Code"
@@ -128,16 +136,16 @@ Namespace PatientAPI
                             End If
                         Else
 
-                            GenFBResponse.errorinfo.code = 102
-                            GenFBResponse.errorinfo.message = "internal server error"
+                            GenFBResponse.errorinfo.code = 101
+                            GenFBResponse.errorinfo.message = "authentication failed"
                             GenFBResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                             GenFBResponse.success = False
                             GenFBResponse.data = Nothing
                             Return GenFBResponse
                         End If
                     Else
-                        GenFBResponse.errorinfo.code = 102
-                        GenFBResponse.errorinfo.message = "internal server error"
+                        GenFBResponse.errorinfo.code = 101
+                        GenFBResponse.errorinfo.message = "authentication failed"
                         GenFBResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                         GenFBResponse.success = False
                         GenFBResponse.data = Nothing
@@ -154,6 +162,7 @@ Namespace PatientAPI
                 End If
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source(), Nothing, "", "")
+                If GenFBResponse.errorinfo Is Nothing Then GenFBResponse.errorinfo = New GeneralFeedBackResponse().errorinfo
                 GenFBResponse.errorinfo.code = 500
                 GenFBResponse.errorinfo.message = "Internal server error"
                 GenFBResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -228,13 +237,21 @@ Namespace PatientAPI
                                             pFeedBack.PatientNo = patidNo
                                         End If
                                     End If
+                                    If IsNothing(datatable) OrElse datatable.Rows.Count = 0 Then
+                                        submitgeneralfeedbackresponse.errorinfo.code = 102
+                                        submitgeneralfeedbackresponse.errorinfo.message = "Invalid Request"
+                                        submitgeneralfeedbackresponse.apiVersion = AssemblyInfo.GetVersionNumber()
+                                        submitgeneralfeedbackresponse.success = False
+                                        submitgeneralfeedbackresponse.message = Nothing
+                                        Return submitgeneralfeedbackresponse
+                                    End If
 
                                     For Each submitfeedbackrequestlist As submitFeedbackRequestlist In submitgeneralfeedbackRequest.feedback
                                         Dim pFBDetDTO As New PFeedBackDetlDto
 
                                         pFBDetDTO.GroupId = submitfeedbackrequestlist.groupId.ToString
                                         pFBDetDTO.SubGroupId = submitfeedbackrequestlist.subGroupId.ToString
-                                        pFBDetDTO.Remarks = submitfeedbackrequestlist.comment.ToString
+                                        pFBDetDTO.Remarks = If(submitfeedbackrequestlist.comment, "").ToString
                                         pFBDetDTO.OptionSlNo = submitfeedbackrequestlist.questionId.ToString
                                         pFBDetDTO.ActionReq = submitfeedbackrequestlist.actionRequired.ToString
                                         pFBDetDTO.AnswerValue = Val(submitfeedbackrequestlist.rating)
@@ -280,6 +297,12 @@ Namespace PatientAPI
                                     submitgeneralfeedbackresponse.message = Nothing
                                     Return submitgeneralfeedbackresponse
                                 End If
+                            Else
+                                submitgeneralfeedbackresponse.errorinfo.code = 101
+                                submitgeneralfeedbackresponse.errorinfo.message = "Authentication Failed"
+                                submitgeneralfeedbackresponse.apiVersion = AssemblyInfo.GetVersionNumber()
+                                submitgeneralfeedbackresponse.success = False
+                                submitgeneralfeedbackresponse.message = Nothing
                             End If
 
                             '************************************End Validate API metods
@@ -306,6 +329,7 @@ Namespace PatientAPI
                 Return submitgeneralfeedbackresponse
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source(), Nothing, "", "")
+                If submitgeneralfeedbackresponse.errorinfo Is Nothing Then submitgeneralfeedbackresponse.errorinfo = New submitFeedbackDetails().errorinfo
                 submitgeneralfeedbackresponse.errorinfo.code = 500
                 submitgeneralfeedbackresponse.errorinfo.message = "Internal Server Error"
                 submitgeneralfeedbackresponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -327,11 +351,11 @@ Namespace PatientAPI
             Dim ignoreCaseDict As Dictionary(Of String, String) = New Dictionary(Of String, String)(Dict, StringComparer.OrdinalIgnoreCase)
             _mobtrans.MODULENAME = "EA"
             _mobtrans.AppID = "PatientApp"
-            _mobtrans.PUNSLONO = ignoreCaseDict.Item("userId")
-            _mobtrans.CLIENTOS = ignoreCaseDict.Item("clientType")
-            _mobtrans.AppVersion = ignoreCaseDict.Item("appVersionName")
-            _mobtrans.DeviceName = ignoreCaseDict.Item("deviceName")
-            _mobtrans.memberId = ignoreCaseDict.Item("memberId")
+            _mobtrans.PUNSLONO = If(ignoreCaseDict.ContainsKey("userId"), ignoreCaseDict.Item("userId"), "")
+            _mobtrans.CLIENTOS = If(ignoreCaseDict.ContainsKey("clientType"), ignoreCaseDict.Item("clientType"), "")
+            _mobtrans.AppVersion = If(ignoreCaseDict.ContainsKey("appVersionName"), ignoreCaseDict.Item("appVersionName"), "")
+            _mobtrans.DeviceName = If(ignoreCaseDict.ContainsKey("deviceName"), ignoreCaseDict.Item("deviceName"), "")
+            _mobtrans.memberId = If(ignoreCaseDict.ContainsKey("memberId"), ignoreCaseDict.Item("memberId"), "")
             If _mobtrans.ptNo = "" Then
                 Dim _dtblPatId As DataTable = New PortalUserBLL().GetpatientID(_mobtrans.PUNSLONO, _mobtrans.memberId)
                 If _dtblPatId.Rows.Count > 0 Then
