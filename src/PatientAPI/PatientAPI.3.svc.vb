@@ -240,6 +240,9 @@ Partial Public Class PatientAPI
         Catch ex As Exception
             ' Logs the method name, message, request URL and source, then answers with code 500.
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source)
+            If v.errorinfo Is Nothing Then
+                v.errorinfo = New userprofile().errorinfo
+            End If
             v.errorinfo.code = 500
             v.errorinfo.message = "internal server error"
             v.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -385,9 +388,9 @@ Partial Public Class PatientAPI
                                 objMobappTransactionLog.APINAME = "GetHospitalList"
                                 objMobappTransactionLog.DESCRIPTION = "/v1/booking/hospital_list"
                                 objMobappTransactionLog.DO_CODE = HospitalListRequest.doctorCode
-                                ' Every request header, the token headers included, is stored as a
+                                ' Every request header but the app and user tokens is stored as a
                                 ' JSON object of header name to value.
-                                Dim finalHeader As String = JsonConvert.SerializeObject(httpRequestProperty.Headers.AllKeys.ToDictionary(Function(p) p, Function(p) httpRequestProperty.Headers(p)))
+                                Dim finalHeader As String = JsonConvert.SerializeObject(httpRequestProperty.Headers.AllKeys.Where(Function(p) Not String.Equals(p, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(p, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(p) p, Function(p) httpRequestProperty.Headers(p)))
                                 objMobappTransactionLog.headerData = finalHeader
                                 MobileapptransactioLog(objMobappTransactionLog)
 
@@ -426,6 +429,9 @@ Partial Public Class PatientAPI
         Catch ex As Exception
             ' Logs the same details as GetUserProfile does, then answers with code 500.
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source)
+            If v.errorinfo Is Nothing Then
+                v.errorinfo = New Hospital().errorinfo
+            End If
             v.errorinfo.code = 500
             v.errorinfo.message = "Internal Server Error"
             v.apiVersion = AssemblyInfo.GetVersionNumber()
