@@ -92,15 +92,16 @@ Namespace PatientAPI
                                     Dim d As DateTime
                                     ' The request date arrives as yyyy/MM/dd, and appdayview takes
                                     ' it as dd/MM/yyyy.
-                                    _genFun.ConvertToDate(timeslotrequest.appointmentDate, d, "yyyy/MM/dd")
-                                    daywisedate = d.ToString("dd/MM/yyyy")
-                                    paramCount = paramCount + 1
+                                    If _genFun.ConvertToDate(timeslotrequest.appointmentDate, d, "yyyy/MM/dd") Then
+                                        daywisedate = d.ToString("dd/MM/yyyy")
+                                        paramCount = paramCount + 1
+                                    End If
                                 End If
                                 If Not timeslotrequest.memberId Is Nothing AndAlso timeslotrequest.memberId.Trim().Length <> 0 Then
                                     paramCount = paramCount + 1
                                 End If
-                                ' All four fields must be non-blank. Anything less returns code
-                                ' 102.
+                                ' All four fields must be non-blank and the date must convert.
+                                ' Anything less returns code 102.
                                 If paramCount = 4 Then
                                     Dim appellist As New ApplicableFees
                                     Dim bll As New Cylaza.Sysatro.CAS.Domain.AppointmentBLL
@@ -129,11 +130,11 @@ Namespace PatientAPI
                                             Dim GettValidResult1 As New DataTable
                                             GettValidResult1 = (New PortalUserBLL()).GettPatientIdByRequest(timeslotrequest.memberId, userid)
 
-                                            Dim patientIdno As String
+                                            Dim patientIdno As String = ""
 
-                                            If Not IsNothing(GettValidResult1) Then
-                                                ' Rows(0) assumes at least one row, so an empty
-                                                ' table throws here and becomes the 500 reply.
+                                            If Not IsNothing(GettValidResult1) AndAlso GettValidResult1.Rows.Count > 0 Then
+                                                ' An empty table leaves the number empty, so fees
+                                                ' are computed for the placeholder patient below.
                                                 ' DataTable column names match case-insensitively,
                                                 ' so PT_NO and pt_no read the same column.
                                                 Dim resultno As String = GettValidResult1.Rows(0).Item("PT_NO").ToString().Trim()
@@ -281,10 +282,10 @@ Namespace PatientAPI
                                     transationlog.MH_CODE = timeslotrequest.hospitalCode
                                     transationlog.DO_CODE = timeslotrequest.doctorCode
 
-                                    ' headerData stores every request header, the tokens included.
+                                    ' headerData stores every request header but the tokens.
                                     ' A header sent more than once appears once, with its values
                                     ' comma-joined.
-                                    Dim headerDict As Dictionary(Of String, String) = httpRequestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) httpRequestProperty.Headers(k))
+                                    Dim headerDict As Dictionary(Of String, String) = httpRequestProperty.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) httpRequestProperty.Headers(k))
                                     reqheaderData = JsonConvert.SerializeObject(headerDict)
                                     transationlog.headerData = reqheaderData
                                     MobileapptransactioLog(transationlog)
@@ -539,7 +540,7 @@ Namespace PatientAPI
                                     transationlog.MH_CODE = timeslotrequest.hospitalCode
                                     transationlog.DO_CODE = timeslotrequest.doctorCode
 
-                                    Dim headerDict As Dictionary(Of String, String) = httpRequestProperty.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) httpRequestProperty.Headers(k))
+                                    Dim headerDict As Dictionary(Of String, String) = httpRequestProperty.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) httpRequestProperty.Headers(k))
                                     reqheaderData = JsonConvert.SerializeObject(headerDict)
                                     transationlog.headerData = reqheaderData
                                     MobileapptransactioLog(transationlog)
