@@ -156,7 +156,7 @@ Namespace PatientAPI
                 Dim MobappLog As New MobappTransactionLog
                 MobappLog.APINAME = "GetMRDNumberDetails"
                 MobappLog.DESCRIPTION = "/v1/user/check_mrd"
-                Dim d = httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
+                Dim d = httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
                 Dim stringD = JsonConvert.SerializeObject(d)
                 MobappLog.headerData = stringD
                 MobileapptransactioLog(MobappLog)
@@ -168,6 +168,7 @@ Namespace PatientAPI
                                      "exception name: " & ex.Message & _
                                      " exception path : " & HttpContext.Current.Request.RawUrl() & _
                                      " exception source : " & ex.Source, Nothing, "", "")
+                If MDRDetails.errorinfo Is Nothing Then MDRDetails.errorinfo = New MRDdto().errorinfo
                 MDRDetails.errorinfo.code = 500
                 MDRDetails.errorinfo.message = "Internal Server Error"
                 MDRDetails.apiVersion = Cylaza.Sysatro.RestAPI.AssemblyInfo.GetVersionNumber()
@@ -245,7 +246,7 @@ Namespace PatientAPI
                                 MobappLog.APINAME = "SetDefaultHospital"
                                 MobappLog.DESCRIPTION = "/v1/booking/set_default_hospital"
                                 MobappLog.MH_CODE = hospitalCode
-                                Dim d = httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
+                                Dim d = httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
                                 Dim stringD = JsonConvert.SerializeObject(d)
                                 MobappLog.headerData = stringD
                                 MobileapptransactioLog(MobappLog)
@@ -282,6 +283,7 @@ Namespace PatientAPI
                                   " exception path : " & HttpContext.Current.Request.RawUrl() & _
                                   " exception source : " & ex.Source, Nothing, "", "")
 
+                If SetDefaultHospdto.errorinfo Is Nothing Then SetDefaultHospdto.errorinfo = New DefaultHospital().errorinfo
                 SetDefaultHospdto.errorinfo.code = 500
                 SetDefaultHospdto.errorinfo.message = "Internal Server Error"
                 SetDefaultHospdto.apiVersion = Cylaza.Sysatro.RestAPI.AssemblyInfo.GetVersionNumber()
@@ -315,7 +317,7 @@ Namespace PatientAPI
                     Return SetDeleteUserDto
                 End If
                 If returnApptok.Trim.Length >= 0 Then
-                    If returnApptok = "YOUR-DELETE-USER-APP-TOKEN" Then
+                    If returnApptok = "YOUR-DELETE-USER-APP-TOKEN" AndAlso New PortalUserBLL().VerifyAppToken(returnUserTok, "UserToken") AndAlso New PortalUserBLL().VerifyUserId(returnUserId, returnUserTok).Rows.Count > 0 Then
                         Dim isSetDefault = New PortalUserBLL().DeleteUserForAPI(returnUserId)
                         If (isSetDefault = True) Then
                             SetDeleteUserDto.success = True
@@ -332,7 +334,7 @@ Namespace PatientAPI
                         Dim MobappLog As New MobappTransactionLog
                         MobappLog.APINAME = "SetDeleteUser"
                         MobappLog.DESCRIPTION = "/v1/deleteUserId"
-                        Dim d = httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
+                        Dim d = httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
                         Dim stringD = JsonConvert.SerializeObject(d)
                         MobappLog.headerData = stringD
                         MobileapptransactioLog(MobappLog)
@@ -354,6 +356,7 @@ Namespace PatientAPI
                                   " exception path : " & HttpContext.Current.Request.RawUrl() & _
                                   " exception source : " & ex.Source, Nothing, "", "")
 
+                If SetDeleteUserDto.errorinfo Is Nothing Then SetDeleteUserDto.errorinfo = New DeleteUser().errorinfo
                 SetDeleteUserDto.errorinfo.code = 500
                 SetDeleteUserDto.errorinfo.message = "Internal Server Error"
                 SetDeleteUserDto.apiVersion = Cylaza.Sysatro.RestAPI.AssemblyInfo.GetVersionNumber()
@@ -429,7 +432,7 @@ Namespace PatientAPI
                                 Dim MobappLog As New MobappTransactionLog
                                 MobappLog.APINAME = "Logout"
                                 MobappLog.DESCRIPTION = "/v1/user/logout"
-                                Dim d = httpRequest.Headers.AllKeys.ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
+                                Dim d = httpRequest.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(v) httpRequest.Headers(v))
                                 Dim stringD = JsonConvert.SerializeObject(d)
                                 MobappLog.headerData = stringD
                                 MobileapptransactioLog(MobappLog)
@@ -468,6 +471,7 @@ Namespace PatientAPI
                                      " exception path : " & HttpContext.Current.Request.RawUrl() & _
                                      " exception source : " & ex.Source, Nothing, "", "")
 
+                If SetLogout.errorinfo Is Nothing Then SetLogout.errorinfo = New logoutdto().errorinfo
                 SetLogout.errorinfo.code = 500
                 SetLogout.errorinfo.message = "internal server error"
                 SetLogout.apiVersion = Cylaza.Sysatro.RestAPI.AssemblyInfo.GetVersionNumber()
@@ -607,6 +611,7 @@ Namespace PatientAPI
                                     " exception path : " & HttpContext.Current.Request.RawUrl() & _
                                     " exception source : " & ex.Source, Nothing, "", "")
 
+                If departmentMaster.errorinfo Is Nothing Then departmentMaster.errorinfo = New Department().errorinfo
                 departmentMaster.errorinfo.code = 500
                 departmentMaster.errorinfo.message = "Internal Server Error"
                 departmentMaster.apiVersion = Cylaza.Sysatro.RestAPI.AssemblyInfo.GetVersionNumber()
