@@ -160,7 +160,15 @@ Namespace PatientAPI
                 Dim resp1 = objportalUser.GetMobAppSettings("PatientApp")
                 If Not IsNothing(resp1) Then
                     If resp1.Rows(0)("MSC_ENABLEEMAILAPPOINTMENT") = "Y" Then
-                        SendApntSlipAsMail(resp1.Rows(0)("MSC_CALLCENTEREMAIL"), apptdt.ApBk_PtName, patientid, bookingdate, token, slottime, hospitalcode, doctorcode, apptdt.ApBk_PtMobile)
+                        If Not SendApntSlipAsMail(resp1.Rows(0)("MSC_CALLCENTEREMAIL"), apptdt.ApBk_PtName, patientid, bookingdate, token, slottime, hospitalcode, doctorcode, apptdt.ApBk_PtMobile) Then
+                            resp.errorinfo.message = "Appointment request could not be sent to call center."
+                            resp.errorinfo.code = 102
+                            resp.apiVersion = AssemblyInfo.GetVersionNumber()
+                            resp.success = False
+                            resp.data = Nothing
+                            resp.message = Nothing
+                            Return resp
+                        End If
                         resp.errorinfo.message = "Appointment send to call center for booking"
                         resp.errorinfo.code = 112
                         resp.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -231,7 +239,7 @@ Namespace PatientAPI
                 apptdt.ApBk_PtNo = patientid.ToString.Trim
                 apptdt.ApBk_DoctorCode = doctorcode.ToString.Trim
                 apptdt.ApBk_LocalHospitalCode = hospitalcode.ToString
-                apptdt.ApBk_AppUserCode = apptdt.PortalUserCode
+                apptdt.ApBk_AppUserCode = portalusercode
                 apptdt.ApBk_AppStandBy = "N"
                 apptdt.ApBk_AppFromModule = appfrom
                 apptdt.PortalUserCode = portalusercode
@@ -287,6 +295,7 @@ Namespace PatientAPI
                     End If
 
                 Catch ex As Exception
+                    If resp.errorinfo Is Nothing Then resp.errorinfo = New Appointment().errorinfo
                     If ex.Message = "Something Went Wrong, Try again." Then
                         resp.errorinfo.message = "Appointment already exist."
                         resp.errorinfo.code = 103
@@ -294,8 +303,8 @@ Namespace PatientAPI
                         resp.errorinfo.message = "Salutation can't be null."
                         resp.errorinfo.code = 102
                     Else
-                        resp.errorinfo.code = 103
-                        resp.errorinfo.message = "Appointment already exist."
+                        resp.errorinfo.code = 500
+                        resp.errorinfo.message = "internal server error"
                     End If
 
                     resp.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -487,6 +496,7 @@ Namespace PatientAPI
                 Return obj
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If obj.errorinfo Is Nothing Then obj.errorinfo = New AppointmentConfirm().errorinfo
                 obj.errorinfo.code = 500
                 obj.errorinfo.message = "internal server error"
                 obj.apiVersion = AssemblyInfo.GetVersionNumber()
