@@ -159,6 +159,7 @@ Namespace PatientAPI
                 ' compatibility mode. Without it, building this message throws from inside the
                 ' catch.
                 _genFun.AddToLogFile("method name : " & MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If getoffers.errorinfo Is Nothing Then getoffers.errorinfo = New Offers().errorinfo
                 getoffers.errorinfo.code = 500
                 getoffers.errorinfo.message = "internal server error"
                 getoffers.message = ""
@@ -329,6 +330,7 @@ Namespace PatientAPI
                 ' RawUrl relies on HttpContext.Current, which is only set under ASP.NET
                 ' compatibility mode.
                 _genFun.AddToLogFile("method name : " & MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If getUsers.errorinfo Is Nothing Then getUsers.errorinfo = New UpdateUsers().errorinfo
                 getUsers.errorinfo.code = 500
                 getUsers.errorinfo.message = "internal server error"
                 getUsers.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -429,8 +431,7 @@ Namespace PatientAPI
                                     Else
                                         count += 1
                                     End If
-                                    ' A count below 8 sets no error fields, and the method falls
-                                    ' through to the final return with the result as constructed.
+                                    ' A count below 8 answers 102 as an invalid request.
                                     If count = 8 Then
                                         ' This is the only transaction log write in this method.
                                         ' It happens before the member checks, so remove_member
@@ -446,12 +447,12 @@ Namespace PatientAPI
                                         header = Newtonsoft.Json.JsonConvert.SerializeObject(headerDictionary)
                                         mobapplogsdta.headerData = header
                                         MobileapptransactioLog(mobapplogsdta)
-                                        ' MRDNumber must not be Nothing here, or Trim throws and
-                                        ' the catch answers 500. A number of exactly 10 characters
+                                        ' A Nothing MRDNumber skips the conversion and later takes
+                                        ' the AddMemberWithoutMRD path. A number of exactly 10 characters
                                         ' is kept as sent. Any other non-blank length goes through
                                         ' PatientNoConvert, and & "" turns a Nothing result into
                                         ' "". A whitespace-only number is left unchanged.
-                                        If addRemoveRequest.MRDNumber.Trim().Length <> 10 And addRemoveRequest.MRDNumber.Trim().Length > 0 Then
+                                        If addRemoveRequest.MRDNumber IsNot Nothing AndAlso (addRemoveRequest.MRDNumber.Trim().Length <> 10 And addRemoveRequest.MRDNumber.Trim().Length > 0) Then
                                             addRemoveRequest.MRDNumber = New PortalUserBLL().PatientNoConvert(addRemoveRequest.MRDNumber) & ""
                                         End If
                                         ' The result is an Object. String codes are read below,
@@ -558,6 +559,13 @@ Namespace PatientAPI
                                             End If
                                         End If
 
+                                    Else
+                                        addRemoveResult.errorinfo.code = 102
+                                        addRemoveResult.errorinfo.message = "Invalid request!"
+                                        addRemoveResult.message = Nothing
+                                        addRemoveResult.apiVersion = AssemblyInfo.GetVersionNumber()
+                                        addRemoveResult.success = False
+                                        addRemoveResult.data = Nothing
                                     End If
                                 ElseIf addRemoveRequest.action = "remove_member" Then
 
@@ -649,6 +657,7 @@ Namespace PatientAPI
                 ' RawUrl relies on HttpContext.Current, which is only set under ASP.NET
                 ' compatibility mode.
                 _genFun.AddToLogFile("method name : " & MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If addRemoveResult.errorinfo Is Nothing Then addRemoveResult.errorinfo = New AddRemoveUser().errorinfo
                 addRemoveResult.errorinfo.code = 500
                 addRemoveResult.errorinfo.message = "internal server error"
                 addRemoveResult.apiVersion = AssemblyInfo.GetVersionNumber()
