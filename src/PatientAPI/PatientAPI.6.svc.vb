@@ -253,9 +253,9 @@ Partial Public Class PatientAPI
                                     Dim strlogHeaders As String
                                     ' Each header name maps to its value in one JSON object.
                                     ' AllKeys holds each name once, so ToDictionary never meets a
-                                    ' duplicate key. Every header is stored, the token headers
-                                    ' included.
-                                    strlogHeaders = JsonConvert.SerializeObject(currentRequest.Headers.AllKeys.ToDictionary(Of String, String)(Function(x) x, Function(x) currentRequest.Headers(x)))
+                                    ' duplicate key. Every header but the app and user tokens
+                                    ' is stored.
+                                    strlogHeaders = JsonConvert.SerializeObject(currentRequest.Headers.AllKeys.Where(Function(x) Not String.Equals(x, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(x, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Of String, String)(Function(x) x, Function(x) currentRequest.Headers(x)))
                                     transactionLog.headerData = strlogHeaders
                                     ' The log is written before the return, so an exception here
                                     ' replaces an already built result with the 500 reply.
@@ -285,7 +285,7 @@ Partial Public Class PatientAPI
                                             searchResult.data.hospitalList = hospitalList.hospitalList
                                             searchResult.data.departmentList = Nothing
                                             searchResult.data.doctorList = Nothing
-                                        ElseIf dt_hospital.Rows.Count > 0 Then
+                                        Else
                                             searchResult.success = True
                                             searchResult.apiVersion = AssemblyInfo.GetVersionNumber
                                             searchResult.message = ""
@@ -343,7 +343,7 @@ Partial Public Class PatientAPI
                                             searchResult.data.departmentList = departmentList.departmentList
                                             searchResult.data.hospitalList = Nothing
                                             searchResult.data.doctorList = Nothing
-                                        ElseIf dt_department.Rows.Count > 0 Then
+                                        Else
                                             searchResult.success = True
                                             searchResult.apiVersion = AssemblyInfo.GetVersionNumber
                                             searchResult.message = ""
@@ -479,6 +479,7 @@ Partial Public Class PatientAPI
             ' This logs the method name, message, raw URL and source of the exception. The client
             ' sees only the generic 500 reply.
             _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + System.Web.HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+            searchResult = New SearchAll
             searchResult.errorinfo.code = 500
             searchResult.errorinfo.message = "Internal Server Error"
             searchResult.apiVersion = AssemblyInfo.GetVersionNumber
