@@ -241,6 +241,7 @@ Namespace ChatbotAPI
                 Return mobilePatientIdResponse ' success response
             Catch ex As Exception
                 ' Any exception becomes a normal 500 response object rather than a service fault.
+                If mobilePatientIdResponse.errorinfo Is Nothing Then mobilePatientIdResponse.errorinfo = New MobilePatientIdResponse().errorinfo
                 mobilePatientIdResponse.errorinfo.code = 500 'internal server error
                 mobilePatientIdResponse.errorinfo.message = "Internal Server Error"
                 mobilePatientIdResponse.apiVersion = AssemblyInfo.GetVersionNumber

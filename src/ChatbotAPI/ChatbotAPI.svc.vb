@@ -167,6 +167,7 @@ Namespace ChatbotAPI
             Catch ex As Exception
                 ' Any exception, including one from reading headers or from the data layer, is
                 ' reported as 500 without details.
+                If mrdDto.errorinfo Is Nothing Then mrdDto.errorinfo = New MRDdto().errorinfo
                 mrdDto.errorinfo.code = 500
                 mrdDto.errorinfo.message = "Internal Server Error"
                 mrdDto.apiVersion = AssemblyInfo.GetVersionNumber
@@ -263,6 +264,7 @@ Namespace ChatbotAPI
                     Return hsession
                 End If
             Catch ex As Exception
+                If hsession.errorinfo Is Nothing Then hsession.errorinfo = New Session().errorinfo
                 hsession.errorinfo.code = 500
                 hsession.errorinfo.message = "Internal Server Error"
                 hsession.apiVersion = AssemblyInfo.GetVersionNumber

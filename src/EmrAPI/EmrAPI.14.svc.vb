@@ -356,7 +356,7 @@ Namespace EmrAPI
                     Return previousMedicineListResponse
                 End If
             Catch ex As Exception
-                If IsNothing(previousMedicineListResponse.errorinfo.message) Then
+                If IsNothing(previousMedicineListResponse.errorinfo) OrElse IsNothing(previousMedicineListResponse.errorinfo.message) Then
                     previousMedicineListResponse.errorinfo = SetError(500, "Internal server error.")
                 End If
                 previousMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()

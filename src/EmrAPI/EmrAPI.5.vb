@@ -107,7 +107,7 @@ Namespace EmrAPI
                     Return returnData
                 End If
             Catch ex As Exception
-                If IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(500, "Internal server error")
+                If IsNothing(returnData.errorinfo) OrElse IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(500, "Internal server error")
                 returnData.apiVersion = AssemblyInfo.GetVersionNumber
                 returnData.success = False
                 returnData.data = Nothing
@@ -310,7 +310,7 @@ Namespace EmrAPI
                     Return returnData
                 End If
             Catch ex As Exception
-                If IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(returnData.errorinfo) OrElse IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(500, "Internal server error.")
                 returnData.apiVersion = AssemblyInfo.GetVersionNumber
                 returnData.success = False
                 returnData.data = Nothing

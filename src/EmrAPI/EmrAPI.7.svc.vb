@@ -129,7 +129,7 @@ Partial Public Class EmrAPI
             End If
 
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) = True Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -277,7 +277,7 @@ Partial Public Class EmrAPI
                 Return response
             End If
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) = True Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()

@@ -112,7 +112,7 @@ Namespace InventoryAPI
             Catch ex As Exception
                 ' Only a blank message is replaced, so the 107 validation messages set before
                 ' throwing reach the caller.
-                If String.IsNullOrEmpty(response.errorinfo.message) Then
+                If IsNothing(response.errorinfo) OrElse String.IsNullOrEmpty(response.errorinfo.message) Then
                     response.errorinfo = SetError(500, "Internal server error")
                 End If
                 response.apiVersion = AssemblyInfo.GetVersionNumber

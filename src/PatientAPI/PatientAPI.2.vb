@@ -729,6 +729,7 @@ Partial Public Class PatientAPI
         Catch ex As Exception
             _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message _
                                     & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+            If otpResponse.errorinfo Is Nothing Then otpResponse.errorinfo = New VerifyOtpResponse().errorinfo
             otpResponse.errorinfo.code = 500
             otpResponse.errorinfo.message = "Internal Server Error"
             otpResponse.apiVersion = AssemblyInfo.GetVersionNumber()

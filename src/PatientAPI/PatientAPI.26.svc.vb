@@ -124,6 +124,7 @@ Namespace PatientAPI
                 Return resultResponse
             Catch ex As Exception
                 genfunc.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , exception name: " & ex.Message() & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If resultResponse.errorinfo Is Nothing Then resultResponse.errorinfo = New prescription().errorinfo
                 resultResponse.errorinfo.code = 500
                 resultResponse.errorinfo.message = "Internal Server Error"
                 resultResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -174,6 +175,7 @@ Namespace PatientAPI
                 Return unread
             Catch ex As Exception
                 genfunc.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , exception name: " & ex.Message() & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If unread.errorinfo Is Nothing Then unread.errorinfo = New NotifictionUnread().errorinfo
                 unread.errorinfo.code = 500
                 unread.errorinfo.message = "Internal Server Error"
                 unread.apiVersion = AssemblyInfo.GetVersionNumber

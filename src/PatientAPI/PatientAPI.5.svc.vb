@@ -232,6 +232,7 @@ Namespace PatientAPI
                 ' Any exception in the steps above is logged and answered with code 500 and no
                 ' data.
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If objDoctor.errorinfo Is Nothing Then objDoctor.errorinfo = New Doctor().errorinfo
                 objDoctor.errorinfo.code = 500
                 objDoctor.errorinfo.message = "Internal Server Error"
                 objDoctor.apiVersion = AssemblyInfo.GetVersionNumber()

@@ -195,6 +195,7 @@ Namespace PatientAPI
                 Return notification
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & Reflection.MethodInfo.GetCurrentMethod.Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If notification.errorinfo Is Nothing Then notification.errorinfo = New Notifiction().errorinfo
                 notification.errorinfo.code = 500
                 notification.errorinfo.message = "Internal Server Error "
                 notification.apiVersion = AssemblyInfo.GetVersionNumber

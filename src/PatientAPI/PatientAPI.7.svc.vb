@@ -172,6 +172,7 @@ Partial Public Class PatientAPI
                                  " exception source : " + ex.Source, Nothing, "", "")
             ' Any exception in the lookups or the mapping becomes code 500 with no data, and the
             ' exception details go only to the log file.
+            If doctorProfile.errorinfo Is Nothing Then doctorProfile.errorinfo = New DoctorProfile().errorinfo
             doctorProfile.errorinfo.code = 500
             doctorProfile.errorinfo.message = "Internal Server Error"
             doctorProfile.apiVersion = AssemblyInfo.GetVersionNumber()

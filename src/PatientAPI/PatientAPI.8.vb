@@ -157,6 +157,7 @@ Partial Public Class PatientAPI
 
             _genFun.AddToLogFile("method name : " & Reflection.MethodBase.GetCurrentMethod.Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
 
+            If tokenTrack.errorinfo Is Nothing Then tokenTrack.errorinfo = New TokenTracking().errorinfo
             tokenTrack.errorinfo.code = 500
             tokenTrack.errorinfo.message = "Internal Server Error"
             tokenTrack.apiVersion = AssemblyInfo.GetVersionNumber
@@ -317,6 +318,7 @@ Partial Public Class PatientAPI
             Return DischargeSummary
         Catch ex As Exception
             _genFun.AddToLogFile("method name : " & Reflection.MethodBase.GetCurrentMethod.Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+            If DischargeSummary.errorinfo Is Nothing Then DischargeSummary.errorinfo = New DischargeSummaryResponse().errorinfo
             DischargeSummary.errorinfo.code = 500
             DischargeSummary.errorinfo.message = "Internal server error"
             DischargeSummary.apiVersion = AssemblyInfo.GetVersionNumber

@@ -78,6 +78,7 @@ Namespace PatientAPI
                 End If
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If oOtpGet.errorinfo Is Nothing Then oOtpGet.errorinfo = New OtpGet().errorinfo
                 oOtpGet.errorinfo.code = 500
                 oOtpGet.errorinfo.message = "internal server error"
                 oOtpGet.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -215,6 +216,7 @@ Namespace PatientAPI
                 End If
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If oEditAppSet.errorinfo Is Nothing Then oEditAppSet.errorinfo = New EditAppSet().errorinfo
                 oEditAppSet.errorinfo.code = 500
                 oEditAppSet.errorinfo.message = "internal server error"
                 oEditAppSet.apiVersion = AssemblyInfo.GetVersionNumber()

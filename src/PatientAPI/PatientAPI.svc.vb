@@ -366,6 +366,7 @@ Namespace PatientAPI
                 ' HttpContext.Current is available here because the class requires ASP.NET
                 ' compatibility mode. Hosting without that mode stops the service from activating.
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If appSettingsInfoObj.errorinfo Is Nothing Then appSettingsInfoObj.errorinfo = New AppSettingsInfo().errorinfo
                 appSettingsInfoObj.errorinfo.code = 500
                 appSettingsInfoObj.errorinfo.message = "Internal Server Error"
                 appSettingsInfoObj.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -439,6 +440,7 @@ Namespace PatientAPI
                 End If
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If salutationInfoResponse.errorinfo Is Nothing Then salutationInfoResponse.errorinfo = New Salutation().errorinfo
                 salutationInfoResponse.errorinfo.code = 500
                 salutationInfoResponse.errorinfo.message = "Internal Server Error"
                 salutationInfoResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -506,6 +508,7 @@ Namespace PatientAPI
                 End If
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If response.errorinfo Is Nothing Then response.errorinfo = New UserNameAvailability().errorinfo
                 response.errorinfo.code = 500
                 response.errorinfo.message = "Internal Server Error"
                 response.apiVersion = AssemblyInfo.GetVersionNumber()

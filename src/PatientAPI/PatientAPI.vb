@@ -184,6 +184,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If result.errorinfo Is Nothing Then result.errorinfo = New RecentDoctor().errorinfo
                 result.errorinfo.code = 500
                 result.errorinfo.message = "Internal Server Error"
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -325,6 +326,7 @@ Namespace PatientAPI
                 Return result
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If result.errorinfo Is Nothing Then result.errorinfo = New CancelAppointmentInfo().errorinfo
                 result.errorinfo.code = 500
                 result.errorinfo.message = "Internal Server Error"
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
