@@ -96,7 +96,7 @@ Namespace EmrAPI
                     mobappTransobj.US_CODE = userId
                     mobappTransobj.MH_CODE = ""
                     mobappTransobj.DESCRIPTION = "/v1/inpatient/prescription_favourites_add_remove"
-                    Dim headersObj = System.Linq.Enumerable.ToDictionary(Of String, String, String)(xx.Headers.AllKeys, Function(k) k, Function(k) xx.Headers(k))
+                    Dim headersObj = System.Linq.Enumerable.ToDictionary(Of String, String, String)(xx.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)), Function(k) k, Function(k) xx.Headers(k))
                     Dim serializedheaders = JsonConvert.SerializeObject(headersObj)
                     mobappTransobj.headerData = serializedheaders
                     Call MobileapptransactioLog(mobappTransobj)
@@ -299,7 +299,7 @@ Namespace EmrAPI
                     mobappTransobj.DO_CODE = ""
                     mobappTransobj.MH_CODE = ""
                     mobappTransobj.DESCRIPTION = "/v1/inpatient/medicine_frequency_editing_list"
-                    Dim headersObj = System.Linq.Enumerable.ToDictionary(Of String, String, String)(xx.Headers.AllKeys, Function(k) k, Function(k) xx.Headers(k))
+                    Dim headersObj = System.Linq.Enumerable.ToDictionary(Of String, String, String)(xx.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)), Function(k) k, Function(k) xx.Headers(k))
                     Dim serializedheaders = JsonConvert.SerializeObject(headersObj)
                     mobappTransobj.headerData = serializedheaders
                     Call MobileapptransactioLog(mobappTransobj)

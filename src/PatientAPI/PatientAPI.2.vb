@@ -91,7 +91,7 @@ Partial Public Class PatientAPI
                             Dim mobLog As New MobappTransactionLog
                             mobLog.APINAME = "VerifyOtp"
                             mobLog.DESCRIPTION = "/v1/auth/verify_otp"
-                            Dim strHeaderJson As String = JsonConvert.SerializeObject(req.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) req.Headers(k)))
+                            Dim strHeaderJson As String = JsonConvert.SerializeObject(req.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) req.Headers(k)))
                             mobLog.headerData = strHeaderJson
                             MobileapptransactioLog(mobLog)
                             Dim servicePath As String

@@ -119,7 +119,7 @@ Namespace PatientAPI
                 appTrnsLog.DESCRIPTION = "/v1/patient/prescriptions"
                 appTrnsLog.PUNSLONO = _UserId
                 appTrnsLog.ptNo = patientid
-                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) request.Headers(k)))
+                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) request.Headers(k)))
                 MobileapptransactioLog(appTrnsLog)
                 Return resultResponse
             Catch ex As Exception
@@ -170,7 +170,7 @@ Namespace PatientAPI
                 appTrnsLog.APINAME = "NotificationCountForUnread"
                 appTrnsLog.DESCRIPTION = "/v1/user/home"
                 appTrnsLog.PUNSLONO = userId
-                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) request.Headers(k)))
+                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) request.Headers(k)))
                 MobileapptransactioLog(appTrnsLog)
                 Return unread
             Catch ex As Exception

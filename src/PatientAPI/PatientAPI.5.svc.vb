@@ -195,9 +195,9 @@ Namespace PatientAPI
                                 APIObject.DESCRIPTION = "/v1/booking/doctor_list"
                                 APIObject.MH_CODE = DoctorListRequest.hospitalCode
                                 ' The headers are logged as a JSON object keyed by header name,
-                                ' for example {"app-token":"...","UserId":"..."}.
+                                ' for example {"UserId":"..."}; the app and user tokens are left out.
                                 Dim str = JsonConvert.SerializeObject(
-                                wc.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) wc.Headers(k)))
+                                wc.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) wc.Headers(k)))
                                 APIObject.headerData = str
                                 MobileapptransactioLog(APIObject)
                                 Return objDoctor

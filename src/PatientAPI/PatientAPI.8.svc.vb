@@ -110,7 +110,7 @@ Partial Public Class PatientAPI
                         Dim mobapptransaction As New MobappTransactionLog
                         mobapptransaction.APINAME = "Getotp"
                         mobapptransaction.DESCRIPTION = "/v1/auth/get_otp"
-                        Dim headerJSON As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.ToDictionary(Function(key) key, Function(key) requestProperty.Headers(key)))
+                        Dim headerJSON As String = JsonConvert.SerializeObject(requestProperty.Headers.AllKeys.Where(Function(key) Not String.Equals(key, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(key, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(key) key, Function(key) requestProperty.Headers(key)))
                         mobapptransaction.headerData = headerJSON
                         MobileapptransactioLog(mobapptransaction)
 

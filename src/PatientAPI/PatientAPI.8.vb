@@ -114,7 +114,7 @@ Partial Public Class PatientAPI
                             MobappTransaction.MH_CODE = tokentrackreq.hospitalCode
                             MobappTransaction.DESCRIPTION = "/v1/booking/token_track"
 
-                            Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
+                            Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
                             MobappTransaction.headerData = MyJsonstring
 
                             MobileapptransactioLog(MobappTransaction)
@@ -281,7 +281,7 @@ Partial Public Class PatientAPI
                                     MobappTransaction.MH_CODE = dischargesummaryrequest.HospitalCode
                                     MobappTransaction.DESCRIPTION = "/v1/patient/dischargesummary"
 
-                                    Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
+                                    Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
                                     MobappTransaction.headerData = MyJsonstring
 
                                     MobileapptransactioLog(MobappTransaction)

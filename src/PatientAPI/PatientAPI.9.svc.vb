@@ -200,7 +200,7 @@ Namespace PatientAPI
                             oMobAppTransactioLog.APINAME = "EditAppSetting"
                             oMobAppTransactioLog.DESCRIPTION = "/v1/booking/editAppSettings"
 
-                            Dim dictHeaders = httpreq.Headers.AllKeys.ToDictionary(Function(k As String) k, Function(k) httpreq.Headers(k))
+                            Dim dictHeaders = httpreq.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k As String) k, Function(k) httpreq.Headers(k))
                             Dim sh = JsonConvert.SerializeObject(dictHeaders)
                             oMobAppTransactioLog.headerData = sh
                             MobileapptransactioLog(oMobAppTransactioLog)

@@ -19,7 +19,7 @@ Namespace PatientAPI
         Public TargetDT As Date
         ''' <summary>
         ''' Builds the JSON stored in the transaction log from the request headers. The headers
-        ''' app-token, Authorization, Proxy-Authorization and Cookie are matched case-insensitively
+        ''' app-token, userToken, Authorization, Proxy-Authorization and Cookie are matched case-insensitively
         ''' and written as "***". Every other header is copied as sent. Example: app-token "abc"
         ''' plus Accept "application/json" logs as {"app-token":"***","Accept":"application/json"}.
         ''' Any new header that carries a secret has to be added to this list, or it is written to
@@ -29,6 +29,7 @@ Namespace PatientAPI
             Dim logged As New Dictionary(Of String, String)
             For Each key As String In headers.AllKeys
                 If String.Equals(key, "app-token", StringComparison.OrdinalIgnoreCase) OrElse
+                   String.Equals(key, "userToken", StringComparison.OrdinalIgnoreCase) OrElse
                    String.Equals(key, "Authorization", StringComparison.OrdinalIgnoreCase) OrElse
                    String.Equals(key, "Proxy-Authorization", StringComparison.OrdinalIgnoreCase) OrElse
                    String.Equals(key, "Cookie", StringComparison.OrdinalIgnoreCase) Then

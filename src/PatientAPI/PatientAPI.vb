@@ -270,7 +270,7 @@ Namespace PatientAPI
                                 objMobtransdto.APINAME = "CancelAppointment"
                                 objMobtransdto.DESCRIPTION = "/v1/booking/cancel_appointment"
                                 objMobtransdto.MH_CODE = cancelappreq.hospitalCode
-                                Dim json As String = JsonConvert.SerializeObject(httpReq.Headers.AllKeys.ToDictionary(Function(k As String) k, Function(k As String) httpReq.Headers(k)))
+                                Dim json As String = JsonConvert.SerializeObject(httpReq.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k As String) k, Function(k As String) httpReq.Headers(k)))
                                 objMobtransdto.headerData = json
                                 MobileapptransactioLog(objMobtransdto)
                                 returnvalue = New Cylaza.Sysatro.CAS.Domain.AppointmentBLL().Cancel(apptDTO, "Y")
