@@ -44,7 +44,7 @@ Partial Public Class MediwareAPI
                 .MultiHospitalCode = HospitalCode
                 .PackageCode = PackageCode
                 .Isnewpatient = IsNewUser
-                objPkBook.ConvertToDate(BookingDate, .BookDate, "dd/MM/yyyy")
+                If Not objPkBook.ConvertToDate(BookingDate, .BookDate, "dd/MM/yyyy") Then Throw New Exception("Invalid booking date.")
 
                 If IsNewUser.ToUpper = "N" Then
                     If PatientID.Trim.Length > 0 Then

@@ -227,7 +227,7 @@ Partial Public Class EmrAPI
                         rw("Slno") = nCount
                     Next
 
-                    Dim results = From row In dt Where row.Field(Of String)("Slno") > (genericListRequest.pageIndex - 1) * genericListRequest.listCount
+                    Dim results = From row In dt Where row.Field(Of String)("Slno") > (genericListRequest.pageIndex - 1) * genericListRequest.listCount AndAlso row.Field(Of String)("Slno") <= (genericListRequest.pageIndex) * genericListRequest.listCount
 
 
                     If results.Count() > 0 Then

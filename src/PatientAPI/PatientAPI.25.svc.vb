@@ -221,6 +221,7 @@ Namespace PatientAPI
                                         End If
                                         If ssn_tok > total Then
 
+                                            Dim tokenfound As Boolean = False
                                             tokenstart = ssn_tokstart
                                             While tokenstart <= ssn_toklimit
                                                 apptdetails = ""
@@ -264,6 +265,7 @@ Namespace PatientAPI
 
                                                     apptTimeToken.data.tokenList.Add(tokentime)
                                                     available = True
+                                                    tokenfound = True
                                                 End If
                                                 ' Tokens advance by the session step, so a step of 2
                                                 ' leaves every other number out of the list.
@@ -272,7 +274,7 @@ Namespace PatientAPI
                                             End While
                                             ' From the second pass on, a day with free tokens is
                                             ' recorded as an available date.
-                                            If datenum >= 2 Then
+                                            If datenum >= 2 And tokenfound = True Then
                                                 avaldays = True
                                                 avaldate = True
                                             End If
@@ -341,8 +343,8 @@ Namespace PatientAPI
                     End If
 
                 Next
-                ' Code 107 is reported when no pass ended in success.
-                If apptTimeToken.success = False Then
+                ' Code 107 is reported when no pass ended in success and no later day had free tokens.
+                If apptTimeToken.success = False And avaldays = False Then
                     apptTimeToken.success = False
                     apptTimeToken.errorinfo.code = 107
                     apptTimeToken.errorinfo.message = "Appointment booking not available"

@@ -77,7 +77,7 @@ Partial Public Class PatientAPI
                             End If
                             Dim msg1 As String = txtFormat.Replace("%s", gen_Otp)
                             msg = msg1
-                            url = dt_OtpSendGetUrl.Rows(0)("msc_msgurl").ToString.Trim & "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" & getOtpType.mobNo & "&Message=" & msg
+                            url = dt_OtpSendGetUrl.Rows(0)("msc_msgurl").ToString.Trim & "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" & HttpUtility.UrlEncode(getOtpType.mobNo) & "&Message=" & HttpUtility.UrlEncode(msg)
                             If _genFun.SendRequest(url, "", "GET", body, Nothing) Then
                                 If body = "OTP Sent Successfully" Then
                                     result.success = True
@@ -98,6 +98,13 @@ Partial Public Class PatientAPI
                                     result.errorinfo.code = 105
                                     result.errorinfo.message = "Usage limit exceeded. Try again later."
                                 End If
+                            Else
+                                result.success = False
+                                result.apiVersion = AssemblyInfo.GetVersionNumber
+                                result.message = ""
+                                result.data = Nothing
+                                result.errorinfo.code = 500
+                                result.errorinfo.message = "Internal Server Error"
                             End If
                         Else
                             result.errorinfo.code = 102
@@ -135,7 +142,7 @@ Partial Public Class PatientAPI
                             End If
                             Dim msg1 As String = txtFormat.Replace("%s", gen_Otp)
                             msg = msg1
-                            url = dt_OtpSendGetUrl.Rows(0)("msc_msgurl").ToString.Trim & "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" & getOtpType.mobNo & "&Message=" & msg
+                            url = dt_OtpSendGetUrl.Rows(0)("msc_msgurl").ToString.Trim & "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" & HttpUtility.UrlEncode(getOtpType.mobNo) & "&Message=" & HttpUtility.UrlEncode(msg)
                             If _genFun.SendRequest(url, "", "GET", body, Nothing) Then
                                 If body = "OTP Sent Successfully" Then
                                     result.success = True
@@ -156,6 +163,13 @@ Partial Public Class PatientAPI
                                     result.errorinfo.code = 105
                                     result.errorinfo.message = "Usage limit exceeded. Try again later."
                                 End If
+                            Else
+                                result.success = False
+                                result.apiVersion = AssemblyInfo.GetVersionNumber
+                                result.message = ""
+                                result.data = Nothing
+                                result.errorinfo.code = 500
+                                result.errorinfo.message = "Internal Server Error"
                             End If
 
 
@@ -189,7 +203,7 @@ Partial Public Class PatientAPI
                                 End If
                                 Dim msg1 As String = txtFormat.Replace("%s", gen_Otp)
                                 msg = msg1
-                                url = dt_OtpSendGetUrl.Rows(0)("msc_msgurl").ToString.Trim & "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" & getOtpType.mobNo & "&Message=" & msg
+                                url = dt_OtpSendGetUrl.Rows(0)("msc_msgurl").ToString.Trim & "?AuthId=YOUR_SMS_AUTH_ID&Mobileno=" & HttpUtility.UrlEncode(getOtpType.mobNo) & "&Message=" & HttpUtility.UrlEncode(msg)
                                 If _genFun.SendRequest(url, "", "GET", body, Nothing) Then
                                     If body = "OTP Sent Successfully" Then
                                         result.success = True
@@ -210,6 +224,13 @@ Partial Public Class PatientAPI
                                         result.errorinfo.code = 105
                                         result.errorinfo.message = "Usage limit exceeded. Try again later."
                                     End If
+                                Else
+                                    result.success = False
+                                    result.apiVersion = AssemblyInfo.GetVersionNumber
+                                    result.message = ""
+                                    result.data = Nothing
+                                    result.errorinfo.code = 500
+                                    result.errorinfo.message = "Internal Server Error"
                                 End If
                             Else
                                 result.errorinfo.code = 102
