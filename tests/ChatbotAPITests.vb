@@ -324,4 +324,33 @@ Public Class ChatbotAPITests
         Assert.Equal("failed", Json("POST", Url & "ConfirmAppoinment?id=" & otherTime)("status").ToString())
     End Sub
 
+    <Fact>
+    Public Sub BookingWithANullPatientIdIsRefusedAsUnregistered()
+        Dim s = MakeSite(), day = Weekday()
+        Dim request = New With {.patientId = DirectCast(Nothing, String), .doctorCode = s.Doctor, .hospitalCode = s.Hospital, .appointmentDate = Ymd(day),
+                                .sessionCode = s.Morning, .serialNo = "", .slotNo = "4", .timeSlot = "", .mobileno = "", .firstname = "", .lastname = "",
+                                .gender = "", .dob = "", .teleConsult = False}
+        Dim answer = Post(s, "booking/appointment_initiate", request)
+        Assert.Equal(102, Code(answer))
+        Assert.Equal("appointment without valid patient number not enabled", answer("errorinfo")("message").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmationWithoutTheFeesReportsTheFeesCharged()
+        Dim s = MakeSite(), day = Weekday()
+        Dim bookingId = Post(s, "booking/appointment_initiate", Booking(s, day))("data")("bookingId").ToString()
+        Dim confirmed = Post(s, "booking/appointment_confirm", New With {.hospitalCode = s.Hospital, .doctorCode = s.Doctor, .patientId = s.Patient, .bookingId = bookingId,
+                                                                         .transactionId = "TX1", .transactionStatus = "Y", .collectedAmount = 350, .bookingType = ""})
+        Assert.True(confirmed("success").Value(Of Boolean), confirmed.ToString())
+        Assert.Equal("300 50 350", confirmed("data")("consultFee").ToString() & " " & confirmed("data")("bookingFee").ToString() & " " & confirmed("data")("sumFee").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub DoctorAvailabilityRefusesAWrongUserToken()
+        Dim s = MakeSite()
+        Dim answer = Json("POST", Url & "doctor/DoctorAvailability", New With {.HospitalCode = s.Hospital, .LeaveDate = Ymd(Weekday(2)), .listCount = 10, .pageIndex = 1},
+                          New With {.app_token = s.Token, .userToken = "WRONG"})
+        Assert.False(answer("success").Value(Of Boolean))
+        Assert.Equal(101, Code(answer))
+    End Sub
 End Class

@@ -174,4 +174,9 @@ Public Class EMRConnectAPITests
         Next
     End Sub
 
+    <Fact>
+    Public Sub AWrongApiKeyForTheHieMessagesIsNoSuccess()
+        Dim wrong = Json("POST", Url & "Get_patData_K7?PropId=1&RegNo=0", headers:=New With {.X_APIKey = "WRONG"})
+        Assert.Equal("101|False", wrong("status").ToString() & "|" & wrong("success").ToString())
+    End Sub
 End Class

@@ -145,4 +145,20 @@ Partial Public Class EmrAPITests
         Assert.Equal("Patient Already Discharged", AddDiagnosis(w, w.IP2, w.P2, c1)("errorinfo")("message").ToString())
     End Sub
 
+    <Fact>
+    Public Sub ProgressNoteWithoutTheOptionalFieldsIsSaved()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/progressnote_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .doCode = w.D1, .notes = "brief round",
+                                                        .notesDate = LongDate(Now)}, w.Doctor()))
+        Assert.Equal("brief round", CStr(Scalar("SELECT IRC_REMARKS FROM IPROUNDS WHERE IP_NO = @p0", w.IP1)))
+    End Sub
+
+    <Fact>
+    Public Sub DietBookingIsSavedUnderTheTokensUserAndAMissingPatientIsAnInputError()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = Now.ToString("dd/MM/yyyy"), .DietBookSlNo = "",
+                                                       .UserCode = w.DocUser, .DietList = {New With {.DgCode = "DG1", .Qty = "1"}}}, w.Nurse()))
+        Assert.Equal(w.NurseUser, CStr(Scalar("SELECT US_CODE FROM DIETBOOKING WHERE IP_NO = @p0", w.IP1)))
+        Assert.Equal(107, Code(Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = "", .BookedDate = Now.ToString("dd/MM/yyyy")}, w.Nurse())))
+    End Sub
 End Class

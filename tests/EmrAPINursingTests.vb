@@ -144,4 +144,14 @@ Partial Public Class EmrAPITests
         Assert.Equal(2, answer("data")("previousNurseMedicineRequestDetails").Count())
     End Sub
 
+    <Fact>
+    Public Sub TransactionLogKeepsNoUserToken()
+        Dim w = MakeWorld()
+        Ok(Emr("inpatient/outlet_list", New With {.hospitalCode = w.H}, w.Nurse()))
+        Ok(Emr("home/inpatient_list", Paged(w), w.Doctor()))
+        Dim logged = Scalar("SELECT STRING_AGG(HEADERDATA, ' ') FROM MOBAPPTRANSACTIONLOG WHERE MH_CODE = @p0", w.H) & ""
+        Assert.Contains(w.NurseUser, logged)
+        Assert.DoesNotContain(w.NurseToken, logged)
+        Assert.DoesNotContain(w.DocToken, logged)
+    End Sub
 End Class

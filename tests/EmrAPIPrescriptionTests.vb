@@ -207,4 +207,14 @@ Partial Public Class EmrAPITests
         Assert.Equal(107, Code(Emr("inpatient/special_care_add_list", New With {.ipNo = "", .doCode = w.D1, .hospitalCode = w.H}, w.Doctor())))
     End Sub
 
+    <Fact>
+    Public Sub AMedicineWithoutAFrequencyIsListedWithAnEmptyOne()
+        Dim w = MakeWorld()
+        Dim m = MakeMedicines(w)
+        Ok(AddPrescription(w, m, Medicine(m, m(1))))
+        Sql("UPDATE IPPRESCMED SET DS_CODE = NULL WHERE IP_NO = @p0", w.IP1)
+        Dim answer = PrescriptionList(w)
+        Ok(answer)
+        Assert.Equal("", answer("data")("prescriptionList")("prescriptionDetails")(0)("frequency").ToString())
+    End Sub
 End Class

@@ -197,4 +197,52 @@ Partial Public Class EmrAPITests
         Assert.Equal(107, Code(Emr("inpatient/customerList", New With {.hospitalCode = "", .listCount = 10, .pageIndex = 1}, w.Doctor())))
     End Sub
 
+    <Fact>
+    Public Sub LabResultsOfEachDayHaveTheirOwnTestsAndThePatientsPrintLink()
+        Dim w = MakeWorld()
+        MakeResults(w)
+        Sql("INSERT INTO LABRESULT (BMC_SLNO, BMC_CNT, BMD_COLL, PD_CODE, TSC_RESULT, LRC_NORMAL, TSC_UNITS, TSC_MAINGROUP, TSC_GROUP) VALUES " &
+            "(@p0 || 'LB', '3', now() - interval '3 day', 'GLU', '98', '70-110', 'mg/dL', 'Biochemistry', 'Sugar')", w.P1)
+        Dim answer = Emr("inpatient/EMRLabResult", New With {.PatientID = w.P1, .DateFrom = "", .DateTo = ""}, w.Doctor())
+        Ok(answer)
+        Dim days = answer("data")("labResults")
+        Assert.Equal(2, days.Count())
+        Assert.All(days, Sub(d) Assert.Single(d("ProcedureData")(0)("TestType")))
+        Assert.Equal({2, 1}, days.Select(Function(d) d("ProcedureData")(0)("TestType")(0)("Tests").Count()).ToArray())
+        Assert.All(days, Sub(d) Assert.Contains("PT_NO=" & w.P1 & "&", d("PrintURL").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub OutPatientListKeepsTheSessionUnderASearchAndListsEachPatientOnce()
+        Dim w = MakeWorld()
+        Dim v1 = Unique("V"), v2 = Unique("V")
+        Sql("INSERT INTO VISITMAST (VSC_SLNO, VS_NO, VSD_DATE, MH_CODE, VSC_STATUS, VSN_TOKEN, CSC_DESC) VALUES (@p0, @p0, now(), @p2, 'V', 1, 'Morning'), (@p1, @p1, now(), @p2, 'V', 2, 'Evening')",
+            v1, v2, w.H)
+        Sql("INSERT INTO VISITDETL (VSC_SLNO, PT_NO, DO_CODE, VSC_VISITTYPE) VALUES (@p0, @p2, @p4, 'N'), (@p1, @p3, @p4, 'N')", v1, v2, w.P1, w.P2, w.D1)
+        Sql("UPDATE PATIENT SET PTC_PTNAME = 'Asha ' || PT_NO WHERE PT_NO = @p0", w.P1)
+        Dim ids = Function(session As String, search As String) Emr("home/outpatient_list", New With {.hospitalCode = w.H, .doCode = w.D1, .showType = "waiting", .asOnDate = "",
+                      .sessionCode = session, .listCount = 10, .pageIndex = 1, .searchTerm = search}, w.Doctor())("data")("waitingOutPatientList").Select(Function(n) n("patientId").ToString()).ToArray()
+        ' Both names hold "a": the morning session still leaves the evening patient out.
+        Assert.Equal({w.P1}, ids("morning", "a"))
+        ' The term is both in the name and in the number of one patient: he is listed once.
+        Assert.Equal({w.P1}, ids("", w.P1))
+        ' No session given: no session filter.
+        Dim all = Emr("home/outpatient_list", New Dictionary(Of String, Object) From {{"hospitalCode", w.H}, {"doCode", w.D1}, {"showType", "waiting"}, {"listCount", 10}, {"pageIndex", 1}}, w.Doctor())
+        Ok(all)
+        Assert.Equal(2, all("data")("waitingOutPatientList").Count())
+    End Sub
+
+    <Fact>
+    Public Sub AReferenceWithinTheDepartmentIsConvertedToAVisit()
+        Dim w = MakeWorld()
+        Dim d3 = Unique("D")
+        Sql("INSERT INTO DOCTOR (DO_CODE, DOC_NAME, DP_CODE, DOC_QUAL, MH_CODE) VALUES (@p0, 'Dr Three', @p1, 'MD', @p2)", d3, w.DP1, w.H)
+        Dim request = New With {.patientId = w.P1, .ipNo = w.IP1, .admittedDate = Now.AddDays(-2).ToString("dd/MM/yyyy"), .hospitalCode = w.H, .ReqByDoctorCode = w.D1,
+                                .reqFrom = "IP", .refSlno = "", .reqToDate = Now.ToString("dd/MM/yyyy"),
+                                .referencerequest = {New With {.reqToDoctorCode = d3, .remarks = "same unit", .requestType = "V", .referenceAs = "Opinion"},
+                                                     New With {.reqToDoctorCode = w.D2, .remarks = "surgical opinion", .requestType = "V", .referenceAs = "Opinion"}}}
+        Ok(Emr("inpatient/saveReferenceRequest", request, w.Doctor()))
+        Assert.Equal("Y", CStr(Scalar("SELECT VREQ_AUTOVISIT FROM VISITREQUEST WHERE PT_NO = @p0 AND REQTO_DOCODE = @p1", w.P1, d3) & ""))
+        Assert.Equal("", CStr(Scalar("SELECT VREQ_AUTOVISIT FROM VISITREQUEST WHERE PT_NO = @p0 AND REQTO_DOCODE = @p1", w.P1, w.D2) & ""))
+    End Sub
 End Class

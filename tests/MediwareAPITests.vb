@@ -337,4 +337,31 @@ Public Class MediwareAPITests
         Assert.Contains("<td>Token</td><td>" & blocked("TokenNumber").ToString() & "</td>", mail)
     End Sub
 
+    <Fact>
+    Public Sub UpdateAppointmentChargesARegisteredPatientNoRegistrationAndNetsTheConsultation()
+        Dim s As New MediwareSite
+        Setting("AppointmentMode", "Token")
+        Dim slno = s.Call("CreateBlockedAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor,
+            "SessionCode", s.Morning, "PatientID", s.Patient, "SlotTime", "", "Token", "", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno",
+            ""))("AppointmentSerialNumber").ToString()
+        Dim pay = MediwareSite.Args("BookingSlno", slno, "HospitalCode", s.Hospital, "Amount", "350", "TransactionID", "TX5", "ResponseString", "ok", "Status", "SUCCESS")
+        Assert.Equal("Appointment created successfully.", s.Call("UpdateAppointment", pay)("ReturnMessage").ToString())
+        Assert.Equal("350.00 AD:50.00 CN:300.00", CStr(Scalar("SELECT R.RPN_GROAMT || ' ' || (SELECT string_agg(D.RPC_CODE || ':' || D.RPN_NETAMT, ' ' ORDER BY D.RPC_CNT) " &
+            "FROM RECEIPTDETL D WHERE D.RP_SLNO = R.RP_SLNO) FROM RECEIPTMAST R JOIN APPBOOKING A ON R.RP_SLNO = A.RP_SLNO WHERE A.APBK_SLNO = @p0", CInt(slno))))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateAppointmentWithFeeWritesTheRenewalFeeOfARegisteredPatient()
+        Dim s As New MediwareSite
+        Setting("AppointmentMode", "Token")
+        Sql("UPDATE PATIENT SET PTD_RENEWDATE = '2000-01-01' WHERE PT_NO = @p0", s.Patient)
+        Dim slno = s.Call("CreateBlockedAppointment", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "DoctorCode", s.TokenDoctor,
+            "SessionCode", s.Morning, "PatientID", s.Patient, "SlotTime", "", "Token", "", "IsNewUser", "N", "PortalUserCode", "", "PortalUserMemberSlno",
+            ""))("AppointmentSerialNumber").ToString()
+        Dim d = s.Call("UpdateAppointmentWithFee", MediwareSite.Args("BookingSlno", slno, "HospitalCode", s.Hospital, "RegistrationFee", "100", "BookingFee", "50",
+            "ConsultationFee", "300", "CollectedAmount", "450", "TransactionID", "TX6", "ResponseString", "ok", "Status", "S", "PatientMobile", "", "PatientEmail", ""))
+        Assert.True(d("Success").Value(Of Boolean), d.ToString())
+        Assert.Equal("450.00 AD:50.00 CN:300.00 RG:100.00", CStr(Scalar("SELECT R.RPN_GROAMT || ' ' || (SELECT string_agg(D.RPC_CODE || ':' || D.RPN_NETAMT, ' ' ORDER BY D.RPC_CNT) " &
+            "FROM RECEIPTDETL D WHERE D.RP_SLNO = R.RP_SLNO) FROM RECEIPTMAST R JOIN APPBOOKING A ON R.RP_SLNO = A.RP_SLNO WHERE A.APBK_SLNO = @p0", CInt(slno))))
+    End Sub
 End Class

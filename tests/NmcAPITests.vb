@@ -50,4 +50,13 @@ Public Class NmcAPITests
         Assert.Equal("204", noRows("metadata")("code").ToString())
     End Sub
 
+    <Fact>
+    Public Sub AWrongTokenGetsNoFacilityDetails()
+        Dim hospital = Unique("H"), abdm = Unique("ABDM")
+        Sql("INSERT INTO MULTIHOSPITAL (MH_CODE, MHC_DESC, MHC_HFIDABDM) VALUES (@p0, 'City Hospital', @p1)", hospital, abdm)
+        Dim answer = Json("GET", Url & "getDataForStatistics", headers:=New With {.hfidABDM = abdm, .fromDate = "01/03/2024 00:00:00", .toDate = "31/03/2024 23:59:59",
+            .Authorization = "Bearer WRONG"})
+        Assert.Equal("206", answer("metadata")("code").ToString())
+        Assert.NotEqual("City Hospital", answer("result")(0)("health_facility_name")?.ToString())
+    End Sub
 End Class

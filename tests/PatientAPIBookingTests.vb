@@ -223,4 +223,16 @@ Public Class PatientAPIBookingTests
         Assert.Empty(Call1("booking/recent_doctor_list", Nothing, Headers(h("userId"), h("userToken")))("data")("recentDoctorList"))
     End Sub
 
+    <Fact>
+    Public Sub AppointmentMarkArrivalRefusesAUserIdThatIsNotTheTokens()
+        Dim hospital = "", d1 = "", d2 = ""
+        Dim h = PatientUser(hospital, d1, d2)
+        Dim id = Book(h, hospital, d1)
+        Dim otherToken = ""
+        Dim other = NewUser(otherToken)
+        Dim answer = Call1("booking/mark_arrival", New With {.hospitalCode = hospital, .bookingId = id, .memberId = "1", .doctorCode = d1}, Headers(other, h("userToken")))
+        Assert.False(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal(101, Code(answer))
+        Assert.Equal("N", SqlText("SELECT COALESCE(APBK_APPARRIVALMARK, 'N') FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
+    End Sub
 End Class

@@ -326,4 +326,27 @@ Public Class PatientAPIRecordTests
         Assert.Equal("Y", SqlText("SELECT PBC_CANCEL FROM PACKAGEBOOKING WHERE PB_SLNO::text = @p0", slno))
     End Sub
 
+    <Fact>
+    Public Sub RecordsAnswer101ForAUserIdThatIsNotTheTokens()
+        Dim hospital = "", d1 = "", d2 = "", pt = "", visits As String() = Nothing
+        Dim h = Setup(hospital, d1, d2, pt, visits)
+        Dim otherToken = ""
+        Dim other = Headers(NewUser(otherToken), h("userToken"))
+        Assert.Equal(101, Code(Call1("patient/radiology_images", New With {.memberId = "1", .billNo = pt & "R"}, other)))
+        Assert.Equal(101, Code(Call1("patient/immunization", New With {.memberId = "1", .showOptional = "true"}, other)))
+        Assert.Equal(101, Code(Call1("patient/lab_result_chart_list", New With {.memberId = "1", .startDate = "", .endDate = ""}, other)))
+        Assert.Equal(101, Code(Call1("patient/lab_result_chart_view", New With {.memberId = "1", .chartId = "HB", .startDate = "", .endDate = ""}, other)))
+        Assert.Equal(101, Code(Call1("patient/submit_feedback", New With {.memberId = "1", .consultationId = visits(0), .feedback = New Object() {}}, other)))
+    End Sub
+
+    <Fact>
+    Public Sub SubmitGeneralFeedbackTakesAUserWithoutPatientNumberAndNoComment()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim form = MakeForm(Unique("GENERAL"))
+        Dim answer = Call1("patient/submitGeneralFeedback", New With {.memberId = "1", .fbSlno = form.ToString(), .HoCode = "H1", .feedback = {New With {.groupId = "1",
+                           .subGroupId = "1", .questionId = (form * 100 + 1).ToString(), .rating = "4", .actionRequired = "false"}}}, Headers(userId, token))
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM PATIENTFEEDBACK WHERE FB_SLNO = @p0", form))
+    End Sub
 End Class
