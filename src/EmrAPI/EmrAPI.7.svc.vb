@@ -129,7 +129,7 @@ Partial Public Class EmrAPI
             End If
 
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) = True Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -227,7 +227,7 @@ Partial Public Class EmrAPI
                         rw("Slno") = nCount
                     Next
 
-                    Dim results = From row In dt Where row.Field(Of String)("Slno") > (genericListRequest.pageIndex - 1) * genericListRequest.listCount
+                    Dim results = From row In dt Where row.Field(Of String)("Slno") > (genericListRequest.pageIndex - 1) * genericListRequest.listCount AndAlso row.Field(Of String)("Slno") <= (genericListRequest.pageIndex) * genericListRequest.listCount
 
 
                     If results.Count() > 0 Then
@@ -277,7 +277,7 @@ Partial Public Class EmrAPI
                 Return response
             End If
         Catch ex As Exception
-            If IsNothing(response.errorinfo.message) = True Then
+            If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
                 response.errorinfo = SetError(500, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()

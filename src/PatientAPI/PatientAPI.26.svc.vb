@@ -119,11 +119,12 @@ Namespace PatientAPI
                 appTrnsLog.DESCRIPTION = "/v1/patient/prescriptions"
                 appTrnsLog.PUNSLONO = _UserId
                 appTrnsLog.ptNo = patientid
-                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) request.Headers(k)))
+                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) request.Headers(k)))
                 MobileapptransactioLog(appTrnsLog)
                 Return resultResponse
             Catch ex As Exception
                 genfunc.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , exception name: " & ex.Message() & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If resultResponse.errorinfo Is Nothing Then resultResponse.errorinfo = New prescription().errorinfo
                 resultResponse.errorinfo.code = 500
                 resultResponse.errorinfo.message = "Internal Server Error"
                 resultResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -169,11 +170,12 @@ Namespace PatientAPI
                 appTrnsLog.APINAME = "NotificationCountForUnread"
                 appTrnsLog.DESCRIPTION = "/v1/user/home"
                 appTrnsLog.PUNSLONO = userId
-                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) request.Headers(k)))
+                appTrnsLog.headerData = JsonConvert.SerializeObject(request.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) request.Headers(k)))
                 MobileapptransactioLog(appTrnsLog)
                 Return unread
             Catch ex As Exception
                 genfunc.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , exception name: " & ex.Message() & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If unread.errorinfo Is Nothing Then unread.errorinfo = New NotifictionUnread().errorinfo
                 unread.errorinfo.code = 500
                 unread.errorinfo.message = "Internal Server Error"
                 unread.apiVersion = AssemblyInfo.GetVersionNumber

@@ -195,9 +195,9 @@ Namespace PatientAPI
                                 APIObject.DESCRIPTION = "/v1/booking/doctor_list"
                                 APIObject.MH_CODE = DoctorListRequest.hospitalCode
                                 ' The headers are logged as a JSON object keyed by header name,
-                                ' for example {"app-token":"...","UserId":"..."}.
+                                ' for example {"UserId":"..."}; the app and user tokens are left out.
                                 Dim str = JsonConvert.SerializeObject(
-                                wc.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) wc.Headers(k)))
+                                wc.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) wc.Headers(k)))
                                 APIObject.headerData = str
                                 MobileapptransactioLog(APIObject)
                                 Return objDoctor
@@ -232,6 +232,7 @@ Namespace PatientAPI
                 ' Any exception in the steps above is logged and answered with code 500 and no
                 ' data.
                 _genFun.AddToLogFile("method name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , exception name: " + ex.Message + " exception path : " + HttpContext.Current.Request.RawUrl + " exception source : " + ex.Source, Nothing, "", "")
+                If objDoctor.errorinfo Is Nothing Then objDoctor.errorinfo = New Doctor().errorinfo
                 objDoctor.errorinfo.code = 500
                 objDoctor.errorinfo.message = "Internal Server Error"
                 objDoctor.apiVersion = AssemblyInfo.GetVersionNumber()

@@ -114,7 +114,7 @@ Partial Public Class PatientAPI
                             MobappTransaction.MH_CODE = tokentrackreq.hospitalCode
                             MobappTransaction.DESCRIPTION = "/v1/booking/token_track"
 
-                            Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
+                            Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
                             MobappTransaction.headerData = MyJsonstring
 
                             MobileapptransactioLog(MobappTransaction)
@@ -157,6 +157,7 @@ Partial Public Class PatientAPI
 
             _genFun.AddToLogFile("method name : " & Reflection.MethodBase.GetCurrentMethod.Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
 
+            If tokenTrack.errorinfo Is Nothing Then tokenTrack.errorinfo = New TokenTracking().errorinfo
             tokenTrack.errorinfo.code = 500
             tokenTrack.errorinfo.message = "Internal Server Error"
             tokenTrack.apiVersion = AssemblyInfo.GetVersionNumber
@@ -280,7 +281,7 @@ Partial Public Class PatientAPI
                                     MobappTransaction.MH_CODE = dischargesummaryrequest.HospitalCode
                                     MobappTransaction.DESCRIPTION = "/v1/patient/dischargesummary"
 
-                                    Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
+                                    Dim MyJsonstring As String = JsonConvert.SerializeObject(requestHeader.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestHeader.Headers(k)))
                                     MobappTransaction.headerData = MyJsonstring
 
                                     MobileapptransactioLog(MobappTransaction)
@@ -317,6 +318,7 @@ Partial Public Class PatientAPI
             Return DischargeSummary
         Catch ex As Exception
             _genFun.AddToLogFile("method name : " & Reflection.MethodBase.GetCurrentMethod.Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+            If DischargeSummary.errorinfo Is Nothing Then DischargeSummary.errorinfo = New DischargeSummaryResponse().errorinfo
             DischargeSummary.errorinfo.code = 500
             DischargeSummary.errorinfo.message = "Internal server error"
             DischargeSummary.apiVersion = AssemblyInfo.GetVersionNumber

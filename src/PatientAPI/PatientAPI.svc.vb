@@ -19,7 +19,7 @@ Namespace PatientAPI
         Public TargetDT As Date
         ''' <summary>
         ''' Builds the JSON stored in the transaction log from the request headers. The headers
-        ''' app-token, Authorization, Proxy-Authorization and Cookie are matched case-insensitively
+        ''' app-token, userToken, Authorization, Proxy-Authorization and Cookie are matched case-insensitively
         ''' and written as "***". Every other header is copied as sent. Example: app-token "abc"
         ''' plus Accept "application/json" logs as {"app-token":"***","Accept":"application/json"}.
         ''' Any new header that carries a secret has to be added to this list, or it is written to
@@ -29,6 +29,7 @@ Namespace PatientAPI
             Dim logged As New Dictionary(Of String, String)
             For Each key As String In headers.AllKeys
                 If String.Equals(key, "app-token", StringComparison.OrdinalIgnoreCase) OrElse
+                   String.Equals(key, "userToken", StringComparison.OrdinalIgnoreCase) OrElse
                    String.Equals(key, "Authorization", StringComparison.OrdinalIgnoreCase) OrElse
                    String.Equals(key, "Proxy-Authorization", StringComparison.OrdinalIgnoreCase) OrElse
                    String.Equals(key, "Cookie", StringComparison.OrdinalIgnoreCase) Then
@@ -366,6 +367,7 @@ Namespace PatientAPI
                 ' HttpContext.Current is available here because the class requires ASP.NET
                 ' compatibility mode. Hosting without that mode stops the service from activating.
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If appSettingsInfoObj.errorinfo Is Nothing Then appSettingsInfoObj.errorinfo = New AppSettingsInfo().errorinfo
                 appSettingsInfoObj.errorinfo.code = 500
                 appSettingsInfoObj.errorinfo.message = "Internal Server Error"
                 appSettingsInfoObj.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -439,6 +441,7 @@ Namespace PatientAPI
                 End If
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If salutationInfoResponse.errorinfo Is Nothing Then salutationInfoResponse.errorinfo = New Salutation().errorinfo
                 salutationInfoResponse.errorinfo.code = 500
                 salutationInfoResponse.errorinfo.message = "Internal Server Error"
                 salutationInfoResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -506,6 +509,7 @@ Namespace PatientAPI
                 End If
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If response.errorinfo Is Nothing Then response.errorinfo = New UserNameAvailability().errorinfo
                 response.errorinfo.code = 500
                 response.errorinfo.message = "Internal Server Error"
                 response.apiVersion = AssemblyInfo.GetVersionNumber()

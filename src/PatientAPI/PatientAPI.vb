@@ -184,6 +184,7 @@ Namespace PatientAPI
 
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If result.errorinfo Is Nothing Then result.errorinfo = New RecentDoctor().errorinfo
                 result.errorinfo.code = 500
                 result.errorinfo.message = "Internal Server Error"
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -269,7 +270,7 @@ Namespace PatientAPI
                                 objMobtransdto.APINAME = "CancelAppointment"
                                 objMobtransdto.DESCRIPTION = "/v1/booking/cancel_appointment"
                                 objMobtransdto.MH_CODE = cancelappreq.hospitalCode
-                                Dim json As String = JsonConvert.SerializeObject(httpReq.Headers.AllKeys.ToDictionary(Function(k As String) k, Function(k As String) httpReq.Headers(k)))
+                                Dim json As String = JsonConvert.SerializeObject(httpReq.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "app-token", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k As String) k, Function(k As String) httpReq.Headers(k)))
                                 objMobtransdto.headerData = json
                                 MobileapptransactioLog(objMobtransdto)
                                 returnvalue = New Cylaza.Sysatro.CAS.Domain.AppointmentBLL().Cancel(apptDTO, "Y")
@@ -325,6 +326,7 @@ Namespace PatientAPI
                 Return result
             Catch ex As Exception
                 _genFun.AddToLogFile("method name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , exception name: " & ex.Message & " exception path : " & HttpContext.Current.Request.RawUrl & " exception source : " & ex.Source, Nothing, "", "")
+                If result.errorinfo Is Nothing Then result.errorinfo = New CancelAppointmentInfo().errorinfo
                 result.errorinfo.code = 500
                 result.errorinfo.message = "Internal Server Error"
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
