@@ -79,11 +79,11 @@ Namespace PatientAPI
                                         If dr.Rows.Count > 0 Then
 
                                             For i As Integer = 0 To dr.Rows.Count - 1
-                                                If Not IsDBNull(dr.Rows(i)("pt_no").ToString()) Then
-                                                    ptList = ptList & "'" & dr.Rows(i)("pt_no").ToString().Trim() & "'"
-                                                    If Not i = dr.Rows.Count - 1 Then
+                                                If Not IsDBNull(dr.Rows(i)("pt_no")) Then
+                                                    If Not ptList = "" Then
                                                         ptList = ptList + ","
                                                     End If
+                                                    ptList = ptList & "'" & dr.Rows(i)("pt_no").ToString().Trim() & "'"
                                                 End If
                                             Next
                                             If Not ptList = "" Then
