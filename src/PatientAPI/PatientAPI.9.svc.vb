@@ -44,7 +44,7 @@ Namespace PatientAPI
                     Return oOtpGet
                 Else
                     If AppToken.Trim.Length >= 0 Then
-                        If AppToken = "APP_TOKEN_PLACEHOLDER" Then
+                        If AppToken = "APP_TOKEN_PLACEHOLDER" AndAlso HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.IsDebuggingEnabled Then
                             dtUserAuth = (New PortalUserBLL()).getuserotp(userName, member)
                             If Not IsNothing(dtUserAuth) Then
                                 If dtUserAuth.Rows.Count > 0 Then
