@@ -307,9 +307,6 @@ Namespace PatientAPI
                                 newVerUpdate.minOsVersionRequired = "16"
                                 settingsListObj.newReleaseInfo = newVerUpdate
                                 appSettingsInfoObj.message = ""
-                                ' Once cleared, errorinfo is Nothing, and setting its code after
-                                ' this point would raise a NullReferenceException.
-                                appSettingsInfoObj.errorinfo = Nothing
                                 appSettingsInfoObj.data = settingsListObj
 
                                 ' The booking type is read after data is assigned. data refers to
@@ -333,6 +330,9 @@ Namespace PatientAPI
                                         End If
                                     End If
                                 End If
+                                ' Once cleared, errorinfo is Nothing, and setting its code after
+                                ' this point would raise a NullReferenceException.
+                                appSettingsInfoObj.errorinfo = Nothing
                             End If
                         Else
                             appSettingsInfoObj.errorinfo.code = 500
