@@ -24,7 +24,8 @@ Public Class PatientService
     Public Function DataService(ByVal sAuthenticationId As String, ByVal ServiceName As String, ByVal PtNo As String, ByVal MhCode As String) As String
         Dim ObjServerSync As New GenFunction
         Try
-            If sAuthenticationId = "YOUR_AUTHENTICATION_ID" Then
+            Dim sExpectedId As String = ConfigurationManager.AppSettings("ServiceAuthenticationId")
+            If Not String.IsNullOrEmpty(sExpectedId) AndAlso String.Equals(sAuthenticationId, sExpectedId, StringComparison.Ordinal) Then
                 Select Case ServiceName
                     Case "EMR-GetMHOPPatientDataExist"
                         Return EMR_GetMHOPPatientDataExist(PtNo, MhCode)
