@@ -216,7 +216,7 @@ Public Class Service
 
                 sEncriptPass = (cdbf.EncriptPass(dsUser.Tables(0).Rows(0).Item("Password").ToString))
                 sFields = " Insert Into Users (USC_NAME, USC_ALIAS, USC_STATUS, USC_PASS, USC_REALNAME, USC_EMAIL, USC_MOBILENO,  LAST_EDDATE, "
-                sFields = sFields & " US_CODE) Values ('" & SqlText(dsUser.Tables(0).Rows(0).Item("UserName")) & "', '" & SqlText(dsUser.Tables(0).Rows(0).Item("AliasName")) & "', "
+                sFields = sFields & " US_CODE) Values ('" & SqlText(dsUser.Tables(0).Rows(0).Item("UserName")).ToUpper & "', '" & SqlText(dsUser.Tables(0).Rows(0).Item("AliasName")) & "', "
                 sFields = sFields & " '" & SqlText(dsUser.Tables(0).Rows(0).Item("Active")) & "','" & sEncriptPass & "','" & SqlText(dsUser.Tables(0).Rows(0).Item("RealName")) & "',"
                 sFields = sFields & " '" & SqlText(dsUser.Tables(0).Rows(0).Item("Email")) & "','" & SqlText(dsUser.Tables(0).Rows(0).Item("Mobile")) & "',sysdate,"
                 sFields = sFields & " '" & sUserCode & "') "
@@ -310,7 +310,7 @@ Public Class Service
         Dim cdbf As New ClassDbFunctions
         Dim intRowsAffected As Integer
         Dim connection As New OleDbConnection()
-        Dim sTrans As OleDbTransaction
+        Dim sTrans As OleDbTransaction = Nothing
         Dim sQuery As String = ""
         Dim sUserCode As String
         Dim i As Integer
@@ -342,7 +342,7 @@ Public Class Service
 
             sTrans = connection.BeginTransaction
 
-            sQuery = "SELECT US_CODE FROM USERS WHERE USC_NAME='" & SqlText(dsRights.Tables(0).Rows(0).Item("US_NAME")) & "'"
+            sQuery = "SELECT US_CODE FROM USERS WHERE USC_NAME='" & SqlText(dsRights.Tables(0).Rows(0).Item("US_NAME")).ToUpper & "'"
 
             sUserCode = cdbf.SingleValue(sQuery, Ermsg, connection, sTrans)
             If Ermsg <> "" Then bSuccess = False : LogError(Ermsg, "UpdateRights") : Return 0
@@ -350,7 +350,12 @@ Public Class Service
 
             sQuery = " DELETE FROM RIGHTS WHERE US_CODE='" & sUserCode & "' AND RTC_OPTION='OP' AND  "
             sQuery = sQuery & " MO_CODE IN (SELECT MO_CODE FROM MODULES WHERE MOC_DESC IN "
-            sQuery = sQuery & " ('" & SqlText(dsRights.Tables(0).Rows(0).Item("MOC_DESC")) & "','" & SqlText(dsRights.Tables(0).Rows(1).Item("MOC_DESC")) & "','" & SqlText(dsRights.Tables(0).Rows(2).Item("MOC_DESC")) & "')) "
+            Dim sModules As String = ""
+            For i = 0 To dsRights.Tables(0).Rows.Count - 1
+                If i > 0 Then sModules = sModules & ","
+                sModules = sModules & "'" & SqlText(dsRights.Tables(0).Rows(i).Item("MOC_DESC")) & "'"
+            Next
+            sQuery = sQuery & " (" & sModules & ")) "
             cdbf.ExecuteQuery(sQuery, Ermsg, connection, sTrans)
             If Ermsg <> "" Then bSuccess = False : LogError(Ermsg, "UpdateRights") : Return 0
             intRowsAffected = 0
@@ -374,6 +379,9 @@ Public Class Service
             bSuccess = False
             Ermsg = ex.Message
             Return 0
+        Finally
+            If sTrans IsNot Nothing AndAlso sTrans.Connection IsNot Nothing Then sTrans.Rollback()
+            connection.Close()
         End Try
 
     End Function
