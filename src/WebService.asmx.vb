@@ -393,7 +393,7 @@ Partial Public Class MediwareAPI
                 Throw New Exception("Invalid Authorisation ID.")
             End If
 
-            If (Email.Length < 0) Then
+            If String.IsNullOrWhiteSpace(Email) Then
                 Throw New Exception("Please Enter Your Email ID.")
             End If
 
@@ -441,6 +441,8 @@ Partial Public Class MediwareAPI
                     Return objPortalUserInfo
                 End If
             Else
+                objPortalUserInfo.Success = False
+                objPortalUserInfo.ReturnMessage = "Unable to find user details for this Email ID."
                 Return objPortalUserInfo
             End If
 
