@@ -100,7 +100,6 @@ Partial Public Class PatientAPI
                                         tokenTrack.data.currentTimestamp = DateTime.Now.ToString("yyyy-MM-dd'T'HH:mm:ss.fffzzz")
                                         tokenTrack.apiVersion = AssemblyInfo.GetVersionNumber
                                         tokenTrack.success = True
-                                        tokenTrack.data = Nothing
 
                                     End If
 
@@ -123,10 +122,10 @@ Partial Public Class PatientAPI
 
                         Else
 
-                            tokenTrack.success = True
+                            tokenTrack.errorinfo.code = 101
+                            tokenTrack.errorinfo.message = "Authentication Failed"
                             tokenTrack.apiVersion = AssemblyInfo.GetVersionNumber
-                            tokenTrack.message = ""
-                            tokenTrack.errorinfo = Nothing
+                            tokenTrack.success = False
                             tokenTrack.data = Nothing
                             Return tokenTrack
                         End If
@@ -232,7 +231,7 @@ Partial Public Class PatientAPI
                                     For Each dr As DataRow In dt.Rows
                                         Dim imagepath As String
                                         If Not IsDBNull(dr.Item("doc_imagepath")) Then
-                                            imagepath = getdoctorpath(docpath, dischargesummaryrequest.DO_CODE) + (dr.Item("DOC_IMAGEPATH") & "").Trim
+                                            imagepath = getdoctorpath(docpath, dr.Item("DO_CODE") & "") + (dr.Item("DOC_IMAGEPATH") & "").Trim
 
                                         Else
                                             imagepath = ""
@@ -303,16 +302,18 @@ Partial Public Class PatientAPI
                             DischargeSummary.data = Nothing
                         End If
                     Else
-                        DischargeSummary.success = True
+                        DischargeSummary.errorinfo.code = 101
+                        DischargeSummary.errorinfo.message = "authentication failed"
                         DischargeSummary.apiVersion = AssemblyInfo.GetVersionNumber
+                        DischargeSummary.success = False
                         DischargeSummary.data = Nothing
-                        DischargeSummary.errorinfo = Nothing
                     End If
                 Else
-                    DischargeSummary.success = True
+                    DischargeSummary.errorinfo.code = 101
+                    DischargeSummary.errorinfo.message = "authentication failed"
                     DischargeSummary.apiVersion = AssemblyInfo.GetVersionNumber
+                    DischargeSummary.success = False
                     DischargeSummary.data = Nothing
-                    DischargeSummary.errorinfo = Nothing
                 End If
             End If
             Return DischargeSummary
