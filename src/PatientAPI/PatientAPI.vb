@@ -291,8 +291,8 @@ Namespace PatientAPI
                                     End If
 
                                 Else
-                                    result.errorinfo.code = 101
-                                    result.errorinfo.message = "Authentication Failed"
+                                    result.errorinfo.code = 102
+                                    result.errorinfo.message = "Error on Cancelling Appointment."
                                     result.apiVersion = AssemblyInfo.GetVersionNumber()
                                     result.message = Nothing
                                     result.success = False
