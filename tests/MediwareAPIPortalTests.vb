@@ -165,6 +165,8 @@ Public Class MediwareAPIPortalTests
             "AuthorizationID")("Success").Value(Of Boolean))
         Assert.Equal("There is no user in this Email ID", s.Call("ForgotPassword", MediwareSite.Args("HospitalCode", s.Hospital, "Email", "nobody@example.org"),
             "AuthorizationID")("ReturnMessage").ToString())
+        Assert.Equal("Please Enter Your Email ID.", s.Call("ForgotPassword", MediwareSite.Args("HospitalCode", s.Hospital, "Email", ""),
+            "AuthorizationID")("ReturnMessage").ToString())
     End Sub
 
     <Fact>

@@ -192,8 +192,12 @@ Public Class PatientAPIBookingTests
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
-        Assert.True(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, h)("success").Value(Of Boolean))
+        Dim answer = Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, h)
+        Assert.True(answer("success").Value(Of Boolean))
+        Assert.Equal(SqlText("SELECT APBK_APPTOKEN FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id), answer("data")("myToken").ToString())
         Assert.False(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, Headers(h("userId"), "WRONG"))("success").Value(Of Boolean))
+        Dim otherToken = ""
+        Assert.Equal(101, Code(Call1("booking/token_track", New With {.hospitalCode = hospital, .bookingId = id}, Headers(NewUser(otherToken), h("userToken")))))
     End Sub
 
     <Fact>

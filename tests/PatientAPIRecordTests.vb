@@ -120,6 +120,7 @@ Public Class PatientAPIRecordTests
         Dim list = answer("data")("dischargeRequestList")
         Assert.Equal({pt & "I2", pt & "I1"}, list.Select(Function(r) r("IP_NO").ToString()).ToArray())
         Assert.Equal("", list(0)("IPD_DISC").ToString())
+        Assert.Equal(101, Code(Call1("patient/dischargesummary", New With {.HospitalCode = hospital, .MemberID = "1", .DO_CODE = ""}, Headers(h("userId"), "WRONG"))))
     End Sub
 
     <Fact>
