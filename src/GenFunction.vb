@@ -83,6 +83,14 @@ Public Class GenFunction
     End Function
 
     ''' <summary>
+    ''' Whether sAuthenticationId is the setting ServiceAuthenticationId; no id is when it is missing.
+    ''' </summary>
+    Public Function IsServiceAuthenticationId(ByVal sAuthenticationId As String) As Boolean
+        Dim sExpectedId As String = GetConfiguration("ServiceAuthenticationId")
+        Return sExpectedId <> "" AndAlso String.Equals(sAuthenticationId, sExpectedId, StringComparison.Ordinal)
+    End Function
+
+    ''' <summary>
     ''' The project's own hex scheme of ClassDbFunctions, which the K7 reference and stored
     ''' passwords use.
     ''' </summary>

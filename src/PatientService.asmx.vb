@@ -24,8 +24,7 @@ Public Class PatientService
     Public Function DataService(ByVal sAuthenticationId As String, ByVal ServiceName As String, ByVal PtNo As String, ByVal MhCode As String) As String
         Dim ObjServerSync As New GenFunction
         Try
-            Dim sExpectedId As String = ConfigurationManager.AppSettings("ServiceAuthenticationId")
-            If Not String.IsNullOrEmpty(sExpectedId) AndAlso String.Equals(sAuthenticationId, sExpectedId, StringComparison.Ordinal) Then
+            If ObjServerSync.IsServiceAuthenticationId(sAuthenticationId) Then
                 Select Case ServiceName
                     Case "EMR-GetMHOPPatientDataExist"
                         Return EMR_GetMHOPPatientDataExist(PtNo, MhCode)

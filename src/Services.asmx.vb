@@ -25,7 +25,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "Get_Patients")
@@ -70,7 +70,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "GetAppointmentDetails")
@@ -121,7 +121,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "GetVisitDetails")
@@ -167,7 +167,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "CheckUserAvailable")
@@ -203,7 +203,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "AddUser")
@@ -243,7 +243,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "UpdateUser")
@@ -279,7 +279,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "UpdateUserPassword")
@@ -317,7 +317,7 @@ Public Class Service
         bSuccess = True
         Ermsg = ""
 
-        If sAuthenticationId = "" OrElse sAuthenticationId <> ConfigurationManager.AppSettings("ServiceAuthenticationId") Then
+        If Not (New GenFunction).IsServiceAuthenticationId(sAuthenticationId) Then
             Ermsg = "Authentication Id Mismatchecd..."
             bSuccess = False
             LogError(Ermsg, "UpdateRights")
