@@ -29,7 +29,7 @@ Namespace EmrAPI
                 response.apiVersion = AssemblyInfo.GetVersionNumber
                 response.data = New DoctorTaxDetailsListWrap
                 If Not ValidateUserToken(userToken, userId) Then
-                    response.errorinfo = (SetError(101, "Authentication Failed."))
+                    response.errorinfo = (SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed."))
                     Return response
 
                 Else
@@ -44,21 +44,21 @@ Namespace EmrAPI
                     Dim PatId As String = ""
                     Dim objSer1 As New ServiceEntryBLL
                     If String.IsNullOrEmpty(doctorTaxDetailsRequest.hospitalCode) Then
-                        response.errorinfo = (SetError(107, "Invalid Hospital Code"))
+                        response.errorinfo = (SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code"))
                         Throw New Exception(response.errorinfo.message)
 
                     End If
                     If String.IsNullOrEmpty(doctorTaxDetailsRequest.doctorCode) Then
-                        response.errorinfo = (SetError(107, "Invalid Doctor Code"))
+                        response.errorinfo = (SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code"))
                         Throw New Exception(response.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(doctorTaxDetailsRequest.visitCode) Then
-                        response.errorinfo = (SetError(107, "Invalid Visit Code"))
+                        response.errorinfo = (SetError(ErrorNumber.InvalidInputParameters, "Invalid Visit Code"))
                         Throw New Exception(response.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(doctorTaxDetailsRequest.ipNo) Then
-                        response.errorinfo = (SetError(107, "Invalid Ip No"))
+                        response.errorinfo = (SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No"))
                         Throw New Exception(response.errorinfo.message)
                     End If
 
@@ -235,7 +235,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dataresult) Then
-                        response.errorinfo = (SetError(500, "internal server error"))
+                        response.errorinfo = (SetError(ErrorNumber.InternalServerError, "internal server error"))
                         Return response
                     End If
 
@@ -276,7 +276,7 @@ Namespace EmrAPI
 
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(500, "Internal server error."))
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(ErrorNumber.InternalServerError, "Internal server error."))
                 response.apiVersion = AssemblyInfo.GetVersionNumber
                 response.success = False
                 response.data = Nothing
@@ -303,18 +303,18 @@ Namespace EmrAPI
                 response.apiVersion = AssemblyInfo.GetVersionNumber
                 response.data = New DiscountAuthorityCategoryListWrap
                 If Not ValidateUserToken(userToken, userId) Then
-                    response.errorinfo = (SetError(101, "Authentication Failed."))
+                    response.errorinfo = (SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed."))
                     Return response
 
                 Else
                     If String.IsNullOrEmpty(discountAuthorityCategoryListRequest.discountType) Then
-                        response.errorinfo = (SetError(107, "Invalid Discount Type."))
+                        response.errorinfo = (SetError(ErrorNumber.InvalidInputParameters, "Invalid Discount Type."))
                         Throw New Exception(response.errorinfo.message)
                     End If
                     If Not String.IsNullOrEmpty(discountAuthorityCategoryListRequest.discountType) Then
                         If Not (discountAuthorityCategoryListRequest.discountType = "Authority" Or
                         discountAuthorityCategoryListRequest.discountType = "Category") Then
-                            response.errorinfo = (SetError(107, "Invalid Discount Type "))
+                            response.errorinfo = (SetError(ErrorNumber.InvalidInputParameters, "Invalid Discount Type "))
                             Throw New Exception(response.errorinfo.message)
                         End If
                     End If
@@ -338,7 +338,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dataresult) Then
-                        response.errorinfo = (SetError(500, "internal server error"))
+                        response.errorinfo = (SetError(ErrorNumber.InternalServerError, "internal server error"))
                         Return response
                     End If
 
@@ -370,7 +370,7 @@ Namespace EmrAPI
 
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(500, "Internal server error."))
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = (SetError(ErrorNumber.InternalServerError, "Internal server error."))
                 response.apiVersion = AssemblyInfo.GetVersionNumber
                 response.success = False
                 response.data = Nothing

@@ -59,25 +59,25 @@ Partial Public Class EmrAPI
                 ' Each missing field stops the call with error 107 by throwing. The catch block
                 ' keeps this message and clears the data.
                 If String.IsNullOrEmpty(investigationTemplateListRequest.ipNo) Then
-                    investigationListResponse.errorinfo = SetError(107, "Invalid Visit No")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Visit No")
                     Throw New Exception(investigationListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(investigationTemplateListRequest.patientId) Then
-                    investigationListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                     Throw New Exception(investigationListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(investigationTemplateListRequest.doCode) Then
-                    investigationListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                     Throw New Exception(investigationListResponse.errorinfo.message)
                 End If
 
                 If String.IsNullOrEmpty(investigationTemplateListRequest.hospitalCode) Then
-                    investigationListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                     Throw New Exception(investigationListResponse.errorinfo.message)
                 End If
 
                 If String.IsNullOrEmpty(investigationTemplateListRequest.templateCode) Then
-                    investigationListResponse.errorinfo = SetError(107, "Invalid Template Code")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Template Code")
                     Throw New Exception(investigationListResponse.errorinfo.message)
                 End If
 
@@ -307,7 +307,7 @@ Partial Public Class EmrAPI
 
 
                 If IsNothing(oTable) Then
-                    investigationListResponse.errorinfo = SetError(500, "internal server error")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return investigationListResponse
                 End If
 
@@ -385,7 +385,7 @@ Partial Public Class EmrAPI
             Else
                 ' A failed token check returns error 101 directly, without throwing. Data stays an
                 ' empty wrapper and nothing is logged.
-                investigationListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                investigationListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return investigationListResponse
             End If
 
@@ -394,7 +394,7 @@ Partial Public Class EmrAPI
             ' other exception is reported as a generic 500. In both cases data is cleared and
             ' success is False.
             If IsNothing(investigationListResponse.errorinfo) OrElse IsNothing(investigationListResponse.errorinfo.message) Then
-                investigationListResponse.errorinfo = SetError(500, "Internal server error.")
+                investigationListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             investigationListResponse.apiVersion = AssemblyInfo.GetVersionNumber
             investigationListResponse.success = False

@@ -42,11 +42,11 @@ Namespace EmrAPI
                 prescriptionTemplateListResponse.data = New PrescriptionTemplateListWrap
                 If (ValidateUserToken(authToken, userId) = True) Then
                     If String.IsNullOrEmpty(prescriptionTemplateListRequest.doCode) Then
-                        prescriptionTemplateListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        prescriptionTemplateListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw (New Exception(prescriptionTemplateListResponse.errorinfo.message))
                     End If
                     If String.IsNullOrEmpty(prescriptionTemplateListRequest.hospitalCode) Then
-                        prescriptionTemplateListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        prescriptionTemplateListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw (New Exception(prescriptionTemplateListResponse.errorinfo.message))
                     End If
                     If prescriptionTemplateListRequest.showAll = False Then
@@ -60,7 +60,7 @@ Namespace EmrAPI
                     End If
                     prescriptionTemplateDt = prescriptionBLL.GetPrescriptionTemplate(type, prescriptionTemplateListRequest.hospitalCode.Replace("'", "''"), prescriptionTemplateListRequest.doCode.Replace("'", "''"), searchTerm)
                     If IsNothing(prescriptionTemplateDt) Then
-                        prescriptionTemplateListResponse.errorinfo = SetError(500, "internal server error")
+                        prescriptionTemplateListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return prescriptionTemplateListResponse
                     End If
                     prescriptionTemplateListResponse.data.prescriptionTemplateList = New List(Of PrescriptionTemplate)
@@ -86,13 +86,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobappTransactionLog)
                     Return prescriptionTemplateListResponse
                 Else
-                    prescriptionTemplateListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    prescriptionTemplateListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
 
                     Return prescriptionTemplateListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(prescriptionTemplateListResponse.errorinfo) OrElse IsNothing(prescriptionTemplateListResponse.errorinfo.message) Then
-                    prescriptionTemplateListResponse.errorinfo = SetError(500, "Internal server error.")
+                    prescriptionTemplateListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 prescriptionTemplateListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 prescriptionTemplateListResponse.success = False
@@ -134,11 +134,11 @@ Namespace EmrAPI
                 templateMedicineListResponse.data = New TemplateMedicineListWrap
                 If (ValidateUserToken(authToken, userId) = True) Then
                     If String.IsNullOrEmpty(templateMedicineListRequest.doCode) Then
-                        templateMedicineListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        templateMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw (New Exception(templateMedicineListResponse.errorinfo.message))
                     End If
                     If String.IsNullOrEmpty(templateMedicineListRequest.hospitalCode) Then
-                        templateMedicineListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        templateMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw (New Exception(templateMedicineListResponse.errorinfo.message))
                     End If
 
@@ -149,7 +149,7 @@ Namespace EmrAPI
                     allergyDisplay = doctorSettingsDto.AllergyDisplay
                     templateMedicineDt = prescriptionBLL.LoadTemplateWisePresc(If(templateMedicineListRequest.patientId, "").Replace("'", "''"), If(templateMedicineListRequest.templateCode, "").Replace("'", "''"), templateMedicineListRequest.doCode.Replace("'", "''"), "", "", If(templateMedicineListRequest.pharmacyCode, "").Replace("'", "''"), type, allergyDisplay, "False")
                     If IsNothing(templateMedicineDt) Then
-                        templateMedicineListResponse.errorinfo = SetError(500, "internal server error")
+                        templateMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return templateMedicineListResponse
                     End If
                     templateMedicineListResponse.data.templateMedicines = New List(Of PrescriptionDetails)
@@ -246,12 +246,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobappTransactionLog)
                     Return templateMedicineListResponse
                 Else
-                    templateMedicineListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    templateMedicineListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return templateMedicineListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(templateMedicineListResponse.errorinfo) OrElse IsNothing(templateMedicineListResponse.errorinfo.message) Then
-                    templateMedicineListResponse.errorinfo = SetError(500, "Internal server error.")
+                    templateMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 templateMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 templateMedicineListResponse.success = False

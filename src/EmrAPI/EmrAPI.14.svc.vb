@@ -243,21 +243,21 @@ Namespace EmrAPI
                 previousMedicineListResponse.data = New PreviousMedicineListWrap
                 If ValidateUserToken(authToken, userId) = True Then
                     If String.IsNullOrEmpty(previousMedicineListRequest.doCode) Then
-                        previousMedicineListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        previousMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(previousMedicineListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(previousMedicineListRequest.hospitalCode) Then
-                        previousMedicineListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        previousMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(previousMedicineListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(previousMedicineListRequest.patientId) Then
-                        previousMedicineListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        previousMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(previousMedicineListResponse.errorinfo.message)
                     End If
                     HttpContext.Current.Session("HoCode") = previousMedicineListRequest.hospitalCode
                     previousMedicineDt = prescriptionBLL.GetPreviousMedicines(previousMedicineListRequest.patientId, previousMedicineListRequest.ipNo & "", previousMedicineListRequest.prescriptionType & "")
                     If IsNothing(previousMedicineDt) Then
-                        previousMedicineListResponse.errorinfo = SetError(500, "internal server error")
+                        previousMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return previousMedicineListResponse
                     End If
                     previousMedicineListResponse.data.previousMedicineList = New List(Of PrescriptionDetails)
@@ -352,12 +352,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobappTransactionLog)
                     Return previousMedicineListResponse
                 Else
-                    previousMedicineListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    previousMedicineListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return previousMedicineListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(previousMedicineListResponse.errorinfo) OrElse IsNothing(previousMedicineListResponse.errorinfo.message) Then
-                    previousMedicineListResponse.errorinfo = SetError(500, "Internal server error.")
+                    previousMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 previousMedicineListResponse.success = False

@@ -39,11 +39,11 @@ Namespace EmrAPI
                 response.data = New PrescriptionSettingWrap
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(prescriptionSettingRequest.hoCode) Then
-                        response.errorinfo = SetError(107, "Invalid Hospital code")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(response.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(prescriptionSettingRequest.doCode) Then
-                        response.errorinfo = SetError(107, "Invalid Doctor code")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(response.errorinfo.message)
                     End If
                     Dim hospitalSettings As New HospitalSettingsDto
@@ -54,11 +54,11 @@ Namespace EmrAPI
                     hospitalSettings = objSettings.GetHospitalSettings()
                     doctorSettings = objSettings.GetDoctorSettings(prescriptionSettingRequest.doCode)
                     If IsNothing(doctorSettings) Then
-                        response.errorinfo = SetError(500, "internal server error")
+                        response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return response
                     End If
                     If IsNothing(hospitalSettings) Then
-                        response.errorinfo = SetError(500, "internal server error")
+                        response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return response
                     End If
 
@@ -197,12 +197,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(objLog)
                     Return response
                 Else
-                    response.errorinfo = SetError(101, "Authentication Failed.")
+                    response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return response
                 End If
             Catch ex As Exception
                 If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                    response.errorinfo = SetError(500, "Internal server error.")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False
@@ -239,18 +239,18 @@ Namespace EmrAPI
                 response.data = New VitalsRangeListWrap
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(vitalsRangeListRequest.hospitalCode) Then
-                        response.errorinfo = SetError(107, "Invalid Hospital code")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(response.errorinfo.message)
                     End If
                     If Not IsNothing(vitalsRangeListRequest.hospitalCode) Then
                         HttpContext.Current.Session("hoCode") = vitalsRangeListRequest.hospitalCode
                     End If
                     If String.IsNullOrEmpty(vitalsRangeListRequest.doCode) Then
-                        response.errorinfo = SetError(107, "Invalid Doctor code")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(response.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(vitalsRangeListRequest.ipNo) Then
-                        response.errorinfo = SetError(107, "Invalid Ip No")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(response.errorinfo.message)
                     End If
                     departmentCode = objDoctor.GetDoctorDepartment(vitalsRangeListRequest.doCode, True)
@@ -259,7 +259,7 @@ Namespace EmrAPI
                         dtVitals = GetMinMaxUnitValuesForVitals(dtMapping, vitalsRangeListRequest.ipNo)
                     End If
                     If IsNothing(dtVitals) Then
-                        response.errorinfo = SetError(500, "internal server error")
+                        response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return response
                     End If
                     response.data.vitalsDetailList = New List(Of VitalsRangeList)
@@ -293,12 +293,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(objLog)
                     Return response
                 Else
-                    response.errorinfo = SetError(101, "Authentication Failed.")
+                    response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return response
                 End If
             Catch ex As Exception
                 If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                    response.errorinfo = SetError(500, "Internal server error.")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False

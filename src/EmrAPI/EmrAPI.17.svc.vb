@@ -88,7 +88,7 @@ Namespace EmrAPI
                     ' Each missing request field sets code 107 and then throws, so the catch
                     ' returns it as a failed response.
                     If String.IsNullOrEmpty(vitalsListRequest.hospitalCode) Then
-                        vitalsListResp.errorinfo = SetError(107, "Invalid Hospital code")
+                        vitalsListResp.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(vitalsListResp.errorinfo.message)
                     End If
                     If Not IsNothing(vitalsListRequest.hospitalCode) Then
@@ -97,11 +97,11 @@ Namespace EmrAPI
 
                     'read parameters
                     If String.IsNullOrEmpty(vitalsListRequest.doCode) Then
-                        vitalsListResp.errorinfo = SetError(107, "Invalid Doctor code")
+                        vitalsListResp.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(vitalsListResp.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(vitalsListRequest.ipNo) Then
-                        vitalsListResp.errorinfo = SetError(107, "Invalid Ip No")
+                        vitalsListResp.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(vitalsListResp.errorinfo.message)
                     End If
 
@@ -495,7 +495,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dtRnd) Then
-                        vitalsListResp.errorinfo = SetError(500, "internal server error")
+                        vitalsListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return vitalsListResp
                     End If
                     Dim vitalList As New List(Of VitalsDetailsList)
@@ -617,7 +617,7 @@ Namespace EmrAPI
                 Else
                     ' Authentication failure returns directly without passing through the catch,
                     ' so data stays the empty wrap set above.
-                    vitalsListResp.errorinfo = SetError(101, "Authentication Failed.")
+                    vitalsListResp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return vitalsListResp
                 End If
 
@@ -625,7 +625,7 @@ Namespace EmrAPI
                 ' A 107 error set before the throw keeps its code and message here. The 500
                 ' replaces only an errorinfo that is Nothing or whose message is Nothing.
                 If IsNothing(vitalsListResp.errorinfo) OrElse IsNothing(vitalsListResp.errorinfo.message) Then
-                    vitalsListResp.errorinfo = SetError(500, "Internal server error.")
+                    vitalsListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 vitalsListResp.apiVersion = AssemblyInfo.GetVersionNumber()
                 vitalsListResp.success = False

@@ -38,11 +38,11 @@ Partial Public Class EmrAPI
             response.data = New SpecialCareListWrap()
             If ValidateUserToken(userTokenId, userId) Then
                 If String.IsNullOrEmpty(specialCareListRequest.doCode) Then
-                    response.errorinfo = SetError(107, "Invalid Doctor Code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(specialCareListRequest.ipNo) Then
-                    response.errorinfo = SetError(107, "Invalid Ip No")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 Dim SiSecId As Integer = 0
@@ -101,7 +101,7 @@ Partial Public Class EmrAPI
                     dt = dtSpcList
                 End If
                 If IsNothing(dt) Then
-                    response.errorinfo = SetError(500, "internal server error")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return response
                 End If
                 response.data.specialCareList = New List(Of SpecialCare)()
@@ -124,11 +124,11 @@ Partial Public Class EmrAPI
                 MobileapptransactioLog(mobiletransaction)
                 Return response
             End If
-            response.errorinfo = SetError(101, "Authentication Failed.")
+            response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
             Return response
         Catch ex As Exception
             If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                response.errorinfo = SetError(500, "Internal server error.")
+                response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
             response.success = False
@@ -179,19 +179,19 @@ Partial Public Class EmrAPI
                 spTranBLL = New SpecialCareInstructionsBLL
                 spTranDTO = New SpecialCareInstructionsDto
                 If String.IsNullOrEmpty(specialCareAddListRequest.ipNo) Then
-                    response.errorinfo = SetError(107, "Invalid IP number")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(specialCareAddListRequest.doCode) Then
-                    response.errorinfo = SetError(107, "Invalid Doctor Code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(specialCareAddListRequest.hospitalCode) Then
-                    response.errorinfo = SetError(107, "Invalid Hospital Code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If IsNothing(specialCareAddListRequest.specialCareList) Then
-                    response.errorinfo = SetError(107, "Invalid Special Care List")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Special Care List")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 scList = specialCareAddListRequest.specialCareList
@@ -232,7 +232,7 @@ Partial Public Class EmrAPI
                 Else
                     response.data = specialCareAddListRequest
                     response.success = False
-                    response.errorinfo = SetError(500, "internal server error")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
                 Dim mobiletransaction As MobappTransactionLog = New MobappTransactionLog
                 mobiletransaction.APINAME = "AddSpecialCareList"
@@ -245,11 +245,11 @@ Partial Public Class EmrAPI
                 MobileapptransactioLog(mobiletransaction)
                 Return response
             End If
-            response.errorinfo = SetError(101, "Authentication Failed")
+            response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             Return response
         Catch ex As Exception
             If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                response.errorinfo = SetError(500, "Internal server error")
+                response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
             response.success = False

@@ -75,7 +75,7 @@ Namespace EmrAPI
                     Dim strPackageStatus As String = ""
 
                     If String.IsNullOrEmpty(patientInfoListRequest.hospitalCode) Then
-                        patientListResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        patientListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw New Exception(patientListResponse.errorinfo.message)
                     End If
 
@@ -90,7 +90,7 @@ Namespace EmrAPI
 
 
                     If String.IsNullOrEmpty(patientInfoListRequest.patientId) Then
-                        patientListResponse.errorinfo = SetError(107, "Invalid Patient Id")
+                        patientListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient Id")
                         Throw New Exception(patientListResponse.errorinfo.message)
                     End If
 
@@ -137,7 +137,7 @@ Namespace EmrAPI
                     'LastPatientVisit Details
                     dtPatientLastVisitDetails = emrAppBo.GetPatientLastVisitList(patientInfoListRequest.patientId.Replace("'", "''"), patientInfoListRequest.listCount, patientInfoListRequest.pageIndex)
                     If IsNothing(dtPatientDetails) Then
-                        patientListResponse.errorinfo = SetError(500, "internal server error")
+                        patientListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return patientListResponse
                     End If
 
@@ -306,11 +306,11 @@ Namespace EmrAPI
                     MobileapptransactioLog(strApilog1)
                     Return patientListResponse
                 End If
-                patientListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                patientListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return patientListResponse
             Catch exception As Exception
                 If IsNothing(patientListResponse.errorinfo) OrElse IsNothing(patientListResponse.errorinfo.message) Then
-                    patientListResponse.errorinfo = SetError(500, "Internal server error.")
+                    patientListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 patientListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 patientListResponse.success = False

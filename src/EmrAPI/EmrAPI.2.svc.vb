@@ -36,7 +36,7 @@ Namespace EmrAPI
                     If (String.IsNullOrEmpty(ipListRequest.hospitalCode)) Then
                         ' The error is set before throwing so the catch block keeps code 107 and
                         ' does not overwrite it with 500.
-                        inPatientListResp.errorinfo = SetError(107, "Invalid hospital")
+                        inPatientListResp.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                         Throw New Exception("Invalid hospital")
                     End If
                     Dim emrBll As New EMRAppBLL()
@@ -103,7 +103,7 @@ Namespace EmrAPI
                     If (IsNothing(inPatientListDT)) Then
                         ' This returns early without the catch block, so success keeps its
                         ' default, data stays an empty wrapper and no transaction is logged.
-                        inPatientListResp.errorinfo = SetError(500, "internal server error")
+                        inPatientListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return inPatientListResp
                     End If
                     If inPatientListDT.Rows.Count > 0 Then
@@ -206,12 +206,12 @@ Namespace EmrAPI
 
                 ' Reached only when ValidateUserToken returns False. success keeps its default and
                 ' data stays an empty wrapper.
-                inPatientListResp.errorinfo = SetError(101, "Authentication Failed")
+                inPatientListResp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             Catch ex As Exception
                 ' Only fill in 500 when no earlier step set a specific error. Any failure after
                 ' the list is built, including the transaction log call, still discards data and
                 ' reports failure.
-                If (IsNothing(inPatientListResp.errorinfo)) Then inPatientListResp.errorinfo = SetError(500, "internal server error")
+                If (IsNothing(inPatientListResp.errorinfo)) Then inPatientListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 inPatientListResp.apiVersion = AssemblyInfo.GetVersionNumber()
                 inPatientListResp.success = False
                 inPatientListResp.data = Nothing
@@ -267,7 +267,7 @@ Namespace EmrAPI
                 doctorListResp.data = New DoctorListWrap
                 If (ValidateUserToken(userToken, userId)) Then
                     If (String.IsNullOrEmpty(doctorListRequest.hospitalCode)) Then
-                        doctorListResp.errorinfo = SetError(107, "Invalid hospital")
+                        doctorListResp.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                         Throw New Exception("Invalid hospital")
                     End If
                     Dim emrBll As New EMRAppBLL()
@@ -275,7 +275,7 @@ Namespace EmrAPI
                     ' Their validation happens in EMRAppBLL.
                     doctorListDT = emrBll.GetDoctorList(userId, userType, doctorListRequest.hospitalCode, doctorListRequest.listCount, doctorListRequest.pageIndex, doctorListRequest.searchTerm, doctorListRequest.departmentCode, doctorListRequest.doCode)
                     If (IsNothing(doctorListDT)) Then
-                        doctorListResp.errorinfo = SetError(500, "internal server error")
+                        doctorListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return doctorListResp
                     End If
                     ' An empty table still returns success with an empty doctor list.
@@ -301,9 +301,9 @@ Namespace EmrAPI
                     Return doctorListResp
                 End If
 
-                doctorListResp.errorinfo = SetError(101, "Authentication Failed")
+                doctorListResp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             Catch ex As Exception
-                If (IsNothing(doctorListResp.errorinfo)) Then doctorListResp.errorinfo = SetError(500, "internal server error")
+                If (IsNothing(doctorListResp.errorinfo)) Then doctorListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 doctorListResp.apiVersion = AssemblyInfo.GetVersionNumber()
                 doctorListResp.success = False
                 doctorListResp.data = Nothing
@@ -336,13 +336,13 @@ Namespace EmrAPI
                 nsListResp.data = New NsListWrap
                 If (ValidateUserToken(userToken, userId)) Then
                     If (String.IsNullOrEmpty(nsListRequest.hospitalCode)) Then
-                        nsListResp.errorinfo = SetError(107, "Invalid hospital")
+                        nsListResp.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                         Throw New Exception("Invalid hospital")
                     End If
                     Dim emrBll As New EMRAppBLL()
                     nsListDT = emrBll.GetNSList(userId, userType, nsListRequest.hospitalCode, nsListRequest.listCount, nsListRequest.pageIndex, nsListRequest.searchTerm)
                     If (IsNothing(nsListDT)) Then
-                        nsListResp.errorinfo = SetError(500, "internal server error")
+                        nsListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return nsListResp
                     End If
                     ' An empty table still returns success with an empty station list.
@@ -367,9 +367,9 @@ Namespace EmrAPI
                     Return nsListResp
                 End If
 
-                nsListResp.errorinfo = SetError(101, "Authentication Failed")
+                nsListResp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             Catch ex As Exception
-                If (IsNothing(nsListResp.errorinfo)) Then nsListResp.errorinfo = SetError(500, "internal server error")
+                If (IsNothing(nsListResp.errorinfo)) Then nsListResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 nsListResp.apiVersion = AssemblyInfo.GetVersionNumber()
                 nsListResp.success = False
                 nsListResp.data = Nothing

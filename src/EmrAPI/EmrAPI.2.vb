@@ -49,15 +49,15 @@ Partial Public Class EmrAPI
             validateToken = ValidateUserToken(userToken, userId)
             If validateToken = True Then
                 If String.IsNullOrEmpty(progressNote.ipNo) Then
-                    progressNotes.errorinfo = SetError(107, "Invalid IP number")
+                    progressNotes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                     Throw New Exception(progressNotes.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(progressNote.patientId) Then
-                    progressNotes.errorinfo = SetError(107, "Invalid Patient ID")
+                    progressNotes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                     Throw New Exception(progressNotes.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(progressNote.hospitalCode) Then
-                    progressNotes.errorinfo = SetError(107, "Invalid Hospital code")
+                    progressNotes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                     Throw New Exception(progressNotes.errorinfo.message)
                 End If
                 If Not IsNothing(progressNote.hospitalCode) Then
@@ -68,11 +68,11 @@ Partial Public Class EmrAPI
                 End If
                 Dim notesDate As DateTime
                 If convertion.ConvertToDate(progressNote.notesDate, notesDate, LONGDATETIMEFORMAT) = False Then
-                    progressNotes.errorinfo = SetError(107, "Invalid Entry Date")
+                    progressNotes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Entry Date")
                     Throw New Exception(progressNotes.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(progressNote.notes) Then
-                    progressNotes.errorinfo = SetError(107, "Invalid Notes")
+                    progressNotes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Notes")
                     Throw New Exception(progressNotes.errorinfo.message)
                 End If
 
@@ -134,7 +134,7 @@ Partial Public Class EmrAPI
                 Else
                     progressNotes.data = progressNote
                     progressNotes.success = False
-                    progressNotes.errorinfo = SetError(500, "internal server error")
+                    progressNotes.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
                 Dim headerData As String = ""
                 Dim headerDict As Dictionary(Of String, String) = requestMessage.Headers.AllKeys.Where(Function(k) Not String.Equals(k, "userToken", StringComparison.OrdinalIgnoreCase)).ToDictionary(Function(k) k, Function(k) requestMessage.Headers(k))
@@ -149,11 +149,11 @@ Partial Public Class EmrAPI
                 mobappLog.headerData = headerData
                 MobileapptransactioLog(mobappLog)
             Else
-                progressNotes.errorinfo = SetError(101, "Authentication Failed")
+                progressNotes.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             End If
         Catch ex As Exception
             If IsNothing(progressNotes.errorinfo) OrElse IsNothing(progressNotes.errorinfo.message) Then
-                progressNotes.errorinfo = SetError(500, "Internal server error")
+                progressNotes.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             End If
             progressNotes.apiVersion = AssemblyInfo.GetVersionNumber()
             progressNotes.success = False
@@ -198,23 +198,23 @@ Partial Public Class EmrAPI
 
             If validateToken = True Then
                 If String.IsNullOrEmpty(icdDescriptionListRequest.ipNo) Then
-                    icdDescriptionListResponse.errorinfo = SetError(107, "Invalid Visit No")
+                    icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Visit No")
                     Throw New Exception(icdDescriptionListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(icdDescriptionListRequest.patientId) Then
-                    icdDescriptionListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                    icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                     Throw New Exception(icdDescriptionListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(icdDescriptionListRequest.doCode) Then
-                    icdDescriptionListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                    icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                     Throw New Exception(icdDescriptionListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(icdDescriptionListRequest.opIP) Then
-                    icdDescriptionListResponse.errorinfo = SetError(107, "Invalid OPIP")
+                    icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid OPIP")
                     Throw New Exception(icdDescriptionListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(icdDescriptionListRequest.favourites) Then
-                    icdDescriptionListResponse.errorinfo = SetError(107, "Invalid Favourites")
+                    icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Favourites")
                     Throw New Exception(icdDescriptionListResponse.errorinfo.message)
                 End If
 
@@ -229,7 +229,7 @@ Partial Public Class EmrAPI
 
                 If IsNothing(dtIcdDescriptionList) Then
 
-                    icdDescriptionListResponse.errorinfo = SetError(500, "internal server error")
+                    icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return icdDescriptionListResponse
                 End If
 
@@ -264,12 +264,12 @@ Partial Public Class EmrAPI
 
                 Return icdDescriptionListResponse
             Else
-                icdDescriptionListResponse.errorinfo = SetError(101, "Authentication Failed")
+                icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return icdDescriptionListResponse
             End If
         Catch ex As Exception
             If IsNothing(icdDescriptionListResponse.errorinfo) OrElse IsNothing(icdDescriptionListResponse.errorinfo.message) Then
-                icdDescriptionListResponse.errorinfo = SetError(500, "Internal server error")
+                icdDescriptionListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             End If
 
             icdDescriptionListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -313,15 +313,15 @@ Partial Public Class EmrAPI
             validateToken = ValidateUserToken(userToken, userId)
             If validateToken = True Then
                 If String.IsNullOrEmpty(icdDescriptionAddRequestList.ipNo) Then
-                    diagnosisAddList.errorinfo = SetError(107, "Invalid IP number")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                     Throw New Exception(diagnosisAddList.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(icdDescriptionAddRequestList.patientId) Then
-                    diagnosisAddList.errorinfo = SetError(107, "Invalid Patient ID")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                     Throw New Exception(diagnosisAddList.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(icdDescriptionAddRequestList.hospitalCode) Then
-                    diagnosisAddList.errorinfo = SetError(107, "Invalid Hospital code")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                     Throw New Exception(diagnosisAddList.errorinfo.message)
                 End If
                 If Not IsNothing(icdDescriptionAddRequestList.hospitalCode) Then
@@ -329,11 +329,11 @@ Partial Public Class EmrAPI
                 End If
                 Dim visitDate As DateTime
                 If convertion.ConvertToDate(icdDescriptionAddRequestList.visitDate, visitDate, LONGDATETIMEFORMAT) = False Then
-                    diagnosisAddList.errorinfo = SetError(107, "Invalid Admit Date")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Admit Date")
                     Throw New Exception(diagnosisAddList.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(icdDescriptionAddRequestList.doCode) Then
-                    diagnosisAddList.errorinfo = SetError(107, "Invalid Doctor Code")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                     Throw New Exception(diagnosisAddList.errorinfo.message)
                 End If
 
@@ -348,12 +348,12 @@ Partial Public Class EmrAPI
                 Dim listResponseDiagnosisAdd As New List(Of IcdDescriptionAddList)
                 Dim discharge As String = dischargeBLL.CheckDischarge(icdDescriptionAddRequestList.ipNo)
                 If discharge <> "" Then
-                    diagnosisAddList.errorinfo = SetError(107, "Patient Already Discharged")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Patient Already Discharged")
                     Throw New Exception(diagnosisAddList.errorinfo.message)
                 End If
 
                 If icdDescriptionAddRequestList.icdDescriptionAddList.Count = 0 And icdDescriptionAddRequestList.ipOtherDiagnosis = "" Then
-                    diagnosisAddList.errorinfo = SetError(107, "No Diagnosis Found")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "No Diagnosis Found")
                     Throw New Exception(diagnosisAddList.errorinfo.message)
                 End If
 
@@ -374,7 +374,7 @@ Partial Public Class EmrAPI
                             isPrincipal = isPrincipal + 1
                         End If
                         If isPrincipal > 1 Then
-                            diagnosisAddList.errorinfo = SetError(107, "You can choose only one diagnosis as Principal")
+                            diagnosisAddList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "You can choose only one diagnosis as Principal")
                             Throw New Exception(diagnosisAddList.errorinfo.message)
                         End If
 
@@ -401,7 +401,7 @@ Partial Public Class EmrAPI
                 Else
                     diagnosisAddList.data = icdDescriptionAddRequestList
                     diagnosisAddList.success = False
-                    diagnosisAddList.errorinfo = SetError(500, "internal server error")
+                    diagnosisAddList.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
 
                 Dim mobappLog As New MobappTransactionLog
@@ -422,12 +422,12 @@ Partial Public Class EmrAPI
 
                 Return diagnosisAddList
             Else
-                diagnosisAddList.errorinfo = SetError(101, "Authentication Failed")
+                diagnosisAddList.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return diagnosisAddList
             End If
         Catch ex As Exception
             If IsNothing(diagnosisAddList.errorinfo) OrElse IsNothing(diagnosisAddList.errorinfo.message) Then
-                diagnosisAddList.errorinfo = SetError(500, "Internal server error")
+                diagnosisAddList.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             End If
 
             diagnosisAddList.apiVersion = AssemblyInfo.GetVersionNumber()

@@ -185,14 +185,14 @@ Namespace EmrAPI
                 Dim checkToken As Boolean = ValidateUserToken(usertoken, userId)
                 If checkToken = True Then
                     If String.IsNullOrEmpty(outletListRequest.hospitalCode) Then
-                        response.errorinfo = SetError(107, "Invalid Hospital Code")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw (New Exception(response.errorinfo.message))
                     Else
                         Dim InPatientBll = New Cylaza.Sysatro.CAS.Domain.InPatientBLL
                         dtresponse = InPatientBll.GetAllLabOutlets(outletListRequest.hospitalCode.Replace("'", "''"))
 
                         If IsNothing(dtresponse) Then
-                            response.errorinfo = SetError(500, "internal server error")
+                            response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                             Return response
                         Else
                             response.data.outletList = New List(Of OutletList)
@@ -217,10 +217,10 @@ Namespace EmrAPI
                         End If
                     End If
                 Else
-                    response.errorinfo = SetError(101, "Authentication Failed.")
+                    response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False
                 response.data = Nothing
@@ -255,7 +255,7 @@ Namespace EmrAPI
                     dtresponse = InPatientBll.GetContainers()
 
                     If IsNothing(dtresponse) Then
-                        response.errorinfo = SetError(500, "internal server error")
+                        response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return response
                     Else
                         response.data.pickContainerList = New List(Of PickContainerList)
@@ -279,10 +279,10 @@ Namespace EmrAPI
                         MobileapptransactioLog(transactioLog)
                     End If
                 Else
-                    response.errorinfo = SetError(101, "Authentication Failed.")
+                    response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False
                 response.data = Nothing
@@ -314,10 +314,10 @@ Namespace EmrAPI
                 Dim checkToken As Boolean = ValidateUserToken(usertoken, userId)
                 If checkToken = True Then
                     If String.IsNullOrEmpty(previousProcedureListRequest.patientId) Then
-                        response.errorinfo = SetError(107, "Invalid Patient Id")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient Id")
                         Throw (New Exception(response.errorinfo.message))
                     ElseIf String.IsNullOrEmpty(previousProcedureListRequest.ipNo) Then
-                        response.errorinfo = SetError(107, "Invalid Ip No")
+                        response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw (New Exception(response.errorinfo.message))
                     Else
 
@@ -325,7 +325,7 @@ Namespace EmrAPI
                         dtresponse = IPProcRequestBll.GetMasterDataByPatientNoandId(previousProcedureListRequest.patientId.Replace("'", "''"), previousProcedureListRequest.ipNo.Replace("'", "''"), "")
 
                         If IsNothing(dtresponse) Then
-                            response.errorinfo = SetError(500, "internal server error")
+                            response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                             Return response
                         Else
                             response.data.previousProcedureList = New List(Of PreviousProcedureList)
@@ -356,10 +356,10 @@ Namespace EmrAPI
                         End If
                     End If
                 Else
-                    response.errorinfo = SetError(101, "Authentication Failed.")
+                    response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 End If
             Catch ex As Exception
-                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 response.apiVersion = AssemblyInfo.GetVersionNumber()
                 response.success = False
                 response.data = Nothing

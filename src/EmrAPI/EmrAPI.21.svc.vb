@@ -37,7 +37,7 @@ Namespace EmrAPI
                 If (ValidateUserToken(userToken, userID) = True) Then
 
                     If (String.IsNullOrEmpty(previousProcedureDetailsListRequest.requestNo)) Then
-                        previousProcedureDetailsListResponse.errorinfo = SetError(107, "Invalid Request No")
+                        previousProcedureDetailsListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Request No")
                         Throw New Exception(previousProcedureDetailsListResponse.errorinfo.message)
                     End If
 
@@ -46,7 +46,7 @@ Namespace EmrAPI
 
                     If (IsNothing(dtprevious)) Then
 
-                        previousProcedureDetailsListResponse.errorinfo = SetError(500, "internal server error")
+                        previousProcedureDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return previousProcedureDetailsListResponse
                     End If
                     previousProcedureDetailsListResponse.data.previousProcedureDetailsList = New List(Of PreviousProcedureDetailsList)()
@@ -91,12 +91,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobappTransactionLogDto)
                     Return previousProcedureDetailsListResponse
                 Else
-                    previousProcedureDetailsListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    previousProcedureDetailsListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return previousProcedureDetailsListResponse
                 End If
             Catch ex As Exception
                 If (IsNothing(previousProcedureDetailsListResponse.errorinfo) OrElse IsNothing(previousProcedureDetailsListResponse.errorinfo.message)) Then
-                    previousProcedureDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
+                    previousProcedureDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousProcedureDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 previousProcedureDetailsListResponse.success = False
@@ -139,24 +139,24 @@ Namespace EmrAPI
                     Dim strProcedureNumber As String = ""
 
                     If (String.IsNullOrEmpty(procedureAddListRequest.doCode)) Then
-                        procedureAddListResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                        procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New Exception(procedureAddListResponse.errorinfo.message)
                     End If
                     If (String.IsNullOrEmpty(procedureAddListRequest.outletCode)) Then
-                        procedureAddListResponse.errorinfo = SetError(107, "Invalid Outlet code")
+                        procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Outlet code")
                         Throw New Exception(procedureAddListResponse.errorinfo.message)
                     End If
                     If (procedureAddListRequest.previousProcedureDetailsList.Count = 0) Then
-                        procedureAddListResponse.errorinfo = SetError(107, "No Procedures Added.")
+                        procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "No Procedures Added.")
                         Throw New Exception(procedureAddListResponse.errorinfo.message)
                     End If
                     If (String.IsNullOrEmpty(procedureAddListRequest.patientId)) Then
-                        procedureAddListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(procedureAddListResponse.errorinfo.message)
                     End If
 
                     If (String.IsNullOrEmpty(procedureAddListRequest.ipNo)) Then
-                        procedureAddListResponse.errorinfo = SetError(107, "Invalid IP No.")
+                        procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP No.")
                         Throw New Exception(procedureAddListResponse.errorinfo.message)
                     End If
 
@@ -186,26 +186,26 @@ Namespace EmrAPI
                         Dim proceduitem As New ProcedureRequestDto
                         Dim procedureName As String = previousProcedureDetails.procedureName
                         If (String.IsNullOrEmpty(previousProcedureDetails.procedureCode)) Then
-                            procedureAddListResponse.errorinfo = SetError(107, "Invalid Procedure Code.")
+                            procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Procedure Code.")
                             Throw New Exception(procedureAddListResponse.errorinfo.message)
                         End If
                         If (previousProcedureDetails.proced = "L") Then
 
 
                             If (String.IsNullOrEmpty(previousProcedureDetails.pickContainerCode)) Then
-                                procedureAddListResponse.errorinfo = SetError(107, "Pickup Container Name cannot be blank for procedure " & procedureName & "")
+                                procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Pickup Container Name cannot be blank for procedure " & procedureName & "")
                                 Throw New Exception(procedureAddListResponse.errorinfo.message)
                             End If
                             If (String.IsNullOrEmpty(previousProcedureDetails.pickBy)) Then
-                                procedureAddListResponse.errorinfo = SetError(107, "Pickup by name cannot be blank for procedure " & procedureName & "")
+                                procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Pickup by name cannot be blank for procedure " & procedureName & "")
                                 Throw New Exception(procedureAddListResponse.errorinfo.message)
                             End If
                             If (String.IsNullOrEmpty(previousProcedureDetails.pickDate)) Then
-                                procedureAddListResponse.errorinfo = SetError(107, "Procedure date cannot be blank for procedure " & procedureName & "")
+                                procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Procedure date cannot be blank for procedure " & procedureName & "")
                                 Throw New Exception(procedureAddListResponse.errorinfo.message)
                             End If
                             If (String.IsNullOrEmpty(previousProcedureDetails.pickTime)) Then
-                                procedureAddListResponse.errorinfo = SetError(107, "Pick up  time cannot be blank for procedure " & procedureName & "")
+                                procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Pick up  time cannot be blank for procedure " & procedureName & "")
                                 Throw New Exception(procedureAddListResponse.errorinfo.message)
                             End If
 
@@ -213,11 +213,11 @@ Namespace EmrAPI
 
 
                         If (String.IsNullOrEmpty(previousProcedureDetails.quantity)) Then
-                            procedureAddListResponse.errorinfo = SetError(107, "Please enter quantity of " & procedureName & "")
+                            procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Please enter quantity of " & procedureName & "")
                             Throw New Exception(procedureAddListResponse.errorinfo.message)
                         End If
                         If (Val(previousProcedureDetails.quantity) <= 0) Then
-                            procedureAddListResponse.errorinfo = SetError(107, "Quantity cannot be zero for the procedure " & procedureName & "")
+                            procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Quantity cannot be zero for the procedure " & procedureName & "")
                             Throw New Exception(procedureAddListResponse.errorinfo.message)
                         End If
 
@@ -239,7 +239,7 @@ Namespace EmrAPI
                             proceduitem.Remarks = previousProcedureDetails.remarks
                             proceduitem.PatientNo = procedureAddListRequest.patientId
                         If proceduitem.IsRemoved = True And procedureAddListRequest.cancelReason = "" Then
-                            procedureAddListResponse.errorinfo = SetError(107, "Enter Reason for Cancellation")
+                            procedureAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Enter Reason for Cancellation")
                             Throw New Exception(procedureAddListResponse.errorinfo.message)
                         End If
                         strProcedureNumber = previousProcedureDetails.requestSlNo
@@ -285,7 +285,7 @@ Namespace EmrAPI
                     Else
                         procedureAddListResponse.data = procedureAddListRequest
                         procedureAddListResponse.success = False
-                        procedureAddListResponse.errorinfo = SetError(500, "internal server error")
+                        procedureAddListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     End If
                     Dim mobappTransactionLogDto As New MobappTransactionLog()
                     mobappTransactionLogDto.APINAME = "AddProcedureRequest"
@@ -298,12 +298,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobappTransactionLogDto)
                     Return procedureAddListResponse
                 Else
-                    procedureAddListResponse.errorinfo = SetError(101, "Authentication Failed")
+                    procedureAddListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return procedureAddListResponse
                 End If
             Catch ex As Exception
                 If (IsNothing(procedureAddListResponse.errorinfo) OrElse IsNothing(procedureAddListResponse.errorinfo.message)) Then
-                    procedureAddListResponse.errorinfo = SetError(500, "Internal server error")
+                    procedureAddListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 procedureAddListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 procedureAddListResponse.success = False
@@ -338,7 +338,7 @@ Namespace EmrAPI
 
 
                     If (String.IsNullOrEmpty(nurseGenericListRequest.pharmacyCode)) Then
-                        nurseGenericListResponse.errorinfo = SetError(107, "Invalid Pharmacy Code")
+                        nurseGenericListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Pharmacy Code")
                         Throw New Exception(nurseGenericListResponse.errorinfo.message)
                     End If
 
@@ -363,7 +363,7 @@ Namespace EmrAPI
                     End If
 
                     If (IsNothing(dt_medicineSearchResults)) Then
-                        nurseGenericListResponse.errorinfo = SetError(500, "internal server error")
+                        nurseGenericListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return nurseGenericListResponse
                     End If
                     nurseGenericListResponse.data.nurseGenericList = New List(Of NurseGenericList)()
@@ -387,12 +387,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobappTransactionLogDto)
                     Return nurseGenericListResponse
                 Else
-                    nurseGenericListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    nurseGenericListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return nurseGenericListResponse
                 End If
             Catch ex As Exception
                 If (IsNothing(nurseGenericListResponse.errorinfo) OrElse IsNothing(nurseGenericListResponse.errorinfo.message)) Then
-                    nurseGenericListResponse.errorinfo = SetError(500, "Internal server error.")
+                    nurseGenericListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 nurseGenericListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 nurseGenericListResponse.success = False

@@ -56,12 +56,12 @@ Namespace EmrAPI
                     ' Validation failures set a 107 errorinfo and then throw. The catch block
                     ' keeps that message and marks the response failed with data Nothing.
                     If String.IsNullOrEmpty(nurseMedicineListRequest.pharmacyCode) Then
-                        nurseMedicineListResponse.errorinfo = SetError(107, "Invalid Pharmacy Code")
+                        nurseMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Pharmacy Code")
                         Throw New Exception(nurseMedicineListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(nurseMedicineListRequest.hospitalCode) Then
-                        nurseMedicineListResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        nurseMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw New Exception(nurseMedicineListResponse.errorinfo.message)
                     End If
 
@@ -73,7 +73,7 @@ Namespace EmrAPI
 
 
                     If String.IsNullOrEmpty(nurseMedicineListRequest.ipNo) Then
-                        nurseMedicineListResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        nurseMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(nurseMedicineListResponse.errorinfo.message)
                     End If
 
@@ -132,7 +132,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dtMedicineListWithoutDuplicates) Then
-                        nurseMedicineListResponse.errorinfo = SetError(500, "internal server error")
+                        nurseMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return nurseMedicineListResponse
                     End If
 
@@ -184,7 +184,7 @@ Namespace EmrAPI
                     Return nurseMedicineListResponse
                 Else
                     'error and warning message
-                    nurseMedicineListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    nurseMedicineListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     'end
                     Return nurseMedicineListResponse
                 End If
@@ -192,7 +192,7 @@ Namespace EmrAPI
                 ' A message already set by a validation step is kept. Any other exception is
                 ' reported as 500.
                 If IsNothing(nurseMedicineListResponse.errorinfo) OrElse IsNothing(nurseMedicineListResponse.errorinfo.message) Then
-                    nurseMedicineListResponse.errorinfo = SetError(500, "Internal server error.")
+                    nurseMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 nurseMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 nurseMedicineListResponse.success = False
@@ -238,7 +238,7 @@ Namespace EmrAPI
                     ' An empty IP number fails with 107 through the catch block, the same way as
                     ' in GetNurseMedicineList.
                     If String.IsNullOrEmpty(previousNurseMedicineListRequest.ipNo) Then
-                        previousNurseMedicineRequestListResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        previousNurseMedicineRequestListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(previousNurseMedicineRequestListResponse.errorinfo.message)
                     End If
                     Dim ipMedicineRequestBLL As New IPMedicineRequestBLL()
@@ -247,7 +247,7 @@ Namespace EmrAPI
                     ' This early return sets errorinfo 500 but leaves success at its default and
                     ' data as created. No transaction log entry is written.
                     If IsNothing(dtPreviousNurseMedicineRequestList) Then
-                        previousNurseMedicineRequestListResponse.errorinfo = SetError(500, "internal server error")
+                        previousNurseMedicineRequestListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return previousNurseMedicineRequestListResponse
                     End If
 
@@ -290,7 +290,7 @@ Namespace EmrAPI
                     Return previousNurseMedicineRequestListResponse
                 Else
                     'error and warning message
-                    previousNurseMedicineRequestListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    previousNurseMedicineRequestListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     'end
                     Return previousNurseMedicineRequestListResponse
                 End If
@@ -298,7 +298,7 @@ Namespace EmrAPI
                 ' A message already set by a validation step is kept. Any other exception is
                 ' reported as 500.
                 If IsNothing(previousNurseMedicineRequestListResponse.errorinfo) OrElse IsNothing(previousNurseMedicineRequestListResponse.errorinfo.message) Then
-                    previousNurseMedicineRequestListResponse.errorinfo = SetError(500, "Internal server error.")
+                    previousNurseMedicineRequestListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousNurseMedicineRequestListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 previousNurseMedicineRequestListResponse.success = False
@@ -341,7 +341,7 @@ Namespace EmrAPI
                 If ValidateUserToken(strAdminUserToken, strAdminUserId) Then
                     ' A plain empty check on requestNo, where Nothing also counts as empty.
                     If String.IsNullOrEmpty(previousNurseMedicineDetailsListRequest.requestNo) Then
-                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(107, "Invalid Request No")
+                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Request No")
                         Throw New Exception(previousNurseMedicineDetailsListResponse.errorinfo.message)
                     End If
                     Dim ipMedicineRequestBLL As New IPMedicineRequestBLL()
@@ -362,7 +362,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dtPreviousNurseMedicineRequestDetailsList) Then
-                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(500, "internal server error")
+                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return previousNurseMedicineDetailsListResponse
                     End If
 
@@ -418,7 +418,7 @@ Namespace EmrAPI
                     Return previousNurseMedicineDetailsListResponse
                 Else
                     'error and warning message
-                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     'end
                     Return previousNurseMedicineDetailsListResponse
                 End If
@@ -426,7 +426,7 @@ Namespace EmrAPI
                 ' A message already set by a validation step is kept. Any other exception is
                 ' reported as 500.
                 If IsNothing(previousNurseMedicineDetailsListResponse.errorinfo) OrElse IsNothing(previousNurseMedicineDetailsListResponse.errorinfo.message) Then
-                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
+                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousNurseMedicineDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 previousNurseMedicineDetailsListResponse.success = False

@@ -84,7 +84,7 @@ Namespace EmrAPI
                 If validKey = True Then
 
                     If String.IsNullOrEmpty(nurseTemplateMedicineRequest.templateCode) Then
-                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(107, "Invalid Template Code")
+                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Template Code")
                         Throw New Exception(previousNurseMedicineDetailsListResponse.errorinfo.message)
                     End If
 
@@ -92,7 +92,7 @@ Namespace EmrAPI
                     dtNurseMedicine = iPMedicineRequestBLL.GetAllCommonMedByCode(nurseTemplateMedicineRequest.templateCode.Replace("'", "''"))
 
                     If IsNothing(dtNurseMedicine) Then
-                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(500, "internal server error")
+                        previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return previousNurseMedicineDetailsListResponse
                     End If
 
@@ -147,12 +147,12 @@ Namespace EmrAPI
 
                     Return previousNurseMedicineDetailsListResponse
                 Else
-                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return previousNurseMedicineDetailsListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(previousNurseMedicineDetailsListResponse.errorinfo) OrElse IsNothing(previousNurseMedicineDetailsListResponse.errorinfo.message) Then
-                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
+                    previousNurseMedicineDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousNurseMedicineDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber
                 previousNurseMedicineDetailsListResponse.success = False
@@ -207,34 +207,34 @@ Namespace EmrAPI
                     HttpContext.Current.Session("UserCode") = UserId
 
                     If String.IsNullOrEmpty(nurseMedicineAddListRequest.hospitalCode) Then
-                        addMedicineListResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw New Exception(addMedicineListResponse.errorinfo.message)
                     Else
                         HttpContext.Current.Session("HoCode") = nurseMedicineAddListRequest.hospitalCode
                     End If
 
                     If String.IsNullOrEmpty(nurseMedicineAddListRequest.doCode) Then
-                        addMedicineListResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New Exception(addMedicineListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(nurseMedicineAddListRequest.patientId) Then
-                        addMedicineListResponse.errorinfo = SetError(107, "Invalid Patient Id")
+                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient Id")
                         Throw New Exception(addMedicineListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(nurseMedicineAddListRequest.ipNo) Then
-                        addMedicineListResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(addMedicineListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(nurseMedicineAddListRequest.pharmacyCode) Then
-                        addMedicineListResponse.errorinfo = SetError(107, "Invalid Pharmacy Code")
+                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Pharmacy Code")
                         Throw New Exception(addMedicineListResponse.errorinfo.message)
                     End If
 
                     If nurseMedicineAddListRequest.nurseMedicineDetailsList.Count = 0 Then
-                        addMedicineListResponse.errorinfo = SetError(107, "No Medicine Items Found.")
+                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "No Medicine Items Found.")
                         Throw New Exception(addMedicineListResponse.errorinfo.message)
                     End If
 
@@ -262,7 +262,7 @@ Namespace EmrAPI
                             If dtMedCountsSaved.Rows.Count > 0 Then
                                 If Not IsDBNull(dtMedCountsSaved.Rows(0)("DRN_QTY")) AndAlso Not IsDBNull(dtMedCountsSaved.Rows(0)("DRN_SALEQTY")) AndAlso Not IsDBNull(dtMedCountsSaved.Rows(0)("DRN_CANCELQTY")) Then
                                     If dtMedCountsSaved.Rows(0)("DRN_QTY") > dtMedCountsSaved.Rows(0)("DRN_SALEQTY") + dtMedCountsSaved.Rows(0)("DRN_CANCELQTY") Then
-                                        addMedicineListResponse.errorinfo = SetError(107, "" & dtMedCountsSaved.Rows(0)("ITC_DESC").ToString() & " is Pending to Bill")
+                                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "" & dtMedCountsSaved.Rows(0)("ITC_DESC").ToString() & " is Pending to Bill")
                                         Throw New Exception(addMedicineListResponse.errorinfo.message)
                                     End If
                                 End If
@@ -273,7 +273,7 @@ Namespace EmrAPI
                                 If dtMedCounts.Rows.Count > 0 Then
                                     If Not IsDBNull(dtMedCounts.Rows(0)("DRN_QTY")) AndAlso Not IsDBNull(dtMedCounts.Rows(0)("DRN_SALEQTY")) AndAlso Not IsDBNull(dtMedCounts.Rows(0)("DRN_CANCELQTY")) Then
                                         If dtMedCounts.Rows(0)("DRN_QTY") > dtMedCounts.Rows(0)("DRN_SALEQTY") + dtMedCounts.Rows(0)("DRN_CANCELQTY") Then
-                                            addMedicineListResponse.errorinfo = SetError(107, "" & dtMedCounts.Rows(0)("ITC_DESC").ToString() & " is Pending to Bill")
+                                            addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "" & dtMedCounts.Rows(0)("ITC_DESC").ToString() & " is Pending to Bill")
                                             Throw New Exception(addMedicineListResponse.errorinfo.message)
                                         End If
                                     End If
@@ -291,7 +291,7 @@ Namespace EmrAPI
                         Else
                             medRequestDtoForeach.Qty = Val(value.quantity)
                             If medRequestDtoForeach.Qty = 0 Then
-                                addMedicineListResponse.errorinfo = SetError(107, "Set Quantity Greater Than 0 for " & value.medicineName & "")
+                                addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Set Quantity Greater Than 0 for " & value.medicineName & "")
                                 Throw New Exception(addMedicineListResponse.errorinfo.message)
                             End If
                         End If
@@ -305,7 +305,7 @@ Namespace EmrAPI
                         medRequestDtoForeach.MultiHospitalCode = nurseMedicineAddListRequest.hospitalCode
                         medRequestDtoForeach.IsBilled = IIf(value.billNo = "N", False, True)
                         If medRequestDtoForeach.IsRemoved = True And nurseMedicineAddListRequest.cancelReason = "" Then
-                            addMedicineListResponse.errorinfo = SetError(107, "Enter Reason for Cancellation")
+                            addMedicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Enter Reason for Cancellation")
                             Throw New Exception(addMedicineListResponse.errorinfo.message)
                         End If
                         medRequestDtoForeach.ReqNo = nurseMedicineAddListRequest.requestNo
@@ -352,7 +352,7 @@ Namespace EmrAPI
                     Else
                         addMedicineListResponse.data = nurseMedicineAddListRequest
                         addMedicineListResponse.success = False
-                        addMedicineListResponse.errorinfo = SetError(500, "internal server error")
+                        addMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     End If
 
 
@@ -367,12 +367,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(objMobileappLog)
                     Return addMedicineListResponse
                 Else
-                    addMedicineListResponse.errorinfo = SetError(101, "Authentication Failed")
+                    addMedicineListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return addMedicineListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(addMedicineListResponse.errorinfo) OrElse IsNothing(addMedicineListResponse.errorinfo.message) Then
-                    addMedicineListResponse.errorinfo = SetError(500, "Internal server error")
+                    addMedicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 addMedicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber
                 addMedicineListResponse.success = False

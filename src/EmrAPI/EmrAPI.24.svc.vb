@@ -54,7 +54,7 @@ Partial Public Class EmrAPI
                 Dim taxOnNet As String = ""
                 ''''''Validate hospital code'''''''
                 If String.IsNullOrEmpty(visitTypeListRequest.hospitalCode) Then
-                    response.errorinfo = SetError(107, "Invalid Hospital Code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If Not String.IsNullOrEmpty(visitTypeListRequest.searchTerm) Then
@@ -71,7 +71,7 @@ Partial Public Class EmrAPI
                 End If
 
                 If IsNothing(hospitalDt) Then
-                    response.errorinfo = SetError(500, "internal server error")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return response
                 Else
                     response.data.visitTypeList = New List(Of VisitTypeList)
@@ -99,12 +99,12 @@ Partial Public Class EmrAPI
                     Return response
                 End If
             Else
-                response.errorinfo = SetError(101, "Authentication Failed.")
+                response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return response
             End If
         Catch ex As Exception
             If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                response.errorinfo = SetError(500, "Internal server error.")
+                response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber
             response.success = False
@@ -153,7 +153,7 @@ Partial Public Class EmrAPI
                 Dim slNo As Integer = 1
 
                 If String.IsNullOrEmpty(previousDailyVisitEntryListRequest.ipNo) Then
-                    response.errorinfo = SetError(107, "Invalid Ip No")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                     Throw New Exception(response.errorinfo.message)
                 End If
 
@@ -164,7 +164,7 @@ Partial Public Class EmrAPI
                 End If
 
                 If IsNothing(dt) Then
-                    response.errorinfo = SetError(500, "internal server error")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return response
                 Else
                     response.data.dailyVisitEntryList = New List(Of DailyVisitEntryList)
@@ -218,12 +218,12 @@ Partial Public Class EmrAPI
                     Return response
                 End If
             Else
-                response.errorinfo = SetError(101, "Authentication Failed.")
+                response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return response
             End If
         Catch ex As Exception
             If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                response.errorinfo = SetError(500, "Internal server error.")
+                response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber
             response.success = False
@@ -290,7 +290,7 @@ Partial Public Class EmrAPI
                 dt = hospitalBll.GetTaxes(taxSearchTerm)
 
                 If IsNothing(dt) Then
-                    response.errorinfo = SetError(500, "internal server error")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return response
                 Else
                     response.data.taxHeadList = New List(Of TaxHeadList)
@@ -321,12 +321,12 @@ Partial Public Class EmrAPI
                     Return response
                 End If
             Else
-                response.errorinfo = SetError(101, "Authentication Failed.")
+                response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return response
             End If
         Catch ex As Exception
             If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                response.errorinfo = SetError(500, "Internal server error.")
+                response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber
             response.success = False

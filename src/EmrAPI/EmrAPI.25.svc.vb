@@ -50,19 +50,19 @@ Namespace EmrAPI
                     Dim scCode As String = ""
                     Dim curCcode As String = ""
                     If String.IsNullOrEmpty(multipleOrEquipmentProcedureListRequest.hospitalCode) Then
-                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw New Exception(multipleOrEquipmentProcedureListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(multipleOrEquipmentProcedureListRequest.ipNo) Then
-                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(107, "Invalid Ip No.")
+                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No.")
                         Throw New Exception(multipleOrEquipmentProcedureListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(multipleOrEquipmentProcedureListRequest.type) Then
-                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(107, "Invalid Type")
+                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Type")
                         Throw New Exception(multipleOrEquipmentProcedureListResponse.errorinfo.message)
                     End If
                     If multipleOrEquipmentProcedureListRequest.type <> "Equipment" And multipleOrEquipmentProcedureListRequest.type <> "Multiple" Then
-                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(107, "Invalid Type")
+                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Type")
                         Throw New Exception(multipleOrEquipmentProcedureListResponse.errorinfo.message)
                     End If
                     resultPat = emrAppBLL.GetPatientBedInfoById(multipleOrEquipmentProcedureListRequest.ipNo.Replace("'", "''"))
@@ -76,7 +76,7 @@ Namespace EmrAPI
                         result = emrAppBLL.GetMultipleProcedureListByProDesc(multipleOrEquipmentProcedureListRequest.searchTerm, scCode, curCcode, multipleOrEquipmentProcedureListRequest.hospitalCode, "", multipleOrEquipmentProcedureListRequest.listCount, multipleOrEquipmentProcedureListRequest.pageIndex)
                     End If
                     If IsNothing(result) Then
-                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(500, "internal server error")
+                        multipleOrEquipmentProcedureListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return multipleOrEquipmentProcedureListResponse
                     End If
                     multipleOrEquipmentProcedureListResponse.data.multipleOrEquipmentProcedureList = New List(Of MultipleOrEquipmentProcedureList)
@@ -157,12 +157,12 @@ Namespace EmrAPI
 
                     Return multipleOrEquipmentProcedureListResponse
                 Else
-                    multipleOrEquipmentProcedureListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    multipleOrEquipmentProcedureListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return multipleOrEquipmentProcedureListResponse
                 End If
 
             Catch ex As Exception
-                If IsNothing(multipleOrEquipmentProcedureListResponse.errorinfo) OrElse IsNothing(multipleOrEquipmentProcedureListResponse.errorinfo.message) Then multipleOrEquipmentProcedureListResponse.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(multipleOrEquipmentProcedureListResponse.errorinfo) OrElse IsNothing(multipleOrEquipmentProcedureListResponse.errorinfo.message) Then multipleOrEquipmentProcedureListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 multipleOrEquipmentProcedureListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 multipleOrEquipmentProcedureListResponse.success = False
                 multipleOrEquipmentProcedureListResponse.data = Nothing
@@ -241,12 +241,12 @@ Namespace EmrAPI
                 If ValidateUserToken(userToken, userId) Then
                     Dim serviceEntryBLL As New ServiceEntryBLL
                     If String.IsNullOrEmpty(equipmentListRequest.hospitalCode) Then
-                        equipmentListResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        equipmentListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(equipmentListResponse.errorinfo.message)
                     End If
                     result = serviceEntryBLL.GetEquipmentlist(equipmentListRequest.searchTerm, equipmentListRequest.hospitalCode.Replace("'", "''"))
                     If IsNothing(result) Then
-                        equipmentListResponse.errorinfo = SetError(500, "internal server error")
+                        equipmentListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return equipmentListResponse
                     End If
                     equipmentListResponse.data.equipmentList = New List(Of EquipmentList)
@@ -274,12 +274,12 @@ Namespace EmrAPI
 
                     Return equipmentListResponse
                 Else
-                    equipmentListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    equipmentListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return equipmentListResponse
                 End If
 
             Catch ex As Exception
-                If IsNothing(equipmentListResponse.errorinfo) OrElse IsNothing(equipmentListResponse.errorinfo.message) Then equipmentListResponse.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(equipmentListResponse.errorinfo) OrElse IsNothing(equipmentListResponse.errorinfo.message) Then equipmentListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 equipmentListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 equipmentListResponse.success = False
                 equipmentListResponse.data = Nothing

@@ -74,15 +74,15 @@ Partial Public Class EmrAPI
                 Dim CreditLimitIPno As String = ""
                 Dim creditDiscount As String = ""
                 If String.IsNullOrEmpty(serviceEntryAddListRequest.ipNo) Then
-                    addListResponse.errorinfo = SetError(107, "Invalid IP No.")
+                    addListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP No.")
                     Throw New Exception(addListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(serviceEntryAddListRequest.entryType) Then
-                    addListResponse.errorinfo = SetError(107, "Invalid Type.")
+                    addListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Type.")
                     Throw New Exception(addListResponse.errorinfo.message)
                 End If
                 If Not serviceEntryAddListRequest.entryType = "Equipment" And Not serviceEntryAddListRequest.entryType = "Multiple" Then
-                    addListResponse.errorinfo = SetError(107, "Invalid Type")
+                    addListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Type")
                     Throw New Exception(addListResponse.errorinfo.message)
                 End If
 
@@ -302,7 +302,7 @@ Partial Public Class EmrAPI
                 Else
                     addListResponse.data = serviceEntryAddListRequest
                     addListResponse.success = False
-                    addListResponse.errorinfo = SetError(500, "internal server error")
+                    addListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
                 mobappTranlog = New MobappTransactionLog()
                 mobappTranlog.APINAME = "AddServiceEntry"
@@ -314,13 +314,13 @@ Partial Public Class EmrAPI
                 MobileapptransactioLog(mobappTranlog)
                 Return addListResponse
             Else
-                addListResponse.errorinfo = SetError(101, "Authentication Failed")
+                addListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return addListResponse
             End If
 
         Catch ex As Exception
             If IsNothing(addListResponse.errorinfo) OrElse IsNothing(addListResponse.errorinfo.message) Then
-                addListResponse.errorinfo = SetError(500, "Internal server error")
+                addListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             End If
             addListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             addListResponse.success = False

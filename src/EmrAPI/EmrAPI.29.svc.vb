@@ -43,7 +43,7 @@ Partial Public Class EmrAPI
             If ValidateUserToken(TokenKey, Userid) Then
 
                 If String.IsNullOrEmpty(opAppointmentListRequest.hospitalCode) Then
-                    opAppointmentListResponse.errorinfo = SetError(107, "Invalid hospital")
+                    opAppointmentListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                     Throw New Exception(opAppointmentListResponse.errorinfo.message)
                 Else
                     If Not String.IsNullOrEmpty(opAppointmentListRequest.hospitalCode) Then
@@ -51,7 +51,7 @@ Partial Public Class EmrAPI
                     End If
                 End If
                 If String.IsNullOrEmpty(opAppointmentListRequest.doCode) Then
-                    opAppointmentListResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                    opAppointmentListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                     Throw New Exception(opAppointmentListResponse.errorinfo.message)
                 End If
 
@@ -132,7 +132,7 @@ Partial Public Class EmrAPI
 
 
                 If IsNothing(dtOutpatientList) Then
-                    opAppointmentListResponse.errorinfo = SetError(500, "internal server error")
+                    opAppointmentListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return opAppointmentListResponse
                 Else
                     opAppointmentListResponse.data.appointmentList = New List(Of AppointmentList)
@@ -172,13 +172,13 @@ Partial Public Class EmrAPI
                 End If
 
             Else
-                opAppointmentListResponse.errorinfo = SetError(101, "Authentication Failed")
+                opAppointmentListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return opAppointmentListResponse
             End If
         Catch ex As Exception
 
             If (IsNothing(opAppointmentListResponse.errorinfo)) Then
-                opAppointmentListResponse.errorinfo = SetError(500, "internal server error")
+                opAppointmentListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             End If
             opAppointmentListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             opAppointmentListResponse.success = False
@@ -226,16 +226,16 @@ Partial Public Class EmrAPI
                 Dim strVtnno As String = ""
                 Dim InPatientVisitBLL As New InPatientVisitBLL
                 If String.IsNullOrEmpty(taxCalculationRequest.hospitalCode) Then
-                    taxCalculationListResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                    taxCalculationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                     Throw New Exception(taxCalculationListResponse.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(taxCalculationRequest.ipNo) Then
-                    taxCalculationListResponse.errorinfo = SetError(107, "Invalid Ip No")
+                    taxCalculationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                     Throw New Exception(taxCalculationListResponse.errorinfo.message)
                 End If
 
                 If String.IsNullOrEmpty(taxCalculationRequest.schemeOrInsured) Then
-                    taxCalculationListResponse.errorinfo = SetError(107, "Invalid Scheme Or Insured")
+                    taxCalculationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Scheme Or Insured")
                     Throw New Exception(taxCalculationListResponse.errorinfo.message)
                 End If
 
@@ -243,7 +243,7 @@ Partial Public Class EmrAPI
 
                     If Not (taxCalculationRequest.entryType = "DailyVisit" Or
                     taxCalculationRequest.entryType = "Service") Then
-                        taxCalculationListResponse.errorinfo = SetError(107, "Invalid Entry Type")
+                        taxCalculationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Entry Type")
                         Throw New Exception(taxCalculationListResponse.errorinfo.message)
                     End If
                 End If
@@ -438,13 +438,13 @@ Partial Public Class EmrAPI
                 Return taxCalculationListResponse
 
             Else
-                taxCalculationListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                taxCalculationListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return taxCalculationListResponse
             End If
         Catch ex As Exception
 
             If IsNothing(taxCalculationListResponse.errorinfo) OrElse IsNothing(taxCalculationListResponse.errorinfo.message) Then
-                taxCalculationListResponse.errorinfo = SetError(500, "Internal server error.")
+                taxCalculationListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             taxCalculationListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             taxCalculationListResponse.success = False

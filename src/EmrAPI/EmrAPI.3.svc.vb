@@ -47,28 +47,28 @@ Namespace EmrAPI
 
                 If isValiduserToken = True Then
                     If String.IsNullOrEmpty(nurseNote.ipNo) Then
-                        nurseNoteResponse.errorinfo = SetError(107, "Invalid IP number")
+                        nurseNoteResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                         Throw New Exception(nurseNoteResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(nurseNote.patientId) Then
-                        nurseNoteResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        nurseNoteResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(nurseNoteResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(nurseNote.hospitalCode) Then
-                        nurseNoteResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        nurseNoteResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(nurseNoteResponse.errorinfo.message)
                     End If
 
                     Dim entDate As DateTime
                     If genFun.ConvertToDate(nurseNote.notesDate, entDate, LONGDATETIMEFORMAT) = False Then
-                        nurseNoteResponse.errorinfo = SetError(107, "Invalid Entry Date")
+                        nurseNoteResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Entry Date")
                         Throw New Exception(nurseNoteResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(nurseNote.notes) Then
-                        nurseNoteResponse.errorinfo = SetError(107, "Invalid Notes")
+                        nurseNoteResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Notes")
                         Throw New Exception(nurseNoteResponse.errorinfo.message)
                     End If
 
@@ -95,7 +95,7 @@ Namespace EmrAPI
                     Else
                         nurseNoteResponse.data = nurseNote
                         nurseNoteResponse.success = False
-                        nurseNoteResponse.errorinfo = SetError(500, "internal server error")
+                        nurseNoteResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
 
                     End If
 
@@ -111,14 +111,14 @@ Namespace EmrAPI
 
                     Return nurseNoteResponse
                 Else
-                    nurseNoteResponse.errorinfo = SetError(101, "Authentication Failed")
+                    nurseNoteResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return nurseNoteResponse
                 End If
 
 
             Catch ex As Exception
                 If IsNothing(nurseNoteResponse.errorinfo) Then
-                    nurseNoteResponse.errorinfo = SetError(500, "internal server error")
+                    nurseNoteResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
 
                 nurseNoteResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -186,23 +186,23 @@ Namespace EmrAPI
                 If isValiduserToken = True Then
 
                     If String.IsNullOrEmpty(DietBook.ipNo) Then
-                        DietBookingResponse.errorinfo = SetError(107, "Invalid IP number")
+                        DietBookingResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                         Throw New Exception(DietBookingResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(DietBook.patientId) Then
-                        DietBookingResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        DietBookingResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(DietBookingResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(DietBook.hospitalCode) Then
-                        DietBookingResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        DietBookingResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(DietBookingResponse.errorinfo.message)
                     End If
 
                     Dim entDate As DateTime
                     If genFun.ConvertToDate(DietBook.BookedDate, entDate, "dd/MM/yyyy") = False Then
-                        DietBookingResponse.errorinfo = SetError(107, "Invalid Entry Date")
+                        DietBookingResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Entry Date")
                         Throw New Exception(DietBookingResponse.errorinfo.message)
                     End If
                     Dim InPatDietobj As New InPatDietBookingBLL
@@ -255,7 +255,7 @@ Namespace EmrAPI
                         Else
                             DietBookingResponse.data = DietBook
                             DietBookingResponse.success = False
-                            DietBookingResponse.errorinfo = SetError(500, "internal server error")
+                            DietBookingResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         End If
 
 
@@ -266,7 +266,7 @@ Namespace EmrAPI
                     Else
                         DietBookingResponse.data = DietBook
                         DietBookingResponse.success = False
-                        DietBookingResponse.errorinfo = SetError(500, "internal server error")
+                        DietBookingResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
 
                     End If
 
@@ -280,16 +280,16 @@ Namespace EmrAPI
                     MobileapptransactioLog(obj)
                     Return DietBookingResponse
                 Else
-                    DietBookingResponse.errorinfo = SetError(101, "Authentication Failed")
+                    DietBookingResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return DietBookingResponse
                 End If
 
 
             Catch ex As Exception
                 If IsNothing(DietBookingResponse.errorinfo) Then
-                    DietBookingResponse.errorinfo = SetError(500, "internal server error")
+                    DietBookingResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 Else
-                    DietBookingResponse.errorinfo = SetError(If(IsNothing(DietBookingResponse.errorinfo.message), 500, 107), ex.Message)
+                    DietBookingResponse.errorinfo = SetError(If(IsNothing(DietBookingResponse.errorinfo.message), ErrorNumber.InternalServerError, ErrorNumber.InvalidInputParameters), ex.Message)
                 End If
 
                 DietBookingResponse.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -335,30 +335,30 @@ Namespace EmrAPI
                 If isValiduserToken = True Then
 
                     If String.IsNullOrEmpty(progressNotesListRequest.hospitalCode) Then
-                        progressNotesListResponse.errorinfo = SetError(107, "Invalid hospital")
+                        progressNotesListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                         Throw New Exception(progressNotesListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(progressNotesListRequest.patientId) Then
-                        progressNotesListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        progressNotesListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(progressNotesListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(progressNotesListRequest.ipNo) Then
-                        progressNotesListResponse.errorinfo = SetError(107, "Invalid IP number")
+                        progressNotesListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                         Throw New Exception(progressNotesListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(progressNotesListRequest.doCode) Then
-                        progressNotesListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        progressNotesListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(progressNotesListResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(progressNotesListRequest.noteType) Then
-                        progressNotesListResponse.errorinfo = SetError(107, "Invalid Note Type")
+                        progressNotesListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Note Type")
                         Throw New Exception(progressNotesListResponse.errorinfo.message)
                     ElseIf Not (progressNotesListRequest.noteType = "AdmissionNotes" Or progressNotesListRequest.noteType = "ConsultationNotes" Or progressNotesListRequest.noteType = "ProgressNotes" Or progressNotesListRequest.noteType = "ALL") Then
-                        progressNotesListResponse.errorinfo = SetError(107, "Invalid Note Type")
+                        progressNotesListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Note Type")
                         Throw New Exception(progressNotesListResponse.errorinfo.message)
                     End If
 
@@ -372,7 +372,7 @@ Namespace EmrAPI
                     dt = emrAppBLL.GetProgressNotes(progressNotesListRequest.hospitalCode, progressNotesListRequest.ipNo, progressNotesListRequest.noteType, progressNotesListRequest.listCount, progressNotesListRequest.pageIndex, progressNotesListRequest.searchTerm)
                     Dim pac As String = PACResultView(PACRequestObj)
                     If IsNothing(dt) Then
-                        progressNotesListResponse.errorinfo = SetError(500, "internal server error")
+                        progressNotesListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return progressNotesListResponse
                     End If
                     progressNotesListResponse.data.PACLink = pac
@@ -425,14 +425,14 @@ Namespace EmrAPI
 
                     Return progressNotesListResponse
                 Else
-                    progressNotesListResponse.errorinfo = SetError(101, "Authentication Failed")
+                    progressNotesListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return progressNotesListResponse
                 End If
 
 
             Catch ex As Exception
                 If IsNothing(progressNotesListResponse.errorinfo) OrElse IsNothing(progressNotesListResponse.errorinfo.message) Then
-                    progressNotesListResponse.errorinfo = SetError(500, "internal server error")
+                    progressNotesListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
 
                 progressNotesListResponse.apiVersion = AssemblyInfo.GetVersionNumber()

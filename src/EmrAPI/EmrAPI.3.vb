@@ -52,13 +52,13 @@ Namespace EmrAPI
                 isValid = ValidateUserToken(ContextUserToken, ContextUserId)
                 If isValid Then
                     If (String.IsNullOrEmpty(procedureListRequest.hospitalCode)) Then
-                        procedureListResponse.errorinfo = SetError(107, "Invalid Hospital")
+                        procedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital")
                         Throw New Exception(procedureListResponse.errorinfo.message)
                     Else
                         HttpContext.Current.Session("hoCode") = procedureListRequest.hospitalCode
                     End If
                     If (String.IsNullOrEmpty(procedureListRequest.doCode)) Then
-                        procedureListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        procedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(procedureListResponse.errorinfo.message)
                     End If
                     Dim setBLL As New SettingsBLL
@@ -72,11 +72,11 @@ Namespace EmrAPI
                     End If
 
                     If (String.IsNullOrEmpty(procedureListRequest.investigationType)) Then
-                        procedureListResponse.errorinfo = SetError(107, "Invalid Investigation Type")
+                        procedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Investigation Type")
                         Throw New Exception(procedureListResponse.errorinfo.message)
                     Else
                         If Not (procedureListRequest.investigationType = "Laboratory" Or procedureListRequest.investigationType = "Radiology" Or procedureListRequest.investigationType = "InvestigativeProcedure" Or procedureListRequest.investigationType = "TreatmentProcedure" Or procedureListRequest.investigationType = "ALL" Or procedureListRequest.investigationType = "Template") Then
-                            procedureListResponse.errorinfo = SetError(107, "Invalid Investigation Type")
+                            procedureListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Investigation Type")
                             Throw New Exception(procedureListResponse.errorinfo.message)
                         End If
                     End If
@@ -108,7 +108,7 @@ Namespace EmrAPI
                             procedureListRequest.insured, procedureListRequest.searchTerm, procedureListRequest.hospitalCode.ToString().Trim, If(doctorSettinsgsDTO.AnyWhereSearch = False, "S", ""), "I", False)
 
                     If (IsNothing(dtprocedure)) Then
-                        procedureListResponse.errorinfo = SetError(500, "internal server error")
+                        procedureListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return procedureListResponse
                     Else
                         procedureListResponse.data.procedureList = New List(Of Procedure)
@@ -173,12 +173,12 @@ Namespace EmrAPI
 
                     Return procedureListResponse
                 End If
-                procedureListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                procedureListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return procedureListResponse
 
             Catch ex As Exception
                 If IsNothing(procedureListResponse.errorinfo) OrElse IsNothing(procedureListResponse.errorinfo.message) Then
-                    procedureListResponse.errorinfo = SetError(500, "Internal server error.")
+                    procedureListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 procedureListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 procedureListResponse.success = False

@@ -43,7 +43,7 @@ Partial Public Class EmrAPI : Implements IEmrAPI
 
                 Dim labResultBl = New LabResultBLL
             If String.IsNullOrEmpty(eMRLabResult.PatientID) Then
-                labResultResponse.errorinfo = SetError(107, "Invalid PatientID")
+                labResultResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid PatientID")
                 Throw New Exception(labResultResponse.errorinfo.message)
             End If
                 Dim dateFrom As Date
@@ -62,7 +62,7 @@ Partial Public Class EmrAPI : Implements IEmrAPI
             Dim hostIPAddress As String = dtWebSetting.Rows(0)("MSC_HOSTIPADDRESS").ToString()
 
             If IsNothing(ldtLabresults) Then
-                labResultResponse.errorinfo = SetError(500, "internal server error")
+                labResultResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     GoTo CreateDoctorDone
                 End If
 
@@ -171,12 +171,12 @@ Partial Public Class EmrAPI : Implements IEmrAPI
                 MobileapptransactioLog(log)
                 Return labResultResponse
             Else
-                labResultResponse.errorinfo = SetError(101, "Authentication Failed.")
+                labResultResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return labResultResponse
             End If
         Catch ex As Exception
             If IsNothing(labResultResponse.errorinfo) OrElse IsNothing(labResultResponse.errorinfo.message) Then
-                labResultResponse.errorinfo = SetError(500, "Internal server error.")
+                labResultResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             labResultResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             labResultResponse.success = False
@@ -218,7 +218,7 @@ CreateDoctorDone:
             If ValidateUserToken(auth, userid) Then
 
                 If String.IsNullOrEmpty(eMRLabResultWeb.PatientID) Then
-                    labResultResponse.errorinfo = SetError(107, "Invalid PatientID")
+                    labResultResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid PatientID")
                     Throw New Exception(labResultResponse.errorinfo.message)
                 End If
                 Dim dateFrom As Date
@@ -234,7 +234,7 @@ CreateDoctorDone:
                 ldtLabresults = labResultBl.GetLabResults(eMRLabResultWeb.PatientID, dateFrom, dateTo, "", "", "", "", "", "N", 0, "", 0, "")
 
                 If IsNothing(ldtLabresults) Then
-                    labResultResponse.errorinfo = SetError(500, "internal server error")
+                    labResultResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return labResultResponse
                 End If
 
@@ -256,7 +256,7 @@ CreateDoctorDone:
         End If
         Catch ex As Exception
             If IsNothing(labResultResponse.errorinfo.message) Then
-                labResultResponse.errorinfo = SetError(500, "Internal server error.")
+                labResultResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             labResultResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             labResultResponse.success = False

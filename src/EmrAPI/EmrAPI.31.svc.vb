@@ -33,14 +33,14 @@ Namespace EmrAPI
                 If IsNothing(userId) Then userId = ""
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(EMRFilelistResquest.patientid) Then
-                        result.errorinfo = Me.SetError(107, "Invalid IP Number")
+                        result.errorinfo = Me.SetError(ErrorNumber.InvalidInputParameters, "Invalid IP Number")
                         Throw New System.Exception(result.errorinfo.message)
                     End If
                     Dim dtFflise As DataTable = phyFile.GetPhyFileCategory("Y", EMRFilelistResquest.patientid, 0, True, False, "")
                     imgPath = ConfigurationManager.AppSettings("PatientFileFolder")
                     Hsettings = portal.GetHospitalSettings()
                     If IsNothing(dtFflise) Then
-                        result.errorinfo = Me.SetError(500, "internal server error")
+                        result.errorinfo = Me.SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return result
                     End If
                     Dim filelistarry As New List(Of EMRFilelists)
@@ -104,12 +104,12 @@ Namespace EmrAPI
 
                     Return result
                 Else
-                    result.errorinfo = Me.SetError(101, "Authentication Failed.")
+                    result.errorinfo = Me.SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return result
                 End If
             Catch ex As System.Exception
                 If IsNothing(result.errorinfo) OrElse IsNothing(result.errorinfo.message) Then
-                    result.errorinfo = Me.SetError(500, "Internal server error.")
+                    result.errorinfo = Me.SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
                 result.success = False
@@ -143,20 +143,20 @@ Namespace EmrAPI
                 flag = ValidateUserToken(userToken, userId)
                 If flag = True Then
                     If String.IsNullOrEmpty(MedicationSheetRequest.doCode) Then
-                        finalResult.errorinfo = SetError(107, "Invalid Doctor code")
+                        finalResult.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New System.Exception(finalResult.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(MedicationSheetRequest.ipNo) Then
-                        finalResult.errorinfo = SetError(107, "Invalid IP No")
+                        finalResult.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP No")
                         Throw New System.Exception(finalResult.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(MedicationSheetRequest.patientId) Then
-                        finalResult.errorinfo = SetError(107, "Invalid Patient ID")
+                        finalResult.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New System.Exception(finalResult.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(MedicationSheetRequest.hospitalCode) Then
-                        finalResult.errorinfo = SetError(107, "Invalid Hospital code")
+                        finalResult.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New System.Exception(finalResult.errorinfo.message)
                     End If
 
@@ -197,12 +197,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(logData)
 
                 Else
-                    finalResult.errorinfo = Me.SetError(101, "Authentication Failed.")
+                    finalResult.errorinfo = Me.SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return finalResult
                 End If
             Catch ex As System.Exception
                 If IsNothing(finalResult.errorinfo) OrElse IsNothing(finalResult.errorinfo.message) Then
-                    finalResult.errorinfo = Me.SetError(500, "Internal server error.")
+                    finalResult.errorinfo = Me.SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 finalResult.apiVersion = AssemblyInfo.GetVersionNumber()
                 finalResult.success = False
@@ -237,7 +237,7 @@ Namespace EmrAPI
                     MobileapptransactioLog(logData)
 
                     If referenceRequest.requestType = "" Then
-                        result.errorinfo = Me.SetError(107, "Invalid Reference Type")
+                        result.errorinfo = Me.SetError(ErrorNumber.InvalidInputParameters, "Invalid Reference Type")
                         Throw New System.Exception(result.errorinfo.message)
                     End If
 
@@ -292,13 +292,13 @@ Namespace EmrAPI
                     result.success = True
                     result.errorinfo = Nothing
                 Else
-                    result.errorinfo = Me.SetError(101, "Authentication Failed.")
+                    result.errorinfo = Me.SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 End If
 
                 Return result
             Catch ex As System.Exception
                 If IsNothing(result.errorinfo) Then
-                    result.errorinfo = Me.SetError(500, "internal server error")
+                    result.errorinfo = Me.SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
                 result.success = False

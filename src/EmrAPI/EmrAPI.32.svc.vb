@@ -30,13 +30,13 @@ Namespace EmrAPI
                 previousrefresponse.apiVersion = AssemblyInfo.GetVersionNumber
                 If (ValidateUserToken(userToken, userId)) Then
                     If previousrefRequest.patientId = "" Then
-                        previousrefresponse.errorinfo = SetError(107, "Invalid Patient Id")
+                        previousrefresponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient Id")
                         Throw (New System.Exception(previousrefresponse.errorinfo.message))
                     ElseIf previousrefRequest.hospitalCode = "" Then
-                        previousrefresponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        previousrefresponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw (New System.Exception(previousrefresponse.errorinfo.message))
                     ElseIf previousrefRequest.doCode = "" Then
-                        previousrefresponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                        previousrefresponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw (New System.Exception(previousrefresponse.errorinfo.message))
                     Else
                         If previousrefRequest.check = "APICall" Or previousrefRequest.check = "" Then
@@ -95,12 +95,12 @@ Namespace EmrAPI
                     End If
                     Return previousrefresponse
                 Else
-                    previousrefresponse.errorinfo = SetError(101, "Authentication Failed.")
+                    previousrefresponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return previousrefresponse
                 End If
             Catch ex As Exception
                 If IsNothing(previousrefresponse.errorinfo) OrElse IsNothing(previousrefresponse.errorinfo.message) Then
-                    previousrefresponse.errorinfo = SetError(500, "Internal server error.")
+                    previousrefresponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousrefresponse.apiVersion = AssemblyInfo.GetVersionNumber
                 previousrefresponse.success = False
@@ -142,13 +142,13 @@ Namespace EmrAPI
                     IpSetDt = setBll.GetHospitalSettings
                     Dim ReferenceRequestListDataList As List(Of ReferenceRequestList) = New List(Of ReferenceRequestList)
                     If String.IsNullOrEmpty(saveReferenceRequests.patientId) Then
-                        saveReferenceRes.errorinfo = SetError(107, "Invalid Doctor code")
+                        saveReferenceRes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw (New Exception(saveReferenceRes.errorinfo.message))
                     ElseIf String.IsNullOrEmpty(saveReferenceRequests.hospitalCode) Then
-                        saveReferenceRes.errorinfo = SetError(107, "Invalid Hospital code")
+                        saveReferenceRes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw (New Exception(saveReferenceRes.errorinfo.message))
                     ElseIf String.IsNullOrEmpty(saveReferenceRequests.ipNo) Then
-                        saveReferenceRes.errorinfo = SetError(107, "Invalid IP Number")
+                        saveReferenceRes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP Number")
                         Throw (New Exception(saveReferenceRes.errorinfo.message))
                     End If
                     ReferenceRequestListDataList = saveReferenceRequests.referencerequest
@@ -258,12 +258,12 @@ Namespace EmrAPI
 
                     Return saveReferenceRes
                 Else
-                    saveReferenceRes.errorinfo = SetError(101, "Authentication Failed.")
+                    saveReferenceRes.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return saveReferenceRes
                 End If
             Catch ex As Exception
                 If IsNothing(saveReferenceRes.errorinfo.message) Then
-                    saveReferenceRes.errorinfo = SetError(500, "Internal server error.")
+                    saveReferenceRes.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 saveReferenceRes.apiVersion = AssemblyInfo.GetVersionNumber
                 saveReferenceRes.success = False
@@ -293,7 +293,7 @@ Namespace EmrAPI
 
                 If (ValidateUserToken(userToken, userId)) Then
                     If referenceCancelRequest.patientID = "" Then
-                        refEnqCancelRes.errorinfo = SetError(107, "Invalid Patient ID")
+                        refEnqCancelRes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw (New System.Exception(refEnqCancelRes.errorinfo.message))
                     End If
                     Dim strIPNo As String = ""
@@ -309,13 +309,13 @@ Namespace EmrAPI
                         End If
                     Next
                     If String.IsNullOrEmpty(strIPNo) Or String.IsNullOrEmpty(strVisittypeCode) Then
-                        refEnqCancelRes.errorinfo = SetError(107, "Error, Cannot Cancel Visit")
+                        refEnqCancelRes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Error, Cannot Cancel Visit")
                         refEnqCancelRes.success = False
                         Throw (New System.Exception(refEnqCancelRes.errorinfo.message))
                     End If
                     Dim isSuccess As Boolean = refPatientDBBLL.ReferedPatientConsultedCancel(referenceCancelRequest.patientID, strIPNo, strToDate, strVisittypeCode)
                     If IsNothing(isSuccess) Then
-                        refEnqCancelRes.errorinfo = SetError(107, "Error on Visit Cancel")
+                        refEnqCancelRes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Error on Visit Cancel")
                         refEnqCancelRes.success = False
                         Throw (New System.Exception(refEnqCancelRes.errorinfo.message))
                     End If
@@ -324,7 +324,7 @@ Namespace EmrAPI
                         refEnqCancelRes.success = True
                         refEnqCancelRes.message = "Visit Cancelled"
                     ElseIf isSuccess = False Then
-                        refEnqCancelRes.errorinfo = SetError(107, "Cannot cancel Visit, Patient Consulted")
+                        refEnqCancelRes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Cannot cancel Visit, Patient Consulted")
                         refEnqCancelRes.success = False
                         Throw (New System.Exception(refEnqCancelRes.errorinfo.message))
                     End If
@@ -340,12 +340,12 @@ Namespace EmrAPI
 
                     Return refEnqCancelRes
                 Else
-                    refEnqCancelRes.errorinfo = SetError(101, "Authentication Failed.")
+                    refEnqCancelRes.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return refEnqCancelRes
                 End If
             Catch ex As Exception
                 If IsNothing(refEnqCancelRes.errorinfo) OrElse IsNothing(refEnqCancelRes.errorinfo.message) Then
-                    refEnqCancelRes.errorinfo = SetError(500, "Internal server error.")
+                    refEnqCancelRes.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 refEnqCancelRes.apiVersion = AssemblyInfo.GetVersionNumber
                 refEnqCancelRes.success = False

@@ -44,22 +44,22 @@ Namespace EmrAPI
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(diagnosisListRequest.ipNo) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisListRequest.patientId) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisListRequest.doCode) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisListRequest.hospitalCode) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If Not IsNothing(diagnosisListRequest.hospitalCode) Then
@@ -68,11 +68,11 @@ Namespace EmrAPI
                     Dim admitDate As New Date
                     If String.IsNullOrEmpty(diagnosisListRequest.admitDate) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Admit Date")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Admit Date")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If Not generalFunctions.ConvertToDate(diagnosisListRequest.admitDate, admitDate, LONGDATETIMEFORMAT) Then
-                        listResponse.errorinfo = SetError(107, "Invalid Admit Date")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Admit Date")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
 
@@ -110,7 +110,7 @@ Namespace EmrAPI
                         End If
                     End If
                     If IsNothing(dtSelectedICD) Then
-                        listResponse.errorinfo = SetError(500, "internal server error")
+                        listResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return listResponse
                     End If
                     listResponse.data.diagnosisList = New List(Of Diagnosis)
@@ -151,13 +151,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobAppLogdtoAPI)
                     Return listResponse
                 End If
-                listResponse.errorinfo = SetError(101, "Authentication Failed")
+                listResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return listResponse
 
             Catch ex As Exception
                 If IsNothing(listResponse.errorinfo) OrElse IsNothing(listResponse.errorinfo.message) Then
 
-                    listResponse.errorinfo = SetError(500, "Internal server error")
+                    listResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 listResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 listResponse.success = False
@@ -205,22 +205,22 @@ Namespace EmrAPI
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(diagnosisListRequest.ipNo) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisListRequest.patientId) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisListRequest.doCode) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisListRequest.hospitalCode) Then
 
-                        listResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        listResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(listResponse.errorinfo.message)
                     End If
                     If Not IsNothing(diagnosisListRequest.hospitalCode) Then
@@ -256,7 +256,7 @@ Namespace EmrAPI
                         End If
                     End If
                     If IsNothing(dtSelectedICD) Then
-                        listResponse.errorinfo = SetError(500, "internal server error")
+                        listResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return listResponse
                     End If
                     listResponse.data.diagnosisList = New List(Of Diagnosis)
@@ -296,13 +296,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobAppLogdtoAPI)
                     Return listResponse
                 End If
-                listResponse.errorinfo = SetError(101, "Authentication Failed")
+                listResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return listResponse
 
             Catch ex As Exception
                 If IsNothing(listResponse.errorinfo) OrElse IsNothing(listResponse.errorinfo.message) Then
 
-                    listResponse.errorinfo = SetError(500, "Internal server error")
+                    listResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 listResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 listResponse.success = False
@@ -352,23 +352,23 @@ Namespace EmrAPI
                     login = New Cylaza.Sysatro.CAS.Core.DiagnosisDto
                     If String.IsNullOrEmpty(diagnosisFavouritesAddRequestList.doCode) Then
 
-                        favouritesResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                        favouritesResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New Exception(favouritesResponse.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(diagnosisFavouritesAddRequestList.code) Then
 
-                        favouritesResponse.errorinfo = SetError(107, "Invalid Code")
+                        favouritesResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Code")
                         Throw New Exception(favouritesResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisFavouritesAddRequestList.version) Then
 
-                        favouritesResponse.errorinfo = SetError(107, "Invalid Version")
+                        favouritesResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Version")
                         Throw New Exception(favouritesResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(diagnosisFavouritesAddRequestList.favourite) Then
 
-                        favouritesResponse.errorinfo = SetError(107, "Invalid Favourites")
+                        favouritesResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Favourites")
                         Throw New Exception(favouritesResponse.errorinfo.message)
                     End If
                     login.Do_Code = diagnosisFavouritesAddRequestList.doCode.Replace("'", "''")
@@ -383,7 +383,7 @@ Namespace EmrAPI
                     Else
                         favouritesResponse.data = diagnosisFavouritesAddRequestList
                         favouritesResponse.success = False
-                        favouritesResponse.errorinfo = SetError(500, "internal server error")
+                        favouritesResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     End If
 
                     Dim mobAppLogdtoAPI As New Cylaza.Sysatro.CAS.Core.MobappTransactionLog
@@ -398,13 +398,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobAppLogdtoAPI)
                     Return favouritesResponse
                 End If
-                favouritesResponse.errorinfo = SetError(101, "Authentication Failed")
+                favouritesResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return favouritesResponse
 
             Catch ex As Exception
                 If IsNothing(favouritesResponse.errorinfo) OrElse IsNothing(favouritesResponse.errorinfo.message) Then
 
-                    favouritesResponse.errorinfo = SetError(500, "Internal server error")
+                    favouritesResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 favouritesResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 favouritesResponse.success = False

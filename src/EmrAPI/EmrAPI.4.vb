@@ -51,7 +51,7 @@ Partial Public Class EmrAPI
 
 
                 If String.IsNullOrEmpty(medicineListRequest.hospitalCode) Then
-                    _medicineListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                    _medicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                     ' Setting errorinfo before throwing makes the catch keep code 107 and this
                     ' message. It does not overwrite them with the generic 500.
                     Throw New Exception(_medicineListResponse.errorinfo.message)
@@ -123,7 +123,7 @@ Partial Public Class EmrAPI
                     Next
 
                 ElseIf medicineListRequest.templateMedicine = True And medicineListRequest.externalMedicine = True Then
-                    _medicineListResponse.errorinfo = SetError(107, "Either External Medicine or Template Medicine Must be True.")
+                    _medicineListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Either External Medicine or Template Medicine Must be True.")
                     Throw New Exception(_medicineListResponse.errorinfo.message)
                 Else
                     ' The two calls differ only in the True/False argument after
@@ -145,7 +145,7 @@ Partial Public Class EmrAPI
                     End If
                 End If
                 If IsNothing(_medicinesExactMatchTable) Then
-                    _medicineListResponse.errorinfo = SetError(500, "internal server error")
+                    _medicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     GoTo ErrResult
                 Else
                     ' Each source returns a different set of columns, so each branch maps only the
@@ -293,14 +293,14 @@ Partial Public Class EmrAPI
             Else
                 ' This failure returns directly instead of going through the catch, so data keeps
                 ' the empty wrapper set earlier.
-                _medicineListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                _medicineListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return _medicineListResponse
             End If
         Catch ex As Exception
             ' The generic 500 error applies only when no message was set before the throw. Every
             ' exception path leaves success False and data Nothing.
             If IsNothing(_medicineListResponse.errorinfo) OrElse IsNothing(_medicineListResponse.errorinfo.message) Then
-                _medicineListResponse.errorinfo = SetError(500, "Internal server error.")
+                _medicineListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             _medicineListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             _medicineListResponse.success = False

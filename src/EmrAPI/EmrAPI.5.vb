@@ -43,28 +43,28 @@ Namespace EmrAPI
                     Dim medicinedto As New MedicineDto
                     Dim medicinedtoList As New List(Of MedicineDto)
                     If String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.doCode) Then
-                        returnData.errorinfo = SetError(107, "Invalid Doctor Code")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.medicineCode) Then
-                        returnData.errorinfo = SetError(107, "Invalid Medicine Code")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Medicine Code")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.periodType) Then
-                        returnData.errorinfo = SetError(107, "Invalid Period Type")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Period Type")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.period) Then
-                        returnData.errorinfo = SetError(107, "Invalid Period")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Period")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.frequencyCode) Then
-                        returnData.errorinfo = SetError(107, "Invalid Frequency Code")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Frequency Code")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.remarksCode) Then
-                        returnData.errorinfo = SetError(107, "Invalid Remarks Code")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Remarks Code")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.dosage) Then
-                        returnData.errorinfo = SetError(107, "Invalid Dosage")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Dosage")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(prescriptionFavouritesAddRequestList.favourite) Then
-                        returnData.errorinfo = SetError(107, "Invalid Favourites")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Favourites")
                         Throw New Exception(returnData.errorinfo.message)
                     End If
                     System.Web.HttpContext.Current.Session("UserCode") = userId
@@ -88,7 +88,7 @@ Namespace EmrAPI
                     Else
                         returnData.data = prescriptionFavouritesAddRequestList
                         returnData.success = False
-                        returnData.errorinfo = SetError(500, "internal server error")
+                        returnData.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     End If
                     Dim mobappTransobj As New MobappTransactionLog
                     mobappTransobj.APINAME = "AddRemovePrescriptionFavourites"
@@ -102,12 +102,12 @@ Namespace EmrAPI
                     Call MobileapptransactioLog(mobappTransobj)
                     Return returnData
                 Else
-                    returnData.errorinfo = SetError(101, "Authentication Failed")
+                    returnData.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
 
                     Return returnData
                 End If
             Catch ex As Exception
-                If IsNothing(returnData.errorinfo) OrElse IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(500, "Internal server error")
+                If IsNothing(returnData.errorinfo) OrElse IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 returnData.apiVersion = AssemblyInfo.GetVersionNumber
                 returnData.success = False
                 returnData.data = Nothing
@@ -141,16 +141,16 @@ Namespace EmrAPI
                 returnData.data = New MedicineFrequencyListWrap
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(medicineFrequencyListRequest.itemCode) Then
-                        returnData.errorinfo = SetError(107, "Invalid Item Code")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Item Code")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(medicineFrequencyListRequest.itemSlNo) Then
-                        returnData.errorinfo = SetError(107, "Invalid ItemSlNo")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid ItemSlNo")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(medicineFrequencyListRequest.frequency) Then
-                        returnData.errorinfo = SetError(107, "Invalid Frequency")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Frequency")
                         Throw New Exception(returnData.errorinfo.message)
                     ElseIf String.IsNullOrEmpty(medicineFrequencyListRequest.frequencyCode) Then
-                        returnData.errorinfo = SetError(107, "Invalid Frequency Code")
+                        returnData.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Frequency Code")
                         Throw New Exception(returnData.errorinfo.message)
                     End If
                     Dim conType As String = IIf(medicineFrequencyListRequest.category <> "", medicineFrequencyListRequest.category, "")
@@ -253,7 +253,7 @@ Namespace EmrAPI
                         End If
                     End If
                     If IsNothing(dtfavouritesresult) Then
-                        returnData.errorinfo = SetError(500, "internal server error")
+                        returnData.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return returnData
                     End If
                     returnData.data.medicineFrequencyList = New List(Of MedicineFrequency)
@@ -305,12 +305,12 @@ Namespace EmrAPI
                     Call MobileapptransactioLog(mobappTransobj)
                     Return returnData
                 Else
-                    returnData.errorinfo = SetError(101, "Authentication Failed.")
+                    returnData.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
 
                     Return returnData
                 End If
             Catch ex As Exception
-                If IsNothing(returnData.errorinfo) OrElse IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(500, "Internal server error.")
+                If IsNothing(returnData.errorinfo) OrElse IsNothing(returnData.errorinfo.message) Then returnData.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 returnData.apiVersion = AssemblyInfo.GetVersionNumber
                 returnData.success = False
                 returnData.data = Nothing

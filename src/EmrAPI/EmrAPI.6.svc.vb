@@ -60,19 +60,19 @@ Namespace EmrAPI
                     If String.IsNullOrEmpty(investigationListRequest.ipNo) Then
                         ' The error is stored before throwing so the catch block sees a message
                         ' already set and keeps this 107 code instead of replacing it with 500.
-                        investigationListResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New System.Exception(investigationListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(investigationListRequest.patientId) Then
-                        investigationListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New System.Exception(investigationListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(investigationListRequest.doCode) Then
-                        investigationListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New System.Exception(investigationListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(investigationListRequest.hospitalCode) Then
-                        investigationListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        investigationListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New System.Exception(investigationListResponse.errorinfo.message)
                     End If
                     If Not IsNothing(investigationListRequest.hospitalCode) Then
@@ -118,7 +118,7 @@ Namespace EmrAPI
                     ' Returns 500 directly, so this case skips the catch block, the file log and
                     ' the transaction log.
                     If IsNothing(ipInvestigationList) Then
-                        investigationListResponse.errorinfo = SetError(500, "internal server error")
+                        investigationListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return investigationListResponse
                     End If
 
@@ -193,14 +193,14 @@ Namespace EmrAPI
 
                     Return investigationListResponse
                 Else
-                    investigationListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return investigationListResponse
                 End If
             Catch ex As Exception
                 ' A message set by the field validation survives; only unexpected failures are
                 ' reported as 500.
                 If IsNothing(investigationListResponse.errorinfo) OrElse IsNothing(investigationListResponse.errorinfo.message) Then
-                    investigationListResponse.errorinfo = SetError(500, "Internal server error.")
+                    investigationListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 investigationListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 investigationListResponse.success = False

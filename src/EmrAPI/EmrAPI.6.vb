@@ -133,13 +133,13 @@ Namespace EmrAPI
                Dim objIPVitalSigns As New IPVitalSignsBLL
 
                If String.IsNullOrEmpty(vitalsAddListRequest.doCode) Then
-                  objVitalsAddListResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                  objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                   Throw New Exception(objVitalsAddListResponse.errorinfo.message)
 
                End If
 
                If String.IsNullOrEmpty(vitalsAddListRequest.hospitalCode) Then
-                  objVitalsAddListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                  objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                   Throw New Exception(objVitalsAddListResponse.errorinfo.message)
 
                End If
@@ -147,7 +147,7 @@ Namespace EmrAPI
                   HttpContext.Current.Session("hoCode") = vitalsAddListRequest.hospitalCode
                End If
                If String.IsNullOrEmpty(vitalsAddListRequest.ipNo) Then
-                  objVitalsAddListResponse.errorinfo = SetError(107, "Invalid Ip No")
+                  objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                   Throw New Exception(objVitalsAddListResponse.errorinfo.message)
                End If
 
@@ -158,7 +158,7 @@ Namespace EmrAPI
 
                   Dim vitalDate As DateTime
                   If Not clsGenFn.ConvertToDate(vitalsAddListRequest.vitalDate, vitalDate, LONGDATETIMEFORMAT) Then
-                     objVitalsAddListResponse.errorinfo = SetError(107, "Date Format is not Valid ")
+                     objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Date Format is not Valid ")
                      Throw New Exception(objVitalsAddListResponse.errorinfo.message)
                   End If
                   objVitalsDto.VitalDate = vitalDate
@@ -166,7 +166,7 @@ Namespace EmrAPI
                   ' Do not allow to save 'back dated' records.
                   Dim LimitDate As Date = DateTime.Now.AddHours(Val(HttpContext.Current.Session("HospitalTime")) * -1)
                   If vitalDate <= LimitDate Then
-                     objVitalsAddListResponse.errorinfo = SetError(107, "Vital Entry is blocked for the selected date")
+                     objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Vital Entry is blocked for the selected date")
                      Throw New Exception(objVitalsAddListResponse.errorinfo.message)
                   Else
                      objVitalsDto.haveDate = True
@@ -213,7 +213,7 @@ Namespace EmrAPI
                Else
                   objVitalsAddListResponse.data = vitalsAddListRequest
                   objVitalsAddListResponse.success = False
-                  objVitalsAddListResponse.errorinfo = SetError(500, "internal server error")
+                  objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                End If
 
 
@@ -231,13 +231,13 @@ Namespace EmrAPI
                Return objVitalsAddListResponse
 
             Else
-               objVitalsAddListResponse.errorinfo = SetError(101, "Authentication Failed")
+               objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                Return objVitalsAddListResponse
             End If
 
          Catch ex As Exception
             If IsNothing(objVitalsAddListResponse.errorinfo) OrElse IsNothing(objVitalsAddListResponse.errorinfo.message) Then
-               objVitalsAddListResponse.errorinfo = SetError(500, "Internal server error")
+               objVitalsAddListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             End If
             objVitalsAddListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             objVitalsAddListResponse.success = False
@@ -283,7 +283,7 @@ Namespace EmrAPI
                   dtM = dtItemList
                End If
                If IsNothing(dtM) Then
-                  objSpecialCareItemListResponse.errorinfo = SetError(500, "internal server error")
+                  objSpecialCareItemListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                   Return objSpecialCareItemListResponse
                End If
                objSpecialCareItemListResponse.data.specialCareItemList = New List(Of SpecialCareItem)
@@ -307,13 +307,13 @@ Namespace EmrAPI
                Return objSpecialCareItemListResponse
 
             Else
-               objSpecialCareItemListResponse.errorinfo = SetError(101, "Authentication Failed.")
+               objSpecialCareItemListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                Return objSpecialCareItemListResponse
             End If
 
          Catch ex As Exception
             If IsNothing(objSpecialCareItemListResponse.errorinfo) OrElse IsNothing(objSpecialCareItemListResponse.errorinfo.message) Then
-               objSpecialCareItemListResponse.errorinfo = SetError(500, "Internal server error.")
+               objSpecialCareItemListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             objSpecialCareItemListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             objSpecialCareItemListResponse.success = False
@@ -353,7 +353,7 @@ Namespace EmrAPI
             If ValidateUserToken(userToken, userId) Then
 
                If String.IsNullOrEmpty(SpecialCareTemplateListRequest.doCode) Then
-                  objSpecialCareTemplateListResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                  objSpecialCareTemplateListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                   Throw New Exception(objSpecialCareTemplateListResponse.errorinfo.message)
                End If
 
@@ -365,7 +365,7 @@ Namespace EmrAPI
                   dtM = dtItemList
                End If
                If IsNothing(dtM) Then
-                  objSpecialCareTemplateListResponse.errorinfo = SetError(500, "internal server error")
+                  objSpecialCareTemplateListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                   Return objSpecialCareTemplateListResponse
                End If
                objSpecialCareTemplateListResponse.data.specialCareTemplateList = New List(Of SpecialCareTemplateList)
@@ -380,13 +380,13 @@ Namespace EmrAPI
                Return objSpecialCareTemplateListResponse
 
             Else
-               objSpecialCareTemplateListResponse.errorinfo = SetError(101, "Authentication Failed.")
+               objSpecialCareTemplateListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                Return objSpecialCareTemplateListResponse
             End If
 
          Catch ex As Exception
             If IsNothing(objSpecialCareTemplateListResponse.errorinfo) OrElse IsNothing(objSpecialCareTemplateListResponse.errorinfo.message) Then
-               objSpecialCareTemplateListResponse.errorinfo = SetError(500, "Internal server error.")
+               objSpecialCareTemplateListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             objSpecialCareTemplateListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             objSpecialCareTemplateListResponse.success = False

@@ -63,7 +63,7 @@ Partial Public Class EmrAPI
                 Dim PracticeBll As New InvestigationBLL
 
                 If string.IsNullOrEmpty(investigationFavouritesAddRequestList.hospitalCode) Then
-                    response.errorinfo = SetError(107, "Invalid Hospital")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital")
                     Throw New Exception(response.errorinfo.message)
                 End If
 
@@ -72,19 +72,19 @@ Partial Public Class EmrAPI
                 End If
 
                 If string.IsNullOrEmpty(investigationFavouritesAddRequestList.doCode) Then
-                    response.errorinfo = SetError(107, "Invalid Doctor Code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If string.IsNullOrEmpty(investigationFavouritesAddRequestList.pdCode) Then
-                    response.errorinfo = SetError(107, "Invalid Procedure Code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Procedure Code")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If string.IsNullOrEmpty(investigationFavouritesAddRequestList.template) Then
-                    response.errorinfo = SetError(107, "Invalid Template .")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Template .")
                     Throw New Exception(response.errorinfo.message)
                 End If
                 If string.IsNullOrEmpty(investigationFavouritesAddRequestList.favourite) Then
-                    response.errorinfo = SetError(107, "Invalid Favourites .")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Favourites .")
                     Throw New Exception(response.errorinfo.message)
                 Else
 
@@ -110,7 +110,7 @@ Partial Public Class EmrAPI
                     Else
                         response.data = investigationFavouritesAddRequestList
                         response.success = False
-                        response.errorinfo = SetError(500, "internal server error")
+                        response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     End If
                     'ActivityLog
                     Dim objTransactionLog As New MobappTransactionLog
@@ -124,13 +124,13 @@ Partial Public Class EmrAPI
                     Return response
                 End If
             Else
-                response.errorinfo = SetError(101, "Authentication Failed")
+                response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return response
             End If
 
         Catch ex As Exception
             If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                response.errorinfo = SetError(500, "Internal server error")
+                response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
 
@@ -175,17 +175,17 @@ Partial Public Class EmrAPI
             If ValidToken = True Then
 
                 If string.IsNullOrEmpty(genericListRequest.patientId) Then
-                    response.errorinfo = SetError(107, "Invalid Patient ID")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                     Throw New Exception(response.errorinfo.message)
                 End If
 
                 If string.IsNullOrEmpty(genericListRequest.doCode) Then
-                    response.errorinfo = SetError(107, "Invalid Doctor code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                     Throw New Exception(response.errorinfo.message)
                 End If
 
                 If string.IsNullOrEmpty(genericListRequest.hospitalCode) Then
-                    response.errorinfo = SetError(107, "Invalid Hospital code")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                     Throw New Exception(response.errorinfo.message)
                 End If
 
@@ -215,7 +215,7 @@ Partial Public Class EmrAPI
                 ElseIf genericListRequest.templateGenerics = True And genericListRequest.externalGenerics = False Then
                     dt = MedicineBll.GetGenericWithSortOrder(genericListRequest.doCode, genericListRequest.favourites, genericListRequest.searchTerm, genericListRequest.allergyDisplay, genericListRequest.patientId)
                 ElseIf genericListRequest.templateGenerics = True And genericListRequest.externalGenerics = True Then
-                    response.errorinfo = SetError(107, "Either External Generic or Template Generic Must be True.")
+                    response.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Either External Generic or Template Generic Must be True.")
                     Throw New Exception(response.errorinfo.message)
                 Else
                     dt = MedicineBll.GetGenericItems(genericListRequest.doCode, genericListRequest.favourites, genericListRequest.searchTerm, genericListRequest.allergyDisplay, genericListRequest.patientId, bpharmacywisemed, genericListRequest.pharmacyCode, bLoadDeptWisePrcdAndMedc, "N")
@@ -237,7 +237,7 @@ Partial Public Class EmrAPI
                     End If
                 End If
                 If IsNothing(dt_filtered) = True Then
-                    response.errorinfo = SetError(500, "internal server error")
+                    response.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return response
                 End If
                 If genericListRequest.externalGenerics = True And genericListRequest.templateGenerics = False Then
@@ -273,12 +273,12 @@ Partial Public Class EmrAPI
                 Return response
 
             Else
-                response.errorinfo = SetError(101, "Authentication Failed.")
+                response.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return response
             End If
         Catch ex As Exception
             If IsNothing(response.errorinfo) OrElse IsNothing(response.errorinfo.message) Then
-                response.errorinfo = SetError(500, "Internal server error.")
+                response.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             End If
             response.apiVersion = AssemblyInfo.GetVersionNumber()
 

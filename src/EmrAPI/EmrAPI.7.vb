@@ -59,36 +59,36 @@ Namespace EmrAPI
                                                 If Not (String.IsNullOrEmpty(dailyVisitEntryList.discountAuthority)) And Not (String.IsNullOrEmpty(dailyVisitEntryList.discountAuthorityCode)) Then
                                                     If Not (String.IsNullOrEmpty(dailyVisitEntryList.discountCategory)) And Not (String.IsNullOrEmpty(dailyVisitEntryList.discountCategoryCode)) Then
                                                     Else
-                                                        dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Discount Category")
+                                                        dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Discount Category")
                                                         Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                                     End If
                                                 Else
-                                                    dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Discount Authority")
+                                                    dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Discount Authority")
                                                     Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                                 End If
                                             End If
                                         Else
-                                            dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Visit Rate")
+                                            dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Visit Rate")
                                             Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                         End If
                                     Else
-                                        dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Visit Type")
+                                        dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Visit Type")
                                         Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                     End If
                                 Else
-                                    dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Visit Type")
+                                    dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Visit Type")
                                     Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                 End If
                             Else
-                                dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Doctor")
+                                dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor")
                                 Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                             End If
                         Else
-                            dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Doctor")
+                            dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor")
                             Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                         End If
                     Else
-                        dailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Ip No")
+                        dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ip No")
                         Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                     End If
                     If dailyVisitEntryList.scheme = "Y" Then
@@ -154,13 +154,13 @@ Namespace EmrAPI
                                     End If
                                     discountAmount = CDbl(dailyVisitEntryList.discountAmount)
                                     If strDiscountCheck = "-1" Then
-                                        dailyVisitEntryResponse.errorinfo = SetError(107, "Discount Limit has Already Reached for the Patient.")
+                                        dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Discount Limit has Already Reached for the Patient.")
                                         Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                     ElseIf strDiscountCheck = "-2" Then
-                                        dailyVisitEntryResponse.errorinfo = SetError(107, "Discount Limit Date is less than Current Date.")
+                                        dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Discount Limit Date is less than Current Date.")
                                         Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                     ElseIf strDiscountCheck <> discountAmount Then
-                                        dailyVisitEntryResponse.errorinfo = SetError(107, "Given Discount is not within the Limit, Maximum Discount Limit is:" & strDiscountCheck & ".")
+                                        dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Given Discount is not within the Limit, Maximum Discount Limit is:" & strDiscountCheck & ".")
                                         Throw New Exception(dailyVisitEntryResponse.errorinfo.message)
                                     End If
                                 End If
@@ -236,7 +236,7 @@ Namespace EmrAPI
                     Else
                         dailyVisitEntryResponse.data = dailyVisitEntryList
                         dailyVisitEntryResponse.success = False
-                        dailyVisitEntryResponse.errorinfo = SetError(500, "internal server error")
+                        dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     End If
 #End Region
 
@@ -252,12 +252,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobileAppTransaction)
                     Return dailyVisitEntryResponse
                 Else
-                    dailyVisitEntryResponse.errorinfo = SetError(101, "Authentication Failed")
+                    dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return dailyVisitEntryResponse
                 End If
             Catch ex As Exception
                 If IsNothing(dailyVisitEntryResponse.errorinfo) OrElse IsNothing(dailyVisitEntryResponse.errorinfo.message) Then
-                    dailyVisitEntryResponse.errorinfo = SetError(500, "Internal server error")
+                    dailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 dailyVisitEntryResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 dailyVisitEntryResponse.success = False
@@ -335,13 +335,13 @@ Namespace EmrAPI
                                         If Not strAvailSrdLimt = "" Then
                                             strDiscountCheck_cvst = objPatientSearchBll.PatientWiseDiscCheck(strActBedCode, objipbill.DiscountAmount, 0)
                                             If strDiscountCheck_cvst = "-1" Then
-                                                cancelDailyVisitEntryResponse.errorinfo = SetError(107, "Discount Limit has Already Reached for the Patient.")
+                                                cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Discount Limit has Already Reached for the Patient.")
                                                 Throw New Exception(cancelDailyVisitEntryResponse.errorinfo.message)
                                             ElseIf strDiscountCheck_cvst = "-2" Then
-                                                cancelDailyVisitEntryResponse.errorinfo = SetError(107, "Discount Limit Date is less than Current Date.")
+                                                cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Discount Limit Date is less than Current Date.")
                                                 Throw New Exception(cancelDailyVisitEntryResponse.errorinfo.message)
                                             ElseIf strDiscountCheck_cvst <> 0 Then
-                                                cancelDailyVisitEntryResponse.errorinfo = SetError(107, "Given Discount is not within the Limit, Maximum Discount Limit is:" & strDiscountCheck_cvst & ".")
+                                                cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Given Discount is not within the Limit, Maximum Discount Limit is:" & strDiscountCheck_cvst & ".")
                                                 Throw New Exception(cancelDailyVisitEntryResponse.errorinfo.message)
                                             Else
 
@@ -368,14 +368,14 @@ Namespace EmrAPI
                             Else
                                 cancelDailyVisitEntryResponse.data = cancelDailyVisitEntryRequest
                                 cancelDailyVisitEntryResponse.success = False
-                                cancelDailyVisitEntryResponse.errorinfo = SetError(500, "internal server error")
+                                cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                             End If
                         Else
-                            cancelDailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Visit SlNo")
+                            cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Visit SlNo")
                             Throw New Exception(cancelDailyVisitEntryResponse.errorinfo.message)
                         End If
                     Else
-                        cancelDailyVisitEntryResponse.errorinfo = SetError(107, "Invalid Cancel Reason")
+                        cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Cancel Reason")
                         Throw New Exception(cancelDailyVisitEntryResponse.errorinfo.message)
                     End If
 
@@ -392,12 +392,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobileAppTransaction)
                     Return cancelDailyVisitEntryResponse
                 Else
-                    cancelDailyVisitEntryResponse.errorinfo = SetError(101, "Authentication Failed")
+                    cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return cancelDailyVisitEntryResponse
                 End If
             Catch ex As Exception
                 If IsNothing(cancelDailyVisitEntryResponse.errorinfo) OrElse IsNothing(cancelDailyVisitEntryResponse.errorinfo.message) Then
-                    cancelDailyVisitEntryResponse.errorinfo = SetError(500, "Internal server error")
+                    cancelDailyVisitEntryResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 cancelDailyVisitEntryResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 cancelDailyVisitEntryResponse.success = False

@@ -114,7 +114,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dtRoute) Then
-                        routeListResponse.errorinfo = SetError(500, "internal server error")
+                        routeListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return routeListResponse
                     End If
                     routeListResponse.data.routeList = New List(Of Route)
@@ -147,7 +147,7 @@ Namespace EmrAPI
                     MobileapptransactioLog(MobileapptransactioLogobj)
                     Return routeListResponse
                 Else
-                    routeListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    routeListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return routeListResponse
                 End If
             Catch ex As Exception
@@ -155,7 +155,7 @@ Namespace EmrAPI
                 ' Any exception ends here, including a failed lookup or a missing column. The 500
                 ' error is written only when no message has been set yet.
                 If IsNothing(routeListResponse.errorinfo) OrElse IsNothing(routeListResponse.errorinfo.message) Then
-                    routeListResponse.errorinfo = SetError(500, "Internal server error.")
+                    routeListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 routeListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 routeListResponse.success = False
@@ -240,7 +240,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dtUom) Then
-                        uomListResponse.errorinfo = SetError(500, "internal server error")
+                        uomListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return uomListResponse
                     End If
                     uomListResponse.data.uomList = New List(Of Uom)
@@ -269,13 +269,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(MobileapptransactioLogobj)
                     Return uomListResponse
                 Else
-                    uomListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    uomListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return uomListResponse
                 End If
             Catch ex As Exception
 
                 If IsNothing(uomListResponse.errorinfo) OrElse IsNothing(uomListResponse.errorinfo.message) Then
-                    uomListResponse.errorinfo = SetError(500, "Internal server error.")
+                    uomListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 uomListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 uomListResponse.success = False
@@ -360,7 +360,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dtremarks) Then
-                        remarksListResponse.errorinfo = SetError(500, "internal server error")
+                        remarksListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return remarksListResponse
                     End If
                     remarksListResponse.data.remarksList = New List(Of Remarks)
@@ -387,13 +387,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(MobileapptransactioLogobj)
                     Return remarksListResponse
                 Else
-                    remarksListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    remarksListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return remarksListResponse
                 End If
             Catch ex As Exception
 
                 If IsNothing(remarksListResponse.errorinfo) OrElse IsNothing(remarksListResponse.errorinfo.message) Then
-                    remarksListResponse.errorinfo = SetError(500, "Internal server error.")
+                    remarksListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 remarksListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 remarksListResponse.success = False
@@ -454,13 +454,13 @@ Namespace EmrAPI
                     ' There, errorinfo keeps the 107 code and message, success becomes False and
                     ' data is cleared.
                     If IsNothing(frequencyListRequest.doCode) OrElse String.IsNullOrEmpty(frequencyListRequest.doCode) Then
-                        frequencyListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        frequencyListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(frequencyListResponse.errorinfo.message)
                     End If
                     ' The hospital code is checked only after the doctor code, so a request
                     ' missing both reports "Invalid Doctor code".
                     If IsNothing(frequencyListRequest.hospitalCode) OrElse String.IsNullOrEmpty(frequencyListRequest.hospitalCode) Then
-                        frequencyListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        frequencyListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(frequencyListResponse.errorinfo.message)
                     End If
                     If Not IsNothing(frequencyListRequest.hospitalCode) Then
@@ -498,7 +498,7 @@ Namespace EmrAPI
                     End If
 
                     If IsNothing(dtfrequencyList) Then
-                        frequencyListResponse.errorinfo = SetError(500, "internal server error")
+                        frequencyListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return frequencyListResponse
                     End If
                     frequencyListResponse.data.frequencyList = New List(Of Frequencies)
@@ -541,7 +541,7 @@ Namespace EmrAPI
                     MobileapptransactioLog(MobileapptransactioLogobj)
                     Return frequencyListResponse
                 Else
-                    frequencyListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    frequencyListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return frequencyListResponse
                 End If
             Catch ex As Exception
@@ -549,7 +549,7 @@ Namespace EmrAPI
                 ' An error already set before the throw, such as the 107 validation codes, has a
                 ' message and is kept. Only an unexpected exception gets the 500 error.
                 If IsNothing(frequencyListResponse.errorinfo) OrElse IsNothing(frequencyListResponse.errorinfo.message) Then
-                    frequencyListResponse.errorinfo = SetError(500, "Internal server error.")
+                    frequencyListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 frequencyListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 frequencyListResponse.success = False

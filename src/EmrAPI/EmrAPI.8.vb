@@ -59,11 +59,11 @@ Namespace EmrAPI
                     Dim objDischargeSummaryBLL As New DischargeSummaryBLL
 
                     If String.IsNullOrEmpty(dischargeRequestList.HospitalCode) Then
-                        objDischargeRequestListResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        objDischargeRequestListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw New System.Exception(objDischargeRequestListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(dischargeRequestList.DO_CODE) Then
-                        objDischargeRequestListResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                        objDischargeRequestListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New System.Exception(objDischargeRequestListResponse.errorinfo.message)
                     End If
 
@@ -101,7 +101,7 @@ Namespace EmrAPI
 
                     dt = objDischargeSummaryBLL.SearchDischargeSummary(dischargeRequestList.PatientID, dischargeRequestList.DO_CODE, FromDate, ToDate, DisFromDate, DisToDate, "N", "N", dischargeRequestList.HospitalCode, dischargeRequestList.ListCount, dischargeRequestList.PageIndex, lngIntDischargeSummaryHour, strEnableAdmitOnly)
                     If IsNothing(dt) Then
-                        objDischargeRequestListResponse.errorinfo = SetError(500, "internal server error")
+                        objDischargeRequestListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return objDischargeRequestListResponse
                     End If
                     objDischargeRequestListResponse.data.dischargeRequestList = New List(Of DischargeRequestList)
@@ -166,12 +166,12 @@ Namespace EmrAPI
                     Return objDischargeRequestListResponse
 
                 Else
-                    objDischargeRequestListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    objDischargeRequestListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return objDischargeRequestListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(objDischargeRequestListResponse.errorinfo) OrElse IsNothing(objDischargeRequestListResponse.errorinfo.message) Then
-                    objDischargeRequestListResponse.errorinfo = SetError(500, "Internal server error.")
+                    objDischargeRequestListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 objDischargeRequestListResponse.apiVersion = AssemblyInfo.GetVersionNumber
                 objDischargeRequestListResponse.success = False

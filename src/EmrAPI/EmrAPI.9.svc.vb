@@ -43,7 +43,7 @@ Namespace EmrAPI
                 pharmacyListResponse.data = New PharmacyListWrap
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(pharmacyListRequest.hospitalCode) Then
-                        pharmacyListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        pharmacyListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(pharmacyListResponse.errorinfo.message)
                     End If
                     If Not IsNothing(pharmacyListRequest.hospitalCode) Then
@@ -52,7 +52,7 @@ Namespace EmrAPI
                     Dim pharmacyBll As New PharmacyBLL()
                     dmSearch = pharmacyBll.GetPharmacy()
                     If IsNothing(dmSearch) Then
-                        pharmacyListResponse.errorinfo = SetError(500, "internal server error")
+                        pharmacyListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return pharmacyListResponse
                     Else
                         pharmacyListResponse.data.pharmacyList = New List(Of Pharmacy)
@@ -72,13 +72,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobAppLog)
                     Return pharmacyListResponse
                 Else
-                    pharmacyListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    pharmacyListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return pharmacyListResponse
                 End If
 
             Catch ex As Exception
                 If IsNothing(pharmacyListResponse.errorinfo) OrElse IsNothing(pharmacyListResponse.errorinfo.message) Then
-                    pharmacyListResponse.errorinfo = SetError(500, "Internal server error.")
+                    pharmacyListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 pharmacyListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 pharmacyListResponse.success = False
@@ -120,19 +120,19 @@ Namespace EmrAPI
                 prescListResponse.data = New PrescriptionListWrap
                 If ValidateUserToken(userToken, userId) Then
                     If String.IsNullOrEmpty(prescriptionListRequest.doCode) Then
-                        prescListResponse.errorinfo = SetError(107, "Invalid Doctor code")
+                        prescListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor code")
                         Throw New Exception(prescListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(prescriptionListRequest.ipNo) Then
-                        prescListResponse.errorinfo = SetError(107, "Invalid IP No")
+                        prescListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP No")
                         Throw New Exception(prescListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(prescriptionListRequest.patientId) Then
-                        prescListResponse.errorinfo = SetError(107, "Invalid Patient ID")
+                        prescListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                         Throw New Exception(prescListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(prescriptionListRequest.hospitalCode) Then
-                        prescListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        prescListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(prescListResponse.errorinfo.message)
                     End If
 
@@ -324,7 +324,7 @@ Namespace EmrAPI
                         End If
                     End If
                     If IsNothing(dtPrescriptions) Then
-                        prescListResponse.errorinfo = SetError(500, "internal server error")
+                        prescListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return prescListResponse
                     Else
                         prescListResponse.data.prescriptionList = New Prescription With {.doCode = prescriptionListRequest.doCode, .hospitalCode = prescriptionListRequest.hospitalCode, .ipNo = prescriptionListRequest.ipNo, .patientId = prescriptionListRequest.patientId, .otherAdvices = ipc.IPOthrAdvice, .pharmacyCode = PharmacyCode, .priority = Priority, .hideUOM = oHosSettings.HidePrescColumns, .hideDrugsOnceOnly = oHosSettings.IsOnceOnlyDrug, .prescriptionDetails = FillDataForPrescriptionDetails(dtPrescriptions, dtPrescriptionFreq, Priority)}
@@ -342,13 +342,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(mobAppLog)
                     Return prescListResponse
                 Else
-                    prescListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    prescListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return prescListResponse
                 End If
 
             Catch ex As Exception
                 If IsNothing(prescListResponse.errorinfo) OrElse IsNothing(prescListResponse.errorinfo.message) Then
-                    prescListResponse.errorinfo = SetError(500, "Internal server error.")
+                    prescListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 prescListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 prescListResponse.success = False

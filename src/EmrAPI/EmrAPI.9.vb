@@ -47,7 +47,7 @@ Namespace EmrAPI
 
                 If ValidateUserToken(userToken, userId) = True Then
                     If String.IsNullOrEmpty(customerListRequest.hospitalCode) Then
-                        customerListResponse.errorinfo = SetError(107, "Invalid hospital Code")
+                        customerListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital Code")
                         ' The exception is thrown after errorinfo is set, and the Catch only
                         ' overwrites errorinfo when it is Nothing. The caller therefore receives
                         ' code 107, not 500.
@@ -59,7 +59,7 @@ Namespace EmrAPI
                     ' A Nothing table from the data layer returns error 500 straight away. No
                     ' transaction log entry is written for it.
                     If IsNothing(indentdt) Then
-                        customerListResponse.errorinfo = SetError(500, "internal server error")
+                        customerListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return customerListResponse
                     End If
                     If indentdt.Rows.Count > 0 Then
@@ -101,12 +101,12 @@ Namespace EmrAPI
 
                     Return customerListResponse
                 Else
-                    customerListResponse.errorinfo = SetError(101, "Authentication Failed")
+                    customerListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return customerListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(customerListResponse.errorinfo) Then
-                    customerListResponse.errorinfo = SetError(500, "internal server error")
+                    customerListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
                 customerListResponse.apiVersion = AssemblyInfo.GetVersionNumber
                 '''''Internal server error 
@@ -146,14 +146,14 @@ Namespace EmrAPI
                     ' In VB, comparing a Nothing string with "" using = yields True, so a missing
                     ' doCode is rejected here too.
                     If (validateSignRequest.doCode = "") Then
-                        signResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        signResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         ' The Catch keeps this 107 error because errorinfo and its message are
                         ' already set.
                         Throw New Exception(signResponse.errorinfo.message)
                     End If
 
                     If (validateSignRequest.dsSlno = "") Then
-                        signResponse.errorinfo = SetError(107, "Invalid DSSLNO")
+                        signResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid DSSLNO")
                         Throw New Exception(signResponse.errorinfo.message)
 
                     End If
@@ -173,12 +173,12 @@ Namespace EmrAPI
 
                 Else
 
-                    signResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    signResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return signResponse
                 End If
             Catch ex As Exception
                 If IsNothing(signResponse.errorinfo) OrElse IsNothing(signResponse.errorinfo.message) Then
-                    signResponse.errorinfo = SetError(500, "Internal server error.")
+                    signResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 signResponse.apiVersion = AssemblyInfo.GetVersionNumber
                 signResponse.success = False

@@ -49,7 +49,7 @@ Partial Public Class EmrAPI
             ' A missing, blank or whitespace-only app-token fails with 101 without calling
             ' VerifyAppToken.
             If (sAppToken.Trim.Length <= 0) Then
-                apiResp.errorinfo = SetError(101, "Authentication Failed")
+                apiResp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return apiResp
             End If
             ' Always true once the blank case has returned above.
@@ -61,7 +61,7 @@ Partial Public Class EmrAPI
                         ' password", not 500. The outer catch does not see it.
                         UserPRofileDto = UserProileBLL.ValidateUser(loginRequest.userName, loginRequest.password)
                     Catch ex As Exception
-                        apiResp.errorinfo = SetError(107, "Invalid username or password")
+                        apiResp.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid username or password")
                         Return apiResp
                     End Try
                     UserInfo.name = UserPRofileDto.UserName
@@ -82,7 +82,7 @@ Partial Public Class EmrAPI
                             .hospitalName = dt.Rows(0).Item("MHC_DESC")
                         }
                     Else
-                        apiResp.errorinfo = SetError(101, "No hospital enabled for this user")
+                        apiResp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "No hospital enabled for this user")
                         Return apiResp
                     End If
 
@@ -98,13 +98,13 @@ Partial Public Class EmrAPI
                     Return apiResp
 
                 Else
-                    apiResp.errorinfo = SetError(101, "Authentication Failed")
+                    apiResp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return apiResp
 
                 End If
             End If
         Catch ex As Exception
-            apiResp.errorinfo = SetError(500, "internal server error")
+            apiResp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             apiResp.apiVersion = AssemblyInfo.GetVersionNumber
             apiResp.success = False
             apiResp.data = Nothing
@@ -145,7 +145,7 @@ Partial Public Class EmrAPI
                 ' Only a null table counts as an error. An empty table returns success with an
                 ' empty hospitalList.
                 If IsNothing(hospitallistdt) Then
-                    resp.errorinfo = SetError(500, "internal server error")
+                    resp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return resp
                 End If
                 For Each dr As DataRow In hospitallistdt.Rows
@@ -173,14 +173,14 @@ Partial Public Class EmrAPI
 
                 Return resp
             Else
-                resp.errorinfo = SetError(101, "Authentication Failed")
+                resp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return resp
             End If
         Catch ex As Exception
             ' An error code set earlier in the try block is kept, and 500 is used only when none
             ' was set.
             If IsNothing(resp.errorinfo) Then
-                resp.errorinfo = SetError(500, "internal server error")
+                resp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             End If
             resp.apiVersion = AssemblyInfo.GetVersionNumber
             resp.success = False
@@ -215,7 +215,7 @@ Partial Public Class EmrAPI
             ' Same blank-token rule as the app-token check in Login: an empty userToken returns
             ' 101 before validation.
             If (UserToken.Trim.Length <= 0) Then
-                resp.errorinfo = SetError(101, "Authentication Failed")
+                resp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return resp
             End If
             If (UserToken.Trim.Length >= 0) Then
@@ -229,12 +229,12 @@ Partial Public Class EmrAPI
                     resp.success = True
                     Return resp
                 Else
-                    resp.errorinfo = SetError(101, "Authentication Failed")
+                    resp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return resp
                 End If
             End If
         Catch ex As Exception
-            resp.errorinfo = SetError(500, "internal server error")
+            resp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             resp.apiVersion = AssemblyInfo.GetVersionNumber
             resp.success = False
             EmrGenFunction.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " _
@@ -269,7 +269,7 @@ Partial Public Class EmrAPI
             resp.apiVersion = AssemblyInfo.GetVersionNumber
 
             If (UserToken.Trim.Length <= 0) Then
-                resp.errorinfo = SetError(101, "Authentication Failed")
+                resp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return resp
             End If
 
@@ -307,12 +307,12 @@ Partial Public Class EmrAPI
                     MobileapptransactioLog(MobileapptransactionLogs)
                     Return resp
                 Else
-                    resp.errorinfo = SetError(101, "Authentication Failed")
+                    resp.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return resp
                 End If
             End If
         Catch ex As Exception
-            resp.errorinfo = SetError(500, "internal server error")
+            resp.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             resp.apiVersion = AssemblyInfo.GetVersionNumber
             resp.success = False
             EmrGenFunction.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " _

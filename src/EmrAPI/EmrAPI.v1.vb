@@ -43,7 +43,7 @@ Namespace EmrAPI
 
                 If (ValidateUserToken(userToken, userId)) Then
                     If String.IsNullOrEmpty(prescriptionAddListRequest.hospitalCode) Then
-                        prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Hospital code")
+                        prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital code")
                         Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                     End If
                     If Not IsNothing(prescriptionAddListRequest.hospitalCode) Then
@@ -142,19 +142,19 @@ Namespace EmrAPI
                             If medicine.multipleFrequency = False Then
                                 If Val(medicine.dosage) = 0 Then
                                     If RenameDosageUOM = "Y" Then
-                                        prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Unit(s).")
+                                        prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Unit(s).")
                                         Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                     Else
-                                        prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Dosage.")
+                                        prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Dosage.")
                                         Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                     End If
                                 ElseIf Val(medicine.dosage) >= 100 And medicine.category <> "S" Then
                                     If RenameDosageUOM = "Y" Then
-                                        prescriptionAddListResponse.errorinfo = SetError(107, "Unit(s) cannot be greater than 99.99.")
+                                        prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Unit(s) cannot be greater than 99.99.")
                                         Throw New Exception(prescriptionAddListResponse.errorinfo.message)
 
                                     Else
-                                        prescriptionAddListResponse.errorinfo = SetError(107, "Dosage cannot be greater than 99.99.")
+                                        prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Dosage cannot be greater than 99.99.")
                                         Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                     End If
                                 End If
@@ -170,10 +170,10 @@ Namespace EmrAPI
                                 Else
                                     If medicine.uomCode = "" Or medicine.uom = "" Then
                                         If RenameDosageUOM = "Y" Then
-                                            prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Form(s).")
+                                            prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Form(s).")
                                             Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                         Else
-                                            prescriptionAddListResponse.errorinfo = SetError(107, "Invalid UOM.")
+                                            prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid UOM.")
                                             Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                         End If
                                     End If
@@ -183,20 +183,20 @@ Namespace EmrAPI
 
                             If medicine.multipleFrequency Then
                                 If medicine.frequency = "" Then
-                                    prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Frequency.")
+                                    prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Frequency.")
                                     Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                 End If
                             Else
                                 If medicine.frequency = "" Then
                                     If medicine.category = "I" Then
-                                        prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Insulin Dosage.")
+                                        prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Insulin Dosage.")
                                         Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                     Else
-                                        prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Frequency .")
+                                        prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Frequency .")
                                         Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                     End If
                                 ElseIf medicine.category <> "I" AndAlso medicine.frequencyCode = "" Then
-                                    prescriptionAddListResponse.errorinfo = SetError(107, "Invalid frequency.")
+                                    prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid frequency.")
                                     Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                 Else
                                     If enableDrugSchedule = "Y" Then
@@ -206,7 +206,7 @@ Namespace EmrAPI
                                         Else
                                             If medicine.category <> "I" And medicine.fmCode = "" Then
                                                 Dim medDesc As String = medicine.medicineName
-                                                prescriptionAddListResponse.errorinfo = SetError(107, "Set Frequency times for " & medDesc & " .")
+                                                prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Set Frequency times for " & medDesc & " .")
                                                 Throw New Exception(prescriptionAddListResponse.errorinfo.message)
 
                                             End If
@@ -218,27 +218,27 @@ Namespace EmrAPI
 
                             If mandateScheduleGeneration Then
                                 If medicine.routeCode = "" Then
-                                    prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Route.")
+                                    prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Route.")
                                     Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                 ElseIf medicine.remarks.Trim.Length = 0 Then
-                                    prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Remarks.")
+                                    prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Remarks.")
                                     Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                 End If
                             End If
 
                             If medicine.period = "" Then
-                                prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Period.")
+                                prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Period.")
                                 Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                             ElseIf Val(medicine.period) > 0 Then
                             Else
-                                prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Period.")
+                                prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Period.")
                                 Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                             End If
 
 
                             If Val(medicine.totalQuantity) > 0 Then
                             Else
-                                prescriptionAddListResponse.errorinfo = SetError(107, "Invalid Quantity.")
+                                prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Quantity.")
                                 Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                             End If
 
@@ -248,7 +248,7 @@ Namespace EmrAPI
                                 genFun.ConvertToDate(datesring, firstDoseTime, "dd/MM/yyyy hh:mm tt")
                                 Dim compres As Integer = Date.Compare(firstDoseTime, admitDate)
                                 If compres < 0 Then
-                                    prescriptionAddListResponse.errorinfo = SetError(107, "First dose time should be greater than admission time.")
+                                    prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "First dose time should be greater than admission time.")
                                     Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                                 End If
                             End If
@@ -399,7 +399,7 @@ Namespace EmrAPI
                         If medicine.onceOnly Then
                             ipPresMedDto.OnceOnly = "Y"
                             If Val(ipPresMedDto.TotalQty) <> 1 Then
-                                prescriptionAddListResponse.errorinfo = SetError(107, "Total quantity should be one for making once only drug.")
+                                prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Total quantity should be one for making once only drug.")
                                 Throw New Exception(prescriptionAddListResponse.errorinfo.message)
                             End If
                         Else
@@ -594,7 +594,7 @@ Namespace EmrAPI
                         Else
                             prescriptionAddListResponse.data = prescriptionAddListRequest
                             prescriptionAddListResponse.success = False
-                            prescriptionAddListResponse.errorinfo = SetError(500, "internal server error")
+                            prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         End If
                     Else
                         If (ipPresBll.Save(ipPresDTO, consultDto, "", 0, Nothing, "N")) Then
@@ -604,7 +604,7 @@ Namespace EmrAPI
                         Else
                             prescriptionAddListResponse.data = prescriptionAddListRequest
                             prescriptionAddListResponse.success = False
-                            prescriptionAddListResponse.errorinfo = SetError(500, "internal server error")
+                            prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         End If
                     End If
 
@@ -620,12 +620,12 @@ Namespace EmrAPI
 
                     Return prescriptionAddListResponse
                 Else
-                    prescriptionAddListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return prescriptionAddListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(prescriptionAddListResponse.errorinfo) OrElse IsNothing(prescriptionAddListResponse.errorinfo.message) Then
-                    prescriptionAddListResponse.errorinfo = SetError(500, "Internal server error.")
+                    prescriptionAddListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 prescriptionAddListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 prescriptionAddListResponse.success = False

@@ -65,7 +65,7 @@ Partial Public Class EmrAPI
             ' and ends as 500.
             If ValidateUserToken(userToken, userid) Then
                 If String.IsNullOrEmpty(departmentListRequest.hospitalCode) Then
-                    deptList.errorinfo = SetError(107, "Invalid hospital")
+                    deptList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                     Throw New Exception("Invalid hospital")
                 End If
                 Dim dataBLL = New EMRAppBLL
@@ -73,7 +73,7 @@ Partial Public Class EmrAPI
                 ' This return skips the catch: errorinfo is 500, success is never set True, and
                 ' data stays the empty wrapper rather than Nothing.
                 If IsNothing(resultSet) Then
-                    deptList.errorinfo = SetError(500, "internal server error")
+                    deptList.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return deptList
                 End If
 
@@ -89,13 +89,13 @@ Partial Public Class EmrAPI
             Else
                 ' A failed token check does not throw, so data keeps the empty wrapper and nothing
                 ' is written to the transaction log.
-                deptList.errorinfo = SetError(101, "Authentication Failed")
+                deptList.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             End If
         Catch ex As Exception
             ' Keeps an errorinfo already set before the throw, such as 107, and uses 500 only for
             ' unexpected failures.
             If (IsNothing(deptList.errorinfo)) Then
-                deptList.errorinfo = SetError(500, "internal server error")
+                deptList.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             End If
             deptList.apiVersion = AssemblyInfo.GetVersionNumber
             deptList.success = False
@@ -143,13 +143,13 @@ Partial Public Class EmrAPI
 
             If ValidateUserToken(userToken, userid) Then
                 If String.IsNullOrEmpty(patientTypeListRequest.hospitalCode) Then
-                    ptType.errorinfo = SetError(107, "Invalid hospital")
+                    ptType.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                     Throw New Exception("Invalid hospital")
                 End If
                 Dim dataBLL = New EMRAppBLL
                 resultSet = dataBLL.GetPatientTypeList(userid, usertype, patientTypeListRequest.hospitalCode, patientTypeListRequest.listCount, patientTypeListRequest.pageIndex, patientTypeListRequest.searchTerm)
                 If IsNothing(resultSet) Then
-                    ptType.errorinfo = SetError(500, "internal server error")
+                    ptType.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return ptType
                 End If
 
@@ -180,11 +180,11 @@ Partial Public Class EmrAPI
 
                 '*************** End SMR-543 - for Log the pattienttype realted api
             Else
-                ptType.errorinfo = SetError(101, "Authentication Failed")
+                ptType.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             End If
         Catch ex As Exception
             If (IsNothing(ptType.errorinfo)) Then
-                ptType.errorinfo = SetError(500, "internal server error")
+                ptType.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             End If
             ptType.apiVersion = AssemblyInfo.GetVersionNumber
             ptType.success = False
@@ -224,7 +224,7 @@ Partial Public Class EmrAPI
             If ValidateUserToken(userToken, userid) Then
 
                 If String.IsNullOrEmpty(ipListRequest.hospitalCode) Then
-                    ipList.errorinfo = SetError(107, "Invalid hospital")
+                    ipList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                     Throw New Exception("Invalid hospital")
                 End If
                 Dim dataBLL = New EMRAppBLL
@@ -242,7 +242,7 @@ Partial Public Class EmrAPI
                 ' Fixed paging: up to 100 entries, page 1, no search term.
                 resultSet = dataBLL.GetAppMenu("EA", userid, ipListRequest.hospitalCode, usertype, strForm, 100, 1, "")
                 If IsNothing(resultSet) Then
-                    ipList.errorinfo = SetError(500, "internal server error")
+                    ipList.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return ipList
                 End If
                 ipList.data.appMenu = New List(Of AppMenu)
@@ -270,11 +270,11 @@ Partial Public Class EmrAPI
 
                 '*************** End SMR-543 - for Log the inpatient realted api 
             Else
-                ipList.errorinfo = SetError(101, "Authentication Failed")
+                ipList.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             End If
         Catch ex As Exception
             If (IsNothing(ipList.errorinfo)) Then
-                ipList.errorinfo = SetError(500, "internal server error")
+                ipList.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             End If
             ipList.apiVersion = AssemblyInfo.GetVersionNumber
             ipList.success = False
@@ -313,7 +313,7 @@ Partial Public Class EmrAPI
 
             If ValidateUserToken(userToken, userid) Then
                 If String.IsNullOrEmpty(appMenuRequest.hospitalCode) Then
-                    empHome.errorinfo = SetError(107, "Invalid hospital")
+                    empHome.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                     Throw New Exception("Invalid hospital")
                 End If
                 Dim dataBLL = New EMRAppBLL
@@ -331,7 +331,7 @@ Partial Public Class EmrAPI
                 ' Unlike GetInPatient, the caller's paging and search term are passed through.
                 resultSet = dataBLL.GetAppMenu("EA", userid, appMenuRequest.hospitalCode, usertype, strForm, appMenuRequest.listCount, appMenuRequest.pageIndex, appMenuRequest.searchTerm)
                 If IsNothing(resultSet) Then
-                    empHome.errorinfo = SetError(500, "internal server error")
+                    empHome.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return empHome
                 End If
                 empHome.data.appMenu = New List(Of AppMenu)
@@ -355,11 +355,11 @@ Partial Public Class EmrAPI
 
                 '*************** End SMR-543 - for Log the appmenu realted api 
             Else
-                empHome.errorinfo = SetError(101, "Authentication Failed")
+                empHome.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             End If
         Catch ex As Exception
             If (IsNothing(empHome.errorinfo)) Then
-                empHome.errorinfo = SetError(500, "internal server error")
+                empHome.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             End If
             empHome.apiVersion = AssemblyInfo.GetVersionNumber
             empHome.success = False
@@ -398,21 +398,21 @@ Partial Public Class EmrAPI
                 ' Each missing field gives code 107 with its own message. Only the first missing
                 ' field is reported.
                 If String.IsNullOrEmpty(nurseNotesListRequest.hospitalCode) Then
-                    nurseNotesList.errorinfo = SetError(107, "Invalid hospital")
+                    nurseNotesList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                     Throw New Exception(nurseNotesList.errorinfo.message)
                 End If
                 ' patientId and doCode are only checked for presence here; the query below is
                 ' keyed by hospital code and IP number. doCode is also written to the log.
                 If String.IsNullOrEmpty(nurseNotesListRequest.patientId) Then
-                    nurseNotesList.errorinfo = SetError(107, "Invalid Patient ID")
+                    nurseNotesList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                     Throw New Exception(nurseNotesList.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(nurseNotesListRequest.ipNo) Then
-                    nurseNotesList.errorinfo = SetError(107, "Invalid IP number")
+                    nurseNotesList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                     Throw New Exception(nurseNotesList.errorinfo.message)
                 End If
                 If String.IsNullOrEmpty(nurseNotesListRequest.doCode) Then
-                    nurseNotesList.errorinfo = SetError(107, "Invalid doctor code")
+                    nurseNotesList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid doctor code")
                     Throw New Exception(nurseNotesList.errorinfo.message)
                 End If
                 Dim dataBLL As EMRAppBLL = New EMRAppBLL()
@@ -420,7 +420,7 @@ Partial Public Class EmrAPI
                 resultSet = dataBLL.GetNurseNotes(nurseNotesListRequest.hospitalCode, nurseNotesListRequest.ipNo, nurseNotesListRequest.listCount, nurseNotesListRequest.pageIndex, nurseNotesListRequest.searchTerm)
 
                 If IsNothing(resultSet) Then
-                    nurseNotesList.errorinfo = SetError(500, "internal server error")
+                    nurseNotesList.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return nurseNotesList
                 End If
                 nurseNotesList.data.nurseNotes = New List(Of NurseNote)
@@ -450,14 +450,14 @@ Partial Public Class EmrAPI
 
                 '*************** End SMR-543 - for Log the nursenotes realted api
             Else
-                nurseNotesList.errorinfo = SetError(101, "Authentication Failed")
+                nurseNotesList.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
             End If
         Catch ex As Exception
 
             ' Validation failures above already set 107, so only unexpected failures arrive here
             ' without errorinfo.
             If (IsNothing(nurseNotesList.errorinfo)) Then
-                nurseNotesList.errorinfo = SetError(500, "internal server error")
+                nurseNotesList.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
             End If
             nurseNotesList.apiVersion = AssemblyInfo.GetVersionNumber
             nurseNotesList.success = False

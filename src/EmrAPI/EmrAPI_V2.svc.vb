@@ -59,7 +59,7 @@ Namespace EmrAPI
 
                 If ValidateUserToken(usrToken, usrId) = True Then
                     If (String.IsNullOrEmpty(outPatientListRequest.hospitalCode)) Then
-                        dv.errorinfo = SetError(107, "Invalid hospital")
+                        dv.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                         Throw New Exception(dv.errorinfo.message)
                     Else
                         If Not String.IsNullOrEmpty(outPatientListRequest.hospitalCode) Then
@@ -67,17 +67,17 @@ Namespace EmrAPI
                         End If
                     End If
                     If (String.IsNullOrEmpty(outPatientListRequest.doCode)) Then
-                        dv.errorinfo = SetError(107, "Invalid Doctor Code")
+                        dv.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New Exception(dv.errorinfo.message)
                     End If
 
                     If (String.IsNullOrEmpty(outPatientListRequest.showType)) Then
-                        dv.errorinfo = SetError(107, "Invalid Show Type")
+                        dv.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Show Type")
                         Throw New Exception(dv.errorinfo.message)
                     End If
                     If Not String.IsNullOrEmpty(outPatientListRequest.showType) Then
                         If Not (outPatientListRequest.showType = "waiting" Or outPatientListRequest.showType = "consulted") Then
-                            dv.errorinfo = SetError(107, "Invalid Show Type")
+                            dv.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Show Type")
                             Throw New Exception(dv.errorinfo.message)
                         End If
                     End If
@@ -208,7 +208,7 @@ Namespace EmrAPI
 
                     End If
                     If IsNothing(activeTable) Then
-                        dv.errorinfo = SetError(500, "internal server error")
+                        dv.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return dv
                     End If
                     dv.data.waitingOutPatientList = New List(Of OutPatientList)
@@ -274,12 +274,12 @@ Namespace EmrAPI
                     MobileapptransactioLog(trans)
                     Return dv
                 Else
-                    dv.errorinfo = SetError(101, "Authentication Failed")
+                    dv.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return dv
                 End If
             Catch ex As Exception
                 If IsNothing(dv.errorinfo) Then
-                    dv.errorinfo = SetError(500, "internal server error")
+                    dv.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                 End If
                 dv.apiVersion = AssemblyInfo.GetVersionNumber()
                 dv.success = False

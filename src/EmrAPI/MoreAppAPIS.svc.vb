@@ -44,10 +44,10 @@ Partial Public Class EmrAPI
             If (IsNothing(UserId)) Then UserId = ""
             If ValidateUserToken(UserToken, UserId) Then
                 If String.IsNullOrEmpty(deptDoctorList.ip_no) Then
-                    DeptDoctorResponse.errorinfo = SetError(107, "Invalid IP Number")
+                    DeptDoctorResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP Number")
                     Throw New Exception(DeptDoctorResponse.errorinfo.message)
                 ElseIf String.IsNullOrEmpty(deptDoctorList.mhCode) Then
-                    DeptDoctorResponse.errorinfo = SetError(107, "Invalid Ho Code")
+                    DeptDoctorResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Ho Code")
                     Throw New Exception(DeptDoctorResponse.errorinfo.message)
                 End If
                 Dim getDischargeSummary As DataTable = objDischargeSummaryBLL.GetDischargeSummary(deptDoctorList.ip_no, "", "", "")
@@ -92,7 +92,7 @@ Partial Public Class EmrAPI
                     gtDepDoctor.NewRow()
                 Next
                 If IsNothing(getDepartmentDtls) Then
-                    DeptDoctorResponse.errorinfo = SetError(500, "internal server error")
+                    DeptDoctorResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return DeptDoctorResponse
                 End If
                 DeptDoctorResponse.data.deptDoctorList = New List(Of Discharge_DeptDoctorLists)
@@ -136,7 +136,7 @@ Partial Public Class EmrAPI
                     Next
                 End If
             Else
-                DeptDoctorResponse.errorinfo = SetError(101, "Authentication Failed.")
+                DeptDoctorResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                 Return DeptDoctorResponse
             End If
 
@@ -156,7 +156,7 @@ Partial Public Class EmrAPI
             transactionLog.headerData = headerData
             MobileapptransactioLog(transactionLog)
         Catch ex As Exception
-            If IsNothing(DeptDoctorResponse.errorinfo.message) Then DeptDoctorResponse.errorinfo = SetError(500, "Internal server error.")
+            If IsNothing(DeptDoctorResponse.errorinfo.message) Then DeptDoctorResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             DeptDoctorResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             DeptDoctorResponse.success = False
             DeptDoctorResponse.data = Nothing
@@ -192,11 +192,11 @@ Partial Public Class EmrAPI
             If ValidateUserToken(UserToken, UserId) Then
 
                 If String.IsNullOrEmpty(CancelResultRequest.IP_NO) Then
-                    CancelDSanctionResponse.errorinfo = SetError(107, "Invalid IP number")
+                    CancelDSanctionResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                     Throw New Exception(CancelDSanctionResponse.errorinfo.message)
                 ElseIf String.IsNullOrEmpty(CancelResultRequest.DS_SLNO) OrElse
                 Not IsNumeric(CancelResultRequest.DS_SLNO) OrElse Convert.ToInt32(CancelResultRequest.DS_SLNO) <= 0 Then
-                    CancelDSanctionResponse.errorinfo = SetError(107, "Invalid DS_SLNO")
+                    CancelDSanctionResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid DS_SLNO")
                     Throw New Exception(CancelDSanctionResponse.errorinfo.message)
                 End If
 
@@ -255,7 +255,7 @@ Partial Public Class EmrAPI
                 Else
                     dtbDischargeListForSummaryApproval.Rows.Add("Check your input fields")
                     CancelDSanctionResponse.success = False
-                    CancelDSanctionResponse.errorinfo = SetError(500, "Failed To Cancel Data.")
+                    CancelDSanctionResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Failed To Cancel Data.")
                 End If
                 If (dtbDischargeListForSummaryApproval.Rows.Count > 0) Then
 
@@ -271,7 +271,7 @@ Partial Public Class EmrAPI
                     End If
                 End If
                 If IsNothing(dtStatus) Then
-                    CancelDSanctionResponse.errorinfo = SetError(500, "internal server error")
+                    CancelDSanctionResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                     Return CancelDSanctionResponse
                 End If
 
@@ -292,11 +292,11 @@ Partial Public Class EmrAPI
                 transactionLog.headerData = headerData
                 MobileapptransactioLog(transactionLog)
             Else
-                CancelDSanctionResponse.errorinfo = SetError(101, "Authentication Failed")
+                CancelDSanctionResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                 Return CancelDSanctionResponse
             End If
         Catch ex As Exception
-            If IsNothing(CancelDSanctionResponse.errorinfo) OrElse IsNothing(CancelDSanctionResponse.errorinfo.message) Then CancelDSanctionResponse.errorinfo = SetError(500, "Internal server error")
+            If IsNothing(CancelDSanctionResponse.errorinfo) OrElse IsNothing(CancelDSanctionResponse.errorinfo.message) Then CancelDSanctionResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
             CancelDSanctionResponse.apiVersion = AssemblyInfo.GetVersionNumber()
             CancelDSanctionResponse.success = False
             CancelDSanctionResponse.data = Nothing
@@ -327,12 +327,12 @@ Partial Public Class EmrAPI
 
 
             If String.IsNullOrEmpty(PACResultRequest.HO_Code) Then
-                DoctorNotes.errorinfo = SetError(107, "Invalid Doctor Code")
+                DoctorNotes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                 Throw New Exception(DoctorNotes.errorinfo.message)
             End If
             HttpContext.Current.Session("hoCode") = PACResultRequest.HO_Code
             If String.IsNullOrEmpty(PACResultRequest.PT_No) Then
-                DoctorNotes.errorinfo = SetError(107, "Invalid Patient Number")
+                DoctorNotes.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient Number")
                 Throw New Exception(DoctorNotes.errorinfo.message)
             End If
 
@@ -351,7 +351,7 @@ Partial Public Class EmrAPI
                 pacslink = objHospitalSettings.PacsLink + PACResultRequest.PT_No.ToString().Trim()
             End If
         Catch ex As Exception
-            If IsNothing(DoctorNotes.errorinfo.message) Then DoctorNotes.errorinfo = SetError(500, "Internal server error.")
+            If IsNothing(DoctorNotes.errorinfo.message) Then DoctorNotes.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
             DoctorNotes.apiVersion = AssemblyInfo.GetVersionNumber()
             DoctorNotes.success = False
             DoctorNotes.data = Nothing

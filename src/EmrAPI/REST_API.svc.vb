@@ -42,11 +42,11 @@ Namespace EmrAPI
                 If ValidateUserToken(usertoken, userid) Then
                     Dim EMRAppBLL As New EMRAppBLL
                     If String.IsNullOrEmpty(doctorInfoRequest.hospitalCode) Then
-                        resultDoctorInfoResponse.errorinfo = SetError(107, "Invalid Hospital Code")
+                        resultDoctorInfoResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw New Exception(resultDoctorInfoResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(doctorInfoRequest.doCode) Then
-                        resultDoctorInfoResponse.errorinfo = SetError(107, "Invalid Doctor Code")
+                        resultDoctorInfoResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New Exception(resultDoctorInfoResponse.errorinfo.message)
                     End If
                     Dim isloginAdded As Boolean = True
@@ -81,17 +81,17 @@ Namespace EmrAPI
                         MobileapptransactioLog(objtrans)
                         Return resultDoctorInfoResponse
                     Else
-                        resultDoctorInfoResponse.errorinfo = SetError(500, "internal server error")
+                        resultDoctorInfoResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return resultDoctorInfoResponse
                     End If
 
                 Else
-                    resultDoctorInfoResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    resultDoctorInfoResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return resultDoctorInfoResponse
                 End If
             Catch ex As Exception
                 If IsNothing(resultDoctorInfoResponse.errorinfo) OrElse IsNothing(resultDoctorInfoResponse.errorinfo.message) Then
-                    resultDoctorInfoResponse.errorinfo = SetError(500, "Internal server error.")
+                    resultDoctorInfoResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 resultDoctorInfoResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 resultDoctorInfoResponse.success = False
@@ -139,20 +139,20 @@ Namespace EmrAPI
                     Dim dischargeSummaryDepdocedit As New List(Of DischargeSummaryDto)
                     Dim dischargeSummaryBLL As New DischargeSummaryBLL
                     If String.IsNullOrEmpty(dischargeSummaryApprovalRequest.ipNo) Then
-                        result.errorinfo = SetError(107, "Invalid IP number")
+                        result.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP number")
                         Throw New Exception(result.errorinfo.message)
                     End If
 
                     If String.IsNullOrEmpty(dischargeSummaryApprovalRequest.patientId) Then
-                        result.errorinfo = SetError(107, "Invalid Patient Id")
+                        result.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient Id")
                         Throw New Exception(result.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(dischargeSummaryApprovalRequest.doCode) Then
-                        result.errorinfo = SetError(107, "Invalid Doctor Code")
+                        result.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Doctor Code")
                         Throw New Exception(result.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(dischargeSummaryApprovalRequest.hospitalCode) Then
-                        result.errorinfo = SetError(107, "Invalid Hospital Code")
+                        result.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Hospital Code")
                         Throw New Exception(result.errorinfo.message)
                     End If
 
@@ -163,7 +163,7 @@ Namespace EmrAPI
 
                     DSDT = disbll.GetDischargeSummary(dischargeSummaryApprovalRequest.ipNo.Replace("'", "''"), "", "", dischargeSummaryApprovalRequest.doCode.Replace("'", "''"))
                     If DSDT.Rows.Count = 0 Then
-                        result.errorinfo = SetError(107, "Discharge Summary not found.")
+                        result.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Discharge Summary not found.")
                         Throw New Exception(result.errorinfo.message)
                     End If
                     If Not IsDBNull(DSDT.Rows(0)("DS_SLNO")) Then
@@ -255,7 +255,7 @@ Namespace EmrAPI
                     Else
                         result.data = Nothing
                         result.success = False
-                        result.errorinfo = SetError(500, "Failed To Save Data.")
+                        result.errorinfo = SetError(ErrorNumber.InternalServerError, "Failed To Save Data.")
                     End If
                     Dim objtrans As New MobappTransactionLog()
                     objtrans.APINAME = "AddDischargeSummaryApproval"
@@ -267,14 +267,14 @@ Namespace EmrAPI
                     MobileapptransactioLog(objtrans)
                     Return result
                 Else
-                    result.errorinfo = SetError(101, "Authentication Failed")
+                    result.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed")
                     Return result
                 End If
 
 
             Catch ex As Exception
                 If IsNothing(result.errorinfo) OrElse IsNothing(result.errorinfo.message) Then
-                    result.errorinfo = SetError(500, "Internal server error")
+                    result.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error")
                 End If
                 result.apiVersion = AssemblyInfo.GetVersionNumber()
                 result.success = False

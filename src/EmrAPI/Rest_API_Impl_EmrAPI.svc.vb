@@ -56,11 +56,11 @@ Namespace EmrAPI
                     Dim obj As New Cylaza.Sysatro.CAS.Core.ServiceEntryDto
                     Dim objNurseBLL As New Cylaza.Sysatro.CAS.Domain.IPNursingNotesBLL
                     If String.IsNullOrEmpty(previousServiceEntryDetailsListRequest.serviceSlNo) Then
-                        previousServiceEntryDetailsListResponse.errorinfo = SetError(107, "Invalid Service SlNo")
+                        previousServiceEntryDetailsListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Service SlNo")
                         Throw New Exception(previousServiceEntryDetailsListResponse.errorinfo.message)
                     End If
                     If String.IsNullOrEmpty(previousServiceEntryDetailsListRequest.ipNo) Then
-                        previousServiceEntryDetailsListResponse.errorinfo = SetError(107, "Invalid IP No")
+                        previousServiceEntryDetailsListResponse.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid IP No")
                         Throw New Exception(previousServiceEntryDetailsListResponse.errorinfo.message)
                     End If
                     Dim objConsultBll As New Cylaza.Sysatro.CAS.Domain.IPConsultBLL()
@@ -334,7 +334,7 @@ Namespace EmrAPI
                         restaurantListDetail = dtPreSvAll
                     End If
                     If IsNothing(restaurantListDetail) Then
-                        previousServiceEntryDetailsListResponse.errorinfo = SetError(500, "internal server error")
+                        previousServiceEntryDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "internal server error")
                         Return previousServiceEntryDetailsListResponse
                     Else
                         previousServiceEntryDetailsListResponse.data.serviceEntryListDetails = New List(Of ServiceEntryListDetails)
@@ -458,13 +458,13 @@ Namespace EmrAPI
                     MobileapptransactioLog(objMobileAppLog)
                     Return previousServiceEntryDetailsListResponse
                 Else
-                    previousServiceEntryDetailsListResponse.errorinfo = SetError(101, "Authentication Failed.")
+                    previousServiceEntryDetailsListResponse.errorinfo = SetError(ErrorNumber.AuthenticationFailed, "Authentication Failed.")
                     Return previousServiceEntryDetailsListResponse
                 End If
             Catch ex As Exception
                 If IsNothing(previousServiceEntryDetailsListResponse.errorinfo) OrElse IsNothing(previousServiceEntryDetailsListResponse.errorinfo.message) Then
 
-                    previousServiceEntryDetailsListResponse.errorinfo = SetError(500, "Internal server error.")
+                    previousServiceEntryDetailsListResponse.errorinfo = SetError(ErrorNumber.InternalServerError, "Internal server error.")
                 End If
                 previousServiceEntryDetailsListResponse.apiVersion = AssemblyInfo.GetVersionNumber()
                 previousServiceEntryDetailsListResponse.success = False
