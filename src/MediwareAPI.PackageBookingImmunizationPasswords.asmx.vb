@@ -103,7 +103,8 @@ Partial Public Class MediwareAPI
             If TypeOf bkgret Is Boolean Then
 
                 If CBool(bkgret) Then
-                    If SendPackageConfirmationAsMail(objPkBokDto.PackageCode, objPkBokDto.MultiHospitalCode, strPatientName, objPkBokDto.BookDate) = True Then
+                    HttpContext.Current.Session("PortalUserCode") = PortalUserCode
+                    If SendPackageConfirmationAsMail(objPkBokDto.PackageCode, objPkBokDto.MultiHospitalCode, strPatientName, objPkBokDto.BookDate, strEmailId) = True Then
                         objPackageInfo.Success = ("True")
                         objPackageInfo.PackageCode = (PackageCode)
                         objPackageInfo.ReturnMessage = ("Your package has been booked.")
@@ -134,7 +135,7 @@ Partial Public Class MediwareAPI
             Return objPackageInfo
         End Try
     End Function
-    Private Shared Function SendPackageConfirmationAsMail(ByVal pkcode As String, ByVal Mhcode As String, ByVal MemberName As String, bkdDate As DateTime) As Boolean
+    Private Shared Function SendPackageConfirmationAsMail(ByVal pkcode As String, ByVal Mhcode As String, ByVal MemberName As String, bkdDate As DateTime, ByVal EmailId As String) As Boolean
         Dim objGen As New GenFunction
         Try
             Dim strBody As String
@@ -165,7 +166,7 @@ Partial Public Class MediwareAPI
             HospitalInformationIncReport(strBody, "")
 
             strBody = strBody.Replace("[CurDate]", New GenFunction().GetDateString(bkdDate, "dd/MM/yyyy"))
-            strBody = strBody.Replace("[PatientName]", StrConv(IIf(IsDBNull(dt.Rows(0).Item("PUC_DISPLAYNAME")) = True, "", dt.Rows(0).Item("PUC_DISPLAYNAME").ToString()), VbStrConv.ProperCase))
+            strBody = strBody.Replace("[PatientName]", StrConv(If(dt.Rows.Count = 0, MemberName, IIf(IsDBNull(dt.Rows(0).Item("PUC_DISPLAYNAME")) = True, "", dt.Rows(0).Item("PUC_DISPLAYNAME").ToString())), VbStrConv.ProperCase))
             strBody = strBody.Replace("[MemberName]", StrConv(MemberName, VbStrConv.ProperCase))
             Dim dtSelected As DataTable = New PortalUserBLL().GetSavedPackages(Mhcode).Select("[PK_CODE]='" & Replace(pkcode, "'", "''") & "'").CopyToDataTable()
             If Not IsNothing(dtSelected) Then
@@ -195,7 +196,7 @@ Partial Public Class MediwareAPI
 
             strBody = strBody.Replace("<img alt='Hosptial Logo' class='style2' src='../img/HospitalLogo.png' />", "")
 
-            If objGen.SendMail(dt.Rows(0).Item("PUC_EMAIL"), "Package Booking Confirmation", strBody.ToString.Trim, "", "") = True Then
+            If objGen.SendMail(EmailId, "Package Booking Confirmation", strBody.ToString.Trim, "", "") = True Then
                 SendPackageConfirmationAsMail = True
             Else
                 SendPackageConfirmationAsMail = False

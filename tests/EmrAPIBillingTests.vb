@@ -113,6 +113,7 @@ Partial Public Class EmrAPITests
         Dim details = Emr("inpatient/previous_service_entry_details_list", New With {.ipNo = w.IP1, .serviceSlNo = slNo}, w.Nurse())
         Ok(details)
         Assert.Equal(2, details("data")("serviceEntryListDetails").Count())
+        Assert.Equal("80.00", details("data")("serviceEntryListDetails")(0)("rate").ToString())
         Assert.Equal(107, Code(Emr("inpatient/add_service_entry", New With {.ipNo = w.IP1, .entryType = "Other"}, w.Nurse())))
     End Sub
 

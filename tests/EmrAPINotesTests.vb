@@ -17,16 +17,21 @@ Partial Public Class EmrAPITests
         Assert.Equal({"second note", "first note"}, answer("data")("nurseNotes").Select(Function(n) n("notes").ToString()).ToArray())
         Assert.Equal(w.OU, CStr(Scalar("SELECT MAX(OU_CODE) FROM NURSENOTES WHERE IP_NO = @p0", w.IP1)))
         Assert.Equal(107, Code(Emr("inpatient/nursenote_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .notesDate = "yesterday", .notes = "x"}, w.Nurse())))
+        Dim other = MakeWorld()
+        Ok(Emr("inpatient/nursenote_add", New With {.hospitalCode = other.H, .ipNo = other.IP1, .patientId = other.P1, .notesDate = LongDate(Now), .notes = "their note"}, other.Nurse()))
+        Assert.Equal(107, Code(Emr("inpatient/nursenote_list", New With {.hospitalCode = w.H, .patientId = w.P1, .ipNo = w.IP1, .doCode = w.D1, .listCount = 10, .pageIndex = 1}, other.Nurse())))
+        Assert.Empty(Emr("inpatient/nursenote_list", New With {.hospitalCode = w.H, .patientId = other.P1, .ipNo = other.IP1, .doCode = w.D1, .listCount = 10, .pageIndex = 1}, w.Nurse())("data")("nurseNotes"))
     End Sub
 
     <Fact>
     Public Sub DietBookingIsSavedWithItsItemsAndThenReplaced()
         Dim w = MakeWorld()
         Dim booking = New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = Now.ToString("dd/MM/yyyy"), .DietBookSlNo = "", .DietType = "SOFT",
-                                .DietList = {New With {.DgCode = "DG1", .Qty = "1", .SupplyTimeCode = "BF"}, New With {.DgCode = "DG2", .Qty = "2", .SupplyTimeCode = "LU"}}}
+                                .DietList = {New With {.DgCode = "DG1", .Qty = "1", .SupplyTimeCode = "BF"}, New With {.DgCode = "DG2", .Qty = "2", .SupplyTimeCode = "LU", .AddDietToday = True}}}
         Ok(Emr("inpatient/dietbooking_add", booking, w.Nurse()))
         Dim slNo = Scalar("SELECT DB_SLNO FROM DIETBOOKING WHERE IP_NO = @p0", w.IP1).ToString()
         Assert.Equal(2L, CLng(Scalar("SELECT COUNT(*) FROM DIETBOOKINGDETL WHERE DB_SLNO = @p0::int", slNo)))
+        Assert.Equal("Y", CStr(Scalar("SELECT DBC_TODAY FROM DIETBOOKING WHERE DB_SLNO = @p0::int", slNo)))
         Ok(Emr("inpatient/dietbooking_add", New With {.hospitalCode = w.H, .ipNo = w.IP1, .patientId = w.P1, .BookedDate = Now.ToString("dd/MM/yyyy"), .DietBookSlNo = slNo,
                                                        .DietList = {New With {.DgCode = "DG3", .Qty = "1"}}}, w.Nurse()))
         Assert.Equal("DG3", CStr(Scalar("SELECT STRING_AGG(DG_CODE, ',') FROM DIETBOOKINGDETL WHERE DB_SLNO = @p0::int", slNo)))

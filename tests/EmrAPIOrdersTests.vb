@@ -128,6 +128,8 @@ Partial Public Class EmrAPITests
         Dim answer = Emr("inpatient/medicine_list", request, w.Doctor())
         Ok(answer)
         Assert.Equal(m(1), answer("data")("medicineList")(0)("itemCode").ToString())
+        request.searchTerm = m(0).ToLower()
+        Assert.Equal(2, Emr("inpatient/medicine_list", request, w.Doctor())("data")("medicineList").Count())
     End Sub
 
     <Fact>

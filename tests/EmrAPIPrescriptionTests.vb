@@ -76,6 +76,9 @@ Partial Public Class EmrAPITests
         Ok(Emr("inpatient/prescription_favourites_add_remove", New With {.medicineCode = m(1), .frequencyCode = m(5), .doCode = w.D1, .periodType = "D", .period = "5",
                                                                          .remarksCode = "1", .remarks = "after food", .dosage = "1", .favourite = False}, w.Doctor()))
         Assert.Equal(0L, CLng(Scalar("SELECT COUNT(*) FROM MEDFAVOURITE WHERE DO_CODE = @p0", w.D1)))
+        Ok(Emr("inpatient/prescription_favourites_add_remove", New With {.medicineCode = m(2), .frequencyCode = m(5), .doCode = w.D1, .periodType = "D", .period = "5",
+                                                                         .remarksCode = "1", .dosage = "1", .favourite = True}, w.Doctor()))
+        Assert.Equal(1L, CLng(Scalar("SELECT COUNT(*) FROM MEDFAVOURITE WHERE DO_CODE = @p0", w.D1)))
     End Sub
 
     <Fact>

@@ -46,6 +46,9 @@ Partial Public Class EmrAPITests
         Assert.Equal("2", answer("data")("todayAppointments").ToString())
         Assert.Equal("1", answer("data")("cancelledAppointments").ToString())
         Assert.Equal(2, answer("data")("appointmentList").Count())
+        Dim search = Emr("home/appointment_list", New With {.hospitalCode = w.H, .doCode = w.D1, .asOnDate = Now.ToString("dd/MM/yyyy"), .listCount = 1, .pageIndex = 1,
+                                                            .searchTerm = "ravi"}, w.Doctor())
+        Assert.Equal({w.P2}, search("data")("appointmentList").Select(Function(n) n("patientId").ToString()).ToArray())
     End Sub
 
     <Fact>

@@ -78,6 +78,9 @@ Public Class LabResultAPITests
         Dim again = Post("generateOrder", order, lab.User)
         Assert.NotEqual(orderId, again("orderId").ToString())
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM PATIENT WHERE PT_NO = @p0", ptNo))
+        Dim noBirthDateOrModality = Post("generateOrder", New With {.patientId = New Random().Next(10000000, 99999999).ToString(), .patientName = "Kiran", .age = "30", .gender = "M", .dob = CStr(Nothing),
+                                                                   .hospitalCode = Hospital, .studies = {New With {.procedure = "X-Ray Chest PA", .modality = CStr(Nothing), .accessionNo = ""}}}, lab.User)
+        Assert.True(noBirthDateOrModality("success").Value(Of Boolean), noBirthDateOrModality.ToString())
     End Sub
 
     <Fact>
@@ -95,6 +98,13 @@ Public Class LabResultAPITests
         Assert.Equal("Invalid Hospital code", wrongHospital("errorinfo")("message").ToString())
         Dim noProcedure = Post("generateOrder", New With {.patientId = "1", .patientName = "A", .hospitalCode = Hospital, .studies = {New With {.procedure = ""}}}, lab.User)
         Assert.Equal("Invalid Procedure Name", noProcedure("errorinfo")("message").ToString())
+        Dim otherDateFormat = Post("getLabProcedures", New With {.facilityId = lab.Hospital, .analyzerId = lab.AnalyserId, .dateFrom = "2024-06-01"}, lab.User)
+        Assert.Equal("107 Invalid Date From", Code(otherDateFormat) & " " & otherDateFormat("errorinfo")("message").ToString())
+        Dim noCompletedTime = Post("updateStudyStatus", New With {.patientId = lab.Patient, .accessionNo = "A1", .status = "COMPLETED"}, lab.User)
+        Assert.Equal("107 Invalid Completed Time", Code(noCompletedTime) & " " & noCompletedTime("errorinfo")("message").ToString())
+        Sql("UPDATE EQUIPPROCEDURE SET EPC_SEND = NULL WHERE EQ_CODE = @p0", lab.Analyser)
+        Dim failedLookup = Post("getLabProcedures", New With {.facilityId = lab.Hospital, .analyzerId = lab.AnalyserId, .sampleId = lab.Sample}, lab.User)
+        Assert.Equal(500, Code(failedLookup))
     End Sub
 
 End Class

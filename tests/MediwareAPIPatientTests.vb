@@ -179,11 +179,11 @@ Public Class MediwareAPIPatientTests
         Assert.Equal({"PK1:2", "PK2:1"}, list.Select(Function(p) p("Code").ToString() & ":" & p("Bookingno").ToString()).ToArray())
         Dim available = Function() s.Call("GetPackageAvailability", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "PackageCode", "PK2"))
         Assert.True(available()("Success").Value(Of Boolean))
-        ' The booking is saved; its confirmation mail reads the portal's session user (Session("PortalUserCode")), which no call
-        ' of this service sets, so it is not sent.
+        ' The booking is saved and its confirmation mailed to the booked patient.
         Dim booked = s.Call("CreatePackageBooking", MediwareSite.Args("BookingDate", MediwareSite.Tomorrow, "HospitalCode", s.Hospital, "PatientID", s.Patient,
             "PortalUserCode", "", "PortalUserMemberSlno", "", "PackageCode", "PK2", "IsNewUser", "N"))
-        Assert.Equal("True Sending Failed to john@example.org", booked("Success").ToString() & " " & booked("ReturnMessage").ToString())
+        Assert.Equal("True Your package has been booked.", booked("Success").ToString() & " " & booked("ReturnMessage").ToString())
+        Assert.Contains(MailsTo("john@example.org"), Function(m) m.Contains("Package Booking Confirmation"))
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM PACKAGEBOOKING WHERE MH_CODE = @p0 AND PK_CODE = 'PK2' AND PT_NO = @p1", s.Hospital, s.Patient))
         Assert.Equal("Booking is over.Please try for another day.", available()("ReturnMessage").ToString())
     End Sub

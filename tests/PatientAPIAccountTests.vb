@@ -116,6 +116,16 @@ Public Class PatientAPIAccountTests
     End Sub
 
     <Fact>
+    Public Sub PassResetOtpGoesByEmailWhenTheMobileStepFails()
+        Dim token = ""
+        Dim userId = NewUser(token)
+        Dim email = SqlText("SELECT PUC_EMAIL FROM PORTALUSER WHERE PUN_SLNO::text = @p0", userId)
+        Dim answer = Call1("auth/get_otp", New With {.loginType = "passReset", .mobNo = "", .email = email}, Headers(userId))
+        Assert.True(answer("success").Value(Of Boolean), answer.ToString())
+        Assert.Equal(userId, answer("data")("userId").ToString())
+    End Sub
+
+    <Fact>
     Public Sub LoginAsksForTheOtpWhileTheUserIsInactive()
         EnsureApp()
         Dim name = Unique("u").ToLower()

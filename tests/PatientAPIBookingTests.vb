@@ -138,6 +138,14 @@ Public Class PatientAPIBookingTests
         Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
         Assert.Equal("N", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
+        Dim session = Scalar("SELECT CS_CODE FROM DOCTORSESSION WHERE DO_CODE = @p0", d2).ToString()
+        Dim blocked = Call1("booking/appointment_initiate", New With {.hospitalCode = hospital, .doctorCode = d2, .appointmentDate = Tomorrow(), .memberId = "1",
+                                                                       .bookingType = "tokenBased", .sessionCode = session, .serialNo = "", .token = "1"}, h)("data")("bookingId").ToString()
+        Dim otherToken = ""
+        Dim byOther = Call1("booking/appointment_confirm", New With {.hospitalCode = hospital, .doctorCode = d2, .memberId = "1", .bookingType = "tokenBased", .bookingId = blocked,
+                                                                      .transactionId = "", .transactionStatus = "Y", .collectedAmount = 0}, Headers(NewUser(otherToken), otherToken))
+        Assert.False(byOther("success").Value(Of Boolean), byOther.ToString())
+        Assert.Equal("Y", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", blocked))
     End Sub
 
     <Fact>
@@ -157,6 +165,9 @@ Public Class PatientAPIBookingTests
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
+        Dim otherToken = ""
+        Assert.Equal(102, Code(Call1("booking/cancel_appointment", New With {.bookingId = id, .hospitalCode = hospital}, Headers(NewUser(otherToken), otherToken))))
+        Assert.Equal("N", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
         Assert.True(Call1("booking/cancel_appointment", New With {.bookingId = id, .hospitalCode = hospital}, h)("success").Value(Of Boolean))
         Assert.Equal("Y", SqlText("SELECT APBK_APPCANCEL FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))
         Assert.Equal(103, Code(Call1("booking/cancel_appointment", New With {.bookingId = id, .hospitalCode = hospital}, h)))
@@ -168,6 +179,10 @@ Public Class PatientAPIBookingTests
         Dim hospital = "", d1 = "", d2 = ""
         Dim h = PatientUser(hospital, d1, d2)
         Dim id = Book(h, hospital, d1)
+        Dim otherToken = ""
+        Dim other = Headers(NewUser(otherToken, MakePatient("2", "Mary Roe")), otherToken)
+        Assert.Equal(102, Code(Call1("booking/mark_arrival", New With {.hospitalCode = hospital, .bookingId = id, .memberId = "1", .doctorCode = d1}, other)))
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM VISITMAST WHERE APBK_SLNO::text = @p0", id))
         Dim answer = Call1("booking/mark_arrival", New With {.hospitalCode = hospital, .bookingId = id, .memberId = "1", .doctorCode = d1}, h)
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
         Assert.Equal("Y", SqlText("SELECT APBK_APPARRIVALMARK FROM APPBOOKING WHERE APBK_SLNO::text = @p0", id))

@@ -112,15 +112,15 @@ Partial Public Class EmrAPI
                     End If
                     If Not String.IsNullOrEmpty(opAppointmentListRequest.searchTerm) Then
 
-                        Dim dt124 As DataTable = dtOutpatientList.Clone()
+                        Dim dt124 As DataTable = dtApp.Clone()
 
-                        For Each row As DataRow In (From row124 As DataRow In dtOutpatientList.Rows
+                        For Each row As DataRow In (From row124 As DataRow In dtApp.Rows
                                                     Where CStr(row124("APBK_PTNO")).ToLower.Contains(opAppointmentListRequest.searchTerm.ToLower))
 
                             dt124.ImportRow(row)
                         Next
 
-                        For Each row As DataRow In (From row124 As DataRow In dtOutpatientList.Rows
+                        For Each row As DataRow In (From row124 As DataRow In dtApp.Rows
                                                     Where Not CStr(row124("APBK_PTNO")).ToLower.Contains(opAppointmentListRequest.searchTerm.ToLower) AndAlso CStr(row124("APBK_PTNAME")).ToLower.Contains(opAppointmentListRequest.searchTerm.ToLower))
 
                             dt124.ImportRow(row)

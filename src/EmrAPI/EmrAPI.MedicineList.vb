@@ -138,10 +138,11 @@ Partial Public Class EmrAPI
                 If _medicinesTable.Rows.Count > 0 Then
                     ' Only rows whose itemCode equals searchTerm are copied into the exact-match
                     ' table, and only that table feeds the response. When no row matches, the
-                    ' table stays the empty one created at the start, so medicineList comes back
-                    ' empty rather than holding the full lookup result.
+                    ' full lookup result feeds it.
                     If _medicinesTable.AsEnumerable().Where(Function(r) r("itemCode") = searchTerm).Count > 0 Then
                         _medicinesExactMatchTable = _medicinesTable.AsEnumerable().Where(Function(r) r("itemCode") = searchTerm).CopyToDataTable()
+                    Else
+                        _medicinesExactMatchTable = _medicinesTable
                     End If
                 End If
                 If IsNothing(_medicinesExactMatchTable) Then

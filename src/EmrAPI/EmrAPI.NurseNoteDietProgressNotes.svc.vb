@@ -236,7 +236,7 @@ Namespace EmrAPI
                                 objDietitemDto.Chargeable = .DietList(i).Chargeable
                                 objDietitemDto.AddDietToday = .DietList(i).AddDietToday
                                 If objDietitemDto.AddDietToday = True Then
-                                    .AddDietTodaymast = True
+                                    InPatDietbookDto.AddDietTodaymast = True
                                 End If
                                 objDietitemDto.ItemRemarks = .DietList(i).ItemRemarks
                                 objDietitemDto.ListDbState = .DietList(i).ListDbState

@@ -74,7 +74,7 @@ Namespace EmrAPI
                     medicinedto.PeriodType = prescriptionFavouritesAddRequestList.periodType.Replace("'", "''")
                     medicinedto.Period = prescriptionFavouritesAddRequestList.period.Replace("'", "''")
                     medicinedto.RemarksCode = prescriptionFavouritesAddRequestList.remarksCode.Replace("'", "''")
-                    medicinedto.Remarks = prescriptionFavouritesAddRequestList.remarks.Replace("'", "''")
+                    medicinedto.Remarks = (prescriptionFavouritesAddRequestList.remarks & "").Replace("'", "''")
                     medicinedto.Dosage = prescriptionFavouritesAddRequestList.dosage.Replace("'", "''")
                     medicinedto.UserCode = userId
                     medicinedto.DoctorCode = prescriptionFavouritesAddRequestList.doCode.Replace("'", "''")

@@ -53,6 +53,7 @@ Namespace EmrAPI
                 previousServiceEntryDetailsListResponse.data = New PreviousServiceEntryDetailsListWrap
                 If ValidateUserToken(userToken, userId) Then
                     objServiceEntryBLL = New Cylaza.Sysatro.CAS.Domain.ServiceEntryBLL
+                    iRateDecDigit = (New PharmacyStoreBLL()).GetInventorySettingsForHospital().Rows(0)("HON_DECIMAL")
                     Dim obj As New Cylaza.Sysatro.CAS.Core.ServiceEntryDto
                     Dim objNurseBLL As New Cylaza.Sysatro.CAS.Domain.IPNursingNotesBLL
                     If String.IsNullOrEmpty(previousServiceEntryDetailsListRequest.serviceSlNo) Then

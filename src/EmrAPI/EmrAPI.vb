@@ -402,7 +402,7 @@ Partial Public Class EmrAPI
                     Throw New Exception(nurseNotesList.errorinfo.message)
                 End If
                 ' patientId and doCode are only checked for presence here; the query below is
-                ' keyed by hospital code and IP number. doCode is also written to the log.
+                ' keyed by the user's hospital and an IP number of it. doCode is also written to the log.
                 If String.IsNullOrEmpty(nurseNotesListRequest.patientId) Then
                     nurseNotesList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid Patient ID")
                     Throw New Exception(nurseNotesList.errorinfo.message)
@@ -413,6 +413,10 @@ Partial Public Class EmrAPI
                 End If
                 If String.IsNullOrEmpty(nurseNotesListRequest.doCode) Then
                     nurseNotesList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid doctor code")
+                    Throw New Exception(nurseNotesList.errorinfo.message)
+                End If
+                If MobAppConfig.GetHospitalList(userid, nurseNotesListRequest.hospitalCode, 1).Rows.Count = 0 Then
+                    nurseNotesList.errorinfo = SetError(ErrorNumber.InvalidInputParameters, "Invalid hospital")
                     Throw New Exception(nurseNotesList.errorinfo.message)
                 End If
                 Dim dataBLL As EMRAppBLL = New EMRAppBLL()

@@ -48,6 +48,7 @@ Namespace LabResultAPI
                     ' When dateFrom is absent, dt1 keeps the DateTime default value and is still
                     ' passed to the lookup.
                     If gen.ConvertToDate(procedureListRequest.dateFrom, dt1, "dd/MM/yyyy hh:mm:ss tt") = False Then
+                        res.errorinfo = SetError(107, "Invalid Date From")
                         Throw New System.Exception("Invalid Date From")
                     End If
                 End If
@@ -147,8 +148,8 @@ Namespace LabResultAPI
 
             Catch ex As Exception
                 ' Validation failures set errorinfo before throwing, and the catch keeps that
-                ' value. It substitutes 500 only when nothing was set.
-                If IsNothing(res.errorinfo) Then
+                ' value. It substitutes 500 when only the passed authentication (code 0) was set.
+                If IsNothing(res.errorinfo) OrElse res.errorinfo.code = 0 Then
                     res.errorinfo = SetError(500, "Internal Server Error")
                 End If
                 res.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -296,7 +297,7 @@ Namespace LabResultAPI
 
                 Return res
             Catch ex As Exception
-                If IsNothing(res.errorinfo) Then
+                If IsNothing(res.errorinfo) OrElse res.errorinfo.code = 0 Then
                     res.errorinfo = SetError(500, "Internal Server Error")
                 End If
                 res.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -366,6 +367,7 @@ Namespace LabResultAPI
 
                 Dim tdate As New DateTime
                 If gen.ConvertToDate(studyStatusRequest.completedTime, tdate, "dd/MM/yyyy hh:mm:ss tt") = False Then
+                    res.errorinfo = SetError(107, "Invalid Completed Time")
                     Throw New System.Exception("Invalid Completed Time")
                 End If
 
@@ -377,7 +379,7 @@ Namespace LabResultAPI
                 Return res
 
             Catch ex As Exception
-                If IsNothing(res.errorinfo) Then
+                If IsNothing(res.errorinfo) OrElse res.errorinfo.code = 0 Then
                     res.errorinfo = SetError(500, "Internal Server Error")
                 End If
                 res.apiVersion = AssemblyInfo.GetVersionNumber()
@@ -498,7 +500,7 @@ Namespace LabResultAPI
                 pat.PtFullName = _RISPatientDetails.patientName.Trim()
                 pat.PtFirstName = _RISPatientDetails.patientName.Trim()
                 pat.SalutationCode = ""
-                If _RISPatientDetails.dob.Trim() <> "" Then
+                If Trim(_RISPatientDetails.dob) <> "" Then
                     ' The conversion result is ignored. An unparseable date of birth leaves PtDOB
                     ' at its default, and the request still succeeds.
                     gen.ConvertToDate(_RISPatientDetails.dob.Trim(), pat.PtDOB, "dd/MM/yyyy")
@@ -556,7 +558,7 @@ Namespace LabResultAPI
                         ' Single quotes are stripped from procedure, modality and accession values
                         ' before they are used. A procedure code that is not found leaves
                         ' procedureCode unset on that item.
-                        Pdcode = billbll.GetValidProcedure(Studobj.procedure.Replace("'", ""), _RISPatientDetails.hospitalCode, Studobj.modality.Replace("'", ""), ounit, defusercode)
+                        Pdcode = billbll.GetValidProcedure(Studobj.procedure.Replace("'", ""), _RISPatientDetails.hospitalCode, (Studobj.modality & "").Replace("'", ""), ounit, defusercode)
                         If Pdcode <> "" Then
                             billitem.procedureCode = Pdcode
                         End If
@@ -631,7 +633,7 @@ Namespace LabResultAPI
                 res.studies = studlist
                 Return res
             Catch ex As Exception
-                If IsNothing(res.errorinfo) Then
+                If IsNothing(res.errorinfo) OrElse res.errorinfo.code = 0 Then
                     res.errorinfo = SetError(500, "Internal Server Error")
                 End If
                 res.apiVersion = AssemblyInfo.GetVersionNumber()

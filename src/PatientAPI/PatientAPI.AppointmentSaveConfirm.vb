@@ -454,7 +454,7 @@ Namespace PatientAPI
                                     End If
                                     ReqParamCount = ReqParamCount + 1
                                 End If
-                                obj = UpdateAppointment_Token(confirmRequest.bookingId, confirmRequest.doctorCode, confirmRequest.hospitalCode, confirmRequest.collectedAmount, confirmRequest.transactionId, "", confirmRequest.transactionStatus, "", "", "HOSPFEE", confirmRequest.regFee, confirmRequest.consultFee, confirmRequest.bookingFee)
+                                If New PortalUserBLL().IsBookingOfUser(confirmRequest.bookingId, sUserId) Then obj = UpdateAppointment_Token(confirmRequest.bookingId, confirmRequest.doctorCode, confirmRequest.hospitalCode, confirmRequest.collectedAmount, confirmRequest.transactionId, "", confirmRequest.transactionStatus, "", "", "HOSPFEE", confirmRequest.regFee, confirmRequest.consultFee, confirmRequest.bookingFee)
                                 If obj.success Then
                                     obj.data.memberId = confirmRequest.memberId
                                     obj.errorinfo = Nothing

@@ -244,6 +244,7 @@ Partial Public Class PatientAPI
 
 
                         If getOtpType.email IsNot Nothing Then
+                            result = New OtpSend()
                             Dim usr4 As DataTable = New PortalUserBLL().GetUser(getOtpType.mobNo, getOtpType.email)
 
                             If Not IsNothing(usr4) AndAlso usr4.Rows.Count > 0 Then

@@ -69,7 +69,7 @@ Namespace PatientAPI
                             dtGetuser = New PortalUserBLL().VerifyUserId(userid, usertoken)
                             If dtGetuser.Rows.Count > 0 Then
                                 'Validate Request
-                                If appmarkreq.hospitalCode = "" Or appmarkreq.doctorCode = "" Or appmarkreq.bookingId = "" Or appmarkreq.memberId = "" Then
+                                If appmarkreq.hospitalCode = "" Or appmarkreq.doctorCode = "" Or appmarkreq.bookingId = "" Or appmarkreq.memberId = "" OrElse Not objportaluser.IsBookingOfUser(appmarkreq.bookingId, userid) Then
 
                                     appMarkArrive.errorinfo.code = 102
                                     appMarkArrive.errorinfo.message = "Invalid request"

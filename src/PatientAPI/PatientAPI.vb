@@ -234,7 +234,7 @@ Namespace PatientAPI
                                 HttpContext.Current.Session.Item("HoCode") = cancelappreq.hospitalCode
 
                                 apptDTO = New Cylaza.Sysatro.CAS.Domain.AppointmentBLL().Retrieve(cancelCriteria).ElementAtOrDefault(0)
-                                If (apptDTO Is Nothing) Then
+                                If (apptDTO Is Nothing) OrElse Not objPortalUser.IsBookingOfUser(cancelappreq.bookingId, id) Then
                                     result.success = False
                                     result.errorinfo.code = 102
                                     result.apiVersion = AssemblyInfo.GetVersionNumber()

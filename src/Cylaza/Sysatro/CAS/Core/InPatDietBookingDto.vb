@@ -5,6 +5,7 @@ Namespace Global.Cylaza.Sysatro.CAS.Core
 
     Partial Public Class InPatDietBookingDto
 
+        Public Property AddDietTodaymast As Boolean
         Public Property Bedcode As String
         Public Property BookedDate As Date
         Public Property BookedToDate As Date

@@ -109,8 +109,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
             Return DataAccess.GetDataTable("SELECT N.IP_NO AS ""ip_no"", N.NTC_NOTE AS ""Nursing_Note"", N.NTC_PLAN AS ""Planof_Action"", N.NT_SLNO AS ""ReqNo"", " &
                                            "N.NTD_DATE AS ""NTD_DATE"", N.NTC_PRECALERT AS ""PrecAlert"", N.US_CODE AS ""UseCode"", U.USC_NAME AS ""UseName"" " &
                                            "FROM NURSENOTES N LEFT JOIN USERS U ON U.US_CODE = N.US_CODE WHERE N.IP_NO = @p0 " &
+                                           "AND N.IP_NO IN (SELECT IP_NO FROM IPADMISSION WHERE MH_CODE = @p4) " &
                                            "AND (COALESCE(@p1, '') = '' OR N.NTC_NOTE ILIKE '%' || @p1 || '%') ORDER BY N.NTD_DATE DESC, N.NT_SLNO DESC" & Paging(2),
-                                           sIpNo & "", sSearchTerm & "", iListCount, iPageIndex)
+                                           sIpNo & "", sSearchTerm & "", iListCount, iPageIndex, sHospitalCode)
         End Function
 
         ''' <summary>The progress notes (rounds) of an IP number, of one note type when given.</summary>

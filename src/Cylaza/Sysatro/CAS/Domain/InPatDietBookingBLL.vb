@@ -10,9 +10,10 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Public Function InsertDietRequest(ByVal oBooking As InPatDietBookingDto, ByVal sMode As String) As Boolean
             If oBooking.DietList Is Nothing OrElse oBooking.DietList.Count = 0 Then Return False
             Dim iSlNo As Integer = DataAccess.ExecuteScalar("INSERT INTO DIETBOOKING (IP_NO, PT_NO, MH_CODE, OU_CODE, BD_CODE, DBD_FROMDATE, DBD_TODATE, DBC_TYPE, DBC_REMARKS, " &
-                                                            "US_CODE, DBD_USEREDDATE, DBD_NSEDDATE) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11) RETURNING DB_SLNO",
+                                                            "US_CODE, DBD_USEREDDATE, DBD_NSEDDATE, DBC_TODAY) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12) RETURNING DB_SLNO",
                                                             oBooking.InPatNo, oBooking.PatientNo, oBooking.HospitalCode, oBooking.OutLetCode, oBooking.Bedcode, oBooking.BookedDate,
-                                                            DateOrNull(oBooking.BookedToDate), oBooking.DietType, oBooking.DietRemarks, oBooking.UserCode, DateOrNull(oBooking.USEREDDATE), DateOrNull(oBooking.NSEDDATE))
+                                                            DateOrNull(oBooking.BookedToDate), oBooking.DietType, oBooking.DietRemarks, oBooking.UserCode, DateOrNull(oBooking.USEREDDATE), DateOrNull(oBooking.NSEDDATE),
+                                                            If(oBooking.AddDietTodaymast, "Y", "N"))
             oBooking.DietBookSlNo = iSlNo.ToString()
             For Each oItem As DietItem In oBooking.DietList
                 InsertItem(iSlNo, oItem)
@@ -23,8 +24,9 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         ''' <summary>Replaces the items of the booking DietBookSlNo; false when there is no such booking.</summary>
         Public Function UpdateToDietBookingDetailTab(ByVal oBooking As InPatDietBookingDto) As Boolean
             Dim iSlNo As Integer = Val(oBooking.DietBookSlNo & "")
-            If DataAccess.ExecuteNonQuery("UPDATE DIETBOOKING SET DBD_FROMDATE = @p1, DBD_TODATE = @p2, DBC_TYPE = @p3, DBC_REMARKS = @p4, US_CODE = @p5 WHERE DB_SLNO = @p0",
-                                          iSlNo, oBooking.BookedDate, DateOrNull(oBooking.BookedToDate), oBooking.DietType, oBooking.DietRemarks, oBooking.UserCode) = 0 Then Return False
+            If DataAccess.ExecuteNonQuery("UPDATE DIETBOOKING SET DBD_FROMDATE = @p1, DBD_TODATE = @p2, DBC_TYPE = @p3, DBC_REMARKS = @p4, US_CODE = @p5, DBC_TODAY = @p6 WHERE DB_SLNO = @p0",
+                                          iSlNo, oBooking.BookedDate, DateOrNull(oBooking.BookedToDate), oBooking.DietType, oBooking.DietRemarks, oBooking.UserCode,
+                                          If(oBooking.AddDietTodaymast, "Y", "N")) = 0 Then Return False
             DataAccess.ExecuteNonQuery("DELETE FROM DIETBOOKINGDETL WHERE DB_SLNO = @p0", iSlNo)
             For Each oItem As DietItem In oBooking.DietList
                 InsertItem(iSlNo, oItem)

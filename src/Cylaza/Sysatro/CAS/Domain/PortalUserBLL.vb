@@ -660,6 +660,12 @@ Namespace Global.Cylaza.Sysatro.CAS.Domain
         Private Const PatientsOfUserSql As String = "(SELECT M.PT_NO FROM PORTALPATIENT M WHERE M.PUN_SLNO = @p0 AND M.PT_NO IS NOT NULL " &
             "UNION SELECT U.PT_NO FROM PORTALUSER U WHERE U.PUN_SLNO = @p0 AND U.PT_NO IS NOT NULL)"
 
+        ''' <summary>True when the booking sBookingId was made by the portal user sUserId or is of one of his patients.</summary>
+        Public Function IsBookingOfUser(ByVal sBookingId As String, ByVal sUserId As String) As Boolean
+            Return CInt(DataAccess.ExecuteScalar("SELECT COUNT(*) FROM APPBOOKING A WHERE A.APBK_SLNO::text = @p1 AND (A.PUN_SLNO = @p0::text OR A.APBK_PTNO IN " &
+                                                 PatientsOfUserSql & ")", CInt(Val(sUserId & "")), (sBookingId & "").Trim)) > 0
+        End Function
+
         ''' <summary>
         ''' The appointments of the patient sPatientNo (of the portal user sUserCode's patients
         ''' when empty): from dDate on when bFuture, else of the iMaxDays days before it. BK_SLNO,
