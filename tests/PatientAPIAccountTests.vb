@@ -171,7 +171,8 @@ Public Class PatientAPIAccountTests
     Public Sub GetAppSettingsGivesTheAppsSettingsAndEmergencyContacts()
         EnsureApp()
         Sql("INSERT INTO EMERGENCYCONTACT (ECC_DESC, ECC_IMGPATH, ECC_PHONENO) VALUES (@p0, 'a.png', '108,102')", Unique("Ambulance"))
-        Sql("INSERT INTO PORTALSETTINGS (MH_CODE, PSN_APPGRACEDAY) VALUES (@p0, 0)", Unique("H"))
+        ' Bookings take the default portal user from the first hospital's settings, which may be this one.
+        Sql("INSERT INTO PORTALSETTINGS (MH_CODE, PSC_DEFPORTALUSCODE, PSN_APPGRACEDAY) VALUES (@p0, 'PORTAL', 0)", Unique("H"))
         Dim answer = Call1("auth/app_settings", Nothing, Headers())
         Assert.True(answer("success").Value(Of Boolean), answer.ToString())
         Assert.NotEmpty(answer("data")("emergencyServiceList"))
